@@ -1,0 +1,66 @@
+Imports Fenmetia.Insight.Interfaces.Excel
+
+''' <summary>
+''' Holds no engine object and relies on the default constructor. Every IValidation member
+''' throws NotImplementedException.
+''' </summary>
+Public Class Validation
+    Inherits ExcelObject
+    Implements IValidation
+
+
+    ''' <summary>
+    ''' The default value is written with Global because, inside this class, the AlertStyle
+    ''' property hides the enum of the same name.
+    ''' </summary>
+    Public Sub Add(type As XIDVTYPE, Optional alertstyle As AlertStyle = Global.Fenmetia.Insight.Interfaces.Excel.AlertStyle.xlValidAlertWarning, Optional [operator] As xlFormatConditionOperator = xlFormatConditionOperator.xlEqual, Optional formula1 As Object = Nothing, Optional formula2 As Object = Nothing) Implements IValidation.Add
+        Throw New NotImplementedException()
+    End Sub
+
+
+    ''' <summary>
+    ''' Typed as Integer rather than the AlertStyle enum, matching the interface.
+    ''' </summary>
+    Public ReadOnly Property AlertStyle As Integer Implements IValidation.AlertStyle
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+
+    Public Sub Delete() Implements IValidation.Delete
+        Throw New NotImplementedException()
+    End Sub
+
+    Public ReadOnly Property Formula1 As String Implements IValidation.Formula1
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+
+    Public ReadOnly Property Formula2 As String Implements IValidation.Formula2
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+
+    Public ReadOnly Property Parent As Object Implements IValidation.Parent
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+
+    Public ReadOnly Property Type As Integer Implements IValidation.Type
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+
+    Public Property InCellDropDown As Boolean Implements IValidation.InCellDropDown
+        Get
+            Throw New NotImplementedException()
+        End Get
+        Set(value As Boolean)
+            Throw New NotImplementedException()
+        End Set
+    End Property
+End Class

@@ -1,0 +1,33 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Runtime.CompilerServices;
+using Microsoft.VisualBasic.CompilerServices;
+
+namespace Fenmetia.Insight.Configuration
+{
+    public static class IEnumerable_HasAtMost
+    {
+        /// <summary>
+        /// Determines whether the collection contains at most a specified number of elements
+        /// </summary>
+        public static bool HasAtMost<T>(IEnumerable<T> target, int amount)
+        {
+            bool result;
+
+            // if collection does not require enumeration to determine count
+            // use Count()
+            if (target is System.Collections.ICollection)
+            {
+                result = target.Count() <= amount;
+            }
+            else
+            {
+                // The Take call will enumerate at most amount + 1 items into the query
+                result = target.Take(amount + 1).Count() <= amount;
+            }
+
+            return result;
+        }
+    }
+}

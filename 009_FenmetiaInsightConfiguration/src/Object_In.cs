@@ -1,0 +1,20 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Runtime.CompilerServices;
+
+namespace Fenmetia.Insight.Configuration
+{
+    public static class Object_In
+    {
+        /// <summary>
+        /// Determines if the target object is contained in the set of objects specified
+        /// </summary>
+        public static bool In(object target, IEnumerable<object> objects)
+        {
+            // Uses the default equality of each object, so boxed values compare by value. A null
+            // objects argument throws.
+            return objects.Contains(target);
+        }
+    }
+}

@@ -1,0 +1,31 @@
+Imports System.Runtime.CompilerServices
+Imports Fenmetia.Insight.Configuration
+
+Namespace Fenmetia.Insight
+	''' <summary>
+	''' Contains extensions methods for <see cref="DataTable"/>
+	''' </summary>
+	''' <remarks></remarks>
+	Partial Public Module DataTable_Sort
+
+		''' <summary>
+		''' Returns a sorted view of the table
+		''' </summary>
+		<Extension()> Public Function Sort(ByVal target As DataTable,
+																				ByVal columnName As String,
+																				Optional ByVal direction As String = "asc") As DataTable
+			' Changes the sort of the source table's DefaultView as a side effect; ToTable returns
+			' a new sorted copy.
+			target.DefaultView.Sort = columnName & " " & direction
+			Return target.DefaultView.ToTable()
+		End Function
+
+		<Extension()> Public Function Sort(ByVal target As DataTable,
+																				ByVal columnNames() As String) As DataTable
+			' The names form one DataView sort expression, so each may carry its own direction.
+			target.DefaultView.Sort = columnNames.ToCSVString(False, Integer.MaxValue, ",", "Nothing", Nothing)
+			Return target.DefaultView.ToTable()
+		End Function
+
+	End Module
+End Namespace

@@ -1,0 +1,12 @@
+namespace InSight.TokenPathBuildingService.Ui;
+
+/// <summary>
+/// Interaction logic for FileNameBuildingView.xaml
+/// </summary>
+public partial class FileNameBuildingView
+{
+	public FileNameBuildingView()
+	{
+		InitializeComponent();
+	}
+}

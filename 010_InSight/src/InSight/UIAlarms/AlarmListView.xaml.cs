@@ -1,0 +1,29 @@
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Threading;
+using static InSight.SupportLibraries.UtilityTypes;
+using static InSight.SupportLibraries.UtilityTypes.Unit;
+using Caliburn.Micro;
+using InSight.Camera.Alarms;
+using P1Infrastructure.Logging;
+using P1Infrastructure.Pubsub;
+using P1WindowsFoundation.Converters;
+using ListView = System.Windows.Controls.ListView;
+using TextBox = System.Windows.Controls.TextBox;
+using AlarmList = InSight.Camera.Alarms.AlarmList;
+namespace InSight.UIAlarms
+{
+    /// <summary>
+    /// Interaction logic for AlarmListView.xaml
+    /// </summary>
+    public partial class AlarmListView : UserControl
+    {
+        /// <summary>
+        /// Code-behind stays empty; the alarm list content comes from the bound view model.
+        /// </summary>
+        public AlarmListView()
+        {
+            InitializeComponent();
+        }
+    }
+}

@@ -1,0 +1,43 @@
+using Caliburn.Micro;
+
+using InSight.UiMain.UiCamera;
+
+using GARTARO.CameraSdk;
+using GARTARO.CameraSdk.Properties;
+using P1Infrastructure.Logging;
+using P1Infrastructure.Localization;
+using P1Infrastructure.Utils;
+
+using System.Windows;
+using System.Windows.Controls;
+
+namespace InSight.UiMain.UiAerial.AllCameras
+{
+    /// <summary>
+    /// Interaction logic for ExposureProgramView.xaml
+    /// </summary>
+    public partial class ExposureProgramView : System.Windows.Controls.UserControl
+    {
+        public ExposureProgramView()
+        {
+            InitializeComponent();
+        }
+    }
+
+    /// <summary>
+    /// Exposure program selector; IncrementName and DecrementName are the labels for its two step
+    /// buttons.
+    /// </summary>
+    internal class ExposureProgramViewModel : Properties.PropertyListViewModel
+    {
+        public string IncrementName { get; } = "Aut";
+
+        public string DecrementName { get; } = "Man";
+
+        public ExposureProgramViewModel(Camera camera, uint propertyId, string name = null)
+            : base(null, null, camera, propertyId, name, null)
+        {
+
+        }
+    }
+}

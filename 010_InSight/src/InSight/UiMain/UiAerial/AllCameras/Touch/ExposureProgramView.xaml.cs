@@ -1,0 +1,30 @@
+using Caliburn.Micro;
+
+using InSight.UiMain.UiCamera;
+
+using GARTARO.CameraSdk;
+using GARTARO.CameraSdk.Properties;
+using P1Infrastructure.Logging;
+using P1Infrastructure.Localization;
+using P1Infrastructure.Utils;
+
+using System.Windows;
+using System.Windows.Controls;
+
+namespace InSight.UiMain.UiAerial.AllCameras.Touch
+{
+    /// <summary>
+    /// Interaction logic for ExposureProgramView.xaml
+    /// </summary>
+    public partial class ExposureProgramView : System.Windows.Controls.UserControl
+    {
+        /// <summary>
+        /// Touch variant of the exposure program view; code-behind only loads its XAML.
+        /// </summary>
+        public ExposureProgramView()
+        {
+            InitializeComponent();
+        }
+    }
+
+}

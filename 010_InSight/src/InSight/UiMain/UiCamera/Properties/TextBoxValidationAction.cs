@@ -1,0 +1,11 @@
+namespace InSight.UiMain.UiCamera.Properties;
+
+/// <summary>
+/// How a text box treats input that fails its accept check.
+/// </summary>
+internal enum TextBoxValidationAction
+{
+    Color,    // Show red text color if not accepted
+    Reject,   // Ignore input if not accepted
+    Any,      // Ignore accept criteria
+}

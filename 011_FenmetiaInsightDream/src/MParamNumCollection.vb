@@ -1,0 +1,6 @@
+''' <summary>
+''' A list of MParamNum pairs with no added behaviour.
+''' </summary>
+Public Class MParamNumCollection : Inherits List(Of MParamNum)
+
+End Class
