@@ -2,6 +2,9 @@ Public Enum CustomFieldType
     JournalHeader
     JournalLine
     Budget
+    ' The names the mapping side uses for the same two kinds.
+    Transaction = JournalHeader
+    LineItem = JournalLine
 End Enum
 
 ''' <summary>

@@ -12,4 +12,7 @@ Public Interface IBudgetUploadSheetSettingsViewModel
     ReadOnly Property IsOneWorld As Boolean
     ReadOnly Property IsMultiSelect As Boolean
     Readonly Property DetailList As IEnumerable(Of String)
+    Property IsAccountName As Boolean
+    ReadOnly Property SubsidiaryRequired As Boolean
+    ReadOnly Property IsEmpty As Boolean
 End Interface

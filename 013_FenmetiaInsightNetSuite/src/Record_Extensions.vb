@@ -8,6 +8,7 @@ Public Module Record_Extensions
     ''' Only internalId is copied. A record whose internalId property exists but holds Nothing
     ''' throws a NullReferenceException instead of a NetSuiteException.
     ''' </summary>
+    <Extension()>
     Public Function ToRecordRef(record As Record) As RecordRef
         Dim typeOfRecord As Type = record.GetType()
         Dim property_internalId As PropertyInfo = typeOfRecord.GetProperty("internalId")

@@ -1,3 +1,4 @@
+Imports System.Runtime.CompilerServices
 Imports Fenmetia.Insight.NetSuite.WebServices
 
 Public Module Record_FieldOfType
@@ -7,6 +8,7 @@ Public Module Record_FieldOfType
     ''' of the desired custom field subtype specified by <paramref name="target"/> (locates by script id).
     ''' If such a record is not detected, creates, assigns and register a new instance of <typeparamref name="T"/>
     ''' </summary>
+    <Extension()>
     Public Function FieldOfType(Of T As CustomFieldRef)(target As Record, scriptId As String) As T
         ' The property is looked up by name, so the record's runtime type must expose a public
         ' customFieldList property; if it does not, GetProperty returns Nothing and this line
@@ -23,6 +25,16 @@ Public Module Record_FieldOfType
         End If
 
         Return CType(field, T)
+    End Function
+
+    ''' <summary>
+    ''' The field of type <typeparamref name="T"/> with this script id on the record, or Nothing;
+    ''' unlike FieldOfType it adds none.
+    ''' </summary>
+    <Extension()>
+    Public Function GetFieldByScriptId(Of T As CustomFieldRef)(target As Record, scriptId As String) As T
+        Dim fieldList As CustomFieldRef() = target.GetType().GetProperty("customFieldList").GetValue(target, Nothing)
+        Return CType(GetFieldByScriptId(Of T)(fieldList, scriptId), T)
     End Function
 
     ''' <summary>

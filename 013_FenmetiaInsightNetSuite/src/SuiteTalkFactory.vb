@@ -164,6 +164,22 @@ Public Class SuiteTalkFactory
     End Function
 
     ''' <summary>
+    ''' Builds the user name and password passport of the older credential class; the role goes by
+    ''' internal id.
+    ''' </summary>
+    Public Shared Function NewPassport(userName As String, password As String, account As String, roleId As String) As Passport
+
+        Dim passport As New Passport
+        passport.email = userName
+        passport.password = password
+        passport.account = account
+        passport.role = New RecordRef With {.internalId = roleId}
+
+        Return passport
+
+    End Function
+
+    ''' <summary>
     ''' Builds a token passport signed with HMAC-SHA256. A new nonce and timestamp are made on
     ''' every call.
     ''' </summary>

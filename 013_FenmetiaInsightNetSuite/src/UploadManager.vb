@@ -1078,6 +1078,8 @@ Public Class BudgetEventArgs
 
 End Class
 
+' Old event args of the BudgetLine/CustomerData/JobData model, which this version no longer has; nothing raises them.
+#If False Then
 Public Class CustomerEventArgs
   Inherits EventArgs
 
@@ -1115,6 +1117,8 @@ Public Class BudgetLineInfoEventArgs
 
 End Class
 
+#End If
+
 Public Class PreparationProgressEventArgs
   Inherits CancelEventArgs
 
@@ -1147,7 +1151,7 @@ End Class
 
 ' Event arguments for raising the PreparationProgress event.
 Public Class PreparationProgressChangedEventArgs
-  Inherits ProgressChangedEventArgs
+  Inherits System.ComponentModel.ProgressChangedEventArgs
 
   Public Sub New(ByVal sheetName As String, ByVal sheetCount As Integer, ByVal sheetIndex As Integer, ByVal progressPercentage As Integer, ByVal userState As Object)
     MyBase.New(progressPercentage, userState)
@@ -1203,6 +1207,8 @@ Public Class UploadProgressCompleteEventArgs
 
 End Class
 
+' Older copies of UploadBatchUploadingEventArgs/UploadBatchUploadedEventArgs; the current ones are in PreparingEventArgs.vb.
+#If False Then
 ' Event arguments for raising the UploadProgress event.
 Public Class UploadBatchUploadingEventArgs
   Inherits System.ComponentModel.CancelEventArgs
@@ -1257,6 +1263,8 @@ Public Class UploadBatchUploadedEventArgs
 
 End Class
 
+#End If
+
 ''' <summary>
 ''' Says how a lookup string is read. Name is the default used by the overloads that take no type.
 ''' </summary>
@@ -1268,6 +1276,7 @@ End Enum
 
 #End Region
 
+#If False Then
 ' Class to encapsulate the BudgetMonthlyLine table
 ' Inherits from BudgetLine i.e. identifies and sets dimensions for the line.
 Public Class BudgetMonthlyLine
@@ -1276,3 +1285,4 @@ Public Class BudgetMonthlyLine
   Public Property BudgetAmount As Decimal
 
 End Class
+#End If

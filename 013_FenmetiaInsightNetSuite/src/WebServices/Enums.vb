@@ -933,6 +933,8 @@ Public Enum ConsolidatedRate
 End Enum
 
 End Namespace
+' A second copy of NetSuiteReferenceType; the one in UploadManager.vb is built.
+#If False Then
 ''' <summary>
 ''' Name is 0, so an unset value means Name. InternalId is 1 and ExternalId is 2.
 ''' </summary>
@@ -941,3 +943,4 @@ Public Enum NetSuiteReferenceType
     InternalId
     ExternalId
 End Enum
+#End If
