@@ -1,0 +1,7 @@
+''' <summary>
+''' Declares the text range of an extended text frame.
+''' </summary>
+Public Interface ITextRange2
+    Inherits IExcelObject
+
+End Interface

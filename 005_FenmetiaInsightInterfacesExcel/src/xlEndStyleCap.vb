@@ -1,0 +1,7 @@
+''' <summary>
+''' The end style of error bars.
+''' </summary>
+Public Enum xlEndStyleCap
+    xlCap = 1
+    xlNoCap = 2
+End Enum
