@@ -1,0 +1,135 @@
+// Stands in for Excel's cell value rules: what a cell gives back through Value, Value2 and
+// Formula (Double, String, Boolean, Date, error codes, Nothing for empty) and how a value written
+// to a cell is taken (as typed: "=..." is a formula, "12" a number), over ClosedXML cells.
+using System;
+using System.Globalization;
+using System.Runtime.InteropServices;
+using ClosedXML.Excel;
+
+namespace Excel
+{
+    internal static class CellValues
+    {
+        // Excel hands a cell error to COM clients as an Int32 0x800A0000 + the error number (xlErrDiv0 = 2007 ...).
+        private const int ErrorBase = unchecked((int)0x800A0000);
+
+        public static int ErrorNumber(XLError e)
+        {
+            switch (e)
+            {
+                case XLError.NullValue: return 2000;
+                case XLError.DivisionByZero: return 2007;
+                case XLError.IncompatibleValue: return 2015;
+                case XLError.CellReference: return 2023;
+                case XLError.NameNotRecognized: return 2029;
+                case XLError.NumberInvalid: return 2036;
+                default: return 2042; // #N/A
+            }
+        }
+
+        public static object ErrorCode(XLError e) => ErrorBase + ErrorNumber(e);
+
+        private static bool TryError(int code, out XLError error)
+        {
+            foreach (XLError e in Enum.GetValues(typeof(XLError)))
+                if (ErrorBase + ErrorNumber(e) == code) { error = e; return true; }
+            error = default;
+            return false;
+        }
+
+        public static object Read(IXLCell cell, bool manual, bool value2)
+        {
+            XLCellValue v;
+            try
+            {
+                v = manual && cell.HasFormula ? cell.CachedValue : cell.Value;
+            }
+            catch (Exception)
+            {
+                // A formula the engine cannot take (an unknown function, say) shows #NAME? as in Excel.
+                return ErrorCode(XLError.NameNotRecognized);
+            }
+            return ToObject(v, value2);
+        }
+
+        public static object ToObject(XLCellValue v, bool value2)
+        {
+            switch (v.Type)
+            {
+                case XLDataType.Blank: return null;
+                case XLDataType.Boolean: return v.GetBoolean();
+                case XLDataType.Number: return v.GetNumber();
+                case XLDataType.Text: return v.GetText();
+                case XLDataType.Error: return ErrorCode(v.GetError());
+                case XLDataType.DateTime: return value2 ? (object)v.GetDateTime().ToOADate() : v.GetDateTime();
+                case XLDataType.TimeSpan: return value2 ? (object)v.GetTimeSpan().TotalDays : DateTime.FromOADate(v.GetTimeSpan().TotalDays);
+                default: return v.ToString();
+            }
+        }
+
+        public static object Formula(IXLCell cell)
+        {
+            if (cell.HasFormula) return "=" + cell.FormulaA1;
+            var v = ToObject(cell.Value, true);
+            if (v == null) return "";
+            if (v is bool b) return b ? "TRUE" : "FALSE";
+            if (v is double d) return d.ToString(CultureInfo.InvariantCulture);
+            if (v is int code && TryError(code, out var e)) return cell.Value.ToString(CultureInfo.InvariantCulture);
+            return Convert.ToString(v, CultureInfo.InvariantCulture);
+        }
+
+        public static void WriteFormula(IXLCell cell, object value) => Write(cell, value);
+
+        /// <summary>A value written to a cell is taken as if typed in: "=..." is a formula, numbers in text become numbers.</summary>
+        public static void Write(IXLCell cell, object value)
+        {
+            if (value is string s)
+            {
+                if (s.Length > 1 && s[0] == '=') { cell.FormulaA1 = s.Substring(1); return; }
+                if (s.Length == 0) { cell.Value = Blank.Value; return; }
+                if (s[0] == '\'') { cell.Value = s.Substring(1); return; }
+                if (double.TryParse(s, NumberStyles.Float, CultureInfo.CurrentCulture, out var d)) { cell.Value = d; return; }
+                if (string.Equals(s, "TRUE", StringComparison.OrdinalIgnoreCase)) { cell.Value = true; return; }
+                if (string.Equals(s, "FALSE", StringComparison.OrdinalIgnoreCase)) { cell.Value = false; return; }
+                cell.Value = s;
+                return;
+            }
+            switch (value)
+            {
+                case null:
+                case DBNull _:
+                case System.Reflection.Missing _:
+                    cell.Value = Blank.Value; break;
+                case bool b: cell.Value = b; break;
+                case DateTime dt: cell.Value = dt; break;
+                case TimeSpan ts: cell.Value = ts; break;
+                case ErrorWrapper ew when TryError(ew.ErrorCode, out var err): cell.Value = err; break;
+                case IConvertible c when IsNumber(value): cell.Value = c.ToDouble(CultureInfo.InvariantCulture); break;
+                default: cell.Value = Convert.ToString(value, CultureInfo.CurrentCulture); break;
+            }
+        }
+
+        private static bool IsNumber(object v) => v is double || v is float || v is decimal || v is int || v is long || v is short || v is byte
+                                                  || v is uint || v is ulong || v is ushort || v is sbyte;
+
+        public static string NumberFormat(IXLCell cell)
+        {
+            var f = cell.Style.NumberFormat;
+            if (!string.IsNullOrEmpty(f.Format)) return f.Format;
+            switch (f.NumberFormatId)
+            {
+                case 0: return "General";
+                case 1: return "0";
+                case 2: return "0.00";
+                case 3: return "#,##0";
+                case 4: return "#,##0.00";
+                case 9: return "0%";
+                case 10: return "0.00%";
+                case 14: return "m/d/yyyy";
+                case 22: return "m/d/yyyy h:mm";
+                case 49: return "@";
+                default: return "General";
+            }
+        }
+    }
+}
