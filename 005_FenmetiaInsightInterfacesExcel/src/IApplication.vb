@@ -93,6 +93,17 @@ Public Interface IApplication
     ReadOnly Property Hwnd() As Integer
 
     ''' <summary>
+    ''' The host's own application object, which this one wraps.
+    ''' </summary>
+    ReadOnly Property OriginalApplication() As Object
+
+    ''' <summary>
+    ''' Converts a value the user typed or a cell holds into the value a parameter of the given data
+    ''' type takes.
+    ''' </summary>
+    Function ResolveUserValue(ByVal value As Object, ByVal dataType As DataType) As Object
+
+    ''' <summary>
     ''' Typed Object rather than String, because Excel's InputBox returns False when the user
     ''' cancels.
     ''' </summary>
@@ -216,6 +227,24 @@ Public Interface IApplication
     Event WindowActivate(ByVal Wb As IWorkbook, ByVal Wn As IWindow)
 
     Event WindowDeactivate(ByVal Wb As IWorkbook, ByVal Wn As IWindow)
+
+    ''' <summary>
+    ''' Adds and removes a handler for window activation, without a WithEvents field.
+    ''' </summary>
+    Sub Hook_WindowActivate(ByVal handler As IAppEventHandler)
+
+    Sub Unhook_WindowActivate(ByVal handler As IAppEventHandler)
+
+    Sub Hook_WindowDeactivate(ByVal handler As IAppEventHandler)
+
+    Sub Unhook_WindowDeactivate(ByVal handler As IAppEventHandler)
+
+    ''' <summary>
+    ''' Adds and removes a handler for the deactivation of any workbook.
+    ''' </summary>
+    Sub Hook_WorkbookDeactivate(ByVal handler As IWorkbookEventHandler)
+
+    Sub Unhook_WorkbookDeactivate(ByVal handler As IWorkbookEventHandler)
 
 
 

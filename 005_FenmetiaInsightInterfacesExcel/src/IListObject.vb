@@ -22,6 +22,16 @@ Public Interface IListObject
     ''' Covers the whole table, with the header and totals rows included.
     ''' </summary>
     ReadOnly Property Range() As IRange
+
+    ''' <summary>
+    ''' Gets the columns of the table.
+    ''' </summary>
+    ReadOnly Property ListColumns() As IListColumns
+
+    ''' <summary>
+    ''' Gets the data rows of the table.
+    ''' </summary>
+    ReadOnly Property ListRows() As IListRows
     ''' <summary>
     ''' Unlist turns the table back into an ordinary range and keeps the cell contents and
     ''' formatting.

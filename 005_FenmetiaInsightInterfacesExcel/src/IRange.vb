@@ -32,6 +32,12 @@ Public Interface IRange
     Overloads Sub AutoFill(ByVal destination As IRange, Optional ByVal type As XlAutoFillType = XlAutoFillType.xlFillDefault)
 
     ''' <summary>
+    ''' Fills this range with the formulas of the source range, adjusted as a fill would adjust them.
+    ''' </summary>
+    ''' <param name="source">The range whose formulas are filled into this one.</param>
+    Sub AutoFillFormulas(ByVal source As IRange)
+
+    ''' <summary>
     ''' Filters a list using AutoFilter.
     ''' </summary>
     ''' <param name="field">Integer that states which field number from the left within the autofilter to filter on.</param>
@@ -456,6 +462,11 @@ Public Interface IRange
     ''' Gets the underlying Interop object of the COM system.
     ''' </summary>
     ReadOnly Property NativeObject As Object
+
+    ''' <summary>
+    ''' Gets or sets the text of the note (cell comment) of the first cell.
+    ''' </summary>
+    Property Note As String
 
     ''' <summary>
     ''' Gets or sets a value that represents format code for the object.

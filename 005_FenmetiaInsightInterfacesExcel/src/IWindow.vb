@@ -94,6 +94,11 @@ Public Interface IWindow
     ''' </summary>
     Property WindowState As XlWindowState
 
+    ''' <summary>
+    ''' Gets the native handle of the window.
+    ''' </summary>
+    ReadOnly Property Handle As IntPtr
+
 
 #End Region
 

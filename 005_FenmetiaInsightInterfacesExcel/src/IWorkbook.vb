@@ -77,6 +77,11 @@ Public Interface IWorkbook
     ''' </summary>
     Sub RefreshAll()
 
+    ''' <summary>
+    ''' Removes a handler for the deactivation of this workbook.
+    ''' </summary>
+    Sub Unhook_Deactivate(ByVal handler As IWorkbookEventHandler)
+
 #End Region
 
 #Region "Properties"

@@ -109,6 +109,11 @@ Public Interface IWorksheet
     ''' <param name="index">The name or number of the chart.</param>
     Function ChartObjects(Optional ByVal index As Object = Nothing) As IChartObjects
 
+    ''' <summary>
+    ''' Adds a handler for the deactivation of this worksheet.
+    ''' </summary>
+    Sub Hook_Deactivate(ByVal handler As EventHandler)
+
 
 #End Region
 
