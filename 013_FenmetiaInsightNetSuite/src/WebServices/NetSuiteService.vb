@@ -158,7 +158,6 @@ Namespace WebServices
     Public Class RecordRef
         Inherits BaseRef
         <XmlAttribute()> Public Property internalId As String
-        <XmlAttribute()> Public Property externalId As String
         <XmlAttribute()> Public Property type As RecordType
         <XmlIgnore()> Public Property typeSpecified As Boolean
     End Class
@@ -174,15 +173,12 @@ Namespace WebServices
     Public Class CustomRecordRef
         Inherits BaseRef
         <XmlAttribute()> Public Property internalId As String
-        <XmlAttribute()> Public Property externalId As String
         <XmlAttribute()> Public Property typeId As String
     End Class
 
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Core)>
     Public Class ListOrRecordRef
         <XmlAttribute()> Public Property internalId As String
-        <XmlAttribute()> Public Property typeId As String
-        Public Property name As String
     End Class
 
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Core),
@@ -216,7 +212,7 @@ Namespace WebServices
 
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Core)>
     Public Class Status
-        Public Property statusDetail As StatusDetail()
+        <XmlElement("statusDetail")> Public Property statusDetail As StatusDetail()
         <XmlAttribute()> Public Property isSuccess As Boolean
     End Class
 
@@ -230,7 +226,6 @@ Namespace WebServices
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Messages)>
     Public Class WriteResponse
         <XmlElement([Namespace]:=XmlNamespaces.Core)> Public Property status As Status
-        Public Property baseRef As BaseRef
     End Class
 
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Messages)>
@@ -255,7 +250,6 @@ Namespace WebServices
     Public Class SearchResult
         Public Property status As Status
         Public Property totalRecords As Integer
-        Public Property pageSize As Integer
         Public Property totalPages As Integer
         Public Property pageIndex As Integer
         Public Property searchId As String
@@ -271,7 +265,6 @@ Namespace WebServices
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Core)>
     Public Class GetAllResult
         Public Property status As Status
-        Public Property totalRecords As Integer
         <XmlArrayItem("record", IsNullable:=False)> Public Property recordList As Record()
     End Class
 
@@ -284,7 +277,6 @@ Namespace WebServices
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Core)>
     Public Class GetCustomizationIdResult
         Public Property status As Status
-        Public Property totalRecords As Integer
         <XmlArrayItem("customizationRef", IsNullable:=False)> Public Property customizationRefList As CustomizationRef()
     End Class
 
@@ -296,15 +288,12 @@ Namespace WebServices
 
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Core)>
     Public Class DataCenterUrls
-        Public Property restDomain As String
         Public Property webservicesDomain As String
         Public Property systemDomain As String
     End Class
 
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Core)>
     Public Class DeletionReason
-        Public Property deletionReasonCode As RecordRef
-        Public Property deletionReasonMemo As String
     End Class
 
     ''' <summary>Named by the completed-event-args of the operations this client does not make.</summary>

@@ -95,7 +95,7 @@ Namespace WebServices
         Public Property periodAmount24 As Double
         <XmlIgnore()> Public Property periodAmount24Specified As Boolean
         <XmlArrayItem("customField", [Namespace]:=XmlNamespaces.Core, IsNullable:=False)> Public Property customFieldList As CustomFieldRef()
-        <XmlArray([Namespace]:=XmlNamespaces.Core), XmlArrayItem("name", IsNullable:=False)> Public Property nullFieldList As String()
+        <XmlArray([Namespace]:=XmlNamespaces.Core), XmlArrayItem("name", [Namespace]:=XmlNamespaces.Core, IsNullable:=False)> Public Property nullFieldList As String()
     End Class
 
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Accounting)>
@@ -174,7 +174,7 @@ Namespace WebServices
         Public Property recType As RecordRef
         Public Property parent As RecordRef
         <XmlArrayItem("customField", [Namespace]:=XmlNamespaces.Core, IsNullable:=False)> Public Property customFieldList As CustomFieldRef()
-        <XmlArray([Namespace]:=XmlNamespaces.Core), XmlArrayItem("name", IsNullable:=False)> Public Property nullFieldList As String()
+        <XmlArray([Namespace]:=XmlNamespaces.Core), XmlArrayItem("name", [Namespace]:=XmlNamespaces.Core, IsNullable:=False)> Public Property nullFieldList As String()
     End Class
 
     <Serializable(), XmlType([Namespace]:=XmlNamespaces.Customization)>
