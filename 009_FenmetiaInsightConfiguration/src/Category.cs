@@ -13,6 +13,7 @@ namespace Fenmetia.Insight.Configuration
         private NamedConfigurationNodeCollection<Table> _tables;
         private NamedConfigurationNodeCollection<List> _lists;
         private NamedConfigurationNodeCollection<Function> _functions;
+        private NamedConfigurationNodeCollection<Visualisation> _visualisations;
 
         private string _description;
         private string[] _supportedDataProviders;

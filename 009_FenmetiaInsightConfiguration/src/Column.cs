@@ -269,6 +269,10 @@ namespace Fenmetia.Insight.Configuration
         {
             get { return _showHeader.ToString(); }
         }
+        int IColumn.ColumnOrder
+        {
+            get { return _columnOrder; }
+        }
 
         /// <summary>
         /// 比較方式

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Collections;
 using System.Collections.ObjectModel;
-using Fenmetia.Insight.Configuration.Management;
 
 namespace Fenmetia.Insight.Configuration
 {

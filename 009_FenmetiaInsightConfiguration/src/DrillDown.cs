@@ -4,8 +4,6 @@ namespace Fenmetia.Insight.Configuration {
     using System.Diagnostics.CodeAnalysis;
     using System.Linq;
     using System.Windows.Forms;
-    using Excel;
-    using Excel.Constants;
     using Microsoft.VisualBasic;
     using Microsoft.VisualBasic.CompilerServices;
 
@@ -14,6 +12,17 @@ namespace Fenmetia.Insight.Configuration {
     /// IDrilldown settings through MergeWith.
     /// </summary>
     public class DrillDown : XDIFObjectBase, IDrilldown {
+
+        private string _tableName;
+        private string _caption;
+        private string _sheetName;
+        private string _AutoGenerateColumns;
+        private ColumnInfo[] _columnInfos;
+        private bool _showEmptyText;
+        private IDrilldown _drillDownBase;
+        private bool _beginGroup;
+        private int _faceId;
+        private List<Column> _columns;
 
         /// <summary>
         /// The source is kept as _drillDownBase. Table builds an inline table from it when no table
@@ -235,11 +244,11 @@ namespace Fenmetia.Insight.Configuration {
                 // For the example above this gives "={$5}-{$3}": the later column minus the
                 // earlier one.
                 _varCol.Formula = String.Format("={1}-{0}", "{$" + _compStart.ToString() + "}", "{$" + _compEnd.ToString() + "}");
-                _varCol.Width = Max(new Int32[] {
+                _varCol.Width = new Int32[] {
                   _col.Width,
                   _compareCol.Width,
                   12
-                });
+                }.Max();
                 _varCol.ApplySourceFormat = _col.ApplySourceFormat | _compareCol.ApplySourceFormat;
                 this.Columns.Add(new Column(_varCol));
                 ColumnInfo _ratioCol = new ColumnInfo() {

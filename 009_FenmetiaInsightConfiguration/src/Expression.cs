@@ -1,5 +1,4 @@
 using ActiveDatabaseSoftware.ActiveQueryBuilder;
-using ConfigurationProvider;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using Fenmetia.Insight;
@@ -7,7 +6,6 @@ using Fenmetia.Insight.Configuration;
 using System;
 using System.Linq;
 using System.Runtime.CompilerServices;
-using Insight.Excel.FileWatcher;
 
 namespace Fenmetia.Insight.Configuration {
 	public class Expression : NamedConfigurationNode, IExpression

@@ -56,6 +56,10 @@ namespace Fenmetia.Insight.Configuration
         /// All information related to this function - prevents duplication
         /// </summary>
         private FunctionInfo _functionInfo;
+
+        private DrillDown _drillDown;
+
+        private ICollection<DrillDown> _drilldowns;
         
         #endregion
 

@@ -11,11 +11,7 @@ namespace Fenmetia.Insight.Configuration
 
     using Ionic.Zip;
 
-    using Microsoft.InsightDesignTool.InsightDataModellingTool;
 
-    using Fenmetia.Insight.Definitions;
-    using Fenmetia.Insight.Definitions.Messages;
-    using Fenmetia.QueryBuilder.QueryControl;
 
     // ReSharper disable once CheckNamespace
     public sealed partial class ConfigurationManager
@@ -37,6 +33,10 @@ namespace Fenmetia.Insight.Configuration
         private NamedConfigurationNodeCollection<ControlDefinitionInfo> _ControlDefinitionInfos;
 
         private NamedConfigurationNodeCollection<Function> _FunctionInfos;
+
+        private NamedConfigurationNodeCollection<DrillDown> _DrilldownInfos;
+
+        private NamedConfigurationNodeCollection<Visualisation> _VisualisationInfos;
 
         private NamedConfigurationNodeCollection<Table> _TableInfos;
 

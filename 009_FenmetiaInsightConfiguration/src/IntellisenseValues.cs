@@ -26,7 +26,7 @@ namespace Fenmetia.Insight.Configuration {
 		/// Initializes a new instance of the <see cref="IntellisenseValues"/> class.
 		/// </summary>
 		/// <param name="values">The intellisense values.</param>
-		public IntellisenseValues( string[] values ) {
+		public IntellisenseValues( params string[] values ) {
 			// An empty array is replaced by one single-space entry, so Values is never empty after
 			// construction; a null array throws from Count.
 			if( values.Count() > 0 )

@@ -1,7 +1,6 @@
 using System;
 using Fenmetia.Insight.Interfaces.Excel;
 using System.Linq;
-using Fenmetia.Insight.Interfaces;
 
 namespace Fenmetia.Insight.Configuration
 {
@@ -269,7 +268,7 @@ namespace Fenmetia.Insight.Configuration
         }		
         #endregion
 
-        internal string AllowQueryEditing
+        public string AllowQueryEditing
         {
             get { return _listInfo.AllowQueryEditing; }
         }

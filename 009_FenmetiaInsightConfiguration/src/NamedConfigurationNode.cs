@@ -4,7 +4,6 @@ using System.ComponentModel;
 using System.Linq;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
-using Fenmetia.Insight.Configuration.Management;
 
 namespace Fenmetia.Insight.Configuration
 {

@@ -28,7 +28,7 @@ namespace Fenmetia.Insight.Configuration
 
         public static ParameterCollection CreateRuntimeParameters(XDIFObjectBase xdifObject, Connection connection, IEnumerable<IArgument> arguments, FilterItemCollection filterItems)
         {
-            ParameterCollection parameters = new ParameterCollection(xdifObject, (IEnumerable<Interfaces.Excel.IParameter>)xdifObject.Parameters);
+            ParameterCollection parameters = new ParameterCollection(xdifObject, (IEnumerable<IParameter>)xdifObject.Parameters);
             parameters.LoadRuntimeParameters(connection, arguments, filterItems, true, xdifObject.Query);
             return parameters;
         }
@@ -87,7 +87,7 @@ namespace Fenmetia.Insight.Configuration
 
         public static ParameterCollection CreateUserParameters(XDIFObjectBase xdifObject, Connection connection, ICollection<IArgument> arguments, FilterItemCollection filterItems)
         {
-            ParameterCollection runtimeParameters = new ParameterCollection(xdifObject, (IEnumerable<Interfaces.Excel.IParameter>)xdifObject.Parameters);
+            ParameterCollection runtimeParameters = new ParameterCollection(xdifObject, (IEnumerable<IParameter>)xdifObject.Parameters);
             runtimeParameters.LoadRuntimeParameters(connection, arguments, filterItems, false, xdifObject.Query);
             return runtimeParameters;
         }
@@ -103,12 +103,12 @@ namespace Fenmetia.Insight.Configuration
             lastCheckedQuery = null;
         }
 
-        public ParameterCollection(INamedConfigurationNode parent, IEnumerable<Interfaces.Excel.IParameter> @params)
+        public ParameterCollection(INamedConfigurationNode parent, IEnumerable<IParameter> @params)
             : this(parent)
         {
             if (@params != null)
             {
-                foreach (Interfaces.Excel.IParameter param in @params)
+                foreach (IParameter param in @params)
                     Add(new Parameter(param));
             }
         }

@@ -6,6 +6,11 @@ namespace Fenmetia.Insight.Configuration {
     [SuppressMessage("Microsoft.Naming", "CA1704:IdentifiersShouldBeSpelledCorrectly", MessageId = "Visualisation", Justification = "Visualisation is spelt correctly with an S")]
     public class Visualisation : XDIFObjectBase, IVisualisation {
 
+        private IControlDefinition _iControlDefinition;
+        private ControlDefinition _controlDefinition;
+        private VisualisationInsertSizeMode _insertSizeMode;
+        private DateTime _dateLoaded;
+
         /// <summary>
         /// Load time in UTC; its ticks become part of the ribbon image id.
         /// </summary>

@@ -8,6 +8,12 @@ namespace Fenmetia.Insight.Configuration {
     /// </summary>
     [SuppressMessage("Microsoft.Naming", "CA1704:IdentifiersShouldBeSpelledCorrectly", MessageId = "Visualisation", Justification = "Visualisation is spelt correctly with an S")]
     public class VisualisationInfo : XDIFObjectBaseInfo, IVisualisation {
+        private ControlDefinitionInfo _ControlDefinition;
+        private VisualisationInsertSizeMode _InsertSizeMode;
+        private string _ConnectionNo;
+        private QueryInfo _PrefetchQuery;
+        private DrilldownInfo _DrillDown;
+
 
         public VisualisationInfo() {
         }
