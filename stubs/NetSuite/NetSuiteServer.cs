@@ -99,7 +99,11 @@ namespace NetSuiteStandIn
                 try { context = _listener.GetContext(); }
                 catch (Exception) { return; }
                 try { Handle(context); }
-                catch (Exception ex) { Console.Error.WriteLine(ex); }
+                catch (Exception ex)
+                {
+                    Console.Error.WriteLine(ex);
+                    try { WriteFault(context, "unexpectedErrorFault", "UNEXPECTED_ERROR", ex.Message); } catch (Exception) { }
+                }
                 finally { context.Response.Close(); }
             }
         }
@@ -524,7 +528,7 @@ namespace NetSuiteStandIn
         {
             string type = (string)element.Attribute(Xsi + "type");
             int colon = type.IndexOf(':');
-            return element.GetNamespaceOfPrefix(colon < 0 ? "" : type.Substring(0, colon)) ?? element.GetDefaultNamespace();
+            return colon < 0 ? element.GetDefaultNamespace() : element.GetNamespaceOfPrefix(type.Substring(0, colon));
         }
 
         static string Kind(XElement record) => TypeName(record) ?? record.Name.LocalName;
