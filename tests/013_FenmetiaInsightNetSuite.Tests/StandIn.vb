@@ -46,3 +46,24 @@ Public NotInheritable Class StandIn
         Server.Dispose()
     End Sub
 End Class
+
+''' <summary>
+''' The SuiteAnalytics Connect stand-in: stubs/NetSuite/suiteanalytics.sql loaded into the local
+''' PostgreSQL database over psqlODBC, as the budget upload reads customers and jobs.
+''' </summary>
+Public NotInheritable Class SuiteAnalytics
+    Public Const ConnectionString As String = "Driver={PostgreSQL Unicode};Server=127.0.0.1;Port=5432;Database=insight;Uid=insight;Pwd=insight;ConnSettings=SET search_path TO suiteanalytics"
+
+    Public Shared Sub Load()
+        Dim script = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "suiteanalytics.sql"))
+        Dim statements = String.Join(vbLf, script.Split({vbLf}, StringSplitOptions.None).Where(Function(l) Not l.TrimStart().StartsWith("--"))).Split(";"c)
+        Using connection As New Data.Odbc.OdbcConnection(ConnectionString.Replace("ConnSettings=SET search_path TO suiteanalytics", ""))
+            connection.Open()
+            For Each statement In statements.Where(Function(s) Not String.IsNullOrWhiteSpace(s))
+                Using command As New Data.Odbc.OdbcCommand(statement, connection)
+                    command.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+End Class

@@ -41,6 +41,21 @@ Public Class UploadTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub BudgetUpload_TakesCustomerAndJobIdsFromSuiteAnalytics()
+        SuiteAnalytics.Load()
+        Using standIn As New StandIn()
+            Dim forCustomer As New BudgetUpload("Parent Company", "Standard", "Jan 2024", Nothing, "4000", Nothing, Nothing, "Acme Ltd", Nothing, Nothing, Nothing, New CustomSegmentDefinition() {}, 10, "Budget")
+            Dim forJob As New BudgetUpload("Parent Company", "Standard", "Jan 2024", Nothing, "4000", Nothing, Nothing, Nothing, Nothing, "Acme Ltd : Website", Nothing, New CustomSegmentDefinition() {}, 20, "Budget")
+
+            Dim results = New BudgetUploadManager(standIn.Service(), SuiteAnalytics.ConnectionString).Upload({forCustomer, forJob})
+
+            Assert.Equal(0, results.TotalErrorCount)
+            Dim customers = standIn.Records("Budget").Select(Function(b) StandIn.RefId(b, "customer")).Where(Function(id) id IsNot Nothing)
+            Assert.Equal({"501", "502"}, customers.OrderBy(Function(id) id))
+        End Using
+    End Sub
+
     Private Shared Function Journal(sheet As String, entryNo As String, debit As Double, credit As Double) As JournalHeader
         Dim header As New JournalHeader With {.ContextName = sheet, .EntryNo = entryNo, .Subsidiary = "Parent Company", .Period = "Mar 2024",
                                               .TransactionDate = New Date(2024, 3, 31), .Memo = "Accrual"}
