@@ -25,7 +25,7 @@ Public Class Argument
         Get
             ' Both Nothing and a Missing marker count as missing, so an omitted argument and
             ' an explicit marker are treated alike.
-            Return _value Is Nothing OrElse TypeOf _value Is Missing
+            Return _value Is Nothing OrElse TypeOf _value Is System.Reflection.Missing
         End Get
     End Property
 
@@ -50,7 +50,7 @@ Public Class Argument
     ''' <summary>
     ''' Returns an empty string rather than failing when no value is held.
     ''' </summary>
-    Public Overloads Function ToString() As String
+    Public Overloads Function ToString() As String Implements IArgument.ToString
         Dim result As String = String.Empty
         If Value IsNot Nothing Then result = Value.ToString()
         Return result

@@ -2,7 +2,7 @@ Imports Fenmetia.Insight.Interfaces.Excel
 
 Public Class Buttons
     Inherits ExcelObject
-    Implements IButtons
+    Implements IButtons, IIndexEnumerable(Of IButton)
 
     Sub New(COMButtons As Object, parent As ExcelObject)
         MyBase.New(COMButtons, parent)
@@ -21,7 +21,7 @@ Public Class Buttons
         End Get
     End Property
 
-    Public ReadOnly Property Item(index As Integer) As IButton Implements IButtons.Item
+    Public ReadOnly Property Item(index As Integer) As IButton Implements IButtons.Item, IIndexEnumerable(Of IButton).Item
         Get
             ' Needs to be 1 based
             Dim result As IButton = Nothing

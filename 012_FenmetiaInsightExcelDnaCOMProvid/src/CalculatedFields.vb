@@ -2,7 +2,7 @@ Imports Fenmetia.Insight.Interfaces.Excel
 
 Public Class CalculatedFields
     Inherits ExcelObject
-    Implements ICalculatedFields
+    Implements ICalculatedFields, IIndexEnumerable(Of IPivotField)
 
     Sub New(COMCalculatedFields As Object, parent As ExcelObject)
         MyBase.New(COMCalculatedFields, parent)
@@ -16,7 +16,7 @@ Public Class CalculatedFields
         Return GetChildObject(Of PivotField)(COMObject.Add(name, formula, useStandardFormula))
     End Function
 
-    Public ReadOnly Property Item(index As Integer) As IPivotField Implements ICalculatedFields.Item
+    Public ReadOnly Property Item(index As Integer) As IPivotField Implements ICalculatedFields.Item, IIndexEnumerable(Of IPivotField).Item
         Get
             ' The zero-based index is shifted to Excel's one-based list through the default
             ' member. Unlike Buttons.Item there is no range check, so any index goes straight to
@@ -25,7 +25,7 @@ Public Class CalculatedFields
         End Get
     End Property
 
-    Public ReadOnly Property Count As Integer Implements ICalculatedFields.Count
+    Public ReadOnly Property Count As Integer Implements IIndexEnumerable(Of IPivotField).Count
         Get
             Return COMObject.Count
         End Get

@@ -2,7 +2,7 @@ Imports Fenmetia.Insight.Interfaces.Excel
 
 Public Class ChartGroups
     Inherits ExcelObject
-    Implements IChartGroups
+    Implements IChartGroups, IIndexEnumerable(Of IChartGroup)
 
     Sub New(COMChartGroups As Object, parent As ExcelObject)
         MyBase.New(COMChartGroups, parent)
@@ -14,7 +14,7 @@ Public Class ChartGroups
         End Get
     End Property
 
-    Public ReadOnly Property Item(index As Integer) As IChartGroup Implements IChartGroups.Item
+    Public ReadOnly Property Item(index As Integer) As IChartGroup Implements IChartGroups.Item, IIndexEnumerable(Of IChartGroup).Item
         Get
             ' The zero-based index becomes Excel's one-based index, so index 0 is the first chart
             ' group. There is no range check, so out-of-range values go to Excel.

@@ -10,7 +10,7 @@ Public Class ChartObjects : Inherits ExcelObject : Implements IChartObjects, IIn
         MyBase.New(COMChartObjects, parent)
     End Sub
 
-    Public Function Add(left As Object, top As Object, width As Object, height As Object) As Interfaces.Excel.IChartObject
+    Public Function Add(left As Object, top As Object, width As Object, height As Object) As Interfaces.Excel.IChartObject Implements IChartObjects.Add
         Return GetChildObject(Of ChartObject)(COMObject.add(MissingHelper.Resolve(left), MissingHelper.Resolve(top), MissingHelper.Resolve(width), MissingHelper.Resolve(height)))
     End Function
 
@@ -21,7 +21,7 @@ Public Class ChartObjects : Inherits ExcelObject : Implements IChartObjects, IIn
     End Property
 
 
-    Default Public ReadOnly Property Item(index As Integer) As IChartObject Implements IIndexEnumerable(Of IChartObject).Item
+    Default Public ReadOnly Property Item(index As Integer) As IChartObject Implements IIndexEnumerable(Of IChartObject).Item, IChartObjects.Item
         Get
             ' Excel counts from one, so index 0 reads Item(1), and Count - 1 is the last valid
             ' index.

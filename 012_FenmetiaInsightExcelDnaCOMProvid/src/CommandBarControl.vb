@@ -9,7 +9,7 @@ Public Class CommandBarControl
     Inherits ExcelObject
     Implements ICommandBarControl
 
-    Public Shadows Function Clone() As ICommandBarControl Implements IClonable(Of ICommandBarControl).Clone
+    Public Shadows Function Clone() As ICommandBarControl Implements ICommandBarControl.Clone
         ' Shadows rather than overrides. A caller holding the base ExcelObject type gets the
         ' base Clone, and this version only narrows the return type.
         Return CType(MyBase.Clone, CommandBarControl)

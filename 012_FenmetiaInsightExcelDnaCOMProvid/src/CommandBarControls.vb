@@ -48,7 +48,7 @@ Public Class CommandBarControls : Inherits ExcelObject : Implements ICommandBarC
         End Get
     End Property
 
-    Default Public ReadOnly Property Item(index As Integer) As ICommandBarControl Implements IIndexEnumerable(Of ICommandBarControl).Item
+    Default Public ReadOnly Property Item(index As Integer) As ICommandBarControl Implements IIndexEnumerable(Of ICommandBarControl).Item, ICommandBarControls.Item
         Get
             ' Excel counts from one, so index 0 reads the first control.
             Dim button = COMObject(index + 1)

@@ -11,7 +11,7 @@ Public Class CommandBarPopup
     Inherits CommandBarControl
     Implements ICommandBarPopup
 
-    Public Shadows Function Clone() As ICommandBarPopup Implements IClonable(Of ICommandBarPopup).Clone
+    Public Shadows Function Clone() As ICommandBarPopup Implements ICommandBarPopup.Clone
         ' The inner cast needs the base clone to be a CommandBarPopup at runtime; any other
         ' type throws InvalidCastException.
         Return CType(CType(MyBase.Clone, CommandBarPopup), ICommandBarPopup)
@@ -42,7 +42,7 @@ Public Class CommandBars
     Implements ICommandBars
     Implements IIndexEnumerable(Of ICommandBar)
 
-    Public Shadows Function Clone() As ICommandBars Implements IClonable(Of ICommandBars).Clone
+    Public Shadows Function Clone() As ICommandBars Implements ICommandBars.Clone
         Return CType(MyBase.Clone, ICommandBars)
     End Function
 
@@ -98,7 +98,7 @@ Public Class CommandBar
     Inherits ExcelObject
     Implements ICommandBar
 
-    Public Shadows Function Clone() As ICommandBar Implements IClonable(Of ICommandBar).Clone
+    Public Shadows Function Clone() As ICommandBar Implements ICommandBar.Clone
         Return CType(MyBase.Clone, CommandBar)
     End Function
     Public Sub New(COMCommandBar As Object)

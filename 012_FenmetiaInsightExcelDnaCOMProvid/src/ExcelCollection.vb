@@ -32,7 +32,7 @@ Public Class Windows
     ''' </summary>
     ''' <param name="index">Item order index</param>
     ''' <returns></returns>
-    Public ReadOnly Property Item(index As Integer) As IWindow Implements IIndexEnumerable(Of IWindow).Item
+    Public ReadOnly Property Item(index As Integer) As IWindow Implements IIndexEnumerable(Of IWindow).Item, IWindows.Item
         Get
             ' The wrapper counts from zero but the host collection counts from one, so Item(0)
             ' reads host item 1 and Item(Count - 1) reads the last one.
@@ -224,6 +224,12 @@ Public Class Window
         End Set
     End Property
 
+    Public ReadOnly Property Handle As IntPtr Implements IWindow.Handle
+        Get
+            Return New IntPtr(CInt(COMObject.Hwnd))
+        End Get
+    End Property
+
     Public Sub NewWindow() Implements IWindow.NewWindow
         ' Opens another window onto the same content through the host. The new window is not
         ' returned here.
@@ -292,7 +298,7 @@ Public Class Workbooks
         End Get
     End Property
 
-    Public ReadOnly Property Item(index As Integer) As IWorkbook Implements IIndexEnumerable(Of IWorkbook).Item
+    Public ReadOnly Property Item(index As Integer) As IWorkbook Implements IIndexEnumerable(Of IWorkbook).Item, IWorkbooks.Item
         Get
             ' The index is zero-based here and shifted by one for the host, so Item(2) opens
             ' host item 3.
@@ -442,7 +448,7 @@ Public Class Worksheets
     ''' </summary>
     ''' <param name="index">Item order index</param>
     ''' <returns></returns>
-    Public ReadOnly Property Item(index As Integer) As IWorksheet Implements IIndexEnumerable(Of IWorksheet).Item
+    Public ReadOnly Property Item(index As Integer) As IWorksheet Implements IIndexEnumerable(Of IWorksheet).Item, IWorksheets.Item
         Get
             ' A zero-based index is turned into the host's one-based index, so Item(0) is the
             ' first sheet and Item(Count - 1) the last.

@@ -190,7 +190,7 @@ Public MustInherit Class ExcelObject
             ChildObjects.Dispose()
             ' A clone shares its COM object with the original, so only background-thread
             ' originals release it; main-thread objects just drop the reference.
-            If Not Me.IsClone AndAlso IsOnBackgroundThread AndAlso _comObject IsNot Nothing Then
+            If Not Me.IsClone AndAlso IsOnBackgroundThread AndAlso _comObject IsNot Nothing AndAlso Marshal.IsComObject(_comObject) Then
                 Marshal.ReleaseComObject(_comObject)
             End If
         End If
@@ -203,7 +203,7 @@ Public MustInherit Class ExcelObject
     ' Do not make this method overridable.
     ' A derived class should not be allowed
     ' to override this method.
-    Public Overloads Sub Dispose()
+    Public Overloads Sub Dispose() Implements IDisposable.Dispose
         Me.Dispose(True)
         ' Take yourself off of the finalization queue 
         ' to prevent finalization code for this object
@@ -211,7 +211,7 @@ Public MustInherit Class ExcelObject
         GC.SuppressFinalize(Me)
     End Sub
 
-    Protected Function Clone() As Object
+    Protected Function Clone() As Object Implements ICloneable.Clone
         ' Uses the one-argument constructor, so the clone has no parent and depth 0.
         Dim result As ExcelObject = CType(Activator.CreateInstance(Me.GetType(), Me.COMObject), ExcelObject)
         result.IsClone = True

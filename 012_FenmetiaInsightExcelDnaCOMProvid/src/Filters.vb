@@ -18,7 +18,7 @@ Public Class Filters
     ''' Zero-based for callers; the host collection is one-based, so index 0 fetches host item 1
     ''' and Count - 1 fetches the last.
     ''' </summary>
-    Public ReadOnly Property Item(index As Integer) As IFilter Implements IFilters.Item
+    Public ReadOnly Property Item(index As Integer) As IFilter Implements IFilters.Item, IIndexEnumerable(Of IFilter).Item
         Get
             Return GetChildObject(Of Filter)(COMObject.Item(index + 1))
         End Get

@@ -24,7 +24,7 @@ Public Class FormatConditions
     ''' Zero-based for callers; index + 1 maps onto the host's one-based collection, so 0 is the
     ''' first condition.
     ''' </summary>
-    Public ReadOnly Property Item(index As Integer) As IFormatCondition Implements IFormatConditions.Item
+    Public ReadOnly Property Item(index As Integer) As IFormatCondition Implements IFormatConditions.Item, IIndexEnumerable(Of IFormatCondition).Item
         Get
             Return GetChildObject(Of FormatCondition)(COMObject.Item(index + 1))
         End Get

@@ -314,6 +314,18 @@ Public Class ListObject : Inherits ExcelObject : Implements IListObject
         End Set
     End Property
 
+    Public ReadOnly Property ListColumns As IListColumns Implements IListObject.ListColumns
+        Get
+            Return GetChildObject(Of ListColumns)(COMObject.ListColumns)
+        End Get
+    End Property
+
+    Public ReadOnly Property ListRows As IListRows Implements IListObject.ListRows
+        Get
+            Return GetChildObject(Of ListRows)(COMObject.ListRows)
+        End Get
+    End Property
+
     Public Property Name As String Implements IListObject.Name
         Get
             Return COMObject.Name

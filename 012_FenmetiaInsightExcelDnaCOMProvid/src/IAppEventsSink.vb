@@ -15,9 +15,11 @@ Public NotInheritable Class IAppEventsSink
   ''' </summary>
   Public Event SheetActivate(Sh As Interfaces.Excel.IWorksheet)
   Public Event SheetBeforeRightClick(Sh As Interfaces.Excel.IWorksheet, Target As Interfaces.Excel.IRange, ByRef Cancel As Boolean)
+  Public Event SheetBeforeDoubleClick(Sh As Interfaces.Excel.IWorksheet, Target As Interfaces.Excel.IRange, ByRef Cancel As Boolean)
   Public Event SheetChange(Sh As Interfaces.Excel.IWorksheet, Target As Interfaces.Excel.IRange)
   Public Event SheetDeactivate(Sh As Interfaces.Excel.IWorksheet)
   Public Event WorkbookActivate(Wb As Interfaces.Excel.IWorkbook)
+  Public Event WorkbookDeactivate(Wb As Interfaces.Excel.IWorkbook)
   Public Event WindowActivate(Wb As Interfaces.Excel.IWorkbook, Wn As Window)
   Public Event WindowDeactivate(Wb As Interfaces.Excel.IWorkbook, Wn As Window)
   Public Event WorkbookOpen(Wb As Interfaces.Excel.IWorkbook)
@@ -44,6 +46,12 @@ Public NotInheritable Class IAppEventsSink
     ' leaves this method.
     Using WrappedWb = New Workbook(Wb)
       RaiseEvent WorkbookActivate(WrappedWb)
+    End Using
+  End Sub
+
+  Sub IAppEvents_WorkbookDeactivate(Wb As Object) Implements IAppEvents.WorkbookDeactivate
+    Using WrappedWb = New Workbook(Wb)
+      RaiseEvent WorkbookDeactivate(WrappedWb)
     End Using
   End Sub
 
@@ -75,6 +83,14 @@ Public NotInheritable Class IAppEventsSink
       ' they were made in. Every event with two wrapped objects below follows the same order.
       Using WrappedTarget = New Range(Target)
         RaiseEvent SheetBeforeRightClick(WrappedSh, WrappedTarget, Cancel)
+      End Using
+    End Using
+  End Sub
+
+  Sub IAppEvents_SheetBeforeDoubleClick(Sh As Object, Target As Object, ByRef Cancel As Boolean) Implements IAppEvents.SheetBeforeDoubleClick
+    Using WrappedSh = New Worksheet(Sh)
+      Using WrappedTarget = New Range(Target)
+        RaiseEvent SheetBeforeDoubleClick(WrappedSh, WrappedTarget, Cancel)
       End Using
     End Using
   End Sub

@@ -12,7 +12,7 @@ Friend Class MissingHelper
     ''' </summary>
     Public Shared Function Resolve(ByVal item As Object, ByVal missingValue As Object) As Object
         If item Is Nothing OrElse item.Equals(missingValue) Then
-            Return Missing.Value
+            Return System.Reflection.Missing.Value
         End If
         Return item
     End Function

@@ -4,7 +4,7 @@ Public Class Names
     Inherits ExcelObject
     Implements INames, IIndexEnumerable(Of IName)
 
-    Public Shadows Function Clone() As INames
+    Public Shadows Function Clone() As INames Implements INames.Clone
         Return CType(MyBase.Clone(), Names)
     End Function
 
@@ -17,7 +17,7 @@ Public Class Names
     End Sub
 
 
-    Public Shadows Function Add(name As String, refersTo As Object, Optional ByVal visible As Boolean = True) As IName Implements INames.Add
+    Public Shadows Function Add(name As String, Optional refersTo As Object = Nothing, Optional ByVal visible As Boolean = True, Optional ByVal macroType As Object = Nothing, Optional ByVal shortcutKey As Object = Nothing, Optional ByVal category As Object = Nothing, Optional ByVal nameLocal As Object = Nothing, Optional ByVal refersToLocal As Object = Nothing, Optional ByVal categoryLocal As Object = Nothing, Optional ByVal refersToR1C1 As Object = Nothing, Optional ByVal refersToR1C1Local As Object = Nothing) As IName Implements INames.Add
         ' A null refersTo or an empty string is rejected here, before Excel is asked to create
         ' the name.
         If refersTo Is Nothing Then Throw New ArgumentNullException("refersTo")
@@ -44,7 +44,7 @@ Public Class Names
         End Get
     End Property
 
-    Default Public Shadows ReadOnly Property Item(index As Integer) As IName Implements IIndexEnumerable(Of IName).Item
+    Default Public Shadows ReadOnly Property Item(index As Integer) As IName Implements IIndexEnumerable(Of IName).Item, INames.Item
         Get
             ' Excel collections are 1-based while this wrapper is 0-based, so Item(0) reads
             ' COMObject(1) and Item(Count - 1) reads the last name.
@@ -96,7 +96,7 @@ Public Class Names
     ''' The order is to delete the name in Excel, dispose the wrapper, then drop its entry from
     ''' childObjects by COM object id. The index is 0-based, as in Item.
     ''' </summary>
-    Public Shadows Sub RemoveAt(index As Integer)
+    Public Shadows Sub RemoveAt(index As Integer) Implements INames.RemoveAt
         Dim namedItem As IName = Item(index)
         namedItem.Delete()
         DirectCast(namedItem, IDisposable).Dispose()
@@ -154,7 +154,7 @@ Public Class PivotCaches
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Item(index As Integer) As IPivotCache Implements IIndexEnumerable(Of IPivotCache).Item
+    Public Shadows ReadOnly Property Item(index As Integer) As IPivotCache Implements IIndexEnumerable(Of IPivotCache).Item, IPivotCaches.Item
         Get
             ' Same 0-based to 1-based shift as in Names: Item(0) reads COMObject(1).
             Return GetChildObject(Of PivotCache)(COMObject(index + 1))
@@ -175,7 +175,7 @@ Public Class PivotCache
     Inherits ExcelObject
     Implements IPivotCache
 
-    Public Shadows Function Clone() As IPivotCache
+    Public Shadows Function Clone() As IPivotCache Implements IPivotCache.Clone
         Return CType(MyBase.Clone, PivotCache)
     End Function
 
@@ -200,7 +200,7 @@ Public Class PivotCache
         Return CType(GetChildObject(Of PivotTable)(newPivotTable), IPivotTable)
     End Function
 
-    Public Property RecordSet() As ADODB.Recordset
+    Public Property RecordSet() As ADODB.Recordset Implements IPivotCache.RecordSet
         Get
             Return COMObject.RecordSet
         End Get
@@ -209,17 +209,17 @@ Public Class PivotCache
         End Set
     End Property
 
-    Public Sub Refresh()
+    Public Sub Refresh() Implements IPivotCache.Refresh
         COMObject.Refresh()
     End Sub
 
-    Public ReadOnly Property WorkbookConnection As IWorkbookConnection
+    Public ReadOnly Property WorkbookConnection As IWorkbookConnection Implements IPivotCache.WorkbookConnection
         Get
             Return GetChildObject(Of WorkbookConnection)(COMObject.WorkbookConnection)
         End Get
     End Property
 
-    Public Property Connection As String
+    Public Property Connection As String Implements IPivotCache.Connection
         Get
             Return COMObject.Connection
         End Get
@@ -228,7 +228,7 @@ Public Class PivotCache
         End Set
     End Property
 
-    Public ReadOnly Property Index As Integer
+    Public ReadOnly Property Index As Integer Implements IPivotCache.Index
         Get
             Return COMObject.Index
         End Get
@@ -250,7 +250,7 @@ Public Class PivotFields
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Item(index As Integer) As IPivotField Implements IIndexEnumerable(Of IPivotField).Item
+    Public Shadows ReadOnly Property Item(index As Integer) As IPivotField Implements IIndexEnumerable(Of IPivotField).Item, IPivotFields.Item
         Get
             ' Same 0-based to 1-based shift: Item(0) reads COMObject(1).
             Return GetChildObject(Of PivotField)(COMObject(index + 1))

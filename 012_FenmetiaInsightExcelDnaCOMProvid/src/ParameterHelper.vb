@@ -11,7 +11,7 @@ Friend Class ParameterHelper
     ''' </summary>
     Friend Shared Function Resolve(obj As Object) As Object
         If obj Is Nothing Then
-            Return Missing.Value
+            Return System.Reflection.Missing.Value
         ElseIf TypeOf (obj) Is IRange Then
             Return DirectCast(obj, IRange).NativeObject
         Else

@@ -41,6 +41,10 @@ Public Class PivotField
             Return COMObject.DataType
         End Get
     End Property
+    Public Sub AutoSort(order As xlSortOrder, field As String, Optional pivotLine As Object = Nothing, Optional customSubtotal As Object = Nothing) Implements IPivotField.AutoSort
+        COMObject.AutoSort(order, field, MissingHelper.Resolve(pivotLine), MissingHelper.Resolve(customSubtotal))
+    End Sub
+
     Public Sub Delete() Implements IPivotField.Delete
         COMObject.Delete()
     End Sub

@@ -48,6 +48,15 @@ Public Class PivotTable
             Return GetChildObject(Of PivotFields)(COMObject.HiddenFields)
         End Get
     End Property
+    Public Property ManualUpdate As Boolean Implements IPivotTable.ManualUpdate
+        Get
+            Return COMObject.ManualUpdate
+        End Get
+        Set(value As Boolean)
+            COMObject.ManualUpdate = value
+        End Set
+    End Property
+
     Public Property Name As String Implements IPivotTable.Name
         Get
             Return COMObject.Name
@@ -122,7 +131,7 @@ Public Class PivotTable
     ''' gets passed on. Any non-Nothing caption throws before the call, so caption is always
     ''' Nothing when it reaches AddDataField.
     ''' </summary>
-    Public Function AddDataField(field As IPivotField, Optional caption As String = Nothing, Optional [function] As XlConsolidationFunction = XlConsolidationFunction.xlSum) As Object Implements IPivotTable.AddDataField
+    Public Function AddDataField(field As IPivotField, Optional caption As String = Nothing, Optional [function] As XlConsolidationFunction = XlConsolidationFunction.xlUnknown) As Object Implements IPivotTable.AddDataField
         Dim comField = TryCast(field, PivotField)
         If comField Is Nothing Then
             Throw New ArgumentException("Field parameter missing or not of type COM PivotField", NameOf(field))

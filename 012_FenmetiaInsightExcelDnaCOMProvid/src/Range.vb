@@ -134,6 +134,14 @@ Public Class Range
         COMObject.AutoFilter(MissingHelper.Resolve(field, 0), MissingHelper.Resolve(criteria1), MissingHelper.Resolve([operator], CType(0, XlAutoFilterOperator)), MissingHelper.Resolve(criteria2), MissingHelper.Resolve(visibleDropDown, True))
     End Sub
 
+    ''' <summary>
+    ''' Writing the source's R1C1 formulas shifts their relative references to each destination
+    ''' cell, as a fill does; a one-row or one-column source repeats across the range.
+    ''' </summary>
+    Public Sub AutoFillFormulas(source As IRange) Implements IRange.AutoFillFormulas
+        COMObject.FormulaR1C1 = source.NativeObject.FormulaR1C1
+    End Sub
+
     Public Sub AutoFit() Implements IRange.AutoFit
         COMObject.AutoFit()
     End Sub
@@ -493,6 +501,21 @@ Public Class Range
         Get
             Return COMObject
         End Get
+    End Property
+
+    ''' <summary>
+    ''' The note (cell comment) of the first cell; an empty text removes it.
+    ''' </summary>
+    Public Property Note As String Implements IRange.Note
+        Get
+            Dim comment As Object = COMObject.Comment
+            If comment Is Nothing Then Return String.Empty
+            Return CStr(comment.Text())
+        End Get
+        Set(value As String)
+            COMObject.ClearComments()
+            If Not String.IsNullOrEmpty(value) Then COMObject.AddComment(value)
+        End Set
     End Property
 
     Public Function NavigateArrow(Optional towardPrecedent As Boolean = False, Optional ArrowNumber As Integer = Nothing, Optional LinkNumber As Integer = Nothing) As IRange Implements IRange.NavigateArrow

@@ -151,6 +151,20 @@ Public Class Worksheet
         End If
     End Function
 
+    Public ReadOnly Property Index As Integer Implements IWorksheet.Index
+        Get
+            Return COMObject.Index
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The handler runs when this sheet is deactivated, as the application's SheetDeactivate
+    ''' relays it.
+    ''' </summary>
+    Public Sub Hook_Deactivate(handler As EventHandler) Implements IWorksheet.Hook_Deactivate
+        Global.Fenmetia.Insight.ExcelDnaCOMProvider.Application.AddSheetDeactivateHandler(GetCOMObjectId(COMObject), handler)
+    End Sub
+
     Public ReadOnly Property FilterMode As Boolean Implements IWorksheet.FilterMode
         Get
             Return COMObject.FilterMode

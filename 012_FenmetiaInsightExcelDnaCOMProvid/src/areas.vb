@@ -25,7 +25,7 @@ Public Class Areas
     ''' The application collection is one-based, so Item(0) reads COM Item(1) and Item(Count -
     ''' 1) reads the last area.
     ''' </summary>
-    Default ReadOnly Property Item(index As Integer) As IRange Implements IIndexEnumerable(Of IRange).Item
+    Default ReadOnly Property Item(index As Integer) As IRange Implements IIndexEnumerable(Of IRange).Item, IAreas.Item
         Get
             Return GetChildObject(Of Range)(COMObject.Item(index + 1))
         End Get

@@ -22,25 +22,25 @@ Public Class Workbook
 
 #Region "_Workbook"
 
-    Public ReadOnly Property Name As String Implements _Workbook.Name
+    Public ReadOnly Property Name As String Implements IWorkbook.Name
         Get
             Return COMObject.Name
         End Get
     End Property
 
-    Public ReadOnly Property Names As INames Implements _Workbook.Names
+    Public ReadOnly Property Names As INames Implements IWorkbook.Names
         Get
             Return GetChildObject(Of Names)(COMObject.Names)
         End Get
     End Property
 
-    Public ReadOnly Property Worksheets As IWorksheets Implements _Workbook.Worksheets
+    Public ReadOnly Property Worksheets As IWorksheets Implements IWorkbook.Worksheets
         Get
             Return GetChildObject(Of Worksheets)(COMObject.Worksheets)
         End Get
     End Property
 
-    Public Overrides Function ToString() As String Implements _Workbook.ToString
+    Public Overrides Function ToString() As String
         Return Name
     End Function
 
@@ -161,6 +161,15 @@ Public Class Workbook
                                       MissingHelper.Resolve(From), MissingHelper.Resolve([To]), MissingHelper.Resolve(OpenAfterPublish))
     End Sub
 
+    Public Property DisplayDrawingObjects As XlDisplayDrawingObjects Implements IWorkbook.DisplayDrawingObjects
+        Get
+            Return COMObject.DisplayDrawingObjects
+        End Get
+        Set
+            COMObject.DisplayDrawingObjects = Value
+        End Set
+    End Property
+
     Public ReadOnly Property FileFormat As xlFileFormat Implements IWorkbook.FileFormat
         Get
             Return COMObject.fileformat
@@ -182,7 +191,7 @@ Public Class Workbook
     ''' <summary>
     ''' This overload is not part of IWorkbook. Type selects which kind of links is listed.
     ''' </summary>
-    Public ReadOnly Property LinkSources(Type As xlLink) As Array
+    Public ReadOnly Property LinkSources(Type As xlLink) As Array Implements IWorkbook.LinkSources
         Get
             Return COMObject.LinkSources(Type)
         End Get
@@ -238,6 +247,13 @@ Public Class Workbook
             Return GetChildObject(Of VBProject)(COMObject.VBProject)
         End Get
     End Property
+
+    ''' <summary>
+    ''' Removes a handler added through the application's Hook_WorkbookDeactivate.
+    ''' </summary>
+    Public Sub Unhook_Deactivate(handler As IWorkbookEventHandler) Implements IWorkbook.Unhook_Deactivate
+        Global.Fenmetia.Insight.ExcelDnaCOMProvider.Application.WorkbookDeactivateHandlers.Remove(handler)
+    End Sub
 
     Public Sub RefreshAll() Implements IWorkbook.RefreshAll
         COMObject.RefreshAll()
