@@ -1,0 +1,121 @@
+Imports System.Runtime.InteropServices
+Imports Fenmetia.Insight.Interfaces.Excel
+
+''' <summary>
+''' The provider over the in-process Excel, created as the add-in creates it: the host's
+''' CreateObject("Excel.Application") wrapped in a provider Application.
+''' </summary>
+Public Class ApplicationTests
+    Implements IDisposable
+
+    Private ReadOnly _excel As Object = CreateObject("Excel.Application")
+    Private ReadOnly _application As New Application(_excel, isWrapping:=True)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _application.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub AddsWorkbookAndSheets()
+        Dim book As IWorkbook = _application.Workbooks.Add()
+        Dim added As IWorksheet = book.Worksheets.Add()
+
+        Assert.Equal(2, book.Worksheets.Count)
+        Assert.Equal(added.Name, _application.ActiveSheet.Name)
+        Assert.Equal(book.Name, _application.ActiveWorkbook.Name)
+        Assert.Equal(book.Worksheets(0).Name, book.Worksheets.First().Name)
+    End Sub
+
+    <Fact>
+    Public Sub WritesValuesAndReadsCalculatedFormula()
+        Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
+        sheet.Range("A1").Value = 2
+        sheet.Cells(2, 1).Value = 3
+        sheet.Range("A3").Formula = "=SUM(A1:A2)"
+
+        Assert.Equal(5.0, sheet.Range("A3").Value)
+        Assert.Equal("=SUM(A1:A2)", sheet.Range("A3").Formula)
+        Assert.Equal(10.0, _application.Evaluate("=A3*2"))
+        Assert.Equal("$A$1:$A$3", sheet.Range("A1").CurrentRegion.Address)
+    End Sub
+
+    <Fact>
+    Public Sub DefinesAndReadsNames()
+        Dim book As IWorkbook = _application.Workbooks.Add()
+        Dim sheet As IWorksheet = book.Worksheets(0)
+        sheet.Range("B2").Value = 7
+
+        book.Names.Add("Total", sheet.Range("B2"))
+
+        Assert.Equal("=Sheet1!$B$2", book.Names("Total").RefersTo)
+        Assert.Equal("$B$2", book.Names(0).RefersToRange.Address)
+        Assert.Equal(7.0, _application.Range("Total").Value)
+        Assert.Null(book.Names("Missing"))
+    End Sub
+
+    <Fact>
+    Public Sub RelaysSheetChangeAndSelectionChange()
+        Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
+        Dim changed As String = Nothing
+        Dim selected As String = Nothing
+        AddHandler _application.SheetChange, Sub(sh, target) changed = sh.Name & "!" & target.Address
+        AddHandler _application.SheetSelectionChange, Sub(sh, target) selected = sh.Name & "!" & target.Address
+
+        sheet.Range("C3").Value = "x"
+        sheet.Range("D4:E5").Select()
+
+        Assert.Equal("Sheet1!$C$3", changed)
+        Assert.Equal("Sheet1!$D$4:$E$5", selected)
+        Assert.Equal("$D$4", _application.ActiveCell.Address)
+    End Sub
+
+    <Fact>
+    Public Sub ShortLivedWrapperRaisesNoEvents()
+        Dim changes As Integer = 0
+        Using other As New Application(_excel)
+            AddHandler other.SheetChange, Sub(sh, target) changes += 1
+            other.Workbooks.Add().Worksheets(0).Range("A1").Value = 1
+        End Using
+
+        Assert.Equal(0, changes)
+    End Sub
+
+    <Fact>
+    Public Sub RunsMacroByName()
+        _excel.RegisterMacro("Twice", New Func(Of Double, Double)(Function(x) x * 2))
+
+        Assert.Equal(8.0, _application.Run("Twice", 4))
+        Dim ex = Assert.Throws(Of COMException)(Sub() _application.Run("NoSuchMacro"))
+        Assert.Equal(&H800A03EC, ex.ErrorCode)
+    End Sub
+
+    <Fact>
+    Public Sub WholeSheetCountIsClampedAndFindMissesGiveNothing()
+        Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
+        sheet.Range("B7").Value = "needle"
+
+        Assert.Equal(Integer.MaxValue, sheet.Cells().Count)
+        Assert.Equal("$B$7", sheet.Cells().Find("needle").Address)
+        Assert.Null(sheet.Cells().Find("hay"))
+        Assert.Throws(Of ArgumentOutOfRangeException)(Function() sheet.Range(0, 1))
+    End Sub
+
+    <Fact>
+    Public Sub EnumeratesCellsRowByRow()
+        Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
+
+        Dim addresses = sheet.Range("A1:B2").Select(Function(cell) cell.Address).ToList()
+
+        Assert.Equal({"$A$1", "$B$1", "$A$2", "$B$2"}, addresses)
+    End Sub
+
+    <Fact>
+    Public Sub RecognisesCellErrors()
+        Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
+        sheet.Range("A1").Formula = "=1/0"
+
+        Assert.True(_application.IsError(sheet.Range("A1").Value))
+        Assert.False(_application.IsError(2007))
+    End Sub
+
+End Class
