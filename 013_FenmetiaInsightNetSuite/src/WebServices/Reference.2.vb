@@ -19,8 +19,8 @@ Namespace WebServices
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.4084.0"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:core_2020_1.platform.webservices.netsuite.com"),  _
-     System.Xml.Serialization.XmlRootAttribute("passport", [Namespace]:="urn:messages_2020_1.platform.webservices.netsuite.com", IsNullable:=false)>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:core_2023_1.platform.webservices.netsuite.com"),  _
+     System.Xml.Serialization.XmlRootAttribute("passport", [Namespace]:="urn:messages_2023_1.platform.webservices.netsuite.com", IsNullable:=false)>  _
     Public Class Passport
         Inherits System.Web.Services.Protocols.SoapHeader
         

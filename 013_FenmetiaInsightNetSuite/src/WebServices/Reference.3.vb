@@ -15,11 +15,11 @@ Namespace WebServices
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.3752.0"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:core_2019_1.platform.webservices.netsuite.com")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:core_2023_1.platform.webservices.netsuite.com")>  _
     Public Class SsoCredentials
         
         ''' <summary>
-        ''' Sent through XmlSerializer in the core_2019_1 namespace. Each public property name
+        ''' Sent through XmlSerializer in the core_2023_1 namespace. Each public property name
         ''' becomes the XML element name, so renaming a property changes the message. A property
         ''' left Nothing is left out of the output.
         ''' </summary>
@@ -105,7 +105,7 @@ Namespace WebServices
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.3752.0"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:core_2019_1.platform.webservices.netsuite.com")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:core_2023_1.platform.webservices.netsuite.com")>  _
     Public Class SsoPassport
         
         ''' <summary>
