@@ -32,6 +32,7 @@ namespace Excel
             AutoCorrect = new AutoCorrect(this);
             MultiThreadedCalculation = new MultiThreadedCalculation(this);
             WorksheetFunction = new WorksheetFunction(this);
+            ErrorCheckingOptions = new ErrorCheckingOptions(this);
         }
 
         public ApplicationClass Application => this;
@@ -40,6 +41,7 @@ namespace Excel
         public AutoCorrect AutoCorrect { get; }
         public MultiThreadedCalculation MultiThreadedCalculation { get; }
         public WorksheetFunction WorksheetFunction { get; }
+        public ErrorCheckingOptions ErrorCheckingOptions { get; }
         public Windows Windows => new Windows(this, OpenWorkbooks.Select(b => b.Window).ToList());
 
         public Workbook ActiveWorkbook => Active;

@@ -275,8 +275,9 @@ namespace Excel
                 for (int r = 0; r < a.RowCount; r++)
                     for (int c = 0; c < a.ColumnCount; c++)
                     {
-                        bool inside = r < arr.GetLength(0) && c < arr.GetLength(1);
-                        write(Xl.Cell(a.R1 + r, a.C1 + c), inside ? arr.GetValue(r0 + r, c0 + c) : CellValues.ErrorCode(XLError.NoValueAvailable));
+                        int rr = arr.GetLength(0) == 1 ? 0 : r, cc = arr.GetLength(1) == 1 ? 0 : c;
+                        bool inside = rr < arr.GetLength(0) && cc < arr.GetLength(1);
+                        write(Xl.Cell(a.R1 + r, a.C1 + c), inside ? arr.GetValue(r0 + rr, c0 + cc) : CellValues.ErrorCode(XLError.NoValueAvailable));
                     }
             }
             else if (value is Array arr1 && arr1.Rank == 1)
@@ -649,6 +650,30 @@ namespace Excel
         public Font Font => new Font(this);
         public Interior Interior => new Interior(this);
 
+        public Validation Validation => new Validation(this);
+
+        public Comment Comment
+        {
+            get
+            {
+                var cell = Xl.Cell(Row, Column);
+                return cell.HasComment ? new Comment(this, cell) : null;
+            }
+        }
+
+        public Comment AddComment(object Text = null)
+        {
+            var cell = Xl.Cell(Row, Column);
+            if (cell.HasComment) throw Errors.Com();
+            cell.CreateComment().AddText(Text == null ? "" : Convert.ToString(Text));
+            return new Comment(this, cell);
+        }
+
+        public void ClearComments()
+        {
+            foreach (var cell in XlCells().Where(c => c.HasComment).ToList()) cell.GetComment().Delete();
+        }
+
         public object Borders(object Index = null) => Index == null ? (object)new Borders(this) : new Border(this, Convert.ToInt32(Index));
 
         public object Locked
@@ -725,7 +750,15 @@ namespace Excel
 
         public object AutoFit() => true;
 
-        public object ListObject => null;
+        /// <summary>The table holding the range's first cell, or Nothing.</summary>
+        public ListObject ListObject
+        {
+            get
+            {
+                var table = Xl.Tables.FirstOrDefault(t => ToArea(t).Contains(Row, Column));
+                return table == null ? null : new ListObject(Sheet, table);
+            }
+        }
 
         // ---- sort ----
 

@@ -110,6 +110,7 @@ namespace Excel
         public bool ProtectStructure { get; private set; }
         public bool ProtectWindows { get; private set; }
         public bool ShowPivotTableFieldList { get; set; } = true;
+        public int DisplayDrawingObjects { get; set; } = -4104; // xlDisplayShapes
         public int FileFormat => _fullName != null && _fullName.EndsWith(".xlsm", StringComparison.OrdinalIgnoreCase) ? 52 : 51;
         public string CodeName => "ThisWorkbook";
         public object LinkSources(object Type = null) => null; // no links to other workbooks

@@ -91,6 +91,7 @@ namespace Excel
         public int Index => Book.SheetList.IndexOf(this) + 1;
         public string CodeName { get; } // set when made, in order of creation, as Excel names them
         public Names Names { get; }
+        public ListObjects ListObjects => new ListObjects(this);
         public bool ProtectContents { get; private set; }
         public bool EnableCalculation { get; set; } = true;
         public double StandardHeight { get; set; } = 15;

@@ -27,6 +27,23 @@ Public Class ApplicationTests
     End Sub
 
     <Fact>
+    Public Sub SavesAndOpensWorkbook()
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xlsx")
+        Dim book As IWorkbook = _application.Workbooks.Add()
+        book.Worksheets(0).Range("A1").Value = "kept"
+        book.SaveAs(file)
+        book.Close()
+        Try
+            Dim opened As IWorkbook = _application.Workbooks.Open(file)
+
+            Assert.Equal("kept", opened.Worksheets(0).Range("A1").Value)
+            Assert.Equal(file, opened.FullName)
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub WritesValuesAndReadsCalculatedFormula()
         Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
         sheet.Range("A1").Value = 2
@@ -107,6 +124,45 @@ Public Class ApplicationTests
         Dim addresses = sheet.Range("A1:B2").Select(Function(cell) cell.Address).ToList()
 
         Assert.Equal({"$A$1", "$B$1", "$A$2", "$B$2"}, addresses)
+    End Sub
+
+    <Fact>
+    Public Sub FillsFormulasDownAsAFill()
+        Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
+        sheet.Range("A1:A3").Value = New Object(,) {{1}, {2}, {3}}
+        sheet.Range("B1").Formula = "=A1*2"
+
+        sheet.Range("B1:B3").AutoFillFormulas(sheet.Range("B1"))
+
+        Assert.Equal("=A3*2", sheet.Range("B3").Formula)
+        Assert.Equal(6.0, sheet.Range("B3").Value)
+    End Sub
+
+    <Fact>
+    Public Sub KeepsNotesAndListValidation()
+        Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
+        sheet.Range("A1").Note = "remember"
+        sheet.Range("B1").Validation.Add(XIDVTYPE.xlValidateList, AlertStyle.xlValidAlertStop, XlFormatConditionOperator.xlBetween, "a,b,c")
+
+        Assert.Equal("remember", sheet.Range("A1").Note)
+        sheet.Range("A1").Note = ""
+        Assert.Equal(String.Empty, sheet.Range("A1").Note)
+        Assert.Equal("a,b,c", sheet.Range("B1").Validation.Formula1)
+        Assert.Equal(CInt(XIDVTYPE.xlValidateList), sheet.Range("B1").Validation.Type)
+    End Sub
+
+    <Fact>
+    Public Sub ListsTablesWithTheirRows()
+        Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
+        sheet.Range("A1:B3").Value = New Object(,) {{"Id", "Name"}, {1, "x"}, {2, "y"}}
+        sheet.ListObjects.Add(xlListObjectSourceType.xlSrcRange, sheet.Range("A1:B3")).Name = "People"
+
+        Dim table As IListObject = sheet.ListObjects.Single()
+
+        Assert.Equal("People", table.Name)
+        Assert.Equal(2, table.ListRows.Count)
+        Assert.Equal({"Id", "Name"}, table.ListColumns.Select(Function(c) c.Name).ToArray())
+        Assert.Equal("People", sheet.Range("B2").ListObject.Name)
     End Sub
 
     <Fact>
