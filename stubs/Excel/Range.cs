@@ -750,6 +750,24 @@ namespace Excel
 
         public object AutoFit() => true;
 
+        /// <summary>
+        /// Without a field, turns the sheet's AutoFilter on for this range (a single cell: its current
+        /// region) or off again; with a field, filters that column of it.
+        /// </summary>
+        public object AutoFilter(object Field = null, object Criteria1 = null, object Operator = null, object Criteria2 = null, object VisibleDropDown = null)
+        {
+            var area = First.RowCount == 1 && First.ColumnCount == 1 ? CurrentRegion.First : First;
+            if (Field == null)
+            {
+                if (Sheet.AutoFilterCore != null) Sheet.AutoFilterMode = false;
+                else Sheet.AutoFilterCore = new AutoFilter(Sheet, area);
+                return true;
+            }
+            if (Sheet.AutoFilterCore == null) Sheet.AutoFilterCore = new AutoFilter(Sheet, area);
+            Sheet.AutoFilterCore.SetCriteria(Convert.ToInt32(Field), Criteria1, Operator == null ? 1 : Convert.ToInt32(Operator), Criteria2);
+            return true;
+        }
+
         /// <summary>The table holding the range's first cell, or Nothing.</summary>
         public ListObject ListObject
         {

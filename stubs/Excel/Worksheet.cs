@@ -96,9 +96,21 @@ namespace Excel
         public bool EnableCalculation { get; set; } = true;
         public double StandardHeight { get; set; } = 15;
         public double StandardWidth { get; set; } = 8.43;
-        public bool AutoFilterMode { get => false; set { } }
-        public bool FilterMode => false;
-        public object AutoFilter => null;
+        internal AutoFilter AutoFilterCore;
+        public AutoFilter AutoFilter => AutoFilterCore;
+        public bool FilterMode => AutoFilterCore?.FilterMode ?? false;
+
+        /// <summary>Setting False takes the AutoFilter off and shows every row again.</summary>
+        public bool AutoFilterMode
+        {
+            get => AutoFilterCore != null;
+            set
+            {
+                if (value || AutoFilterCore == null) return;
+                AutoFilterCore.ShowAllData();
+                AutoFilterCore = null;
+            }
+        }
 
         public int Visible
         {
@@ -210,7 +222,11 @@ namespace Excel
             source.Copy(dest);
         }
 
-        public void ShowAllData() { }
+        public void ShowAllData()
+        {
+            if (!FilterMode) throw Errors.Com("ShowAllData method of Worksheet class failed");
+            AutoFilterCore.ShowAllData();
+        }
 
         internal void CheckWritable()
         {

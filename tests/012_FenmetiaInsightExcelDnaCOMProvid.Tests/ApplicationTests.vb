@@ -166,6 +166,23 @@ Public Class ApplicationTests
     End Sub
 
     <Fact>
+    Public Sub FiltersAListAndTurnsTheFilterOff()
+        Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
+        sheet.Range("A1:A3").Value = New Object(,) {{"Kind"}, {"x"}, {"y"}}
+
+        sheet.Range("A1").AutoFilter()
+        sheet.Range("A1:A3").AutoFilter(1, "x")
+
+        Assert.True(sheet.AutoFilterMode)
+        Assert.Equal("$A$1:$A$3", sheet.AutoFilter.Range.Address)
+        Assert.Equal("x", sheet.AutoFilter.Filters(0).Criteria1)
+        Assert.True(sheet.Rows(3).Hidden)
+        sheet.AutoFilterMode = False
+        Assert.Null(sheet.AutoFilter)
+        Assert.False(sheet.Rows(3).Hidden)
+    End Sub
+
+    <Fact>
     Public Sub RecognisesCellErrors()
         Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
         sheet.Range("A1").Formula = "=1/0"
