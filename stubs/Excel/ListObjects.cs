@@ -135,3 +135,45 @@ namespace Excel
         public int Count => _list.DataBodyRange == null ? 0 : _list.DataBodyRange.Areas_[0].RowCount;
     }
 }
+
+namespace Excel
+{
+    /// <summary>Stands in for Excel's PivotTables collection of a sheet: the ClosedXML sheet's pivot tables.</summary>
+    public class PivotTables : MarshalByRefObject, IEnumerable
+    {
+        private readonly Worksheet _sheet;
+        internal PivotTables(Worksheet sheet) { _sheet = sheet; }
+        public ApplicationClass Application => _sheet.Application;
+        public object Parent => _sheet;
+        public int Count => _sheet.Sheet.PivotTables.Count();
+
+        public PivotTable this[object Index]
+        {
+            get
+            {
+                var tables = _sheet.Sheet.PivotTables.ToList();
+                IXLPivotTable table = Index is string s
+                    ? tables.FirstOrDefault(t => string.Equals(t.Name, s, StringComparison.OrdinalIgnoreCase))
+                    : Convert.ToInt32(Index) >= 1 && Convert.ToInt32(Index) <= tables.Count ? tables[Convert.ToInt32(Index) - 1] : null;
+                return table == null ? throw new COMException("Subscript out of range", unchecked((int)0x8002000B)) : new PivotTable(_sheet, table);
+            }
+        }
+
+        public IEnumerator GetEnumerator() => _sheet.Sheet.PivotTables.Select(t => new PivotTable(_sheet, t)).ToList().GetEnumerator();
+    }
+
+    /// <summary>Stands in for Excel's PivotTable: its name, tag and place on the sheet.</summary>
+    public class PivotTable : MarshalByRefObject
+    {
+        private static readonly System.Runtime.CompilerServices.ConditionalWeakTable<IXLPivotTable, string[]> Tags =
+            new System.Runtime.CompilerServices.ConditionalWeakTable<IXLPivotTable, string[]>();
+        private readonly Worksheet _sheet;
+        private readonly IXLPivotTable _table;
+        internal PivotTable(Worksheet sheet, IXLPivotTable table) { _sheet = sheet; _table = table; }
+        public ApplicationClass Application => _sheet.Application;
+        public object Parent => _sheet;
+        public string Name { get => _table.Name; set => _table.Name = value; }
+        public string Tag { get => Tags.GetValue(_table, t => new string[1])[0] ?? ""; set => Tags.GetValue(_table, t => new string[1])[0] = value; }
+        public Range TableRange1 => new Range(_sheet, new[] { new Area(_table.TargetCell.Address.RowNumber, _table.TargetCell.Address.ColumnNumber, _table.TargetCell.Address.RowNumber, _table.TargetCell.Address.ColumnNumber) });
+    }
+}

@@ -92,6 +92,7 @@ namespace Excel
         public string CodeName { get; } // set when made, in order of creation, as Excel names them
         public Names Names { get; }
         public ListObjects ListObjects => new ListObjects(this);
+        public object PivotTables(object Index = null) => Index == null ? (object)new PivotTables(this) : new PivotTables(this)[Index];
         public bool ProtectContents { get; private set; }
         public bool EnableCalculation { get; set; } = true;
         public double StandardHeight { get; set; } = 15;
