@@ -13,14 +13,14 @@ namespace Fenmetia.Insight.Configuration
     {
         ExampleInfo[] Examples { get; }
         RemarkInfo[] Remarks { get; }
+        IConfigurationNode Parent { get; }
         T GetParent<T>() where T : IConfigurationNode;
     }
 
     public interface INamedConfigurationNode : IConfigurationNode, ICloneable
     {
-        string Name { get; }
+        string Name { get; set; }
         bool Extension { get; }
-        IConfigurationNode Parent { get; }
         void MergeWith(INamedConfigurationNode item);
     }
 

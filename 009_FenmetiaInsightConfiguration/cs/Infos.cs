@@ -60,16 +60,9 @@ namespace Fenmetia.Insight.Configuration
         [XmlAttribute] public string Connection { get; set; }
         [XmlAttribute] public string ClientFilter { get; set; }
 
-        /// <summary>The SQL (element text, or a QueryText element).</summary>
+        /// <summary>The SQL.</summary>
         [XmlElement("QueryText")]
-        public string QueryText { get; set; }
-
-        [XmlText]
-        public string SQLText
-        {
-            get { return null; }
-            set { if (!string.IsNullOrWhiteSpace(value) && string.IsNullOrWhiteSpace(QueryText)) QueryText = value.Trim(); }
-        }
+        public QueryTextInfo QueryText { get; set; }
 
         [XmlElement("Parameter")] public ParameterInfo[] Parameters { get; set; }
         [XmlElement("Query")] public QueryInfo[] Queries { get; set; }
@@ -80,7 +73,7 @@ namespace Fenmetia.Insight.Configuration
         [XmlIgnore]
         public string SQL
         {
-            get { return QueryText; }
+            get { return QueryText == null ? null : QueryText.Text; }
         }
 
         [XmlIgnore]
@@ -112,16 +105,20 @@ namespace Fenmetia.Insight.Configuration
 
     public class SnippetTextInfo : ConfigurationNode
     {
-        [XmlAttribute] public string Value { get; set; }
-        [XmlAttribute] public string Operator { get; set; }
+        /// <summary>The text is chosen when the snippet's expression gives this result.</summary>
+        [XmlAttribute] public string ExpressionResult { get; set; }
+        /// <summary>The text is chosen when the snippet's parameter is like this value ("*" any).</summary>
+        [XmlAttribute] public string ParameterValue { get; set; }
         [XmlText] public string Text { get; set; }
     }
 
     /// <summary>A text put in place of a token in every query.</summary>
     public class SubstitutionInfo : ConfigurationNode
     {
-        [XmlAttribute] public string Name { get; set; }
-        [XmlText] public string Text { get; set; }
+        /// <summary>The text to find.</summary>
+        [XmlAttribute] public string Text { get; set; }
+        /// <summary>The text put in its place.</summary>
+        [XmlAttribute] public string ReplaceWith { get; set; }
     }
 
     /// <summary>A table (a list shown as an Excel table).</summary>
@@ -138,6 +135,11 @@ namespace Fenmetia.Insight.Configuration
         public CategoryInfo()
         {
             CategoryOrder = int.MaxValue;
+        }
+
+        public CategoryInfo(string name) : this()
+        {
+            Name = name;
         }
 
         [XmlAttribute] public string Description { get; set; }
@@ -172,6 +174,11 @@ namespace Fenmetia.Insight.Configuration
         [XmlAttribute] public string AllowQueryEditing { get; set; }
         [XmlAttribute] public int MaxRecords { get; set; }
         [XmlElement("Parameter")] public ParameterBaseInfo[] Parameters { get; set; }
+
+        IEnumerable<IParameterBase> IConnection.Parameters
+        {
+            get { return Parameters; }
+        }
 
         [XmlIgnore]
         public string DecryptedPassword
@@ -213,7 +220,7 @@ namespace Fenmetia.Insight.Configuration
     public class CustomerLicenseInfo : ConfigurationNode, ICustomerLicense
     {
         [XmlAttribute] public string Name { get; set; }
-        [XmlAttribute] public string Key { get; set; }
+        [XmlAttribute] public string LicenseKey { get; set; }
     }
 
     /// <summary>The root element of every configuration file.</summary>

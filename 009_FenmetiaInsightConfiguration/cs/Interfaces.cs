@@ -176,11 +176,13 @@ namespace Fenmetia.Insight.Configuration
 
     public interface IRelationship : INamedConfigurationNode
     {
-        string FromTable { get; }
-        string ToTable { get; }
-        string FromColumns { get; }
-        string ToColumns { get; }
-        string JoinType { get; }
+        string DisplayName { get; }
+        string FromObjectName { get; }
+        string ToObjectName { get; }
+        IList<IDBColumn> FromDBColumns { get; }
+        IList<IDBColumn> ToDBColumns { get; }
+        string Type { get; }
+        string Visible { get; }
     }
 
     public interface IDataProvider : INamedConfigurationNode
@@ -229,14 +231,21 @@ namespace Fenmetia.Insight.Configuration
         string UserName { get; }
         AuthenticationType AuthenticationType { get; }
         int CommandTimeout { get; }
-        ParameterBaseInfo[] Parameters { get; }
+        IEnumerable<IParameterBase> Parameters { get; }
     }
 
     public interface IQuery : INamedConfigurationNode
     {
         string SQL { get; }
-        string Connection { get; }
+        QueryTextInfo QueryText { get; }
+        string AllowQueryEditing { get; }
+        string ClientFilter { get; }
         bool IsQueryEditPossible { get; }
+        ParameterInfo[] Parameters { get; }
+        QueryInfo[] Queries { get; }
+        SnippetInfo[] Snippets { get; }
+        DBTableInfo[] UsedTables { get; }
+        QueryDataInfo QueryData { get; }
     }
 
     public interface IExpressionBase
@@ -294,7 +303,7 @@ namespace Fenmetia.Insight.Configuration
     public interface ICustomerLicense
     {
         string Name { get; }
-        string Key { get; }
+        string LicenseKey { get; }
     }
 
     public interface ILicense : INamedConfigurationNode

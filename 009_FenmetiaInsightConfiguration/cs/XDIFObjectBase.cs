@@ -291,14 +291,30 @@ namespace Fenmetia.Insight.Configuration
                 SecurityElement.Escape(screentip ?? string.Empty), SecurityElement.Escape(supertip ?? string.Empty));
         }
 
-        public virtual string DefaultName
+        /// <summary>The name an object (a drilldown's sheet) gets when none is set.</summary>
+        public static string DefaultName
         {
-            get { return GetType().Name; }
+            get { return ResourceHelper.GetString("InsightStrings", "DrillDown"); }
         }
 
-        public virtual string DefaultDescription
+        /// <summary>The description an object has when none is set.</summary>
+        public static string DefaultDescription
         {
-            get { return Name; }
+            get { return string.Empty; }
+        }
+
+        /// <summary>False once the object failed, until its manager clears the error flags.</summary>
+        public bool IsValid { get; set; } = true;
+
+        /// <summary>
+        /// The parameter that gives the connection number when ConnectionNo names a parameter
+        /// rather than a connection ("{Connection}", "@Connection" or "Connection").
+        /// </summary>
+        public Parameter GetConnectionParameter()
+        {
+            if (string.IsNullOrWhiteSpace(ConnectionNo)) return null;
+            var name = ConnectionNo.Trim().Trim('{', '}').TrimStart('@', ':', '?');
+            return Parameters[name];
         }
 
         /// <summary>Name of the variance column a compare drilldown adds.</summary>
@@ -328,7 +344,7 @@ namespace Fenmetia.Insight.Configuration
         QueryInfo IXDIFObjectBase.PrefetchQuery { get { return PrefetchQueryInfo; } }
         ParameterInfo[] IXDIFObjectBase.Parameters
         {
-            get { return _parameters == null ? null : _parameters.Select(p => new ParameterInfo(p)).ToArray(); }
+            get { return null; }
         }
     }
 }

@@ -48,6 +48,11 @@ namespace Fenmetia.Insight.Configuration
             }
         }
 
+        IConfigurationNode IConfigurationNode.Parent
+        {
+            get { return Parent; }
+        }
+
         public T0 GetParent<T0>() where T0 : IConfigurationNode
         {
             var returnValue = default(T0);

@@ -23,11 +23,11 @@ namespace Fenmetia.Insight.Configuration
             Type type2 = type;
             if (type2 == typeof(string))
             {
-                result = DataType.STRING;
+                result = DataType.String;
             }
             else if (type2 == typeof(double) || type2 == typeof(int) || type2 == typeof(decimal) || type2 == typeof(byte) || type2 == typeof(short) || type2 == typeof(int) || type2 == typeof(long) || type2 == typeof(sbyte) || type2 == typeof(float))
             {
-                result = DataType.NUMBER;
+                result = DataType.Number;
             }
             else if (type2 == typeof(bool))
             {
@@ -35,7 +35,7 @@ namespace Fenmetia.Insight.Configuration
             }
             else if (type2 == typeof(DateTime))
             {
-                result = DataType.DATE;
+                result = DataType.Date;
             }
             return result;
         }
@@ -46,16 +46,16 @@ namespace Fenmetia.Insight.Configuration
             DataType datatype2 = datatype;
             switch (datatype2)
             {
-                case DataType.STRING:
+                case DataType.String:
                     result = typeof(string);
                     break;
-                case DataType.NUMBER:
+                case DataType.Number:
                     result = typeof(double);
                     break;
-                case DataType.DATE:
+                case DataType.Date:
                     result = typeof(DateTime);
                     break;
-                case DataType.DATETIME:
+                case DataType.DateTime:
                     result = typeof(DateTime);
                     break;
                 case DataType.BOOL:
@@ -81,18 +81,18 @@ namespace Fenmetia.Insight.Configuration
                     
                     switch (dataType2)
                     {
-                        case DataType.STRING:
+                        case DataType.String:
                             flag = true;
                             break;
-                        case DataType.NUMBER:
+                        case DataType.Number:
                             double num;
                             if (!double.TryParse(input.ToString(), out num))
                             {
                                 flag = false;
                             }
                             break;
-                        case DataType.DATE:
-                        case DataType.DATETIME:
+                        case DataType.Date:
+                        case DataType.DateTime:
                             if (Versioned.IsNumeric(RuntimeHelpers.GetObjectValue(input)))
                             {
                                 flag = ((Conversions.ToDouble(input) >= MinDaysToAdd) & (Conversions.ToDouble(input) <= MaxDaysToAdd));
@@ -170,9 +170,9 @@ namespace Fenmetia.Insight.Configuration
  		var dataType2 = excelDataType;
                     switch (dataType2)
                     {
-                        case DataType.STRING:
+                        case DataType.String:
                             return input.ToString();
-                        case DataType.NUMBER:
+                        case DataType.Number:
 				var value3 = input.ToString();
                             double num;
                             if (input is DateTime)
@@ -185,8 +185,8 @@ namespace Fenmetia.Insight.Configuration
                                 return num;
                             }
                             break;
-                            case DataType.DATE:
-                        case DataType.DATETIME:
+                            case DataType.Date:
+                        case DataType.DateTime:
                             var dt = new DateTime(1900, 1, 1);
 				if ((Versioned.IsNumeric(RuntimeHelpers.GetObjectValue(input))))
                             {
@@ -196,7 +196,7 @@ namespace Fenmetia.Insight.Configuration
                                     break;
                                 }
                                 dt = dt.AddDays(num2);
-                                if (excelDataType == DataType.DATE)
+                                if (excelDataType == DataType.Date)
                                 {
                                     return dt.Date;
                                 }
@@ -204,7 +204,7 @@ namespace Fenmetia.Insight.Configuration
                             }
 			        else if (input is string && DateTime.TryParse(input.ToString(), out dt))
                             {
-                                if (excelDataType == DataType.DATE)
+                                if (excelDataType == DataType.Date)
                                 {
                                     return dt.Date;
                                 }

@@ -362,7 +362,6 @@ namespace Fenmetia.Insight.Configuration {
                 // columns whose compare type is neither None nor the enum's zero value survive.
                 Column _cTest = _mergedDrill.Columns[iColIndex];
                 switch (_cTest.CompareType) {
-                    case default(CompareType):
                     case CompareType.None:
                         _mergedDrill.Columns.RemoveAt(iColIndex);
                         break;

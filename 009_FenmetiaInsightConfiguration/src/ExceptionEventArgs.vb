@@ -9,7 +9,7 @@ Public NotInheritable Class ExceptionEventArgs
     ''' </summary>
     Public Property Handled As Boolean
 
-    Friend Sub New(errorException As Exception)
+    Public Sub New(errorException As Exception)
         If errorException Is Nothing Then Throw New ArgumentNullException("errorException")
         Me._ErrorException = errorException
     End Sub

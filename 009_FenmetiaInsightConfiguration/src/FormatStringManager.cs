@@ -366,7 +366,7 @@ namespace Fenmetia.Insight.Configuration
         /// the Parameters following. Parameters that are omitted from the format string appear as empty strings "".
         /// The Max Index of the Format String will always be the Minimum of columns - 1 or params - 1.
         /// </remarks>
-        public static string ResolveIndexBasedFormatString(string dataFormatString, IList fieldValues,
+        public static string ResolveIndexBasedFormatString(string dataFormatString, System.Collections.IList fieldValues,
                               NamedConfigurationNodeCollection<Parameter> @params, DataType dataType)
         {
             Contract.Requires<ArgumentNullException>(fieldValues != null);

@@ -11,7 +11,7 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>
         /// Returns true if any items of a collection are found in this collection
         /// </summary>
-        public static bool Contains<T>(IEnumerable<T> target, IEnumerable<T> items)
+        public static bool Contains<T>(this IEnumerable<T> target, IEnumerable<T> items)
         {
             // Stops at the first shared item, and returns false when items is empty. Each check
             // may enumerate target again, so the cost is target size times items size.

@@ -11,7 +11,7 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>
         /// Determines whether the collection contains at least a specified number of elements
         /// </summary>
-        public static bool HasAtLeast<T>(IEnumerable<T> target, int amount)
+        public static bool HasAtLeast<T>(this IEnumerable<T> target, int amount)
         {
             bool result;
 

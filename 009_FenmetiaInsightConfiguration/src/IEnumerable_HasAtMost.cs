@@ -11,7 +11,7 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>
         /// Determines whether the collection contains at most a specified number of elements
         /// </summary>
-        public static bool HasAtMost<T>(IEnumerable<T> target, int amount)
+        public static bool HasAtMost<T>(this IEnumerable<T> target, int amount)
         {
             bool result;
 

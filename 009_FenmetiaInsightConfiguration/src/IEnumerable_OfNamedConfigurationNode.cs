@@ -12,7 +12,7 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>
         /// Returns an instance of IList(Of T) which arranges the source node and merge node in those collections
         /// </summary>
-        public static IList<T> MergeWith<T>(IEnumerable<T> target, IEnumerable<T> mergeItems) where T : NamedConfigurationNode
+        public static IList<T> MergeWith<T>(this IEnumerable<T> target, IEnumerable<T> mergeItems) where T : NamedConfigurationNode
         {
             Contract.Requires(target is not null, "target for MergeWith should not be nothing");
             Contract.Requires(mergeItems is not null, "mergeItems parameter of MergeWith should not be nothing");

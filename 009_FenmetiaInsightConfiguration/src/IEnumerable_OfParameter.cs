@@ -6,7 +6,7 @@ namespace Fenmetia.Insight.Configuration
   internal static class IEnumerable_OfParameter
   {
 
-    internal static IList<Parameter> GetParametersUsedBySnippets(IEnumerable<Parameter> target, Query query, Connection connection)
+    internal static IList<Parameter> GetParametersUsedBySnippets(this IEnumerable<Parameter> target, Query query, Connection connection)
     {
       if (query.Snippets != null)
       {

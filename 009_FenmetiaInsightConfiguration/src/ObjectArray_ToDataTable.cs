@@ -16,7 +16,7 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>
         /// Converts an array into a DataTable
         /// </summary>
-        public static DataTable ToDataTable(object[,] target, IEnumerable<string> headers)
+        public static DataTable ToDataTable(this object[,] target, IEnumerable<string> headers)
         {
             if (target is null)
             {

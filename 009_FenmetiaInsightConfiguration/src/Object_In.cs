@@ -10,11 +10,16 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>
         /// Determines if the target object is contained in the set of objects specified
         /// </summary>
-        public static bool In(object target, IEnumerable<object> objects)
+        public static bool In<T>(this T target, IEnumerable<T> objects)
         {
             // Uses the default equality of each object, so boxed values compare by value. A null
             // objects argument throws.
             return objects.Contains(target);
+        }
+
+        public static bool In<T>(this T target, params T[] objects)
+        {
+            return In(target, (IEnumerable<T>)objects);
         }
     }
 }

@@ -43,7 +43,7 @@ namespace Fenmetia.Insight.Configuration
                 {
                     // The message names PrefetchItem, while the value that was resolved is
                     // IndexBasedPrefetchItem.
-                    throw new Insight.InsightException(string.Format("Unable to resolve the PrefetchItem '{0}' for parameter '{1}'.", parameter.PrefetchItem, parameter.Name), ex);
+                    throw new InsightException(string.Format("Unable to resolve the PrefetchItem '{0}' for parameter '{1}'.", parameter.PrefetchItem, parameter.Name), ex);
                 }
             }
         }

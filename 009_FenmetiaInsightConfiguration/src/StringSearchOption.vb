@@ -22,5 +22,16 @@ Public Enum StringSearchOption
     ''' <remarks>Incorrectly ignores pairs of quotes within an odd number of unescaped doubles ->	ab"cd"e"fg"hi as intratext quotes</remarks>
     IgnoreTextInDoubledQuotes = 2
 
+    ''' <summary>
+    ''' Quote-aware search that never toggles on a quote, so no match is dropped (010's AllIndexesOf).
+    ''' </summary>
+    CaseSensitive = 3
+
+    ' The names other files use for the same options.
+    AllText = IncludeAllText
+    doSearchThroughStrings = IncludeAllText
+    findAllQuotesAreClosing = IgnoreQuotedText
+    doubleQuoteIsEscapeCharacter = IgnoreTextInDoubledQuotes
+
 End Enum
 End Namespace

@@ -9,7 +9,7 @@ namespace Fenmetia.Insight.Configuration
         /// Returns a copy of the string in which all double quotes are doubled and the entire thing is enclosed in a new set of double quotes
         /// </summary>
         /// <param name="target">A string that represents the original string</param>
-        public static string ApplyDoubleQuotes(string target)
+        public static string ApplyDoubleQuotes(this string target)
         {
             // Quotes are doubled before the outer pair is added, so the added pair is never
             // doubled. For example, a"b becomes "a""b".

@@ -10,7 +10,7 @@ namespace Fenmetia.Insight.Configuration
         /// Returns a copy of the string where all existing double quotes are replaced with a pair of double quotes
         /// </summary>
         /// <param name="target">A string that represents the original string</param>
-        public static string DoubleDoubleQuotes(string target)
+        public static string DoubleDoubleQuotes(this string target)
         {
             // Escapes quotes by doubling them. For example, a"b becomes a""b. This reverses
             // SingulariseDoubleQuotes. A null target throws.

@@ -10,7 +10,7 @@ namespace Fenmetia.Insight.Configuration
         /// Returns a Boolean specifying if the input string parses as the Boolean value true.
         /// Any string that cannot be parsed as a Boolean is treated as false.
         /// </summary>
-        public static bool IsTrue(string target)
+        public static bool IsTrue(this string target)
         {
             // Parsing follows bool.TryParse, so "True" and " true " count as true. Null, empty,
             // "1" and "yes" give false.

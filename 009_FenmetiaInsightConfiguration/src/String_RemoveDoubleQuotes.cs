@@ -10,7 +10,7 @@ namespace Fenmetia.Insight.Configuration
         /// Returns a copy of the string where all double quotes are removed
         /// </summary>
         /// <param name="target">A string that represents the original string</param>
-        public static string RemoveDoubleQuotes(string target)
+        public static string RemoveDoubleQuotes(this string target)
         {
             // Strips every double quote, whether doubled or single. For example, "a""b" becomes
             // ab.

@@ -10,7 +10,7 @@ namespace Fenmetia.Insight.Configuration
     /// </summary>
     internal static class XDIFObjectBaseInfo_GetMergedObject
     {
-        public static T GetMergedObject<T>(T target, IXDIFObjectBase other) where T : XDIFObjectBaseInfo
+        public static T GetMergedObject<T>(this T target, IXDIFObjectBase other) where T : XDIFObjectBaseInfo
         {
             Contract.Requires<ArgumentNullException>(target != null);
             Contract.Requires<ArgumentNullException>(other != null);

@@ -5,7 +5,7 @@ namespace Fenmetia.Insight.Configuration
 {
     public static class XDIFObjectBase_AutoGenerateCOlumns
     {
-        public static bool AutoGenerateColumns(IXDIFObjectBase target)
+        public static bool AutoGenerateColumns(this IXDIFObjectBase target)
         {
             bool isSet = false;
 

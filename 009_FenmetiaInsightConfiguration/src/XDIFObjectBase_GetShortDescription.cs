@@ -8,7 +8,7 @@ namespace Fenmetia.Insight.Configuration
         /// <remarks>
         /// Only lists have short descriptions, so it will fallback to Description or Name
         /// </remarks>
-        public static string GetShortDescription(IXDIFObjectBase target)
+        public static string GetShortDescription(this IXDIFObjectBase target)
         {
             string result;
 

@@ -8,7 +8,7 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>
         /// Returns a human-readable type description for the target object (See overload for plural version)
         /// </summary>
-        public static string GetTypeDescription(IXDIFObjectBase target)
+        public static string GetTypeDescription(this IXDIFObjectBase target)
         {
             return GetTypeDescription(target, false);
         }
@@ -18,7 +18,7 @@ namespace Fenmetia.Insight.Configuration
         /// </summary>
         /// <param name="target">The object on which to return the type description</param>
         /// <param name="plural">if true, the returned string will be pluralized; otherwise, it will be singular.</param>
-        public static string GetTypeDescription(IXDIFObjectBase target, bool plural)
+        public static string GetTypeDescription(this IXDIFObjectBase target, bool plural)
         {
             // The lookup key is the runtime class name, with "s" added for the plural form. For
             // example, a plural Table looks up "Tables".

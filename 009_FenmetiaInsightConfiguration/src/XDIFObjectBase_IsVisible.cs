@@ -8,7 +8,7 @@ namespace Fenmetia.Insight.Configuration
         /// <remarks>
         /// By default, XDIF node elements are visible by default
         /// </remarks>
-        public static bool IsVisible(IXDIFObjectBase target)
+        public static bool IsVisible(this IXDIFObjectBase target)
         {
             bool result;
 

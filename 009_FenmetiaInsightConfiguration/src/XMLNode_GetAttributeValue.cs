@@ -8,7 +8,7 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>
         /// Returns the value for the specified attribute. If the specified attribute doesn't exist, this function returns null.
         /// </summary>
-        public static string GetAttributeValue(System.Xml.XmlNode target, string attributeName)
+        public static string GetAttributeValue(this System.Xml.XmlNode target, string attributeName)
         {
             // Attributes is null for node types that cannot carry attributes, such as text nodes.
             // Those return null instead of throwing.

@@ -14,7 +14,7 @@ namespace Fenmetia.Insight.Configuration
         /// <param name="item">The XML node on which to operate</param>
         /// <param name="attributeName">The name of the attribute to operate on</param>
         /// <param name="attributeValue">The new attribute value to assign</param>
-        public static void SetAttributeValue(System.Xml.XmlNode item, string attributeName, string attributeValue)
+        public static void SetAttributeValue(this System.Xml.XmlNode item, string attributeName, string attributeValue)
         {
             // By default the match is case-insensitive and a missing attribute is not created, so
             // the call does nothing when the attribute is absent.
@@ -29,7 +29,7 @@ namespace Fenmetia.Insight.Configuration
         /// <param name="attributeValue">The new attribute value to assign</param>
         /// <param name="caseSensitive">A Boolean value indicating whether the attribute comparison is case sensitive</param>
         /// <param name="addIfNotPresent">A Boolean value indicating whether the attribute is created when it doesn't exist</param>
-        public static void SetAttributeValue(System.Xml.XmlNode item, string attributeName, string attributeValue, bool caseSensitive, bool addIfNotPresent)
+        public static void SetAttributeValue(this System.Xml.XmlNode item, string attributeName, string attributeValue, bool caseSensitive, bool addIfNotPresent)
         {
             XmlAttribute attribute = null;
 

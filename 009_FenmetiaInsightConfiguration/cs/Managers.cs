@@ -1,0 +1,140 @@
+// Registries of tables and visualisations (as ListManager is for lists) and the user value helper
+// of Fenmetia.Insight.Configuration: called by CategoryManager and the parts using this library,
+// missing in the first commit.
+namespace Fenmetia.Insight.Configuration
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Linq;
+    using System.Text.RegularExpressions;
+    using Fenmetia.Insight.Interfaces.Excel;
+
+    public sealed class TableManager
+    {
+        private TableManager()
+        {
+        }
+
+        private static NamedConfigurationNodeCollection<Table> _Tables = new NamedConfigurationNodeCollection<Table>();
+
+        public static NamedConfigurationNodeCollection<Table> Tables
+        {
+            get { return _Tables; }
+            set { _Tables = value; }
+        }
+
+        public static void LoadFromConfigurationManager()
+        {
+            Tables.Clear();
+            Tables.AddRange(ConfigurationManager.Instance.TableInfos, true);
+        }
+
+        public static void ClearErrorFlags()
+        {
+            foreach (Table table in Tables)
+            {
+                table.IsValid = true;
+            }
+        }
+    }
+
+    public sealed class VisualisationManager
+    {
+        private VisualisationManager()
+        {
+        }
+
+        private static NamedConfigurationNodeCollection<Visualisation> _Visualisations = new NamedConfigurationNodeCollection<Visualisation>();
+
+        public static NamedConfigurationNodeCollection<Visualisation> Visualisations
+        {
+            get { return _Visualisations; }
+            set { _Visualisations = value; }
+        }
+
+        public static void LoadFromConfigurationManager()
+        {
+            Visualisations.Clear();
+            if (ConfigurationManager.Instance.VisualisationInfos != null)
+                Visualisations.AddRange(ConfigurationManager.Instance.VisualisationInfos, true);
+        }
+    }
+
+    /// <summary>Tests and converts the values a user gives for parameters.</summary>
+    public static class UserValuesManager
+    {
+        private static readonly Dictionary<string, xlError> _errorTexts = new Dictionary<string, xlError>(StringComparer.OrdinalIgnoreCase)
+        {
+            { "#NULL!", xlError.xlErrNull },
+            { "#DIV/0!", xlError.xlErrDiv0 },
+            { "#VALUE!", xlError.xlErrValue },
+            { "#REF!", xlError.xlErrRef },
+            { "#NAME?", xlError.xlErrName },
+            { "#NUM!", xlError.xlErrNum },
+            { "#N/A", xlError.xlErrNA },
+        };
+
+        /// <summary>The xlError code of an Excel error value (COM CVErr numbers carry it in the low word).</summary>
+        private static int? ErrorCode(object value)
+        {
+            if (value is xlError) return (int)(xlError)value;
+            if (value is int)
+            {
+                var number = (int)value;
+                if (number < 0) number &= 0xFFFF;
+                if (Enum.IsDefined(typeof(xlError), number)) return number;
+            }
+            return null;
+        }
+
+        /// <summary>
+        /// Whether value is an Excel error; with includeErrorText, also its text ("#N/A", "#REF!" ...).
+        /// </summary>
+        public static bool IsError(object value, bool includeErrorText)
+        {
+            if (value == null) return false;
+            if (value is xlError) return true;
+            if (value is int && (int)value < 0 && ErrorCode(value).HasValue) return true;
+            var text = value as string;
+            return includeErrorText && text != null && _errorTexts.ContainsKey(text.Trim());
+        }
+
+        /// <summary>The xlError an error value, code or text stands for (the value itself otherwise).</summary>
+        public static object ResolveError(object value)
+        {
+            var code = ErrorCode(value);
+            if (code.HasValue) return (xlError)code.Value;
+            var text = value as string;
+            xlError error;
+            if (text != null && _errorTexts.TryGetValue(text.Trim(), out error)) return error;
+            return value;
+        }
+
+        /// <summary>Whether the text is an array constant ({1,2,3}).</summary>
+        public static bool IsArrayString(string value)
+        {
+            if (string.IsNullOrWhiteSpace(value)) return false;
+            var text = value.Trim();
+            return text.StartsWith("{", StringComparison.Ordinal) && text.EndsWith("}", StringComparison.Ordinal);
+        }
+
+        /// <summary>The text without its quoted parts ("..." with "" inside).</summary>
+        public static string RemoveQuotedText(string value)
+        {
+            if (string.IsNullOrEmpty(value)) return value;
+            return Regex.Replace(value, "\"(?:[^\"]|\"\")*\"", string.Empty);
+        }
+
+        /// <summary>Whether the text holds a parameter token ({Name}).</summary>
+        public static bool ContainsParameterToken(string value)
+        {
+            return !string.IsNullOrEmpty(value) && Regex.IsMatch(RemoveQuotedText(value), @"\{[^{}\d][^{}]*\}");
+        }
+
+        /// <summary>Null and DBNull as the value Excel shows for them (an empty string).</summary>
+        public static object HandleNull(object value)
+        {
+            return value == null || value is DBNull ? (object)string.Empty : value;
+        }
+    }
+}

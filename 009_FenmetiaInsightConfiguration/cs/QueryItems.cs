@@ -1,0 +1,543 @@
+// Query building items of Fenmetia.Insight.Configuration (select, sort and filter items with their
+// table paths), relationships, tables and the query builder context. Missing in the first commit;
+// written from their callers.
+namespace Fenmetia.Insight.Configuration
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Linq;
+    using System.Xml;
+    using System.Xml.Serialization;
+    using ActiveDatabaseSoftware.ActiveQueryBuilder;
+
+    /// <summary>
+    /// A column of a query together with the path of tables (joins) that reaches it from the
+    /// query's first table.
+    /// </summary>
+    public class QueryItem
+    {
+        public QueryItem(QueryItemType itemType, DBColumn column, IEnumerable<IDBTable> tablePath)
+            : this(itemType, column, null, tablePath)
+        {
+        }
+
+        public QueryItem(QueryItemType itemType, DBColumn column, string alias, IEnumerable<IDBTable> tablePath)
+        {
+            ItemType = itemType;
+            Column = column;
+            _alias = alias;
+            Path = tablePath == null ? new List<IDBTable>() : tablePath.ToList();
+            IsValid = true;
+        }
+
+        private readonly string _alias;
+
+        public QueryItemType ItemType { get; private set; }
+
+        public DBColumn Column { get; private set; }
+
+        /// <summary>The tables from the first one of the query to the column's.</summary>
+        public IList<IDBTable> Path { get; private set; }
+
+        /// <summary>The alias given, else the column's alias, else its name.</summary>
+        public string ColumnAlias
+        {
+            get
+            {
+                if (!string.IsNullOrEmpty(_alias)) return _alias;
+                if (Column == null) return null;
+                return string.IsNullOrEmpty(Column.Alias) ? Column.Name : Column.Alias;
+            }
+        }
+
+        /// <summary>The path as text: each table as Schema.TableName|Alias, separated by ';' (see PathItem).</summary>
+        public string PathStr
+        {
+            get { return string.Join(";", Path.Select(t => new PathItem(t.Schema, t.TableName, t.Alias).ToString())); }
+        }
+
+        public bool IsValid { get; set; }
+
+        public bool IsSkipped
+        {
+            get { return ItemType == QueryItemType.SkippedColumn; }
+        }
+
+        public bool IsFunction
+        {
+            get { return ItemType == QueryItemType.Formula || ItemType == QueryItemType.CustomDBQuery; }
+        }
+
+        public override string ToString()
+        {
+            return PathStr + ":" + ColumnAlias;
+        }
+    }
+
+    public class SelectItem : QueryItem
+    {
+        public SelectItem(DBColumn column, IEnumerable<IDBTable> tablePath)
+            : base(QueryItemType.Column, column, tablePath)
+        {
+        }
+
+        public SelectItem(DBColumn column, string alias, IEnumerable<IDBTable> tablePath)
+            : base(QueryItemType.Column, column, alias, tablePath)
+        {
+        }
+
+        /// <summary>The database aggregate of the column ("SUM", "COUNT" ...), none when empty.</summary>
+        public string DBAggregate { get; set; }
+    }
+
+    public class SortItem : QueryItem
+    {
+        public SortItem(DBColumn column, IEnumerable<IDBTable> tablePath, string sort)
+            : base(QueryItemType.Column, column, tablePath)
+        {
+            Sort = sort;
+        }
+
+        /// <summary>"Asc" or "Desc".</summary>
+        public string Sort { get; set; }
+    }
+
+    public class SelectItemCollection : QueryItemCollection<SelectItem>
+    {
+        public SelectItemCollection() { }
+
+        public SelectItemCollection(IEnumerable<SelectItem> items) : base(items) { }
+    }
+
+    /// <summary>Compares query items by path and column alias.</summary>
+    public class QueryItemComparer : IEqualityComparer<QueryItem>
+    {
+        private readonly StringComparison _comparison;
+
+        public QueryItemComparer() : this(false) { }
+
+        public QueryItemComparer(bool caseSensitive)
+        {
+            _comparison = StringHelper.GetOrdinalComparison(caseSensitive);
+        }
+
+        public bool Equals(QueryItem x, QueryItem y)
+        {
+            if (ReferenceEquals(x, y)) return true;
+            if (x == null || y == null) return false;
+            return string.Equals(x.PathStr, y.PathStr, _comparison) && string.Equals(x.ColumnAlias, y.ColumnAlias, _comparison);
+        }
+
+        public int GetHashCode(QueryItem obj)
+        {
+            return (obj.ColumnAlias ?? string.Empty).ToUpperInvariant().GetHashCode();
+        }
+    }
+
+    /// <summary>One table of a query item's path.</summary>
+    public class PathItem
+    {
+        public PathItem(string schema, string tableName, string aliasName)
+        {
+            Schema = schema;
+            TableName = tableName;
+            AliasName = aliasName;
+        }
+
+        public string Schema { get; private set; }
+
+        public string TableName { get; private set; }
+
+        public string AliasName { get; private set; }
+
+        /// <summary>Reads Schema.TableName|Alias (schema and alias optional; the default schema where none).</summary>
+        public static PathItem Parse(string path, string defaultSchema)
+        {
+            path = path ?? string.Empty;
+            string alias = null;
+            var bar = path.IndexOf('|');
+            if (bar >= 0)
+            {
+                alias = path.Substring(bar + 1);
+                path = path.Substring(0, bar);
+            }
+            var dot = path.LastIndexOf('.');
+            var schema = dot >= 0 ? path.Substring(0, dot) : defaultSchema;
+            var table = dot >= 0 ? path.Substring(dot + 1) : path;
+            return new PathItem(string.IsNullOrEmpty(schema) ? defaultSchema : schema, table, string.IsNullOrEmpty(alias) ? null : alias);
+        }
+
+        public override string ToString()
+        {
+            return (string.IsNullOrEmpty(Schema) ? string.Empty : Schema + ".") + TableName + (string.IsNullOrEmpty(AliasName) ? string.Empty : "|" + AliasName);
+        }
+    }
+
+    /// <summary>
+    /// Compares table names that may carry a schema; a name without one is in the default schema.
+    /// </summary>
+    public class TableNameStringComparer : IEqualityComparer<string>, IComparer<string>
+    {
+        private readonly StringComparison _comparison;
+        private readonly string _defaultSchema;
+
+        public TableNameStringComparer(bool caseSensitive) : this(caseSensitive, null) { }
+
+        public TableNameStringComparer(bool caseSensitive, string defaultSchema)
+        {
+            _comparison = StringHelper.GetOrdinalComparison(caseSensitive);
+            _defaultSchema = defaultSchema ?? string.Empty;
+        }
+
+        private string Qualify(string name)
+        {
+            name = (name ?? string.Empty).Trim();
+            var dot = name.LastIndexOf('.');
+            if (dot < 0) return _defaultSchema + "." + name;
+            if (dot == 0) return _defaultSchema + name;
+            return name;
+        }
+
+        public bool Equals(string x, string y)
+        {
+            return string.Equals(Qualify(x), Qualify(y), _comparison);
+        }
+
+        public int GetHashCode(string obj)
+        {
+            return Qualify(obj).ToUpperInvariant().GetHashCode();
+        }
+
+        public int Compare(string x, string y)
+        {
+            return string.Compare(Qualify(x), Qualify(y), _comparison);
+        }
+    }
+
+    /// <summary>Serialised form of a relationship (join) between two tables of a data model.</summary>
+    public class RelationshipInfo : NamedConfigurationNode, IRelationship
+    {
+        [XmlAttribute] public string DisplayName { get; set; }
+        [XmlAttribute] public string FromObjectName { get; set; }
+        [XmlAttribute] public string ToObjectName { get; set; }
+        [XmlArray("FromColumns"), XmlArrayItem("Column")] public DBColumnInfo[] FromDBColumns { get; set; }
+        [XmlArray("ToColumns"), XmlArrayItem("Column")] public DBColumnInfo[] ToDBColumns { get; set; }
+        /// <summary>The cardinality: "1..1", "1..n", "n..1" or "n..n".</summary>
+        [XmlAttribute] public string Type { get; set; }
+        [XmlAttribute] public string Visible { get; set; }
+
+        IList<IDBColumn> IRelationship.FromDBColumns
+        {
+            get { return FromDBColumns ?? new DBColumnInfo[0]; }
+        }
+
+        IList<IDBColumn> IRelationship.ToDBColumns
+        {
+            get { return ToDBColumns ?? new DBColumnInfo[0]; }
+        }
+    }
+
+    /// <summary>Runtime relationship of a data model.</summary>
+    public class Relationship : NamedConfigurationNode, IRelationship
+    {
+        private DBColumnCollection _fromDBColumns;
+        private DBColumnCollection _toDBColumns;
+
+        public Relationship(IRelationship relationship)
+            : base(relationship)
+        {
+            SetParent(relationship.Parent);
+            DisplayName = relationship.DisplayName;
+            FromObjectName = relationship.FromObjectName;
+            ToObjectName = relationship.ToObjectName;
+            Type = relationship.Type;
+            Visible = relationship.Visible;
+            var source = relationship as Relationship;
+            if (source != null) IsFromDatabase = source.IsFromDatabase;
+            _fromDBColumns = new DBColumnCollection(this);
+            _toDBColumns = new DBColumnCollection(this);
+            foreach (var column in relationship.FromDBColumns ?? Enumerable.Empty<IDBColumn>())
+                _fromDBColumns.Add(new DBColumn(column, (IDBTable)null), true);
+            foreach (var column in relationship.ToDBColumns ?? Enumerable.Empty<IDBColumn>())
+                _toDBColumns.Add(new DBColumn(column, (IDBTable)null), true);
+        }
+
+        public string DisplayName { get; set; }
+        public string FromObjectName { get; set; }
+        public string ToObjectName { get; set; }
+        public string Type { get; set; }
+        public string Visible { get; set; }
+
+        /// <summary>True when the relationship was read from the database's foreign keys or a query.</summary>
+        public bool IsFromDatabase { get; set; }
+
+        public DBColumnCollection FromDBColumns
+        {
+            get { return _fromDBColumns; }
+        }
+
+        public DBColumnCollection ToDBColumns
+        {
+            get { return _toDBColumns; }
+        }
+
+        IList<IDBColumn> IRelationship.FromDBColumns
+        {
+            get { return _fromDBColumns.Cast<IDBColumn>().ToList(); }
+        }
+
+        IList<IDBColumn> IRelationship.ToDBColumns
+        {
+            get { return _toDBColumns.Cast<IDBColumn>().ToList(); }
+        }
+
+        private string[] Sides
+        {
+            get { return (Type ?? "1..n").Split(new[] { ".." }, StringSplitOptions.None); }
+        }
+
+        private bool IsMany(int side)
+        {
+            var sides = Sides;
+            return sides.Length > side && !sides[side].Trim().Equals("1");
+        }
+
+        public bool IsOneToMany { get { return !IsMany(0) && IsMany(1); } }
+        public bool IsManyToOne { get { return IsMany(0) && !IsMany(1); } }
+        public bool IsManyToMany { get { return IsMany(0) && IsMany(1); } }
+
+        /// <summary>The display name; when it is empty and useDefault, the name of the table it leads to.</summary>
+        public string GetDisplayName(bool useDefault)
+        {
+            if (!string.IsNullOrWhiteSpace(DisplayName) || !useDefault) return DisplayName;
+            var table = GetToDBTable();
+            return table != null && !string.IsNullOrEmpty(table.Alias) ? table.Alias : ToObjectName;
+        }
+
+        public DBModel GetModel()
+        {
+            return GetParent<DBModel>();
+        }
+
+        private DBTable FindTable(string qualifiedName)
+        {
+            var model = GetModel();
+            if (model == null || string.IsNullOrEmpty(qualifiedName)) return null;
+            var dot = qualifiedName.LastIndexOf('.');
+            return dot > 0
+                ? model.GetTable(qualifiedName.Substring(0, dot), qualifiedName.Substring(dot + 1))
+                : model.GetTable(model.DefaultSchema, qualifiedName);
+        }
+
+        public DBTable GetFromDBTable()
+        {
+            return FindTable(FromObjectName);
+        }
+
+        public DBTable GetToDBTable()
+        {
+            return FindTable(ToObjectName);
+        }
+
+        public bool IsBetweenSameTables(Relationship other)
+        {
+            return other != null && string.Equals(FromObjectName, other.FromObjectName, StringComparison.OrdinalIgnoreCase)
+                && string.Equals(ToObjectName, other.ToObjectName, StringComparison.OrdinalIgnoreCase);
+        }
+
+        public bool IsBetweenSameColumns(Relationship other)
+        {
+            return other != null
+                && FromDBColumns.ItemNames.SequenceEqual(other.FromDBColumns.ItemNames, StringComparer.OrdinalIgnoreCase)
+                && ToDBColumns.ItemNames.SequenceEqual(other.ToDBColumns.ItemNames, StringComparer.OrdinalIgnoreCase);
+        }
+
+        public XmlElement GetXMLElement(XmlDocument doc)
+        {
+            var element = doc.CreateElement("Relationship");
+            element.SetAttribute("Name", Name ?? string.Empty);
+            if (!string.IsNullOrEmpty(DisplayName)) element.SetAttribute("DisplayName", DisplayName);
+            element.SetAttribute("FromObjectName", FromObjectName ?? string.Empty);
+            element.SetAttribute("ToObjectName", ToObjectName ?? string.Empty);
+            if (!string.IsNullOrEmpty(Type)) element.SetAttribute("Type", Type);
+            if (!string.IsNullOrEmpty(Visible)) element.SetAttribute("Visible", Visible);
+            foreach (var side in new[] { Tuple.Create("FromColumns", FromDBColumns), Tuple.Create("ToColumns", ToDBColumns) })
+            {
+                var columns = doc.CreateElement(side.Item1);
+                foreach (var column in side.Item2)
+                {
+                    var columnElement = doc.CreateElement("Column");
+                    columnElement.SetAttribute("Name", column.Name);
+                    columns.AppendChild(columnElement);
+                }
+                element.AppendChild(columns);
+            }
+            return element;
+        }
+    }
+
+    /// <summary>A table of a query as the query builder sees it.</summary>
+    public struct SQLTable
+    {
+        public DataSource DataSource;
+        public MetadataObject MetadataTable;
+        public MetadataForeignKey FromRelation;
+        public string Alias;
+    }
+
+    /// <summary>Tables of a query, found by alias or full name.</summary>
+    public class SQLTableCollection : List<SQLTable>
+    {
+        private readonly StringComparison _comparison;
+
+        public SQLTableCollection(bool caseSensitive)
+        {
+            _comparison = StringHelper.GetOrdinalComparison(caseSensitive);
+        }
+
+        private bool Matches(SQLTable table, string name)
+        {
+            return string.Equals(table.Alias, name, _comparison) ||
+                   (table.MetadataTable != null && string.Equals(table.MetadataTable.NameFull, name, _comparison));
+        }
+
+        public bool Contains(string name)
+        {
+            return this.Any(t => Matches(t, name));
+        }
+
+        public bool Contains(MetadataObject metadataTable)
+        {
+            return this.Any(t => t.MetadataTable != null && t.MetadataTable.Equals(metadataTable));
+        }
+
+        public SQLTable this[string name]
+        {
+            get { return this.First(t => Matches(t, name)); }
+        }
+    }
+
+    /// <summary>A query builder and the connection it works for.</summary>
+    public class QueryBuilderContext
+    {
+        public QueryBuilderContext(Connection connection, QueryBuilder queryBuilder)
+        {
+            Connection = connection;
+            QueryBuilder = queryBuilder;
+        }
+
+        public Connection Connection { get; private set; }
+
+        public QueryBuilder QueryBuilder { get; private set; }
+
+        public bool CaseSensitive
+        {
+            get { return Connection != null && Connection.DataProvider != null && Connection.DataProvider.CaseSensitive; }
+        }
+
+        /// <summary>The first SELECT of the builder's query.</summary>
+        public UnionSubQuery FirstSelect
+        {
+            get { return QueryBuilder.Query.FirstSelect(); }
+        }
+    }
+
+    /// <summary>A named value of a data model, read from the database by its query.</summary>
+    public class DBConstant : NamedConfigurationNode, IDBConstant
+    {
+        public DBConstant(IDBConstant constant)
+            : base(constant)
+        {
+            QueryInfo = constant.Query;
+        }
+
+        public QueryInfo QueryInfo { get; private set; }
+
+        QueryInfo IDBConstant.Query
+        {
+            get { return QueryInfo; }
+        }
+
+        public object Value { get; private set; }
+
+        /// <summary>Reads the value: the first field of the first row of the query.</summary>
+        public void LoadValueFromDb(Connection connection)
+        {
+            if (QueryInfo == null || connection == null) return;
+            var executer = new QueryExecuter { Connection = connection, Query = new Query(QueryInfo) };
+            var parameters = new ParameterCollection(this);
+            using (var reader = executer.GetDataReader(parameters, System.Data.CommandBehavior.CloseConnection))
+            {
+                Value = reader.Read() ? reader.GetValue(0) : null;
+            }
+        }
+    }
+
+    /// <summary>Runtime form of a table (a list shown as an Excel table).</summary>
+    public class Table : XDIFObjectBase, ITable
+    {
+        private readonly IXDIFObjectBase _info;
+        private string _autoGenerateColumns;
+        private ColumnInfo[] _columns;
+        private bool _showEmptyText;
+
+        public Table(TableInfo tableInfo)
+            : this(tableInfo, tableInfo.AutoGenerateColumns, tableInfo.Columns, tableInfo.ShowEmptyText)
+        {
+        }
+
+        /// <summary>An inline table (e.g. a drilldown's) from an object and its column settings.</summary>
+        public Table(IXDIFObjectBase info, string autoGenerateColumns, ColumnInfo[] columns, bool showEmptyText)
+            : base(info)
+        {
+            _info = info;
+            _autoGenerateColumns = autoGenerateColumns;
+            _columns = columns;
+            _showEmptyText = showEmptyText;
+        }
+
+        public string AutoGenerateColumns
+        {
+            get { return _autoGenerateColumns; }
+        }
+
+        public bool ShowEmptyText
+        {
+            get { return _showEmptyText; }
+        }
+
+        /// <summary>The table's columns (built on each read).</summary>
+        public Column[] Columns
+        {
+            get { return (_columns ?? new ColumnInfo[0]).Order().Select(c => new Column(c)).ToArray(); }
+        }
+
+        ColumnInfo[] IListTableBase.Columns
+        {
+            get { return _columns; }
+        }
+
+        public void MergeWith(ITable item)
+        {
+            base.MergeWith(item);
+            if (!string.IsNullOrWhiteSpace(item.AutoGenerateColumns)) _autoGenerateColumns = item.AutoGenerateColumns;
+            if (item.Columns != null) _columns = _columns == null ? item.Columns : _columns.MergeWith(item.Columns).ToArray();
+            _showEmptyText = item.ShowEmptyText;
+        }
+
+        internal override void MergeWith(INamedConfigurationNode item)
+        {
+            if (item is ITable) MergeWith((ITable)item); else base.MergeWith(item);
+        }
+
+        public override string RibbonButtonXML
+        {
+            get { return string.Format(base.RibbonButtonXML, Name, "TableDynamicMenuButton_Action", "TableInsert"); }
+        }
+
+        public override XDIFObjectBase Clone()
+        {
+            return new Table(this, _autoGenerateColumns, _columns, _showEmptyText);
+        }
+    }
+}
