@@ -76,11 +76,7 @@ namespace Fenmetia.Insight.Configuration
 
     public enum BuildModelType { Table = 0, Wildcard }
 
-    public enum ItemSortType { None = 0, NotSorted = None, Ascending, Asc = Ascending, Descending, Desc = Descending }
-
     public enum QueryItemType { Column = 0, Value, Formula, QueryColumn, SkippedColumn, SpecialColumn, CustomDBQuery, TryParse }
-
-    public enum ConditionType { NoCondition = 0, Where, Having }
 
     /// <summary>What to do with an object's links and formulas when it is dropped from a sheet.</summary>
     public enum DropMode { None = 0, All, DropLinks, LeaveLinks, Formulas, Lock }

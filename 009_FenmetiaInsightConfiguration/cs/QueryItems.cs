@@ -415,6 +415,11 @@ namespace Fenmetia.Insight.Configuration
         {
             get { return this.First(t => Matches(t, name)); }
         }
+
+        public SQLTable this[MetadataObject metadataTable]
+        {
+            get { return this.First(t => t.MetadataTable != null && t.MetadataTable.Equals(metadataTable)); }
+        }
     }
 
     /// <summary>A query builder and the connection it works for.</summary>

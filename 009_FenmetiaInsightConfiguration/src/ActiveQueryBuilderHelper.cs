@@ -215,6 +215,18 @@ namespace Fenmetia.Insight.Configuration
 			return false;
 		}
 
+		/// <summary>
+		/// Whether a column of a select groups or aggregates: it is grouped, has an aggregate, or
+		/// its expression is (or holds, in a CASE branch) an aggregate.
+		/// </summary>
+		internal static bool QueryColumnListItemHasGrouping(QueryColumnListItem item)
+		{
+			return item.Grouping
+				|| !string.IsNullOrEmpty(item.AggregateString)
+				|| item.Expression is SQLExpressionAggregate
+				|| (item.Expression is SQLExpressionItemWithList && ExpressionHasGrouping((SQLExpressionItemWithList)item.Expression));
+		}
+
 		internal static string DeQualifyFieldName(string fieldName, MetadataItem MetadataItem, bool caseSensitive)
 		{
 			if (MetadataItem == null) {
