@@ -4,8 +4,6 @@ using Microsoft.EntityFrameworkCore.Diagnostics;
 using System.Reflection;
 using System.Windows;
 using InSight.Project;
-using P1Core.Logging;
-using P1Infrastructure.DataStorage;
 using P1Infrastructure.Logging;
 
 namespace InSight.Database

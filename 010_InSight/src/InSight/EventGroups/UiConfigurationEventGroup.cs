@@ -5,7 +5,6 @@ using System.Linq;
 using System.Text.Json;
 using InSight.Import;
 using P1Infrastructure.DataEvents;
-using InSight.Logging;
 using InSight.Process;
 using InSight.UiMain;
 

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using P1.ImageSdk;
-using P1Infrastructure.ImageSdk;
 using P1Infrastructure.Logging;
 using P1Infrastructure.Utils;
 using EntityIDType = System.UInt64;

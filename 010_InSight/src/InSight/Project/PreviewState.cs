@@ -2,7 +2,6 @@ using InSight.Project.Abstract;
 using P1Infrastructure.Diagnostics;
 using P1Infrastructure.Logging;
 using System.Windows;
-using P1Infrastructure.Extensions;
 
 namespace InSight.Project
 {

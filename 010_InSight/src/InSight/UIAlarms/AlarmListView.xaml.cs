@@ -1,13 +1,9 @@
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Threading;
-using static InSight.SupportLibraries.UtilityTypes;
-using static InSight.SupportLibraries.UtilityTypes.Unit;
 using Caliburn.Micro;
 using InSight.Camera.Alarms;
 using P1Infrastructure.Logging;
-using P1Infrastructure.Pubsub;
-using P1WindowsFoundation.Converters;
 using ListView = System.Windows.Controls.ListView;
 using TextBox = System.Windows.Controls.TextBox;
 using AlarmList = InSight.Camera.Alarms.AlarmList;

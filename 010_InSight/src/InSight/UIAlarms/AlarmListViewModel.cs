@@ -3,7 +3,6 @@ using System.Linq;
 using System.Windows.Threading;
 using Caliburn.Micro;
 using InSight.Camera.Alarms;
-using InSight.SupportLibraries;
 using P1Infrastructure.Localization;
 using P1Infrastructure.Logging;
 

@@ -11,12 +11,10 @@ using Caliburn.Micro;
 using System.ComponentModel;
 using System.Collections.Specialized;
 using InSight.ImageFiles;
-using P1WindowsFoundation.Resources.Menus.ContextMenu;
 using WpfToolkit.Controls;
 using InSight.VirtualizationPanel;
 using InSight.Virtualization;
 using P1WindowsFoundation.KeyboardManager;
-using InSight.Utils;
 using P1Infrastructure.Logging;
 using P1Infrastructure.DataEvents;
 using System.Runtime.CompilerServices;
@@ -24,7 +22,6 @@ using System.Windows.Threading;
 using InSight.Preview;
 using InSight.EventGroups;
 using System.Diagnostics;
-using P1WindowsFoundation.BaseObjects;
 
 
 namespace InSight.UiImagesPanel

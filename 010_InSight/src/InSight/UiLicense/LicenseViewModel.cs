@@ -1,10 +1,7 @@
 using Caliburn.Micro;
-using InSight.Basler;
-using InSight.Spinnaker;
 using P1Infrastructure.Logging;
 using P1License;
 using P1WindowsFoundation;
-using P1WindowsFoundation.HostApp;
 using P1WindowsFoundation.KeyboardManager;
 using P1WindowsFoundation.UiCommon;
 using P1WindowsFoundation.UiTitleBar;

@@ -1,4 +1,3 @@
-using P1Infrastructure.UiUpdating;
 using System.Windows;
 using System.Windows.Controls;
 

@@ -1,4 +1,3 @@
-using InSight.UiMainWindow;
 using P1Infrastructure.Logging;
 using System;
 using System.Threading;

@@ -1,5 +1,4 @@
 using InSight.EventGroups;
-using P1Infrastructure.UiUpdating;
 using P1WindowsFoundation;
 using P1WindowsFoundation.KeyboardManager;
 using P1WindowsFoundation.Window;

@@ -1,10 +1,8 @@
 using Caliburn.Micro;
 using InSight.EventGroups;
-using InSight.UiCommon;
 using P1Infrastructure.DataEvents;
 using P1Infrastructure.Logging;
 using P1Infrastructure.Localization;
-using P1Infrastructure.UiUpdating;
 using P1WindowsFoundation;
 using P1WindowsFoundation.KeyboardManager;
 using P1WindowsFoundation.UiCommon;

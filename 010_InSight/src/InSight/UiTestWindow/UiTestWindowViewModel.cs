@@ -1,4 +1,3 @@
-using InSight.Input;
 using P1Infrastructure.Logging;
 using P1WindowsFoundation;
 using P1WindowsFoundation.KeyboardManager;

@@ -1,4 +1,3 @@
-using InSight.Commands;
 using InSight.Project;
 using P1Infrastructure.Localization;
 using System;

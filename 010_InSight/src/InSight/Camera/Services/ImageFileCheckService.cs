@@ -2,7 +2,6 @@ namespace InSight.Camera.Services;
 
 using P1Infrastructure.Logging;
 using InSight.Camera.Alarms;
-using InSight.Models.Config;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,7 +1,6 @@
 using System.Threading.Tasks;
 using Caliburn.Micro;
 using P1Infrastructure.Localization;
-using P1WindowsFoundation.Converters;
 using P1WindowsFoundation.UiMessageBox;
 
 namespace InSight.Process.UiProcess

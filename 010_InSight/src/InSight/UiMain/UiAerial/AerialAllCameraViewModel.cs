@@ -7,27 +7,20 @@ using Caliburn.Micro;
 using InSight.Camera;
 using InSight.Camera.Services;
 using InSight.CaptureManagement;
-using InSight.CaptureManagement.Services;
 using InSight.EventGroups;
 using P1Infrastructure.DataEvents;
 using P1Infrastructure.Logging;
-using TsiCamera_Helpers;
 using InSight.UiMain.UiCamera;
 using InSight.UiMain.UiCamera.Properties;
 using InSight.UiMain.UiAerial.AllCameras;
-using P1Infrastructure.Configuration;
 using P1Infrastructure.Localization;
-using P1Infrastructure.Themes;
 using System.Windows.Media;
 using InSight.UiStatusBar;
 using System.Collections.Generic;
 using System.Linq;
-using InSight.UiMain.UiAerial.Shared;
-using InSight.Util.Duration;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Data;
-using InSight.Filters;
 
 namespace InSight.UiMain.UiAerial
 {

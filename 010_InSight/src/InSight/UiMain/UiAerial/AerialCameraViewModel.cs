@@ -14,7 +14,6 @@ using InSight.Camera.Services;
 using InSight.CaptureManagement;
 using InSight.UIAlarms;
 using InSight.UiMain.UiCamera;
-using InSight.UiMain.UiCamera.Common;
 using InSight.UiMain.UiCamera.Dialogs;
 using InSight.UiMain.UiCamera.Properties;
 using InSight.UiMain.UiProgressBar;

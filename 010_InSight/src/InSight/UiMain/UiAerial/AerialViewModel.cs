@@ -10,7 +10,6 @@ using P1Infrastructure.Localization;
 using P1Infrastructure.Logging;
 using P1Infrastructure.Utils;
 using P1WindowsFoundation.KeyboardManager;
-using P1WindowsFoundation.Menu;
 using P1WindowsFoundation.Window;
 using System;
 using System.Collections.Concurrent;

@@ -15,7 +15,6 @@ using InSight.CaptureManagement;
 using InSight.EventGroups;
 using InSight.Project;
 using InSight.UiMain.UiCamera.Dialogs;
-using InSight.UiProperties;
 using InSight.UiStatusBar;
 using IKeyboardHandler = P1WindowsFoundation.KeyboardManager.IPreviewKeyboardHandler;
 using InSight.UiMain.UiProgressBar;

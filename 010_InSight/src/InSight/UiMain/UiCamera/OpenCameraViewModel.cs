@@ -5,7 +5,6 @@ using InSight.Camera;
 using InSight.CaptureManagement;
 using InSight.Project;
 using InSight.EventGroups;
-using InSight.UiProperties;
 using IKeyboardHandler = P1WindowsFoundation.KeyboardManager.IPreviewKeyboardHandler;
 using P1Infrastructure.DataEvents;
 using P1Infrastructure.Localization;

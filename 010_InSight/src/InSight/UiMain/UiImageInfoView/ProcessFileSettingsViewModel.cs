@@ -2,7 +2,6 @@ using System;
 using System.Linq;
 using Caliburn.Micro;
 using InSight.EventGroups;
-using InSight.GenericSettingsDialog;
 using InSight.Process;
 using InSight.TokenPathBuildingService.Ui;
 using InSight.UiSettings.DataObjectSettings;

@@ -6,19 +6,12 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
 using Caliburn.Micro;
-using P1Infrastructure.KeyValueStore;
 using P1Infrastructure.Localization;
 using P1Infrastructure.Logging;
 using P1License;
-using P1WindowsFoundation.BusyIndicator;
 using P1WindowsFoundation.KeyboardManager;
-using P1WindowsFoundation.LayoutCosts;
-using P1WindowsFoundation.LoginMessages;
-using P1WindowsFoundation.Utilities;
 using P1WindowsFoundation.Window;
 using WpfToolkit.Controls;
-using xImageProcessNode;
-using xImageSdkCs;
 
 namespace InSight.UiMain.UiProtoTypeView;
 

@@ -9,8 +9,6 @@ using InSight.EventGroups;
 using InSight.EventHandlers;
 using InSight.UiMain.UiCamera.Properties;
 using InSight.UiSettings.ImportExport;
-using L3P.WPF.MainWindow.ViewModel;
-using L3P.WPF.Utilities.Wrapper;
 using P1Infrastructure.DataEvents;
 using P1Infrastructure.DataObjects;
 using P1WindowsFoundation.KeyboardManager;

@@ -1,5 +1,4 @@
 using System.Windows.Controls;
-using InSight.Alert;
 
 namespace InSight.UiMain.UiTestView
 {

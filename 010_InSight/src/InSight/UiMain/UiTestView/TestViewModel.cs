@@ -6,7 +6,6 @@ using System.Threading.Tasks;
 using P1Infrastructure.Logging;
 using P1Infrastructure.Localization;
 using P1WindowsFoundation.KeyboardManager;
-using P1WindowsFoundation.Localization;
 using P1WindowsFoundation.UiMessageBox;
 using P1WindowsFoundation.UiProgressBar;
 using P1WindowsFoundation.Window;

@@ -21,7 +21,6 @@ using InSight.UiImagesPanel;
 using InSight.ImageFiles;
 using InSight.Process;
 using P1Infrastructure.DataEvents;
-using InSight.UiProperties;
 using P1Infrastructure.Localization;
 
 namespace InSight.UiMain.UiThumbnailView

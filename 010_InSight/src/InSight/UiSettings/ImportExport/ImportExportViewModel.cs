@@ -3,7 +3,6 @@ using InSight.UiSettings.DataObjectSettings;
 using P1Infrastructure.DataEvents;
 using P1Infrastructure.DataEventStorage;
 using P1Infrastructure.Localization;
-using P1Infrastructure.Utils.SemanticVersion;
 using P1WindowsFoundation.KeyboardManager;
 using P1WindowsFoundation.UiCommon;
 using P1WindowsFoundation.UiMessageBox;

@@ -9,6 +9,7 @@ using GARTARO.CameraSdk;
 
 namespace InSight.UiMain.UiAerial.AllCameras
 {
+    using Camera = GARTARO.CameraSdk.Camera;
     /// <summary>
     /// Camera property row for the exposure panel; ValueToText also raises IsVisible so visibility
     /// is re-read on every value change.

@@ -13,6 +13,7 @@ using System.Windows.Controls;
 
 namespace InSight.UiMain.UiAerial.AllCameras
 {
+    using Camera = GARTARO.CameraSdk.Camera;
     /// <summary>
     /// Interaction logic for ExposureProgramView.xaml
     /// </summary>

@@ -8,7 +8,6 @@ using System.Windows.Media.Imaging;
 using Caliburn.Micro;
 
 using InSight.Project;
-using InSight.Support.Utilities;
 using InSight.UiMain.UiCamera;
 using InSight.UiStatusBar;
 

@@ -6,7 +6,6 @@ using System.Threading;
 using System.Threading.Tasks;
 using Caliburn.Micro;
 using P1.CameraSdk;
-using P1WindowsFoundation.Commands;
 using P1WindowsFoundation.UiCommon;
 using P1Infrastructure.Logging;
 using P1Infrastructure.Localization;

@@ -11,7 +11,6 @@ using System.Windows.Media;
 using System.Windows.Shapes;
 using System.Windows.Threading;
 using P1.CameraSdk;
-using P1Infrastructure.EnginUtilsExtensions;
 using P1Infrastructure.Localization;
 using P1Infrastructure.Logging;
 using P1WindowsFoundation.KeyboardManager;

@@ -1,6 +1,5 @@
 using System.Windows.Controls;
 
-using ImageSdkCs;
 
 namespace InSight.UiMain.UiCamera.Dialogs;
 public partial class EditCameraProxyView

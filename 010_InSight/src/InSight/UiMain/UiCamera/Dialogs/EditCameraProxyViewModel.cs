@@ -4,7 +4,6 @@ using System.Windows.Controls;
 
 using Caliburn.Micro;
 
-using ImageSdkCs;
 
 using P1Infrastructure.Localization;
 

@@ -5,6 +5,7 @@ using P1WindowsFoundation.KeyboardManager;
 
 namespace InSight.UiMain.UiCamera.Properties
 {
+    using Camera = P1.CameraSdk.Camera;
     /// <summary>
     /// Property editor for yes/no values, shown as a checkbox.
     /// </summary>

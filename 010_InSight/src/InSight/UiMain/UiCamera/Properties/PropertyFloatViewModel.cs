@@ -4,6 +4,7 @@ using P1.CameraSdk;
 using P1WindowsFoundation.KeyboardManager;
 
 namespace InSight.UiMain.UiCamera.Properties;
+using Camera = P1.CameraSdk.Camera;
 
 /// <summary>
 /// Numeric property editor for double-typed camera properties, parsed and shown with en-US number

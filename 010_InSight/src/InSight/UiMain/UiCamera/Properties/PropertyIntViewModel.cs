@@ -6,6 +6,7 @@ using P1WindowsFoundation.KeyboardManager;
 using P1WindowsFoundation.UiCommon;
 
 namespace InSight.UiMain.UiCamera.Properties;
+using Camera = P1.CameraSdk.Camera;
 
 /// <summary>
 /// Integer property editor with a text box and a slider; accepts the 32- and 64-bit signed and

@@ -5,6 +5,7 @@ using P1WindowsFoundation.KeyboardManager;
 using P1WindowsFoundation.UiCommon;
 
 namespace InSight.UiMain.UiCamera.Properties;
+using Camera = P1.CameraSdk.Camera;
 
 /// <summary>
 /// Choice property editor: a horizontal list of allowed values plus step buttons that move to the

@@ -8,6 +8,7 @@ using P1Infrastructure.Logging;
 
 namespace InSight.UiMain.UiCamera.Properties
 {
+    using Camera = P1.CameraSdk.Camera;
     /// <summary>
     /// Wraps one camera property by id: caches its spec, writes values through the camera and tells
     /// subscribers after a write.

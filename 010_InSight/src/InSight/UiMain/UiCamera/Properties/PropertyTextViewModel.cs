@@ -7,6 +7,7 @@ using Caliburn.Micro;
 
 namespace InSight.UiMain.UiCamera.Properties
 {
+    using Camera = P1.CameraSdk.Camera;
    /// <summary>
    /// Edits a property as a plain string of at most 255 characters.
    /// </summary>

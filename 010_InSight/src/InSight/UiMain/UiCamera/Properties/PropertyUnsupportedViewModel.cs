@@ -6,6 +6,7 @@ using P1.CameraSdk;
 
 namespace InSight.UiMain.UiCamera.Properties
 {
+    using Camera = P1.CameraSdk.Camera;
    /// <summary>
    /// Shows a property of an unsupported type as read-only text; any typed input is refused.
    /// </summary>

@@ -11,6 +11,7 @@ using P1Infrastructure.Logging;
 
 namespace InSight.UiMain.UiCamera.Properties
 {
+    using Camera = P1.CameraSdk.Camera;
    /// <summary>
    /// Base for the editable text rows: converts between text and value, validates input while
    /// typing, and works out visibility from the filter, user level and enabled state.
