@@ -8,12 +8,12 @@ Imports Fenmetia.Insight.Interfaces.Excel
 Namespace Fenmetia.Insight
 Public NotInheritable Class DataDrilldown
     Inherits DataObject
-    Private _dataTableToInsert As DataTable
+    Private _dataTableToInsert As Data.DataTable
     Public Sub New(startingCell As IRange, drilldown As DrillDown)
         MyBase.New(startingCell)
         Me.XDIFObject = drilldown
     End Sub
-    Public Property DataTableToInsert As DataTable
+    Public Property DataTableToInsert As Data.DataTable
         Get
             ' The table is filled lazily from ExecutionResult on first read, so a table set
             ' earlier by MergeWith is kept rather than replaced.
@@ -22,7 +22,7 @@ Public NotInheritable Class DataDrilldown
             End If
             Return _dataTableToInsert
         End Get
-        Protected Set(value As DataTable)
+        Protected Set(value As Data.DataTable)
             _dataTableToInsert = value
         End Set
     End Property
@@ -362,7 +362,7 @@ Public NotInheritable Class DataDrilldown
     Public Sub MergeWith(dataDrilldown2 As DataDrilldown)
         Dim compDD As DrillDown = GetCompareDrilldown(Me, dataDrilldown2)
         ' Copies are renamed and merged so the source tables keep their column names.
-        Dim dt1 As DataTable = Me.DataTableToInsert.Copy() ' First set of Data with Compare1
+        Dim dt1 As Data.DataTable = Me.DataTableToInsert.Copy() ' First set of Data with Compare1
         Dim keyColumns As New List(Of DataColumn)
         For Each dc1 As DataColumn In dt1.Columns
             ' A value column from the first set is renamed to the compare column with suffix "1";
@@ -386,7 +386,7 @@ Public NotInheritable Class DataDrilldown
         ' With no store columns the key is empty, and Merge appends the second set's rows instead
         ' of pairing them.
         dt1.PrimaryKey = keyColumns.ToArray
-        Dim dt2 As DataTable = dataDrilldown2.DataTableToInsert.Copy()  ' Second set of Data with compare2
+        Dim dt2 As Data.DataTable = dataDrilldown2.DataTableToInsert.Copy()  ' Second set of Data with compare2
         For Each dc2 As DataColumn In dt2.Columns
             Dim d2c2 As Column = compDD.Columns.FirstOrDefault(
                 Function(c) c.CompareType = CompareType.Compare1 AndAlso c.Name = dc2.ColumnName & "2")

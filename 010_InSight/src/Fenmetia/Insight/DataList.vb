@@ -31,15 +31,15 @@ Namespace Fenmetia.Insight
             End Set
         End Property
 
-        Public Overrides ReadOnly Property ExecutionResult As DataTable
+        Public Overrides ReadOnly Property ExecutionResult As Data.DataTable
             Get
-                Dim dt As DataTable = MyBase.ExecutionResult
+                Dim dt As Data.DataTable = MyBase.ExecutionResult
 
                 ' Client-side distinct runs once per instance. ToTable(True) with no column names
                 ' removes rows that are duplicates across every column. The result replaces the
                 ' cached table, so later reads return the reduced rows and are not filtered again.
                 If dt IsNot Nothing AndAlso _distinctRun = False AndAlso List.ClientDistinct Then
-                    Dim distinctValues As DataTable = dt.DefaultView.ToTable(True)
+                    Dim distinctValues As Data.DataTable = dt.DefaultView.ToTable(True)
                     _executionResult = distinctValues
                     dt = distinctValues
                     _distinctRun = True
@@ -73,8 +73,8 @@ Namespace Fenmetia.Insight
             End Get
         End Property
 
-        Private _rangeData As DataTable
-        Public Property RangeData As DataTable
+        Private _rangeData As Data.DataTable
+        Public Property RangeData As Data.DataTable
             Get
                 If _rangeData Is Nothing Then
                     ' The sheet contents are read once and cached. UpdateList resets the cache so
@@ -85,7 +85,7 @@ Namespace Fenmetia.Insight
 
                 Return _rangeData
             End Get
-            Private Set(value As DataTable)
+            Private Set(value As Data.DataTable)
                 _rangeData = value
             End Set
         End Property
@@ -408,7 +408,7 @@ Namespace Fenmetia.Insight
             ' The placeholder is written before the values, so an empty result still shows the
             ' empty text.
             Dim placeholder As Boolean = DataObject.CreateListPlaceholder(DestinationRange, List.ShowEmptyText)
-            Dim newvalues As DataTable = GetDataTableToInsert()
+            Dim newvalues As Data.DataTable = GetDataTableToInsert()
 
             If AutoFormat Then
                 SetFormats(DestinationRange, InsertColumnHeaders)
@@ -634,7 +634,7 @@ Namespace Fenmetia.Insight
 
                     ' The three sets are filled by the merge and passed unchanged to
                     ' UpdateRangeWithDataTable.
-                    Dim mergedDataTable As DataTable = RangeHelpers.MergeRangeWithDataTable(DestinationRange, DestinationRegion, GetDataTableToInsert(),
+                    Dim mergedDataTable As Data.DataTable = RangeHelpers.MergeRangeWithDataTable(DestinationRange, DestinationRegion, GetDataTableToInsert(),
                                                                                             ObjectType, VisibleSortColumnIndexes, PrimarySortOrder, InsertColumnHeaders,
                                                                                             columnAliases,
                                                                                             firstSet,

@@ -34,7 +34,7 @@ Namespace Fenmetia.Insight
             Friend AnyTypeMismatches As Boolean
 
 
-            Public Sub New(table As DataTable, selectItem As SelectItem)
+            Public Sub New(table As Data.DataTable, selectItem As SelectItem)
                 Values = New List(Of Object)()
 
                 ' Starts true only for a valid item with at least one row. It is then ANDed with
@@ -134,7 +134,7 @@ Namespace Fenmetia.Insight
             End Set
         End Property
 
-        Public Overridable Shadows ReadOnly Property ExecutionResult() As DataTable
+        Public Overridable Shadows ReadOnly Property ExecutionResult() As Data.DataTable
             Get
                 Dim result = MyBase.ExecutionResult
                 ' A table whose name is the name of an ExcelConstants member marks a failed query,
@@ -531,7 +531,7 @@ Namespace Fenmetia.Insight
         ''' Get a DataTable with the columns in the right order for insertion into the associated DestinationRange.  This will
         ''' also include 'Skipped' columns
         ''' </summary>
-        Public Function GetDataTableToInsert() As DataTable
+        Public Function GetDataTableToInsert() As Data.DataTable
             ' Both the result and the request come from ExecuteQuery, so calling this earlier
             ' throws.
             If ExecutionResult Is Nothing OrElse ExecutedRequest Is Nothing Then
@@ -564,7 +564,7 @@ Namespace Fenmetia.Insight
         ''' <param name="convertDatesToNumbers"></param>
         ''' <remarks>Currently this is designed only to work by setting the datatype and formatstring of SelectItems
         ''' with functions as formulas</remarks>
-        Private Shared Sub SetSelectItemtDataType(ByVal item As SelectItem, ByVal table As DataTable, selectedItems As SelectItemCollection, convertDatesToNumbers As Boolean)
+        Private Shared Sub SetSelectItemtDataType(ByVal item As SelectItem, ByVal table As Data.DataTable, selectedItems As SelectItemCollection, convertDatesToNumbers As Boolean)
             If item Is Nothing Then Throw New ArgumentNullException("item")
             If table Is Nothing Then Throw New ArgumentNullException("table")
             If selectedItems Is Nothing Then Throw New ArgumentNullException("selectedItems")
@@ -711,7 +711,7 @@ exitwhile:
         ''' <param name="previousFormulaValues"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Private Shared Function GetResolvedFormulaValues(selectItem As SelectItem, table As DataTable,
+        Private Shared Function GetResolvedFormulaValues(selectItem As SelectItem, table As Data.DataTable,
                                                          parameters As ParameterCollection,
                                                          formatString As String,
                                                          previousFormulaValues As IDictionary(Of SelectItem, FormulaValues)
@@ -844,11 +844,11 @@ exitwhile:
         End Function
 
         ' Changed to a function to allow it to be called from tests
-        Public Shared Function GetDataTableToInsert(table As DataTable,
+        Public Shared Function GetDataTableToInsert(table As Data.DataTable,
                                                     parameters As ParameterCollection,
                                                     objectType As XDIFObjectType,
                                                     selectedItems As SelectItemCollection,
-                                                    Connection As Connection) As DataTable
+                                                    Connection As Connection) As Data.DataTable
             ' Possibly we should always covert dates to numbers with the formatstring set
             ' to date, but for now this will get us a fairly decent result
             Dim convertDatesToNumbers = {XDIFObjectType.xdHorizontal, XDIFObjectType.Table}.Contains(objectType)
@@ -873,12 +873,12 @@ exitwhile:
         ''' </param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Shared Function GetDataTableToInsert(table As DataTable,
+        Public Shared Function GetDataTableToInsert(table As Data.DataTable,
                                                     parameters As ParameterCollection,
                                                     objectType As XDIFObjectType,
                                                     selectedItems As SelectItemCollection,
                                                     Connection As Connection,
-                                                    convertDatesToNumbers As Boolean) As DataTable
+                                                    convertDatesToNumbers As Boolean) As Data.DataTable
 
             ' Clone copies the schema without rows, so column types can still be changed before
             ' the data is loaded.
@@ -1736,7 +1736,7 @@ exitwhile:
 
                 Dim index = parameters.IndexOf(requiredParam)
                 Dim request = New ExecuteLookupRequest(requiredParam.Lookup, Arguments, Connection)
-                Dim lookupValues As DataTable = Globals.DataEngine.GetDataTable(request)
+                Dim lookupValues As Data.DataTable = Globals.DataEngine.GetDataTable(request)
 
                 ' Takes the first column of the lookup's first row as the default.
                 userValueList(index) = ConvertDBValueToUserValue(lookupValues.Rows(0)?.ItemArray?(0), requiredParam.DataType)

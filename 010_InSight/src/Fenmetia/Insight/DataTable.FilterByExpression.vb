@@ -11,7 +11,7 @@ Namespace Fenmetia.Insight
 	''' <remarks></remarks>
 	Partial Public Module DataTable_FilterByExpression
 
-		<Extension()> Public Function FilterByExpression(ByVal target As DataTable, ByVal expression As String) As DataTable
+		<Extension()> Public Function FilterByExpression(ByVal target As Data.DataTable, ByVal expression As String) As Data.DataTable
 
 			' Adds a temporary column holding each row's original position to act as primary key.
 			' The table must not already have a column named Order_by.
@@ -24,8 +24,8 @@ Namespace Fenmetia.Insight
 
 			target.PrimaryKey = {orderIndexColumn}
 
-			Dim filtered As DataTable = target.Clone
-			Dim cloned As DataTable = filtered.Clone
+			Dim filtered As Data.DataTable = target.Clone
+			Dim cloned As Data.DataTable = filtered.Clone
 			filtered.Clear()
 
 			Dim caseSensitive As Boolean = target.CaseSensitive

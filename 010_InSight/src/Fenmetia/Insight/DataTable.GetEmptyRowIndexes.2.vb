@@ -6,7 +6,7 @@ Namespace Fenmetia.Insight
 
     Friend Module DataTable_GetEmptyRowIndexes
         <System.Runtime.CompilerServices.Extension>
-        Public Function GetEmptyRowIndexes(datatable As DataTable, Optional upToIndex As Integer = Integer.MaxValue) As IEnumerable(Of Integer)
+        Public Function GetEmptyRowIndexes(datatable As Data.DataTable, Optional upToIndex As Integer = Integer.MaxValue) As IEnumerable(Of Integer)
             Dim rows As IEnumerable(Of DataRow) = datatable.Rows.Cast(Of DataRow)()
             ' upToIndex is inclusive, so 3 checks rows 0 to 3. The query is lazy and sees the
             ' table as it is when enumerated.

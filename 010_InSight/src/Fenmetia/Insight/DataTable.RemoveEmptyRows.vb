@@ -10,7 +10,7 @@ Namespace Fenmetia.Insight
 		''' <summary>
 		''' Removes empty rows from a DataTable
 		''' </summary>
-		<Extension()> Public Sub RemoveEmptyRows(ByVal target As DataTable)
+		<Extension()> Public Sub RemoveEmptyRows(ByVal target As Data.DataTable)
 
 			' Removes from the highest index down so removals do not shift indexes still to be
 			' removed.

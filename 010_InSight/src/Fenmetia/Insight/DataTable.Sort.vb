@@ -11,17 +11,17 @@ Namespace Fenmetia.Insight
 		''' <summary>
 		''' Returns a sorted view of the table
 		''' </summary>
-		<Extension()> Public Function Sort(ByVal target As DataTable,
+		<Extension()> Public Function Sort(ByVal target As Data.DataTable,
 																				ByVal columnName As String,
-																				Optional ByVal direction As String = "asc") As DataTable
+																				Optional ByVal direction As String = "asc") As Data.DataTable
 			' Changes the sort of the source table's DefaultView as a side effect; ToTable returns
 			' a new sorted copy.
 			target.DefaultView.Sort = columnName & " " & direction
 			Return target.DefaultView.ToTable()
 		End Function
 
-		<Extension()> Public Function Sort(ByVal target As DataTable,
-																				ByVal columnNames() As String) As DataTable
+		<Extension()> Public Function Sort(ByVal target As Data.DataTable,
+																				ByVal columnNames() As String) As Data.DataTable
 			' The names form one DataView sort expression, so each may carry its own direction.
 			target.DefaultView.Sort = columnNames.ToCSVString(False, Integer.MaxValue, ",", "Nothing", Nothing)
 			Return target.DefaultView.ToTable()

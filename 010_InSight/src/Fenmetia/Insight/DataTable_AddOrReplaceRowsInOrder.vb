@@ -7,7 +7,7 @@ Friend Module DataTable_AddOrReplaceRowsInOrder
 	''' Inserts replaceRows into datatable in source order, reusing matched rows, and returns the
 	''' table positions of rows inserted as new. protectIndexes is shifted in place.
 	''' </summary>
-	Public Function AddOrReplaceRowsInOrder(ByVal datatable As DataTable, ByVal nonEmptyRows As IEnumerable(Of DataRow), ByVal replaceRows As List(Of DataRow), ByVal searchColumnIndexes As ICollection(Of Integer), ByVal columnsToCompare As Integer, ByVal protectIndexes As ICollection(Of Integer)) As ISet(Of Integer)
+	Public Function AddOrReplaceRowsInOrder(ByVal datatable As Data.DataTable, ByVal nonEmptyRows As IEnumerable(Of DataRow), ByVal replaceRows As List(Of DataRow), ByVal searchColumnIndexes As ICollection(Of Integer), ByVal columnsToCompare As Integer, ByVal protectIndexes As ICollection(Of Integer)) As ISet(Of Integer)
 		Dim inserted As New HashSet(Of Integer)
 		' Snapshot taken before any insert; a lazy source would otherwise also yield the rows
 		' added below.

@@ -5,7 +5,7 @@ Namespace Fenmetia.Insight
         ''' <summary>
         ''' Adds an Int32 AutoID column numbered from 1 and makes it the table's only primary key.
         ''' </summary>
-        Public Sub AddPrimaryKeyColumn(dataTable As DataTable)
+        Public Sub AddPrimaryKeyColumn(dataTable As Data.DataTable)
             Dim autoIDColumn As New DataColumn("AutoID", GetType(Int32))
             dataTable.Columns.Add(autoIDColumn)
             autoIDColumn.AutoIncrement = True

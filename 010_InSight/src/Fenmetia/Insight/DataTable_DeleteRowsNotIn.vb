@@ -4,7 +4,7 @@ Friend Module DataTable_DeleteRowsNotIn
 	''' Deletes unprotected non-empty rows with no exact match in rows, then trims unprotected empty
 	''' rows at both ends.
 	''' </summary>
-	Public Function DeleteRowsNotIn(ByVal datatable As DataTable, ByVal rows As IEnumerable(Of DataRow), ByVal searchColumnIndexes As ICollection(Of Integer), ByVal columnsToCompare As Integer, ByVal protectIndexes As ICollection(Of Integer)) As ISet(Of Integer)
+	Public Function DeleteRowsNotIn(ByVal datatable As Data.DataTable, ByVal rows As IEnumerable(Of DataRow), ByVal searchColumnIndexes As ICollection(Of Integer), ByVal columnsToCompare As Integer, ByVal protectIndexes As ICollection(Of Integer)) As ISet(Of Integer)
 		Dim deleted As New HashSet(Of Integer)
 
 		Dim searchIndexesComparer As New IndexedRowEqualityComparer(searchColumnIndexes)

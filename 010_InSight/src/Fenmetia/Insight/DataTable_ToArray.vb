@@ -2,7 +2,7 @@ Namespace Fenmetia.Insight
 Friend Module DataTable_ToArray
 
 	<Runtime.CompilerServices.Extension()> _
-	Public Function To2DArray(fillData As DataTable) As Object(,)
+	Public Function To2DArray(fillData As Data.DataTable) As Object(,)
 
 		Dim maxRows As Integer = fillData.Rows.Count - 1
 		' Rows by columns, zero-based; an empty table yields a zero-row array rather than Nothing.

@@ -31,6 +31,24 @@ Namespace Fenmetia.Insight
             MyClass.New(xdifObject, arguments, connection, Nothing)
         End Sub
 
+        Public Sub New(xdifObject As T, arguments As IEnumerable(Of Interfaces.Excel.IArgument), connection As Connection, selectItems As SelectItemCollection)
+            _XDIFObject = xdifObject
+            _Arguments = If(arguments, Enumerable.Empty(Of Interfaces.Excel.IArgument))
+            _Connection = connection
+            _SelectItems = selectItems
+            CachePolicy = New CachePolicy
+            MaxRecords = If(connection IsNot Nothing AndAlso connection.MaxRecords > 0, connection.MaxRecords, MaxRecordsDefault)
+            If connection IsNot Nothing Then CommandTimeout = connection.CommandTimeout
+            ValidationOptions = RequestValidationOptions.RequiredParameters Or RequestValidationOptions.RestrictedParameters Or RequestValidationOptions.SupportedConnection
+            Priority = QueryPriority.Normal
+            _runtimeQuery = New Lazy(Of Query)(AddressOf ResolveRuntimeQuery)
+            _runtimeParameters = New Lazy(Of ParameterCollection)(AddressOf ResolveRuntimeParameters)
+            _runtimeClientFilter = New Lazy(Of String)(AddressOf ResolveRuntimeClientFilter)
+            _queryCacheKey = New Lazy(Of String)(Function() ResolveCacheKey(AddressOf ResolveQueryCacheKey))
+            _clientFilterCacheKey = New Lazy(Of String)(Function() ResolveCacheKey(AddressOf ResolveClientFilterCacheKey))
+            _resultCacheKey = New Lazy(Of String)(Function() ResolveCacheKey(AddressOf ResolveResultCacheKey))
+        End Sub
+
 #Region " Public Properties "
 
         Public ReadOnly Property XDIFObject As T Implements IExecuteRequest(Of T).XDIFObject

@@ -5,12 +5,12 @@ Namespace Fenmetia.Insight
     Public Module IList_ToDataTable
 
         <Extension>
-        Public Function ToDataTable(Of T)(ByVal data As IEnumerable(Of T)) As DataTable
+        Public Function ToDataTable(Of T)(ByVal data As IEnumerable(Of T)) As Data.DataTable
 
 
             Dim props As PropertyDescriptorCollection = TypeDescriptor.GetProperties(GetType(T))
 
-            Dim table As New DataTable
+            Dim table As New Data.DataTable
 
             For Each prop As PropertyDescriptor In props
                 ' DataColumn does not take Nullable types, so the underlying type is used. Null

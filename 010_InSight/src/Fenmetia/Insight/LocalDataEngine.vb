@@ -292,7 +292,7 @@ Namespace Fenmetia.Insight
 
                                 ' find the first column
                                 Dim col1 As DataColumn = Nothing
-                                Dim dt As DataTable = lookupTask.Result(0).Row.Table
+                                Dim dt As Data.DataTable = lookupTask.Result(0).Row.Table
                                 For Each colConfig As Column In lookupParameter.Lookup.Columns
                                     col1 = dt.Columns.Item(colConfig.DataField)
                                     If col1 IsNot Nothing Then
@@ -353,7 +353,7 @@ Namespace Fenmetia.Insight
         ''' </summary>
         ''' <param name="executeRequest"></param>
         ''' <returns></returns>
-        Public Function GetDataTable(executeRequest As IExecuteRequest(Of XDIFObjectBase)) As DataTable Implements IDataEngine.GetDataTable
+        Public Function GetDataTable(executeRequest As IExecuteRequest(Of XDIFObjectBase)) As Data.DataTable Implements IDataEngine.GetDataTable
             Return Me.GetDataTable(executeRequest, -1)
         End Function
 
@@ -362,7 +362,7 @@ Namespace Fenmetia.Insight
         ''' </summary>
         ''' <param name="executeRequest"></param>
         ''' <returns></returns>
-        Public Function GetDataTable(executeRequest As IExecuteRequest(Of XDIFObjectBase), millisecondsTimeout As Integer) As DataTable Implements IDataEngine.GetDataTable
+        Public Function GetDataTable(executeRequest As IExecuteRequest(Of XDIFObjectBase), millisecondsTimeout As Integer) As Data.DataTable Implements IDataEngine.GetDataTable
 
             ' initialise task
             Dim clientFilterTask = Me.GetOrExecuteClientFilterAsync(executeRequest)
@@ -695,7 +695,7 @@ Namespace Fenmetia.Insight
         ''' </summary>
         ''' <param name="executeRequest"></param>
         ''' <returns></returns>
-        Private Function GetOrExecuteQueryAsync(executeRequest As IExecuteRequest(Of XDIFObjectBase)) As Task(Of DataTable)
+        Private Function GetOrExecuteQueryAsync(executeRequest As IExecuteRequest(Of XDIFObjectBase)) As Task(Of Data.DataTable)
 
             ' start busy timer
             Me.IsBusyTimer.Start()
@@ -710,7 +710,7 @@ Namespace Fenmetia.Insight
         ''' </summary>
         ''' <param name="executeRequest"></param>
         ''' <returns></returns>
-        Private Function ExecuteQueryAsyncInternal(executeRequest As IExecuteRequest(Of XDIFObjectBase)) As Task(Of DataTable)
+        Private Function ExecuteQueryAsyncInternal(executeRequest As IExecuteRequest(Of XDIFObjectBase)) As Task(Of Data.DataTable)
 
             ' set scheduler
             Dim scheduler As TaskScheduler = If(executeRequest.Priority = QueryPriority.High, Me.HighPriorityTaskScheduler, Me.NormalPriorityTaskScheduler)
@@ -722,7 +722,7 @@ Namespace Fenmetia.Insight
             Return Task.Factory.StartNew(Function()
 
                                              ' initialise dataTable and fileName
-                                             Dim resultTable As DataTable = Nothing
+                                             Dim resultTable As Data.DataTable = Nothing
                                              Dim fileName As String = String.Empty
 
                                              ' create a fileName to persist the table to disk
@@ -791,7 +791,7 @@ Namespace Fenmetia.Insight
 
         End Function
 
-        Private Function TryReadFromDisk(fileName As String, cachePolicy As CachePolicy, ByRef dataTable As DataTable) As Boolean
+        Private Function TryReadFromDisk(fileName As String, cachePolicy As CachePolicy, ByRef dataTable As Data.DataTable) As Boolean
 
             ' check master key exists
             If Not Me.MasterEncryptionKeyInitialised OrElse
@@ -840,7 +840,7 @@ Namespace Fenmetia.Insight
                     stream.Position = 0
 
                     ' get the table
-                    Dim table As DataTable = If(dataTable, New DataTable)
+                    Dim table As Data.DataTable = If(dataTable, New Data.DataTable)
                     table.ReadXml(stream)
 
                     ' extend filename
@@ -858,7 +858,7 @@ Namespace Fenmetia.Insight
 
         End Function
 
-        Private Function TryWriteToDisk(fileName As String, dataTable As DataTable) As Boolean
+        Private Function TryWriteToDisk(fileName As String, dataTable As Data.DataTable) As Boolean
 
             ' check master key exists
             If Not Me.MasterEncryptionKeyInitialised OrElse
@@ -1085,7 +1085,7 @@ Namespace Fenmetia.Insight
 
         End Function
 
-        Private Function GetReturnColumn(ByVal dataTable As DataTable, ByVal returnItem As String) As DataColumn
+        Private Function GetReturnColumn(ByVal dataTable As Data.DataTable, ByVal returnItem As String) As DataColumn
 
             ' get the column
             Dim returnColumn As DataColumn = Nothing
@@ -1116,7 +1116,7 @@ Namespace Fenmetia.Insight
 
         End Function
 
-        Private Function GetAggregationResult(executionRequest As ExecuteFunctionRequest, rows As IEnumerable(Of DataRowView), ByVal dataTable As DataTable) As Object
+        Private Function GetAggregationResult(executionRequest As ExecuteFunctionRequest, rows As IEnumerable(Of DataRowView), ByVal dataTable As Data.DataTable) As Object
 
             ' get the return column
             Dim [returnColumn] As DataColumn = Me.GetReturnColumn(dataTable, executionRequest.ReturnItem)
@@ -1175,7 +1175,7 @@ Namespace Fenmetia.Insight
 
         Private Class CacheSet
 
-            Public ReadOnly Property QueryCache As New LazyCache(Of String, Task(Of DataTable))
+            Public ReadOnly Property QueryCache As New LazyCache(Of String, Task(Of Data.DataTable))
             Public ReadOnly Property ClientFilterCache As New LazyCache(Of String, Task(Of DataView))
             Public ReadOnly Property ResultCache As New LazyCache(Of String, Task(Of Object))
 
@@ -1183,7 +1183,7 @@ Namespace Fenmetia.Insight
                 Get
 
                     ' queue new items
-                    If Me.QueryCache.Values.Any(AddressOf Me.IsCacheItemBusy(Of DataTable)) OrElse
+                    If Me.QueryCache.Values.Any(AddressOf Me.IsCacheItemBusy(Of Data.DataTable)) OrElse
                        Me.ClientFilterCache.Values.Any(AddressOf Me.IsCacheItemBusy(Of DataView)) OrElse
                        Me.ResultCache.Values.Any(AddressOf Me.IsCacheItemBusy(Of Object)) Then Return True
 
@@ -1200,13 +1200,13 @@ Namespace Fenmetia.Insight
             End Sub
 
             Public Sub RemoveAllCancelled()
-                Me.QueryCache.RemoveAll(AddressOf IsCacheItemCancelled(Of DataTable))
+                Me.QueryCache.RemoveAll(AddressOf IsCacheItemCancelled(Of Data.DataTable))
                 Me.ClientFilterCache.RemoveAll(AddressOf IsCacheItemCancelled(Of DataView))
                 Me.ResultCache.RemoveAll(AddressOf IsCacheItemCancelled(Of Object))
             End Sub
 
             Public Sub RemoveAllRunningQueries()
-                Me.QueryCache.RemoveAll(AddressOf IsCacheItemBusy(Of DataTable))
+                Me.QueryCache.RemoveAll(AddressOf IsCacheItemBusy(Of Data.DataTable))
             End Sub
 
             Private Function IsCacheItemBusy(Of T)(item As LazyCacheItem(Of Task(Of T))) As Boolean

@@ -747,7 +747,7 @@ PartEvaluated:
         For Each workName In GetDestinationNames(names)
             Dim tempManager = New NameManager(workName, names)
             ' Only managers whose refresh mode is Auto are returned.
-            If tempManager.GetRefreshMode = NameManagerRefreshMode.Auto Then
+            If tempManager.GetRefreshMode = RefreshUpdateMode.Automatic Then
                 retval.Add(New NameManager(workName, names))
             End If
         Next

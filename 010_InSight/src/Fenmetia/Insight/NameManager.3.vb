@@ -443,7 +443,7 @@ Partial Public Class NameManager
         If onlyIfUpdateOnSourceParam Then
             Dim result As New List(Of IName)
             For Each name As IName In worksheet.Names
-                If NameIsUserValue(name) AndAlso New NameManager(name, worksheet).GetRefreshMode = RefreshMode.RefreshNow Then result.Add(name)
+                If NameIsUserValue(name) AndAlso New NameManager(name, worksheet).GetRefreshMode = RefreshUpdateMode.Automatic Then result.Add(name)
             Next
             Return result
         Else

@@ -7,11 +7,6 @@ Partial Public Class NameManager
 
 	Implements System.IDisposable
 
-	''' <summary>
-	''' Upper bound passed together with XDIFPrefix when enumerating names, so only names in that
-	''' range are visited. NameIsDestinationRange still filters them.
-	''' </summary>
-	Public Const MaxXDIFName As String = XDIFPrefix & "99999999999999999"
 
 #Region " Semi-Global "
 

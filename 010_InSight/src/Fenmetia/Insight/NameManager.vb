@@ -3,7 +3,7 @@ Option Strict On
 Imports System.Runtime.InteropServices
 Imports System.Security.Cryptography
 
-Imports Interop = Fenmetia.Insight.Interfaces.Excel
+Imports XlInterop = Fenmetia.Insight.Interfaces.Excel
 Imports Fenmetia.Insight.Conversion
 Imports Fenmetia.Insight.Configuration
 Imports Fenmetia.Insight.Caching
@@ -280,7 +280,7 @@ Partial Public Class NameManager
     End Sub
     Private Function GetFilterItemColumnNames(ByVal names As LazyNamesCollection) As IEnumerable(Of String)
         Dim result As New List(Of String)
-        For Each name As Interop.IName In GetFilterItemColumnNameNames(names)
+        For Each name As XlInterop.IName In GetFilterItemColumnNameNames(names)
             ' name.Value holds the stored formula text. Evaluate turns it back into the saved
             ' value before it is converted to a string.
             Dim value As Object = Application.Evaluate(name.Value)
@@ -288,12 +288,12 @@ Partial Public Class NameManager
         Next
         Return result
     End Function
-    Private Function GetFilterItemColumnNameNames(ByVal names As LazyNamesCollection) As IEnumerable(Of Interop.IName)
-        Dim result As New List(Of Interop.IName)
+    Private Function GetFilterItemColumnNameNames(ByVal names As LazyNamesCollection) As IEnumerable(Of XlInterop.IName)
+        Dim result As New List(Of XlInterop.IName)
         ' With no worksheet found the result is empty, so GetFilterItems then returns an empty
         ' collection.
         If Worksheet IsNot Nothing Then
-            For Each name As Interop.IName In names
+            For Each name As XlInterop.IName In names
                 If NameIsFilterItemColumnName(name) Then
                     result.Add(name)
                 End If
@@ -301,7 +301,7 @@ Partial Public Class NameManager
         End If
         Return result
     End Function
-    Private Function NameIsFilterItemColumnName(ByVal name As Interop.IName) As Boolean
+    Private Function NameIsFilterItemColumnName(ByVal name As XlInterop.IName) As Boolean
         ' FilterItemColumnName has no index, so Contains matches every numbered entry for this
         ' object. Names that also contain the UserValue suffix are left out even when they carry
         ' the filter prefix.
@@ -315,16 +315,16 @@ Partial Public Class NameManager
     End Function
     Friend Function GetFilterItemAliases(ByVal names As LazyNamesCollection) As IList(Of String)
         Dim result As New List(Of String)
-        For Each name As Interop.IName In GetFilterItemAliasNames(names)
+        For Each name As XlInterop.IName In GetFilterItemAliasNames(names)
             Dim value As Object = Application.Evaluate(name.Value)
             result.Add(value.ToString())
         Next
         Return result
     End Function
-    Private Function GetFilterItemAliasNames(ByVal names As LazyNamesCollection) As IEnumerable(Of Interop.IName)
-        Dim result As New List(Of Interop.IName)
+    Private Function GetFilterItemAliasNames(ByVal names As LazyNamesCollection) As IEnumerable(Of XlInterop.IName)
+        Dim result As New List(Of XlInterop.IName)
         If Worksheet IsNot Nothing Then
-            For Each name As Interop.IName In names
+            For Each name As XlInterop.IName In names
                 If NameIsFilterItemAlias(name) Then
                     result.Add(name)
                 End If
@@ -332,23 +332,23 @@ Partial Public Class NameManager
         End If
         Return result
     End Function
-    Private Function NameIsFilterItemAlias(ByVal name As Interop.IName) As Boolean
+    Private Function NameIsFilterItemAlias(ByVal name As XlInterop.IName) As Boolean
         ' Same prefix-plus-exclusion rule as for the column names: any index matches, and names
         ' carrying the UserValue suffix are skipped.
         Return name.Name.Contains(FilterItemAlias) And Not name.Name.Contains(SelectItemUserValueName)
     End Function
     Friend Function GetFilterItemPaths(ByVal names As LazyNamesCollection) As IEnumerable(Of String)
         Dim result As New List(Of String)
-        For Each name As Interop.IName In GetFilterItemPathNames(names)
+        For Each name As XlInterop.IName In GetFilterItemPathNames(names)
             Dim value As Object = Application.Evaluate(name.Value)
             result.Add(value.ToString())
         Next
         Return result
     End Function
-    Private Function GetFilterItemPathNames(ByVal names As LazyNamesCollection) As IEnumerable(Of Interop.IName)
-        Dim result As New List(Of Interop.IName)
+    Private Function GetFilterItemPathNames(ByVal names As LazyNamesCollection) As IEnumerable(Of XlInterop.IName)
+        Dim result As New List(Of XlInterop.IName)
         If Worksheet IsNot Nothing Then
-            For Each name As Interop.IName In names
+            For Each name As XlInterop.IName In names
                 If NameIsFilterItemPath(name) Then
                     result.Add(name)
                 End If
@@ -356,21 +356,21 @@ Partial Public Class NameManager
         End If
         Return result
     End Function
-    Private Function NameIsFilterItemPath(ByVal name As Interop.IName) As Boolean
+    Private Function NameIsFilterItemPath(ByVal name As XlInterop.IName) As Boolean
         Return name.Name.Contains(FilterItemPathName)
     End Function
     Private Function GetFilterItemFilterTypes(ByVal names As LazyNamesCollection) As IEnumerable(Of String)
         Dim result As New List(Of String)
-        For Each name As Interop.IName In GetFilterItemFilterTypeNames(names)
+        For Each name As XlInterop.IName In GetFilterItemFilterTypeNames(names)
             Dim value As Object = Application.Evaluate(name.Value)
             result.Add(value.ToString())
         Next
         Return result
     End Function
-    Private Function GetFilterItemFilterTypeNames(ByVal names As LazyNamesCollection) As IEnumerable(Of Interop.IName)
-        Dim result As New List(Of Interop.IName)
+    Private Function GetFilterItemFilterTypeNames(ByVal names As LazyNamesCollection) As IEnumerable(Of XlInterop.IName)
+        Dim result As New List(Of XlInterop.IName)
         If Worksheet IsNot Nothing Then
-            For Each name As Interop.IName In names
+            For Each name As XlInterop.IName In names
                 If NameIsFilterItemFilterType(name) Then
                     result.Add(name)
                 End If
@@ -378,7 +378,7 @@ Partial Public Class NameManager
         End If
         Return result
     End Function
-    Private Function NameIsFilterItemFilterType(ByVal name As Interop.IName) As Boolean
+    Private Function NameIsFilterItemFilterType(ByVal name As XlInterop.IName) As Boolean
         ' Same prefix-plus-exclusion rule as for the column names and aliases.
         Return name.Name.Contains(FilterItemFilterTypeName) And Not name.Name.Contains(SelectItemUserValueName)
     End Function
@@ -386,10 +386,10 @@ Partial Public Class NameManager
 
 #Region "Fields"
     Private ReadOnly _uniqueId As String
-    Private _worksheet As Interop.IWorksheet
-    Private _application As Interop.IApplication
-    Private _names As Interop.INames
-    Private _longStringNames As List(Of Interop.IName)
+    Private _worksheet As XlInterop.IWorksheet
+    Private _application As XlInterop.IApplication
+    Private _names As XlInterop.INames
+    Private _longStringNames As List(Of XlInterop.IName)
 
     Private _sourceObject As XDIFObjectBase = Nothing
     Private disposedValue As Boolean
@@ -401,37 +401,37 @@ Partial Public Class NameManager
     ''' Leaves the worksheet unset; it is resolved on demand by the Worksheet property.
     ''' </summary>
     Public Sub New(ByVal uniqueId As String, _
-                   ByVal application As Interop.IApplication)
+                   ByVal application As XlInterop.IApplication)
         _uniqueId = uniqueId
         _application = application
     End Sub
 
     Public Sub New(ByVal uniqueId As String, _
-                   ByVal worksheet As Interop.IWorksheet)
+                   ByVal worksheet As XlInterop.IWorksheet)
         Me.New(uniqueId, worksheet.Application)
         _worksheet = worksheet
     End Sub
 
-    Public Sub New(ByVal target As Interop.IRange)
+    Public Sub New(ByVal target As XlInterop.IRange)
         ' The unique id is taken from the destination name found for the target range, so the
         ' range must already have one.
         Me.New(GetUniqueId(GetDestinationName(target).Name), target.Worksheet)
     End Sub
 
-    Public Sub New(ByVal target As Interop.IName)
-        Me.New(target, CType(target.Parent, Interop.IWorksheet))
-        If TypeOf (target.Parent) IsNot Interop.IWorksheet Then Throw New ArgumentException("Name '" & target.Name & "' must be a worksheet name.")
+    Public Sub New(ByVal target As XlInterop.IName)
+        Me.New(target, CType(target.Parent, XlInterop.IWorksheet))
+        If TypeOf (target.Parent) IsNot XlInterop.IWorksheet Then Throw New ArgumentException("Name '" & target.Name & "' must be a worksheet name.")
     End Sub
 
-    Public Sub New(ByVal target As Interop.IName, _
-                   ByVal names As Interop.INames)
+    Public Sub New(ByVal target As XlInterop.IName, _
+                   ByVal names As XlInterop.INames)
         Me.New(target)
         ' Keeps the supplied names collection in addition to what the IName constructor sets up.
         _names = names
     End Sub
 
-    Public Sub New(ByVal target As Interop.IName, _
-                   ByVal worksheet As Interop.IWorksheet)
+    Public Sub New(ByVal target As XlInterop.IName, _
+                   ByVal worksheet As XlInterop.IWorksheet)
         ' The id is read from the name's own text. The worksheet is passed in and not looked up.
         Me.New(GetUniqueId(target.Name), worksheet)
     End Sub
@@ -456,22 +456,22 @@ Partial Public Class NameManager
             Return _uniqueId
         End Get
     End Property
-    Public Property Worksheet() As Interop.IWorksheet
+    Public Property Worksheet() As XlInterop.IWorksheet
         Get
             ' The worksheet is looked up lazily from the unique id on first read. If the lookup
             ' leaves it Nothing, every later read tries again.
             If _worksheet Is Nothing Then TryFindWorksheet(UniqueId, _worksheet)
             Return _worksheet
         End Get
-        Friend Set(ByVal value As Interop.IWorksheet)
+        Friend Set(ByVal value As XlInterop.IWorksheet)
             _worksheet = value
         End Set
     End Property
-    Public Property Application() As Interop.IApplication
+    Public Property Application() As XlInterop.IApplication
         Get
             Return _application
         End Get
-        Set(ByVal value As Interop.IApplication)
+        Set(ByVal value As XlInterop.IApplication)
             _application = value
         End Set
     End Property
@@ -606,7 +606,7 @@ Partial Public Class NameManager
     ''' <summary>
     ''' Looks the plane name up directly in the worksheet's names, so the worksheet must be found.
     ''' </summary>
-    Friend Function GetPlaneName() As Interop.IName
+    Friend Function GetPlaneName() As XlInterop.IName
         Return Worksheet.Names(PlaneName)
     End Function
 #End Region
@@ -616,7 +616,7 @@ Partial Public Class NameManager
     ''' Looks the distinct-values name up directly in the worksheet's names, so the worksheet must
     ''' be found.
     ''' </summary>
-    Public Function GetDistinctValuesName() As Interop.IName
+    Public Function GetDistinctValuesName() As XlInterop.IName
         Return Worksheet.Names(DistinctValuesName)
     End Function
 #End Region

@@ -67,8 +67,8 @@ Friend Class LazyNamesCollection
         End Get
     End Property
 
-    Friend Function Add(name As String, refersTo As Object, Optional visible As Boolean = True) As IName Implements INames.Add
-        Dim item = _names.Add(name, refersTo, visible)
+    Friend Function Add(name As String, Optional refersTo As Object = Nothing, Optional visible As Boolean = True, Optional macroType As Object = Nothing, Optional shortcutKey As Object = Nothing, Optional category As Object = Nothing, Optional nameLocal As Object = Nothing, Optional refersToLocal As Object = Nothing, Optional categoryLocal As Object = Nothing, Optional refersToR1C1 As Object = Nothing, Optional refersToR1C1Local As Object = Nothing) As IName Implements INames.Add
+        Dim item = _names.Add(name, refersTo, visible, macroType, shortcutKey, category, nameLocal, refersToLocal, categoryLocal, refersToR1C1, refersToR1C1Local)
         _nameDictionary.Add(name, item)
         _count = Count + 1
         ' The new name is cached at the last index: with 3 names, the count becomes 4 and the item
@@ -82,14 +82,14 @@ Friend Class LazyNamesCollection
     End Function
 
 
-    Friend ReadOnly Property Count As Integer Implements IReadOnlyCollection(Of IName).Count, IExcelEnumerable(Of IName).Count
+    Friend ReadOnly Property Count As Integer Implements INames.Count
         Get
             If _count = -1 Then _count = _names.Count
             Return _count
         End Get
     End Property
 
-    Default Friend ReadOnly Property Item(index As Integer) As IName Implements IExcelEnumerable(Of IName).Item
+    Default Friend ReadOnly Property Item(index As Integer) As IName Implements INames.Item
         Get
             If Not _indexDictionary.ContainsKey(index) Then _indexDictionary.Add(index, _names.Item(index))
             Return _indexDictionary.Item(index)
@@ -105,7 +105,7 @@ Friend Class LazyNamesCollection
         End Get
     End Property
 
-    Friend ReadOnly Property Parent As Object Implements INames.Parent, IExcelEnumerable(Of IName).Parent
+    Friend ReadOnly Property Parent As Object Implements INames.Parent
         Get
             Dim p = _parent
             If p Is Nothing Then

@@ -876,7 +876,7 @@ Namespace Fenmetia.Insight
         ''' The recordset is fabricated with a client-side static cursor and no connection. Fields
         ''' must be appended before Open.
         ''' </summary>
-        Private Function ConvertToADODBRecordSet(table As DataTable, includeRows As Boolean) As Recordset
+        Private Function ConvertToADODBRecordSet(table As Data.DataTable, includeRows As Boolean) As Recordset
             Dim recordset As ADODB.Recordset = New ADODB.RecordsetClass
 
             Try

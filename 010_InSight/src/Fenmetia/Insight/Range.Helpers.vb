@@ -1643,8 +1643,8 @@ Namespace Fenmetia.Insight
         ''' <param name="horizontal">Converts the table based with columns on the top row instead of the default left colum.</param>
         ''' <param name="setDataTypes"></param>
         ''' <returns></returns>
-        Public Shared Function CreateDataTableFromRange(range As IRange, hasHeaders As Boolean, horizontal As Boolean, Optional setDataTypes As Boolean = True) As DataTable
-            Dim result As New DataTable
+        Public Shared Function CreateDataTableFromRange(range As IRange, hasHeaders As Boolean, horizontal As Boolean, Optional setDataTypes As Boolean = True) As Data.DataTable
+            Dim result As New Data.DataTable
 
             If hasHeaders Then
                 ' Horizontal tables take their headers down the first column, one DataTable column
@@ -1709,7 +1709,7 @@ Namespace Fenmetia.Insight
 
         End Function
 
-        Public Shared Sub FillDataTableFromRange(target As DataTable, range As IRange, showColumnHeaders As Boolean, horizontal As Boolean)
+        Public Shared Sub FillDataTableFromRange(target As Data.DataTable, range As IRange, showColumnHeaders As Boolean, horizontal As Boolean)
             FillDataTableFromRange(target, range, showColumnHeaders, horizontal, Nothing)
 
         End Sub
@@ -1722,7 +1722,7 @@ Namespace Fenmetia.Insight
         ''' <param name="showColumnHeaders"></param>
         ''' <param name="horizontal"></param>
         ''' <remarks>The append mode is be used typically to push changes back into a data object.</remarks>
-        Friend Shared Sub FillDataTableFromRange(target As DataTable, range As IRange, showColumnHeaders As Boolean, horizontal As Boolean, ByRef nonListItemRowIndexes As ICollection(Of Int32))
+        Friend Shared Sub FillDataTableFromRange(target As Data.DataTable, range As IRange, showColumnHeaders As Boolean, horizontal As Boolean, ByRef nonListItemRowIndexes As ICollection(Of Int32))
             If range Is Nothing Then Throw New ArgumentNullException("range")
             If target Is Nothing Then Throw New ArgumentNullException("target")
 
@@ -1747,7 +1747,7 @@ Namespace Fenmetia.Insight
 
         End Sub
 
-        Public Shared Sub AddRangeValuesToDataTable(result As DataTable, range As IRange, skipFirstRow As Boolean, horizontal As Boolean, Optional ByRef nonListItemRowIndexes As ICollection(Of Int32) = Nothing)
+        Public Shared Sub AddRangeValuesToDataTable(result As Data.DataTable, range As IRange, skipFirstRow As Boolean, horizontal As Boolean, Optional ByRef nonListItemRowIndexes As ICollection(Of Int32) = Nothing)
             ' values and formulas are indexed (row, column). For horizontal data they are
             ' transposed, so each worksheet column becomes a row.
             Dim values As Object(,) = range.ToArrayValues ' ByColumn
@@ -1809,18 +1809,18 @@ Namespace Fenmetia.Insight
         ''' <param name="emptyRowIndexes">The indexes in the merged datatable that newly added rows are empty.</param>
         ''' <returns>Returns a merged table.</returns>
         ''' <remarks>dataTable does not include column headers, range may though as this method detects those itself.</remarks>
-        Friend Shared Function MergeRangeWithDataTable(range As IRange, region As IRange, dataTable As DataTable,
+        Friend Shared Function MergeRangeWithDataTable(range As IRange, region As IRange, dataTable As Data.DataTable,
                                                        objectType As XDIFObjectType,
                                                        sortColumnIndexes As ICollection(Of Int32), sortOrder As String,
                                                        showColumnHeaders As Boolean,
                                                        columnHeaders As IEnumerable(Of String),
                                                        newRowIndexes As SortedSet(Of Int32),
                                                        deletedRowIndexes As SortedSet(Of Int32), emptyRowIndexes As SortedSet(Of Int32),
-                                                       hadHeaders As Boolean, rangeDataColumnCount As Int32) As DataTable
+                                                       hadHeaders As Boolean, rangeDataColumnCount As Int32) As Data.DataTable
 
             ' tmp is built with untyped columns and then given dataTable's types, so dataTable's
             ' column count must not exceed tmp's.
-            Dim tmp As DataTable = CreateDataTableFromRange(range, hadHeaders, objectType = XDIFObjectType.List, setDataTypes:=False)
+            Dim tmp As Data.DataTable = CreateDataTableFromRange(range, hadHeaders, objectType = XDIFObjectType.List, setDataTypes:=False)
 
             'Make the columns in the merged table match the format of the underlying columnds.
             For i As Int32 = 0 To dataTable.Columns.Count - 1
@@ -1848,7 +1848,7 @@ Namespace Fenmetia.Insight
                 Next i
             End If
 
-            Dim iTmp As DataTable = tmp.Copy
+            Dim iTmp As Data.DataTable = tmp.Copy
 
             'Load and merge data in table. Data types in list columns will not matter, values will be converted.
 
@@ -1891,7 +1891,7 @@ Namespace Fenmetia.Insight
             Return iTmp
         End Function
 
-        Private Shared Function ValidateIndexes(region As IRange, dataTable As DataTable, deletedRowIndexes As SortedSet(Of Int32), newRowIndexes As SortedSet(Of Int32)) As Boolean
+        Private Shared Function ValidateIndexes(region As IRange, dataTable As Data.DataTable, deletedRowIndexes As SortedSet(Of Int32), newRowIndexes As SortedSet(Of Int32)) As Boolean
 
             Dim destinationRangeNames = DestinationRangeHelpers.GetDestinationRangeNames(region)
             ' With fewer than two destination names, the check is for content beside the region.
@@ -1975,7 +1975,7 @@ Namespace Fenmetia.Insight
             End If
         End Function
 
-        Friend Shared Function UpdateRangeWithDataTable(range As IRange, region As IRange, dataTable As DataTable,
+        Friend Shared Function UpdateRangeWithDataTable(range As IRange, region As IRange, dataTable As Data.DataTable,
                                                         objectType As XDIFObjectType,
                                                         showColumnHeaders As Boolean,
                                                         updateGroups As Boolean,
@@ -2151,7 +2151,7 @@ Namespace Fenmetia.Insight
 
         End Sub
 
-        Private Shared Function InsertDataTableHeadersIntoRange(range As IRange, datatable As DataTable, horizontal As Boolean) As Boolean
+        Private Shared Function InsertDataTableHeadersIntoRange(range As IRange, datatable As Data.DataTable, horizontal As Boolean) As Boolean
             ' equal stays Nothing until the first write. It is True while every write succeeds and
             ' False once any fails. With no columns it stays Nothing, and False is returned.
             Dim equal As Boolean? = Nothing
@@ -2178,7 +2178,7 @@ Namespace Fenmetia.Insight
         ''' <param name="horizontal">Id true inserts the rows as columns, if false a column is treated as a list.</param>
         ''' <param name="ignoreRows">If the column is a list provide thee index of the rows</param>
         ''' <remarks></remarks>
-        Friend Shared Function InsertDataTableIntoRange(range As IRange, dataTable As DataTable, showColumnHeaders As Boolean,
+        Friend Shared Function InsertDataTableIntoRange(range As IRange, dataTable As Data.DataTable, showColumnHeaders As Boolean,
                                                         horizontal As Boolean, Optional ignoreRows As IEnumerable(Of Int32) = Nothing) As Boolean
 
 

@@ -403,7 +403,7 @@ Namespace Fenmetia.Insight
 
             Dim i As Integer = 1
             Dim nameManagers = From nm In NameManager.GetNameManagers(worksheet)
-                               Where nm.GetRefreshMode() = RefreshMode.LinkedToExcel AndAlso nm.GetSourceObject() IsNot Nothing
+                               Where nm.GetRefreshMode() = RefreshUpdateMode.Automatic AndAlso nm.GetSourceObject() IsNot Nothing
                                Order By nm.GetObjectType().ToString
             For Each n In nameManagers
                ' After cancellation the remaining objects are skipped but still disposed. i counts
@@ -439,8 +439,8 @@ Namespace Fenmetia.Insight
          Using nm As New NameManager(uniqueId, application)
             Dim sourceObject As XDIFObjectBase = nm.GetSourceObject()
             If sourceObject IsNot Nothing Then
-               ' forceUpdate bypasses the LinkedToExcel refresh mode check.
-               If forceUpdate OrElse nm.GetRefreshMode() = RefreshMode.LinkedToExcel Then
+               ' forceUpdate bypasses the Automatic refresh mode check.
+               If forceUpdate OrElse nm.GetRefreshMode() = RefreshUpdateMode.Automatic Then
                   Dim view As DataObject
                   Dim objName As String = nm.GetUserDefinedName()
                   ' Falls back to the short description so error messages always name the object.

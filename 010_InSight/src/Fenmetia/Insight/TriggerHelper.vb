@@ -193,7 +193,7 @@ Namespace Fenmetia.Insight
             Dim triggerRanges As New List(Of RangeWrapper)
             ' Only AutoRefresh managers collect triggers. Any other mode stores an empty list,
             ' which clears earlier triggers for this id.
-            If nameManager.GetRefreshMode = NameManager.NameManagerRefreshModes.AutoRefresh Then
+            If nameManager.GetRefreshMode = RefreshUpdateMode.Automatic Then
 
                 For Each userValue In userValues
                     Dim ranges = New List(Of RangeWrapper)
