@@ -6,9 +6,12 @@ Partial Public Class GenericFunction
 
 	Inherits SpreadsheetGear.CustomFunctions.[Function]
 
+	Private ReadOnly _application As Application
+	Private ReadOnly _function As Configuration.[Function]
+
 #Region " Constructors "
 
-	Friend Sub New(ByVal application As SpreadsheetGearApplication, ByVal [function] As Configuration.[Function])
+	Friend Sub New(ByVal application As Application, ByVal [function] As Configuration.[Function])
 
 		' Volatile, so it re-runs the query on every recalculation. Evaluate may still write
 		' text or an error despite the Number return type.

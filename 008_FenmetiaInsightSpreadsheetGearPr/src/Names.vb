@@ -64,7 +64,7 @@ Public Class Names
       End Get
    End Property
 
-   Public ReadOnly Property Count As Integer Implements INames.Count
+   Public ReadOnly Property Count As Integer Implements INames.Count, IIndexEnumerable(Of IName).Count
       Get
          Return _names.Count
       End Get
@@ -74,7 +74,7 @@ Public Class Names
    ''' The index goes to the engine collection unchanged, so its base and range checks are the
    ''' engine's.
    ''' </summary>
-   Public ReadOnly Property Item(ByVal index As Integer) As IName Implements INames.Item
+   Public ReadOnly Property Item(ByVal index As Integer) As IName Implements INames.Item, IIndexEnumerable(Of IName).Item
       Get
          Return New Name(_names(index), _parent)
       End Get
@@ -114,7 +114,7 @@ Public Class Names
       Return New IndexEnumerator(Of IName)(Me)
    End Function
 
-   Public Sub RemoveAt(ByVal index As Integer) Implements IIndexEnumerable(Of IName).RemoveAt
+   Public Sub RemoveAt(ByVal index As Integer) Implements INames.RemoveAt
       ' Deletes the name in the workbook or sheet itself, not just from this wrapper.
       _names(index).Delete()
    End Sub

@@ -88,7 +88,7 @@ Partial Public Class Range
 
 	Public ReadOnly Property ColumnLast As Integer Implements IRange.ColumnLast
 		Get
-			Return _range.Column + _range.ColumnCount + 1
+			Return _range.Column + _range.ColumnCount
 		End Get
 	End Property
 	''' <summary>
@@ -98,7 +98,7 @@ Partial Public Class Range
 	Public ReadOnly Property Columns(Optional index As Integer = Nothing) As IRange Implements IRange.Columns
 		Get
 			If index > 0 Then
-				Return New Range(_range.Item(0, index - 1, _range.RowCount, index - 1))
+				Return New Range(_range.Item(0, index - 1, _range.RowCount - 1, index - 1))
 			Else
 				Return New Range(_range.Columns)
 			End If
@@ -177,11 +177,6 @@ Partial Public Class Range
 		End Get
 	End Property
 
-	Public ReadOnly Property Height As Double Implements IRange.Height
-		Get
-			Return _range.Height
-		End Get
-	End Property
 
 	Public Property Locked As Object Implements IRange.Locked
 		Get
@@ -253,7 +248,7 @@ Partial Public Class Range
 
 	Public ReadOnly Property RowLast As Integer Implements IRange.RowLast
 		Get
-			Return _range.Row + _range.RowCount + 1
+			Return _range.Row + _range.RowCount
 		End Get
 	End Property
 
@@ -261,7 +256,7 @@ Partial Public Class Range
 		Get
 			' The index is one-based. Zero or a negative value returns all rows.
 			If index > 0 Then
-				Return New Range(_range.Item(index - 1, 0, index - 1, _range.ColumnCount))
+				Return New Range(_range.Item(index - 1, 0, index - 1, _range.ColumnCount - 1))
 			Else
 				Return New Range(_range.Rows)
 			End If
@@ -320,11 +315,6 @@ Partial Public Class Range
 		End Set
 	End Property
 
-	Public ReadOnly Property Width As Double Implements IRange.Width
-		Get
-			Return _range.Width
-		End Get
-	End Property
 
 	Public ReadOnly Property Worksheet As IWorksheet Implements IRange.Worksheet
 		Get
@@ -370,7 +360,7 @@ Partial Public Class Range
 #Region "IEnumerable(Of IRange)"
 
 	Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-		Return Me.GetGenericEnumerator()
+		Return IEnumerable_GetEnumerator()
 	End Function
 
 	Private Function IEnumerable_GetEnumerator() As IEnumerator(Of IRange) Implements IEnumerable(Of IRange).GetEnumerator

@@ -4,6 +4,10 @@ Partial Public Class Name
     Inherits ExcelObject
     Implements Interfaces.Excel.IName
 
+    Private ReadOnly _name As SpreadsheetGear.IName
+    ''' <summary>The engine workbook or worksheet the name belongs to.</summary>
+    Private ReadOnly _parent As Object
+
     Public Property Index As Integer Implements Interfaces.Excel.IName.Index
         Get
             Throw New NotImplementedException()
@@ -128,6 +132,9 @@ End Class
 Partial Public Class Workbook
     Inherits ExcelObject
     Implements Fenmetia.Insight.Interfaces.Excel.IWorkbook
+
+    Private ReadOnly _workbook As SpreadsheetGear.IWorkbook
+    Private ReadOnly _application As Application
 
     Public Property DisplayDrawingObjects As Interfaces.Excel.xlDisplayDrawingObjects Implements Interfaces.Excel.IWorkbook.DisplayDrawingObjects
         Get
@@ -354,6 +361,10 @@ Partial Public Class Workbook
     Public Sub RefreshAll() Implements Interfaces.Excel.IWorkbook.RefreshAll
         Throw New NotImplementedException
     End Sub
+
+    Public Sub Unhook_Deactivate(ByVal handler As Interfaces.Excel.IWorkbookEventHandler) Implements Interfaces.Excel.IWorkbook.Unhook_Deactivate
+        Throw New NotImplementedException
+    End Sub
     Public ReadOnly Property [ReadOnly] As Boolean Implements Interfaces.Excel.IWorkbook.ReadOnly
         Get
             ' The workbook is always reported as writable, whatever state the file is in.
@@ -384,6 +395,8 @@ Partial Public Class Areas
     Inherits ExcelObject
     Implements Interfaces.Excel.IAreas
     Implements Interfaces.Excel.IIndexEnumerable(Of Interfaces.Excel.IRange)
+
+    Private ReadOnly _areas As SpreadsheetGear.IAreas
 
     Friend Sub New(ByVal areas As SpreadsheetGear.IAreas)
         _areas = areas

@@ -41,13 +41,13 @@ Public Class Workbooks
       Return New Workbook(_workbooks.Add())
    End Function
 
-   Public ReadOnly Property Count() As Integer Implements IWorkbooks.Count
+   Public ReadOnly Property Count() As Integer Implements IWorkbooks.Count, IIndexEnumerable(Of IWorkbook).Count
       Get
          Return _workbooks.Count
       End Get
    End Property
 
-   Public ReadOnly Property Item(ByVal index As Integer) As IWorkbook Implements IWorkbooks.Item
+   Public ReadOnly Property Item(ByVal index As Integer) As IWorkbook Implements IWorkbooks.Item, IIndexEnumerable(Of IWorkbook).Item
       Get
          Return New Workbook(_workbooks(index))
       End Get

@@ -114,6 +114,19 @@ Public Class Worksheet
 		End If
 	End Sub
 
+	Public Sub Hook_Deactivate(handler As EventHandler) Implements IWorksheet.Hook_Deactivate
+		Throw New NotImplementedException()
+	End Sub
+
+	''' <summary>
+	''' The position of the sheet in its workbook, from 1.
+	''' </summary>
+	Public ReadOnly Property Index() As Integer Implements IWorksheet.Index
+		Get
+			Return DirectCast(_worksheet, SpreadsheetGear.ISheet).Index + 1
+		End Get
+	End Property
+
 	Public Sub Delete() Implements IWorksheet.Delete
 		Throw New NotImplementedException()
 	End Sub

@@ -62,6 +62,8 @@ namespace SpreadsheetGear
         void CopyBefore(ISheet sheet);
         void CopyAfter(ISheet sheet);
         string Name { get; set; }
+        /// <summary>Position in the workbook, from 0.</summary>
+        int Index { get; }
         void Select();
         IWorkbook Workbook { get; }
         IWorkbookSet WorkbookSet { get; }

@@ -231,6 +231,8 @@ namespace SpreadsheetGear
             set { Sheet.Name = value; Book.IsModified = true; }
         }
 
+        public int Index => Sheet.Position - 1;
+
         public object EvaluateValue(string formula) => Evaluator.Evaluate(this, formula, null);
 
         public void Select()
