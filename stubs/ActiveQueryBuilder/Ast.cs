@@ -133,8 +133,8 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 
 		protected override AstNodeWithList CreateEmpty(BaseSQLContext sqlContext) => new SQLQualifiedName(sqlContext);
 
-		/// <summary>The parts from the outermost in (schema, table, field).</summary>
-		internal IEnumerable<string> Parts => Items.AsEnumerable().Reverse().Select(PartText);
+		/// <summary>The parts from the outermost in (schema, table, field); empty outer parts are left out.</summary>
+		internal IEnumerable<string> Parts => Items.AsEnumerable().Reverse().Select(PartText).SkipWhile(string.IsNullOrEmpty);
 
 		private static string PartText(AstNode n) => n is AstToken t ? t.Token : n.ToString();
 
@@ -156,7 +156,9 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 
 		internal void WriteName(SqlWriter w)
 		{
-			for (int i = Items.Count - 1; i >= 0; i--)
+			int outer = Items.Count - 1;
+			while (outer > 0 && string.IsNullOrEmpty(PartText(Items[outer]))) outer--;
+			for (int i = outer; i >= 0; i--)
 			{
 				Items[i].Write(w);
 				if (i > 0) w.Raw(".");

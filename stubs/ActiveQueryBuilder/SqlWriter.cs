@@ -125,7 +125,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 				{
 					if (i > 0) Separator(w);
 					var row = sorted[i];
-					if (parts.Count > 1 && row.Select && !string.IsNullOrEmpty(row.AliasString)) w.Identifier(row.AliasString);
+					if (parts.Count > 1) w.Raw(UnionSortKey(w, first, row));
 					else w.Raw(row.FullExpressionText(w));
 					if (row.SortType == ItemSortType.Desc) { w.Raw(" "); w.Keyword("DESC"); }
 				}
@@ -135,6 +135,19 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 				Break(w);
 				w.Raw(parts[parts.Count - 1].Tail);
 			}
+		}
+
+		/// <summary>A union is sorted by output column: its alias, its column name, or its position.</summary>
+		private static string UnionSortKey(SqlWriter w, UnionSubQuery first, QueryColumnListItem row)
+		{
+			if (row.Select && !string.IsNullOrEmpty(row.AliasString)) return w.Format.Syntax.QuoteIdentifierIfNeeded(row.AliasString);
+			if (row.Select && string.IsNullOrEmpty(row.AggregateString) && row.ExpressionColumnAST != null && !row.ExpressionColumnAST.IsStar)
+			{
+				return w.Format.Syntax.QuoteIdentifierIfNeeded(row.ExpressionField?.Name ?? row.ExpressionColumnAST.NonQualifiedNameNames);
+			}
+			var selected = first.QueryColumnList.Items.Where(r => r.Select && r.Expression != null).ToList();
+			int index = selected.IndexOf(row);
+			return index >= 0 ? (index + 1).ToString(System.Globalization.CultureInfo.InvariantCulture) : row.FullExpressionText(w);
 		}
 
 		private static void WriteSelect(SqlWriter w, UnionSubQuery select, bool forceDistinct)
