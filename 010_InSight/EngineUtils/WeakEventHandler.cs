@@ -15,10 +15,11 @@ public static class WeakEventHandler
     /// </summary>
     public static void PropertyChanged<TSource, TListener>(TSource source, TListener listener,
         Action<TSource, TListener, PropertyChangedEventArgs> handler)
-        where TSource : INotifyPropertyChanged
+        where TSource : class
         where TListener : class
     {
-        ArgumentNullException.ThrowIfNull(source);
+        if (source is not INotifyPropertyChanged notifier)
+            throw new ArgumentException($"{typeof(TSource).Name} raises no PropertyChanged", nameof(source));
         ArgumentNullException.ThrowIfNull(handler);
         var weakListener = new WeakReference<TListener>(listener);
         PropertyChangedEventHandler forward = null;
@@ -27,8 +28,8 @@ public static class WeakEventHandler
             if (weakListener.TryGetTarget(out var target))
                 handler(source, target, args);
             else
-                source.PropertyChanged -= forward;
+                notifier.PropertyChanged -= forward;
         };
-        source.PropertyChanged += forward;
+        notifier.PropertyChanged += forward;
     }
 }

@@ -14,7 +14,7 @@ public static class DateTimeExtensions
     private const double SecondsPerWeek = 7 * 24 * 3600;
 
     /// <summary>The time <paramref name="week"/> weeks and <paramref name="seconds"/> seconds after the GPS epoch, with no leap seconds applied.</summary>
-    public static DateTime FromUtcWeeksAndSeconds(uint week, double seconds) =>
+    public static DateTime FromUtcWeeksAndSeconds(this uint week, double seconds) =>
         GpsEpoch.AddDays(7.0 * week).AddTicks((long)Math.Round(seconds * TimeSpan.TicksPerSecond));
 
     /// <summary>The GPS week and seconds of a UTC time (the leap seconds are added).</summary>

@@ -79,7 +79,7 @@ public class Listener : IDisposable
     }
 
     /// <summary>The next notification; waits at most <paramref name="timeoutMs"/> ms (0: until one comes or the wait is woken). Null when none came.</summary>
-    public INotificationEvent WaitForNotification(int timeoutMs)
+    public INotificationEvent WaitForNotification(int timeoutMs = 0)
     {
         if (_disposed)
             throw new SdkException(ErrorCode.OperationCanceled, "Listener is disposed");

@@ -106,6 +106,7 @@ public class PropertyValue : IEquatable<PropertyValue>
     public string PresentationString { get; set; }
 
     public static explicit operator PropertyValue(uint value) => new(PropertyType.UInt32) { IntValue = value };
+    public static implicit operator PropertyValue(bool value) => new(PropertyType.Bool) { IntValue = value ? kTrue : kFalse };
 
     public bool Equals(PropertyValue other) =>
         other != null && IntValue == other.IntValue && FloatValue == other.FloatValue && StringValue == other.StringValue;
@@ -145,7 +146,7 @@ public class PropertySpec
     public bool RefreshRequired { get; init; }
     public PropertyUserLevel UserLevel { get; init; } = PropertyUserLevel.Beginner;
     public PropertyUserLevel BrowserUserLevel => UserLevel;
-    public PropertyValue Value { get; init; }
+    public PropertyValue Value { get; set; }
     public PropertyValue Default { get; init; }
     public PropertyRange Range { get; init; }
     public PropertyValue[] ValueMapper { get; init; }

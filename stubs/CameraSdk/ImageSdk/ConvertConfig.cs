@@ -12,6 +12,13 @@ public class ConvertRange<T>(T minValue, T maxValue, T? defaultValue) where T : 
     public T? DefaultValue { get; } = defaultValue;
 }
 
+/// <summary>Local contrast: the method and its factor.</summary>
+public class ClaritySetting
+{
+    public int Method { get; set; }
+    public float Factor { get; set; }
+}
+
 /// <summary>How a raw image is converted: exposure, colour, detail, geometry and output.</summary>
 public class ConvertConfig
 {
@@ -42,8 +49,7 @@ public class ConvertConfig
     public float HighlightRecovery { get; set; }
     public float ShadowRecovery { get; set; }
     public float AerialDehazingAmount { get; set; }
-    public int ClarityMethod { get; set; }
-    public float Clarity { get; set; }
+    public ClaritySetting Clarity { get; set; } = new();
     public bool SharpeningEnabled { get; set; }
     public float SharpeningAmount { get; set; } = 1;
     public float SharpeningRadius { get; set; } = 1;
@@ -68,14 +74,15 @@ public class ConvertConfig
     public Color MidtoneLevel { get; set; } = new(1, 1, 1);
     public Color WhiteLevel { get; set; } = new(1, 1, 1);
     public OrientationMode Orientation { get; set; } = OrientationMode.AsShot;
-    public double OutputScaleFactor { get; set; } = 1;
+    /// <summary>The output size relative to the image; null: full size.</summary>
+    public double? OutputScaleFactor { get; set; }
     public BitmapFormat OutputFormat { get; set; } = BitmapFormat.RGB24;
     public Rect? Crop { get; set; }
     public string IccProfileFileName { get; set; } = string.Empty;
     public string FilmCurveFileName { get; set; } = string.Empty;
 
     public void SetOutputScale(double scale) => OutputScaleFactor = scale;
-    public void ResetOutputScaling() => OutputScaleFactor = 1;
+    public void ResetOutputScaling() => OutputScaleFactor = null;
     public void SetOutputFormat(BitmapFormat format) => OutputFormat = format;
     public void SetCrop(double x, double y, double width, double height) =>
         Crop = new Rect { X = (int)x, Y = (int)y, Width = (int)width, Height = (int)height };
@@ -84,20 +91,24 @@ public class ConvertConfig
     public void SetGeometricCorrectionEnabled(bool enabled) => GeometricCorrectionEnabled = enabled;
     public void SetIccProfile(string fileName) => IccProfileFileName = fileName ?? string.Empty;
     public void SetFilmCurve(string fileName) => FilmCurveFileName = fileName ?? string.Empty;
-    public void SetAerialDehazing(float amount) => AerialDehazingAmount = amount;
-
-    public void SetClarity(int method, float factor)
+    /// <summary>Dehazing: its amount, the size of the haze estimate (in pixels, halved per step) and its strength.</summary>
+    public void SetAerialDehazing(float amount, int scaleSteps, float strength)
     {
-        ClarityMethod = method;
-        Clarity = factor;
+        AerialDehazingAmount = amount * strength;
+        AerialDehazingScaleSteps = scaleSteps;
     }
 
-    public void SetSharpening(bool enabled, float amount, float radius, float threshold)
+    public int AerialDehazingScaleSteps { get; set; } = 2;
+
+    public void SetClarity(int method, float factor) => Clarity = new ClaritySetting { Method = method, Factor = factor };
+
+    /// <summary>Sharpening: its amount, the edge sensitivity (radius), the blur width and the noise it leaves alone (threshold).</summary>
+    public void SetSharpening(float sharpenAmount, float edgeSensitivity, float blurWidth, float noiseReduction)
     {
-        SharpeningEnabled = enabled;
-        SharpeningAmount = amount;
-        SharpeningRadius = radius;
-        SharpeningThreshold = threshold;
+        SharpeningEnabled = sharpenAmount > 0;
+        SharpeningAmount = sharpenAmount;
+        SharpeningRadius = edgeSensitivity * blurWidth;
+        SharpeningThreshold = noiseReduction;
     }
 
     private static readonly JsonSerializerOptions JsonOptions = new() { IncludeFields = true, Converters = { new JsonStringEnumConverter() } };

@@ -114,6 +114,40 @@ public class MetaObject
         };
     }
 
+    /// <summary>The value as text; a blob as hex bytes, at most <paramref name="maxBytesInBlob"/> of them (0: all).</summary>
+    public string GetTagValueAsString(string errorString = "error", uint maxBytesInBlob = 0)
+    {
+        bool error = false;
+        string text = Type switch
+        {
+            MetaData.TypeASCII => GetString(ref error).TrimEnd('\0'),
+            MetaData.TypeBlob => Convert.ToHexString(maxBytesInBlob > 0 && Bytes.Length > maxBytesInBlob ? Bytes[..(int)maxBytesInBlob] : Bytes),
+            MetaData.TypeRational => GetURational(ref error) is var r ? $"{r.Numerator}/{r.Denominator}" : null,
+            MetaData.TypeSRational => GetSRational(ref error) is var s ? $"{s.Numerator}/{s.Denominator}" : null,
+            MetaData.TypeIFD => string.Empty,
+            _ => AsDouble().ToString(System.Globalization.CultureInfo.InvariantCulture)
+        };
+        return error ? errorString : text;
+    }
+
+    public string GetTagTypeAsString() => Type switch
+    {
+        MetaData.TypeByte => "Byte",
+        MetaData.TypeASCII => "ASCII",
+        MetaData.TypeShort => "Short",
+        MetaData.TypeLong => "Long",
+        MetaData.TypeRational => "Rational",
+        MetaData.TypeSByte => "SByte",
+        MetaData.TypeBlob => "Blob",
+        MetaData.TypeSShort => "SShort",
+        MetaData.TypeSLong => "SLong",
+        MetaData.TypeSRational => "SRational",
+        MetaData.TypeFloat => "Float",
+        MetaData.TypeDouble => "Double",
+        MetaData.TypeIFD => "IFD",
+        _ => $"Type {Type}"
+    };
+
     internal static MetaObject FromDouble(double value) => new(MetaData.TypeDouble, BitConverter.GetBytes(value), 1);
     internal static MetaObject FromString(string value) => new(MetaData.TypeASCII, Encoding.UTF8.GetBytes(value ?? string.Empty), (value ?? string.Empty).Length);
     internal static MetaObject FromULong(uint value) => new(MetaData.TypeLong, BitConverter.GetBytes(value), 1);

@@ -21,7 +21,7 @@ internal sealed class Pipeline
                          Width = Math.Min(c.Width, source.Width - Math.Clamp(c.X, 0, source.Width - 1)),
                          Height = Math.Min(c.Height, source.Height - Math.Clamp(c.Y, 0, source.Height - 1)) }
             : full;
-        Scale = config.OutputScaleFactor > 0 ? config.OutputScaleFactor : 1;
+        Scale = config.OutputScaleFactor is > 0 ? config.OutputScaleFactor.Value : 1;
         Load(source);
     }
 

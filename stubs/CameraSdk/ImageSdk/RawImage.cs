@@ -78,7 +78,7 @@ public class Histogram
     public int Length => _channels[0].Length;
 
     /// <summary>The counts of channel 0 (red), 1 (green) or 2 (blue).</summary>
-    public uint[] GetDataChannel(int channel) => channel >= 0 && channel < _channels.Length ? [.. _channels[channel]] : null;
+    public int[] GetDataChannel(int channel) => channel >= 0 && channel < _channels.Length ? _channels[channel].Select(c => (int)c).ToArray() : null;
 }
 
 /// <summary>A raw image file: its size, metadata, preview and conversion.</summary>

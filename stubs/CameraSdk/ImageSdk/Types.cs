@@ -151,8 +151,12 @@ public static class Sdk
     public static string GetBuildHash() => "simulated";
 
     /// <summary>This stand-in computes on the CPU only.</summary>
-    public static bool IsCudaSupported() => false;
+    public static bool IsCudaSupported(out string info)
+    {
+        info = "this image SDK computes on the CPU";
+        return false;
+    }
 
     public static void SetArchitecture(Architecture architecture) =>
-        CurrentArchitecture = architecture == Architecture.kArchCuda && !IsCudaSupported() ? Architecture.kArchCpu : architecture;
+        CurrentArchitecture = architecture == Architecture.kArchCuda && !IsCudaSupported(out _) ? Architecture.kArchCpu : architecture;
 }

@@ -1,4 +1,4 @@
-namespace P1Infrastructure;
+namespace P1Infrastructure.Utils;
 
 /// <summary>The program's version, release type and copyright text, as the About box shows them.</summary>
 public class ApplicationVersion(int major, int minor, int build, string releaseType, string copyright)
