@@ -20,6 +20,17 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 		Descending = Desc
 	}
 
+	/// <summary>Which part of a column row is meant: its selection, sorting, criteria or grouping.</summary>
+	public enum QueryColumnListItemType
+	{
+		NotSpecified = 0,
+		Select = 1,
+		Sort = 2,
+		Where = 3,
+		GroupBy = 4,
+		Having = 5
+	}
+
 	public enum ConditionType
 	{
 		NoCondition = 0,
