@@ -248,6 +248,9 @@ namespace Fenmetia.Insight.Configuration
         [XmlElement("Feature")] public FeatureInfo[] Features { get; set; }
         [XmlElement("SMTPSettings")] public SMTPSettingsInfo SMTPSettings { get; set; }
 
+        /// <summary>WorkbookUpgrade sections, read by ConfigurationManager into WorkbookUpgrades.</summary>
+        [XmlAnyElement("WorkbookUpgrade")] public System.Xml.XmlElement[] WorkbookUpgradeElements { get; set; }
+
         [XmlElement("Password")] public PasswordInfo Password { get; set; }
         [XmlElement("EncryptedConnections")] public EncryptedDataCollection<ConnectionInfo> EncryptedConnections { get; set; }
         [XmlElement("EncryptedLicenses")] public EncryptedDataCollection<LicenseInfo> EncryptedLicenses { get; set; }

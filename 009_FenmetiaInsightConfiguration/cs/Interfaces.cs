@@ -290,6 +290,7 @@ namespace Fenmetia.Insight.Configuration
 
     public interface IMessage : IConfigurationNode
     {
+        string Name { get; }
         string Text { get; }
     }
 

@@ -131,6 +131,17 @@ namespace Fenmetia.Insight.Configuration
             return !string.IsNullOrEmpty(value) && Regex.IsMatch(RemoveQuotedText(value), @"\{[^{}\d][^{}]*\}");
         }
 
+        /// <summary>
+        /// The value of a user value (a formula, reference or constant) as the application
+        /// resolves it for the data type; with threadSafe, through the thread-safe application
+        /// where there is one.
+        /// </summary>
+        public static object ResolveValue(object value, DataType dataType, bool threadSafe)
+        {
+            var application = threadSafe && ExcelProviders.HasThreadSafeApplication ? ExcelProviders.ThreadSafeApplication : ExcelProviders.Application;
+            return application == null ? value : application.ResolveUserValue(value, dataType);
+        }
+
         /// <summary>Null and DBNull as the value Excel shows for them (an empty string).</summary>
         public static object HandleNull(object value)
         {

@@ -109,15 +109,19 @@ namespace Fenmetia.Insight.Configuration
         public SelectItemCollection(IEnumerable<SelectItem> items) : base(items) { }
     }
 
-    /// <summary>Compares query items by path and column alias.</summary>
+    /// <summary>Compares query items by column, and optionally by alias and table path.</summary>
     public class QueryItemComparer : IEqualityComparer<QueryItem>
     {
         private readonly StringComparison _comparison;
+        private readonly bool _checkAliases;
+        private readonly bool _checkPaths;
 
-        public QueryItemComparer() : this(false) { }
+        public QueryItemComparer() : this(true, false, true) { }
 
-        public QueryItemComparer(bool caseSensitive)
+        public QueryItemComparer(bool checkAliases, bool caseSensitive, bool checkPaths)
         {
+            _checkAliases = checkAliases;
+            _checkPaths = checkPaths;
             _comparison = StringHelper.GetOrdinalComparison(caseSensitive);
         }
 
@@ -125,12 +129,16 @@ namespace Fenmetia.Insight.Configuration
         {
             if (ReferenceEquals(x, y)) return true;
             if (x == null || y == null) return false;
-            return string.Equals(x.PathStr, y.PathStr, _comparison) && string.Equals(x.ColumnAlias, y.ColumnAlias, _comparison);
+            var xName = x.Column == null ? null : x.Column.Name;
+            var yName = y.Column == null ? null : y.Column.Name;
+            return string.Equals(xName, yName, _comparison)
+                && (!_checkAliases || string.Equals(x.ColumnAlias, y.ColumnAlias, _comparison))
+                && (!_checkPaths || string.Equals(x.PathStr, y.PathStr, _comparison));
         }
 
         public int GetHashCode(QueryItem obj)
         {
-            return (obj.ColumnAlias ?? string.Empty).ToUpperInvariant().GetHashCode();
+            return (obj.Column == null || obj.Column.Name == null ? string.Empty : obj.Column.Name).ToUpperInvariant().GetHashCode();
         }
     }
 

@@ -54,21 +54,29 @@ namespace Fenmetia.Insight.Configuration
         public string Password { get; set; }
     }
 
-    /// <summary>A saved user name and password (user settings).</summary>
+    /// <summary>
+    /// A saved user name and password (user settings) of a connection ("Auto" for automation);
+    /// the password is kept encrypted.
+    /// </summary>
     [Serializable]
     public class UsernamePassword
     {
         public UsernamePassword() { }
 
-        public UsernamePassword(int connectionNo, string userName, string password)
+        public UsernamePassword(string connectionNo, string username, string password)
         {
             ConnectionNo = connectionNo;
-            UserName = userName;
+            Username = username;
             Password = password;
         }
 
-        public int ConnectionNo { get; set; }
-        public string UserName { get; set; }
+        public string ConnectionNo { get; set; }
+        public string Username { get; set; }
         public string Password { get; set; }
+
+        public string GetDecryptedPassword()
+        {
+            return string.IsNullOrEmpty(Password) ? Password : Encryption.DecryptString(Password);
+        }
     }
 }

@@ -265,6 +265,27 @@ namespace Fenmetia.Insight.Configuration
             return XDIFObjectBase_IsVisible.IsVisible(this);
         }
 
+        /// <summary>
+        /// Resolves a Visible that is an expression of parameters ("@Period = 'YTD'") with the
+        /// parameters' values; Visible then holds the result ("True" or "False").
+        /// </summary>
+        public void ResolveVisibility(ParameterCollection parameters, Connection connection)
+        {
+            bool visible;
+            if (string.IsNullOrWhiteSpace(Visible) || bool.TryParse(Visible, out visible)) return;
+            var provider = connection == null ? null : connection.DataProvider;
+            var expression = QueryExecuter.ResolveQueryText(provider, Visible, parameters);
+            try
+            {
+                Visible = Convert.ToBoolean(Evaluator.EvalToObject(expression.Replace("<>", "!=").Replace("=", "==").Replace("!==", "!=").Replace("<==", "<=").Replace(">==", ">=")
+                    .Replace(" AND ", " && ").Replace(" OR ", " || ").Replace(" and ", " && ").Replace(" or ", " || "))).ToString();
+            }
+            catch (Exception)
+            {
+                Visible = bool.FalseString;
+            }
+        }
+
         /// <summary>The XML-escaped description (true) or display name (false), for ribbon XML.</summary>
         public string this[bool description]
         {

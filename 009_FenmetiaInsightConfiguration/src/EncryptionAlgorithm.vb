@@ -5,5 +5,6 @@ Namespace Fenmetia.Insight.Configuration
 Public Enum EncryptionAlgorithm
     None
     TripleDES
+    Rijndael
 End Enum
 End Namespace

@@ -17,7 +17,7 @@ namespace Fenmetia.Insight.Configuration
         /// <param name="target">The source list/array to process</param>
         /// <param name="wrapStringInQuotes">Determines whether string items are surrounded by quotation marks (") (Optional. Default is False.)</param>
         /// <param name="maxLength">The maximum length of the returned string. Once the target string reaches this length, processing stops. (Optional. Default is Int32.MaxValue)</param>
-        public static string ToCSVString(this IEnumerable target, bool wrapStringInQuotes = false, Int32 maxLength = Int32.MaxValue)
+        public static string ToCSVString(this IEnumerable target, bool wrapStringInQuotes = false, Int32 maxLength = Int32.MaxValue, string separator = ", ", string nullText = "Nothing", IFormatProvider formatProvider = null)
         {
             var sb = new StringBuilder();
             foreach (var item in target)
@@ -25,7 +25,7 @@ namespace Fenmetia.Insight.Configuration
                 string sItem;
                 if (item == null)
                 {
-                    sItem = "Nothing";
+                    sItem = nullText ?? string.Empty;
                 }
                 else if (wrapStringInQuotes && item is string)
                 {
@@ -38,7 +38,7 @@ namespace Fenmetia.Insight.Configuration
                 }
                 else
                 {
-                    sItem = item.ToString();
+                    sItem = item is IFormattable ? ((IFormattable)item).ToString(null, formatProvider) : item.ToString();
                 }
 
                 if (sb.Length + sItem.Length > maxLength)
@@ -49,14 +49,14 @@ namespace Fenmetia.Insight.Configuration
                 else
                 {
                     sb.Append(sItem);
-                    sb.Append(", ");
+                    sb.Append(separator);
                 }
             }
 
-            if (sb.Length > 1)
+            if (sb.Length >= separator.Length && separator.Length > 0)
             {
                 //remove the last ,
-                sb.Remove(sb.Length - 2, 2);
+                sb.Remove(sb.Length - separator.Length, separator.Length);
             }
             //end if
 

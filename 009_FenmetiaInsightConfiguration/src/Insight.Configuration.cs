@@ -1356,6 +1356,8 @@ namespace Fenmetia.Insight.Configuration
 
             ControlDefinitionInfos.Deduplicate();
 
+            AddWorkbookUpgrades(rootInfo);
+
             if (rootInfo.DBModels != null)
             {
                 foreach (var def in rootInfo.DBModels)

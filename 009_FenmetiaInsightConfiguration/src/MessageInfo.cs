@@ -11,6 +11,10 @@ namespace Fenmetia.Insight.Configuration {
     public class MessageInfo : ConfigurationNode, IMessage {
         private string _Text;
 
+        /// <summary>The message's name, by which a workbook upgrade finds it.</summary>
+        [XmlAttribute]
+        public string Name { get; set; }
+
         public MessageInfo() {
         }
 
