@@ -5,7 +5,7 @@ Imports Fenmetia.Insight.Interfaces.Excel.Enumerations
 ''' <summary>
 ''' Represents a cell, a row, a column, a selection of cells.
 ''' </summary>
-<DefaultMember("Address")>
+<DefaultMember("Item")>
 Public Interface IRange
     Inherits IExcelObject
     Inherits IEnumerable(Of IRange)
