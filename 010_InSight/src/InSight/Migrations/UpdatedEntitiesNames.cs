@@ -11,6 +11,50 @@ namespace InSight.Migrations
     public partial class UpdatedEntitiesNames : Migration
     {
         /// <inheritdoc />
+        protected override void Up(MigrationBuilder migrationBuilder)
+        {
+            // The metadata table takes the name of its entity; its rows are not carried over.
+            migrationBuilder.DropTable(
+                name: "ImageMetadataEntity");
+
+            migrationBuilder.CreateTable(
+                name: "ImageMetaData",
+                columns: table => new
+                {
+                    CameraSerialNo = table.Column<string>(type: "TEXT", nullable: false),
+                    CaptureNumber = table.Column<ulong>(type: "INTEGER", nullable: false),
+                    Altitude = table.Column<double>(type: "REAL", nullable: false),
+                    Aperture = table.Column<double>(type: "REAL", nullable: false),
+                    BlackFrameTemperature = table.Column<double>(type: "REAL", nullable: false),
+                    BlackTimeStamp = table.Column<uint>(type: "INTEGER", nullable: false),
+                    CaptureTimeStamp = table.Column<uint>(type: "INTEGER", nullable: false),
+                    DateTimeOriginal = table.Column<string>(type: "TEXT", nullable: true),
+                    ExposureBias = table.Column<double>(type: "REAL", nullable: false),
+                    Firmware = table.Column<string>(type: "TEXT", nullable: true),
+                    FocalLength = table.Column<double>(type: "REAL", nullable: false),
+                    GpsEventId = table.Column<uint>(type: "INTEGER", nullable: false),
+                    GpsTimeStampUTC = table.Column<DateTime>(type: "TEXT", nullable: false),
+                    Height = table.Column<int>(type: "INTEGER", nullable: false),
+                    ImageFrameTempStart = table.Column<double>(type: "REAL", nullable: false),
+                    ImageFrameTemperature = table.Column<double>(type: "REAL", nullable: false),
+                    Iso = table.Column<int>(type: "INTEGER", nullable: false),
+                    Latitude = table.Column<double>(type: "REAL", nullable: false),
+                    Lens = table.Column<string>(type: "TEXT", nullable: true),
+                    Longitude = table.Column<double>(type: "REAL", nullable: false),
+                    Model = table.Column<string>(type: "TEXT", nullable: true),
+                    Orientation = table.Column<int>(type: "INTEGER", nullable: false),
+                    Pitch = table.Column<double>(type: "REAL", nullable: false),
+                    PixelSizeUm = table.Column<double>(type: "REAL", nullable: false),
+                    Roll = table.Column<double>(type: "REAL", nullable: false),
+                    ShutterSpeed = table.Column<double>(type: "REAL", nullable: false),
+                    ShutterTemperature = table.Column<double>(type: "REAL", nullable: false),
+                    Width = table.Column<int>(type: "INTEGER", nullable: false),
+                    Yaw = table.Column<double>(type: "REAL", nullable: false),
+                },
+                constraints: table => ImageMetadataEntityConstraints(table, x => new { x.CameraSerialNo, x.CaptureNumber }));
+        }
+
+        /// <inheritdoc />
         protected override void Down(MigrationBuilder migrationBuilder)
         {
             // Down reverses the rename by discarding the table outright, so any rows stored in

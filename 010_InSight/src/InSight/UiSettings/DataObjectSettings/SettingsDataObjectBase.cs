@@ -50,4 +50,9 @@ internal abstract class SettingsDataObjectBase<TView> : SettingsItemBase<TView>,
   public virtual void OnUndo()
   {
   }
+
+  /// <summary>The row's browse button (for rows that pick a file or folder).</summary>
+  public virtual void OnBrowse()
+  {
+  }
 }
