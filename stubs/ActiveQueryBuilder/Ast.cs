@@ -74,11 +74,30 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 	/// <summary>An identifier: <see cref="AstToken.Token"/> is the bare name, quoted on output when needed.</summary>
 	public class AstTokenIdentifier : AstToken
 	{
+		private string _quoteOpen;
+		private string _quoteClose;
+
 		public AstTokenIdentifier(BaseSQLContext sqlContext, string token) : base(sqlContext, token) { }
 
-		public override AstNode Clone(BaseSQLContext sqlContext) => new AstTokenIdentifier(sqlContext, Token);
+		/// <summary>Keeps the quotes the name was written with, so it is written back the same way.</summary>
+		internal void SetQuotes(string open, string close)
+		{
+			_quoteOpen = open;
+			_quoteClose = close;
+		}
 
-		internal override void Write(SqlWriter w) => w.Identifier(Token);
+		public override AstNode Clone(BaseSQLContext sqlContext)
+		{
+			var copy = new AstTokenIdentifier(sqlContext, Token);
+			copy.SetQuotes(_quoteOpen, _quoteClose);
+			return copy;
+		}
+
+		internal override void Write(SqlWriter w)
+		{
+			if (_quoteOpen != null && !string.IsNullOrEmpty(Token)) w.Raw(_quoteOpen + Token.Replace(_quoteClose, _quoteClose + _quoteClose) + _quoteClose);
+			else w.Identifier(Token);
+		}
 	}
 
 	public class AstNodeWithList : AstNode, IEnumerable<AstNode>

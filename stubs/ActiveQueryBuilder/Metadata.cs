@@ -54,8 +54,10 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 		/// <summary>The schema namespace the item lives in, if any.</summary>
 		public MetadataNamespace Schema { get; internal set; }
 
-		/// <summary>The name with its database and schema in front.</summary>
-		public string NameFull => string.Join(".", new[] { Database?.Name, Schema?.Name, Name }.Where(s => !string.IsNullOrEmpty(s)));
+		/// <summary>The name with its database and schema (a field: its table's full name) in front.</summary>
+		public string NameFull => this is MetadataField && Parent is MetadataObject table
+			? table.NameFull + "." + Name
+			: string.Join(".", new[] { Database?.Name, Schema?.Name, Name }.Where(s => !string.IsNullOrEmpty(s)));
 
 		public MetadataContainer MetadataContainer
 		{
@@ -98,7 +100,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 
 		public MetadataField AddField(string name)
 		{
-			var field = new MetadataField(this, name) { Database = Database, Schema = Schema };
+			var field = new MetadataField(this, name);
 			Items.Add(field);
 			return field;
 		}

@@ -226,10 +226,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			var ctx = SQLContext;
 			var column = new SQLObjectColumn(ctx);
 			column.Items.Add(new AstTokenIdentifier(ctx, fieldName));
-			if (dataSource != null)
-			{
-				foreach (var part in dataSource.ReferenceParts.Reverse()) column.Items.Add(new AstTokenIdentifier(ctx, part));
-			}
+			if (dataSource != null) column.Items.AddRange(dataSource.QualifierItems(ctx));
 			var item = new QueryColumnListItem(this);
 			item.SetExpression(new SQLExpressionColumn(ctx) { Column = column });
 			Items.Add(item);
@@ -326,6 +323,9 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 		public DataSource ExpressionDatasource => ExpressionColumnAST?.Datasource?.Data as DataSource;
 
 		public string AliasString { get; set; } = string.Empty;
+
+		/// <summary>The alias as parsed, with its quotes.</summary>
+		internal AstTokenIdentifier AliasToken { get; set; }
 
 		public bool Select { get; set; }
 
@@ -456,9 +456,12 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			set => _alias = string.IsNullOrWhiteSpace(value) ? null : value;
 		}
 
+		/// <summary>The alias as parsed, with its quotes.</summary>
+		internal AstTokenIdentifier AliasToken { get; set; }
+
 		public SQLAliasDefinition AliasAST => string.IsNullOrEmpty(_alias) ? null : new SQLAliasDefinition(SQLContext, _alias);
 
-		/// <summary>The name as written in the query, without the alias.</summary>
+		/// <summary>The name the source is known by in the query, without its alias.</summary>
 		public abstract string NameInQuery { get; }
 
 		public virtual MetadataObject MetadataObject { get; internal set; }
@@ -469,6 +472,22 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 		internal string ReferenceName => string.IsNullOrEmpty(_alias) ? NameInQuery : _alias;
 
 		internal abstract IEnumerable<string> ReferenceParts { get; }
+
+		/// <summary>The qualifier of this source's columns as name nodes, innermost first (as SQLQualifiedName.Items holds them).</summary>
+		internal IEnumerable<AstNode> QualifierItems(BaseSQLContext ctx)
+		{
+			if (!string.IsNullOrEmpty(Alias))
+			{
+				return new[] { AliasToken != null && AliasToken.Token == Alias ? AliasToken.Clone(ctx) : new AstTokenIdentifier(ctx, Alias) };
+			}
+			if (this is DataSourceObject o)
+			{
+				var items = o.DatabaseObject.Items.Select(i => i.Clone(ctx)).ToList();
+				while (items.Count > 1 && string.IsNullOrEmpty((items[items.Count - 1] as AstToken)?.Token)) items.RemoveAt(items.Count - 1);
+				return items;
+			}
+			return ReferenceParts.Reverse().Select(p => (AstNode)new AstTokenIdentifier(ctx, p)).ToList();
+		}
 	}
 
 	public class SQLAliasDefinition : AstNode
@@ -497,7 +516,8 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 
 		public SQLFromSource DataSourceAST => new SQLFromSource(SQLContext, this);
 
-		public override string NameInQuery => DatabaseObject.QualifiedName;
+		/// <summary>The object's own name, without schema, database or alias.</summary>
+		public override string NameInQuery => DatabaseObject.NonQualifiedNameNames;
 
 		public override string DataSourceName => DatabaseObject.QualifiedName;
 

@@ -15,6 +15,8 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 	{
 		public TokenKind Kind;
 		public string Text;
+		/// <summary>The opening quote of a quoted identifier.</summary>
+		public char Quote;
 		public int Position;
 
 		public bool Is(string keyword) => Kind == TokenKind.Identifier && string.Equals(Text, keyword, StringComparison.OrdinalIgnoreCase);
@@ -80,7 +82,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 						name.Append(sql[i]);
 						i++;
 					}
-					tokens.Add(new Token { Kind = TokenKind.QuotedIdentifier, Text = name.ToString(), Position = start });
+					tokens.Add(new Token { Kind = TokenKind.QuotedIdentifier, Text = name.ToString(), Quote = c, Position = start });
 					continue;
 				}
 				if (char.IsDigit(c) || (c == '.' && i + 1 < n && char.IsDigit(sql[i + 1])))
@@ -407,14 +409,14 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			}
 
 			// The select list is read first and bound after FROM is known.
-			var items = new List<Tuple<AstNode, string>>();
+			var items = new List<Tuple<AstNode, AstTokenIdentifier>>();
 			do
 			{
 				var expression = Expression(select);
-				string alias = null;
-				if (Accept("AS")) alias = Name();
-				else if (IsName(Peek)) alias = Name();
-				else if (Peek.Kind == TokenKind.String) alias = Unquote(Next().Text);
+				AstTokenIdentifier alias = null;
+				if (Accept("AS")) alias = Identifier(NameToken());
+				else if (IsName(Peek)) alias = Identifier(NameToken());
+				else if (Peek.Kind == TokenKind.String) alias = new AstTokenIdentifier(_ctx, Unquote(Next().Text));
 				items.Add(Tuple.Create(expression, alias));
 			}
 			while (AcceptSymbol(","));
@@ -425,7 +427,11 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			{
 				var row = NewRow(select, item.Item1, true);
 				row.Select = true;
-				if (!string.IsNullOrEmpty(item.Item2)) row.AliasString = item.Item2;
+				if (item.Item2 != null && !string.IsNullOrEmpty(item.Item2.Token))
+				{
+					row.AliasString = item.Item2.Token;
+					row.AliasToken = item.Item2;
+				}
 			}
 
 			if (Accept("WHERE")) Criteria(select, Expression(select), ConditionType.Where);
@@ -659,9 +665,11 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			}
 			else
 			{
-				var parts = new List<string> { Name() };
-				while (AcceptSymbol(".")) parts.Add(Name());
-				var name = (SQLDatabaseObject)SQLQualifiedName.FromParts<SQLDatabaseObject>(_ctx, parts);
+				var tokens = new List<Token> { NameToken() };
+				while (AcceptSymbol(".")) tokens.Add(NameToken());
+				var parts = tokens.Select(t => t.Text).ToList();
+				var name = new SQLDatabaseObject(_ctx);
+				for (int i = tokens.Count - 1; i >= 0; i--) name.Items.Add(Identifier(tokens[i]));
 				var dso = new DataSourceObject(_qb, group, name);
 				dso.MetadataObject = FindObject(_qb?.MetadataContainer, parts, true);
 				if (dso.MetadataObject != null && parts.Count == 1 && !string.Equals(dso.MetadataObject.Name, parts[0], StringComparison.OrdinalIgnoreCase))
@@ -672,8 +680,12 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 				}
 				source = dso;
 			}
-			if (Accept("AS")) source.Alias = Name();
-			else if (IsName(Peek) && !Peek.Is("WITH")) source.Alias = Name();
+			if (Accept("AS") || (IsName(Peek) && !Peek.Is("WITH")))
+			{
+				var alias = Identifier(NameToken());
+				source.Alias = alias.Token;
+				source.AliasToken = alias;
+			}
 			if (Peek.Is("WITH") && PeekAt(1).IsSymbol("("))
 			{
 				// Table hints are dropped.
@@ -692,15 +704,25 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			return source;
 		}
 
-		private string Name()
+		private string Name() => NameToken().Text;
+
+		private Token NameToken()
 		{
 			var t = Peek;
 			if (t.Kind == TokenKind.QuotedIdentifier || t.Kind == TokenKind.Identifier)
 			{
 				_pos++;
-				return t.Text;
+				return t;
 			}
 			throw Error("Expected a name");
+		}
+
+		/// <summary>An identifier node that keeps the quotes it was written with.</summary>
+		private AstTokenIdentifier Identifier(Token t)
+		{
+			var id = new AstTokenIdentifier(_ctx, t.Text);
+			if (t.Kind == TokenKind.QuotedIdentifier) id.SetQuotes(t.Quote.ToString(), t.Quote == '[' ? "]" : t.Quote.ToString());
+			return id;
 		}
 
 		private static string Unquote(string literal) => literal.Substring(1, literal.Length - 2).Replace("''", "'");
@@ -871,7 +893,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 					if (t.Text == "*")
 					{
 						_pos++;
-						return Column(new List<string> { "*" });
+						return Column(new List<Token> { t });
 					}
 					if (t.Text == "(")
 					{
@@ -926,13 +948,14 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 
 		private AstNode NameOrCall(UnionSubQuery scope)
 		{
-			var parts = new List<string> { Name() };
+			var tokens = new List<Token> { NameToken() };
 			while (AcceptSymbol("."))
 			{
-				if (AcceptSymbol("*")) { parts.Add("*"); return Column(parts); }
-				parts.Add(Name());
+				if (Peek.IsSymbol("*")) { tokens.Add(Next()); return Column(tokens); }
+				tokens.Add(NameToken());
 			}
-			if (!AcceptSymbol("(")) return Column(parts);
+			if (!AcceptSymbol("(")) return Column(tokens);
+			var parts = tokens.Select(t => t.Text).ToList();
 
 			string name = parts[parts.Count - 1];
 			if (parts.Count == 1 && SqlBuilderCore.Aggregates.Contains(name))
@@ -940,7 +963,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 				var agg = new SQLExpressionAggregate(_ctx) { Name = new AstToken(_ctx, name.ToUpperInvariant()) };
 				if (Accept("DISTINCT")) agg.Distinct = true;
 				else Accept("ALL");
-				if (Peek.IsSymbol("*")) { _pos++; agg.Params.Add(Column(new List<string> { "*" })); }
+				if (Peek.IsSymbol("*")) agg.Params.Add(Column(new List<Token> { Next() }));
 				else do agg.Params.Add(Expression(scope)); while (AcceptSymbol(","));
 				ExpectSymbol(")");
 				if (Peek.Is("OVER")) throw Error("Window functions are not supported");
@@ -960,10 +983,10 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			return function;
 		}
 
-		private AstNode Column(List<string> parts)
+		private AstNode Column(List<Token> parts)
 		{
 			var column = new SQLObjectColumn(_ctx);
-			for (int i = parts.Count - 1; i >= 0; i--) column.Items.Add(parts[i] == "*" ? (AstNode)new AstToken(_ctx, "*") : new AstTokenIdentifier(_ctx, parts[i]));
+			for (int i = parts.Count - 1; i >= 0; i--) column.Items.Add(parts[i].IsSymbol("*") ? (AstNode)new AstToken(_ctx, "*") : Identifier(parts[i]));
 			return new SQLExpressionColumn(_ctx) { Column = column };
 		}
 

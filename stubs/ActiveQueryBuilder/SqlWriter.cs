@@ -87,12 +87,8 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 				Raw(".");
 			}
 			if (column.IsStar) { Raw("*"); return; }
-			string name = column.NonQualifiedNameNames;
-			if (field != null)
-			{
-				name = Format.UseAltNames && !string.IsNullOrWhiteSpace(field.AltName) ? field.AltName : field.Name;
-			}
-			Identifier(name);
+			if (field != null && Format.UseAltNames && !string.IsNullOrWhiteSpace(field.AltName)) Identifier(field.AltName);
+			else column.Items[0].Write(this);
 		}
 
 		public override string ToString() => _sb.ToString();
@@ -204,7 +200,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 					w.Raw(" ");
 					w.Keyword("AS");
 					w.Raw(" ");
-					w.Identifier(alias);
+					if (row.AliasToken != null && row.AliasToken.Token == alias) row.AliasToken.Write(w); else w.Identifier(alias);
 				}
 			}
 		}
@@ -330,7 +326,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 		{
 			var column = new SQLObjectColumn(source.SQLContext);
 			column.Items.Add(new AstTokenIdentifier(source.SQLContext, field));
-			foreach (var part in source.ReferenceParts.Reverse()) column.Items.Add(new AstTokenIdentifier(source.SQLContext, part));
+			column.Items.AddRange(source.QualifierItems(source.SQLContext));
 			column.Datasource = new SQLFromSource(source.SQLContext, source);
 			column.MetadataField = source.MetadataObject?.Items.Fields.FirstOrDefault(f => string.Equals(f.Name, field, StringComparison.OrdinalIgnoreCase));
 			var inner = new SqlWriter(w.Format);
@@ -343,7 +339,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			if (source is DataSourceQuery q)
 			{
 				w.Raw("(" + q.Query.Build(w.Format.Inline()) + ")");
-				if (!string.IsNullOrEmpty(q.Alias)) { w.Raw(" "); w.Identifier(q.Alias); }
+				if (!string.IsNullOrEmpty(q.Alias)) { w.Raw(" "); WriteAlias(w, q); }
 				return;
 			}
 			var o = (DataSourceObject)source;
@@ -357,7 +353,14 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 				return;
 			}
 			w.Raw(ObjectName(w, o));
-			if (!string.IsNullOrEmpty(o.Alias)) { w.Raw(" "); w.Identifier(o.Alias); }
+			if (!string.IsNullOrEmpty(o.Alias)) { w.Raw(" "); WriteAlias(w, o); }
+		}
+
+		/// <summary>A source's alias, quoted as it was written when it is unchanged.</summary>
+		private static void WriteAlias(SqlWriter w, DataSource source)
+		{
+			if (source.AliasToken != null && source.AliasToken.Token == source.Alias) source.AliasToken.Write(w);
+			else w.Identifier(source.Alias);
 		}
 
 		/// <summary>A table's name in this format: its alternative name, or its name as written.</summary>
