@@ -64,10 +64,10 @@ namespace Fenmetia.Insight.Configuration
         [XmlElement("QueryText")]
         public QueryTextInfo QueryText { get; set; }
 
-        [XmlElement("Parameter")] public ParameterInfo[] Parameters { get; set; }
-        [XmlElement("Query")] public QueryInfo[] Queries { get; set; }
-        [XmlElement("Snippet")] public SnippetInfo[] Snippets { get; set; }
-        [XmlElement("UsedTable")] public DBTableInfo[] UsedTables { get; set; }
+        [XmlArray("Parameters"), XmlArrayItem("Parameter")] public ParameterInfo[] Parameters { get; set; }
+        [XmlArray("Queries"), XmlArrayItem("Query")] public QueryInfo[] Queries { get; set; }
+        [XmlArray("Snippets"), XmlArrayItem("Snippet")] public SnippetInfo[] Snippets { get; set; }
+        [XmlArray("UsedTables"), XmlArrayItem("UsedTable")] public DBTableInfo[] UsedTables { get; set; }
         [XmlElement("QueryData")] public QueryDataInfo QueryData { get; set; }
 
         [XmlIgnore]
@@ -90,7 +90,7 @@ namespace Fenmetia.Insight.Configuration
     /// <summary>Rows a query persists with its definition.</summary>
     public class QueryDataInfo
     {
-        [XmlElement("DataRow")]
+        [XmlArray("DataRows"), XmlArrayItem("DataRow")]
         public DataRowInfo[] DataRows { get; set; }
     }
 
@@ -100,7 +100,7 @@ namespace Fenmetia.Insight.Configuration
         [XmlAttribute] public string Parameter { get; set; }
         [XmlElement] public ExpressionInfo Expression { get; set; }
         [XmlElement("SnippetText")] public SnippetTextInfo SnippetText { get; set; }
-        [XmlElement("SnippetTexts")] public SnippetTextInfo[] SnippetTexts { get; set; }
+        [XmlArray("SnippetTexts"), XmlArrayItem("SnippetText")] public SnippetTextInfo[] SnippetTexts { get; set; }
     }
 
     public class SnippetTextInfo : ConfigurationNode
@@ -126,7 +126,7 @@ namespace Fenmetia.Insight.Configuration
     {
         [XmlAttribute] public string AutoGenerateColumns { get; set; }
         [XmlAttribute] public bool ShowEmptyText { get; set; }
-        [XmlElement("Column")] public ColumnInfo[] Columns { get; set; }
+        [XmlArray("Columns"), XmlArrayItem("Column")] public ColumnInfo[] Columns { get; set; }
     }
 
     /// <summary>A category grouping objects on the ribbon.</summary>
@@ -143,7 +143,7 @@ namespace Fenmetia.Insight.Configuration
         }
 
         [XmlAttribute] public string Description { get; set; }
-        [XmlElement("SupportedDataProvider")] public string[] SupportedDataProviders { get; set; }
+        [XmlArray("SupportedDataProviders"), XmlArrayItem("SupportedDataProvider")] public string[] SupportedDataProviders { get; set; }
         [XmlAttribute] [DefaultValue(int.MaxValue)] public int CategoryOrder { get; set; }
         [XmlAttribute] public int GalleryColumns { get; set; }
         [XmlAttribute] public int GalleryRows { get; set; }
@@ -173,7 +173,7 @@ namespace Fenmetia.Insight.Configuration
         [XmlAttribute] public ModelLoadMode LoadModelMode { get; set; }
         [XmlAttribute] public string AllowQueryEditing { get; set; }
         [XmlAttribute] public int MaxRecords { get; set; }
-        [XmlElement("Parameter")] public ParameterBaseInfo[] Parameters { get; set; }
+        [XmlArray("Parameters"), XmlArrayItem("Parameter")] public ParameterBaseInfo[] Parameters { get; set; }
 
         IEnumerable<IParameterBase> IConnection.Parameters
         {
@@ -187,6 +187,7 @@ namespace Fenmetia.Insight.Configuration
             set { Password = string.IsNullOrEmpty(value) ? value : Encryption.EncryptString(value); }
         }
 
+        [XmlAttribute]
         public override string Name
         {
             get { return ConnectionNo.ToString(); }
@@ -224,28 +225,27 @@ namespace Fenmetia.Insight.Configuration
     }
 
     /// <summary>The root element of every configuration file.</summary>
-    [XmlRoot("Insight")]
     public class RootInfo : ConfigurationNode
     {
-        [XmlElement("Message")] public MessageInfo[] Messages { get; set; }
-        [XmlElement("DataProvider")] public DataProviderInfo[] DataProviders { get; set; }
-        [XmlElement("MenuItem")] public MenuItemInfo[] MenuItems { get; set; }
-        [XmlElement("Parameter")] public ParameterInfo[] Parameters { get; set; }
-        [XmlElement("Column")] public ColumnInfo[] Columns { get; set; }
-        [XmlElement("Query")] public QueryInfo[] Queries { get; set; }
-        [XmlElement("Category")] public CategoryInfo[] Categories { get; set; }
-        [XmlElement("Substitution")] public SubstitutionInfo[] Substitutions { get; set; }
-        [XmlElement("Function")] public FunctionInfo[] Functions { get; set; }
-        [XmlElement("List")] public ListInfo[] Lists { get; set; }
-        [XmlElement("Table")] public TableInfo[] Tables { get; set; }
-        [XmlElement("Drilldown")] public DrilldownInfo[] Drilldowns { get; set; }
-        [XmlElement("Visualisation")] public VisualisationInfo[] Visualisations { get; set; }
-        [XmlElement("ControlDefinition")] public ControlDefinitionInfo[] ControlDefinitions { get; set; }
-        [XmlElement("DataModel")] public DBModelInfo[] DBModels { get; set; }
-        [XmlElement("Connection")] public ConnectionInfo[] Connections { get; set; }
-        [XmlElement("License")] public LicenseInfo[] Licenses { get; set; }
-        [XmlElement("FilePath")] public FilePathInfo[] FilePaths { get; set; }
-        [XmlElement("Feature")] public FeatureInfo[] Features { get; set; }
+        [XmlArray("Messages"), XmlArrayItem("Message")] public MessageInfo[] Messages { get; set; }
+        [XmlArray("DataProviders"), XmlArrayItem("DataProvider")] public DataProviderInfo[] DataProviders { get; set; }
+        [XmlArray("MenuItems"), XmlArrayItem("MenuItem")] public MenuItemInfo[] MenuItems { get; set; }
+        [XmlArray("Parameters"), XmlArrayItem("Parameter")] public ParameterInfo[] Parameters { get; set; }
+        [XmlArray("Columns"), XmlArrayItem("Column")] public ColumnInfo[] Columns { get; set; }
+        [XmlArray("Queries"), XmlArrayItem("Query")] public QueryInfo[] Queries { get; set; }
+        [XmlArray("Categories"), XmlArrayItem("Category")] public CategoryInfo[] Categories { get; set; }
+        [XmlArray("Substitutions"), XmlArrayItem("Substitution")] public SubstitutionInfo[] Substitutions { get; set; }
+        [XmlArray("Functions"), XmlArrayItem("Function")] public FunctionInfo[] Functions { get; set; }
+        [XmlArray("Lists"), XmlArrayItem("List")] public ListInfo[] Lists { get; set; }
+        [XmlArray("Tables"), XmlArrayItem("Table")] public TableInfo[] Tables { get; set; }
+        [XmlArray("Drilldowns"), XmlArrayItem("Drilldown")] public DrilldownInfo[] Drilldowns { get; set; }
+        [XmlArray("Visualisations"), XmlArrayItem("Visualisation")] public VisualisationInfo[] Visualisations { get; set; }
+        [XmlArray("ControlDefinitions"), XmlArrayItem("ControlDefinition")] public ControlDefinitionInfo[] ControlDefinitions { get; set; }
+        [XmlArray("DataModels"), XmlArrayItem("DataModel")] public DBModelInfo[] DBModels { get; set; }
+        [XmlArray("Connections"), XmlArrayItem("Connection")] public ConnectionInfo[] Connections { get; set; }
+        [XmlArray("Licenses"), XmlArrayItem("License")] public LicenseInfo[] Licenses { get; set; }
+        [XmlArray("FilePaths"), XmlArrayItem("FilePath")] public FilePathInfo[] FilePaths { get; set; }
+        [XmlArray("Features"), XmlArrayItem("Feature")] public FeatureInfo[] Features { get; set; }
         [XmlElement("SMTPSettings")] public SMTPSettingsInfo SMTPSettings { get; set; }
 
         /// <summary>WorkbookUpgrade sections, read by ConfigurationManager into WorkbookUpgrades.</summary>

@@ -48,7 +48,7 @@ namespace Fenmetia.Insight.Configuration
         [XmlArrayItem("Option")]
         public NamedConfigurationNodeCollection<NameValueConfigurationNode> Options { get; set; }
 
-        [XmlElement("Parameter")]
+        [XmlArray("Parameters"), XmlArrayItem("Parameter")]
         public ParameterInfo[] Parameters { get; set; }
 
         [XmlElement("Query")]
