@@ -312,13 +312,6 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 				foreach (var table in Items.Objects.ToList()) table.LoadAll(true);
 			}
 		}
-
-		/// <summary>Empties the container.</summary>
-		public void Clear()
-		{
-			foreach (var item in Items.All.ToList()) Items.Remove(item);
-			_namespaces.Clear();
-		}
 	}
 
 	/// <summary>Reads tables and fields through an ADO.NET connection.</summary>
@@ -423,11 +416,6 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 
 	/// <summary>A metadata provider for any ADO.NET connection (fields from a schema-only query, tables from GetSchema).</summary>
 	public class UniversalMetadataProvider : BaseMetadataProvider
-	{
-	}
-
-	/// <summary>A metadata provider for ODBC connections.</summary>
-	public class ODBCMetadataProvider : BaseMetadataProvider
 	{
 	}
 }

@@ -11,7 +11,6 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 	{
 		private BaseSyntaxProvider _syntaxProvider = new GenericSyntaxProvider();
 		private BaseMetadataProvider _metadataProvider;
-		private int _updateLevel;
 
 		public QueryBuilder()
 		{
@@ -73,13 +72,14 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			}
 		}
 
-		public bool IsUpdating => _updateLevel > 0;
-
-		public void BeginUpdate() => _updateLevel++;
+		// The SQL is written from the model each time it is read, so changes made between
+		// BeginUpdate and EndUpdate need no holding back.
+		public void BeginUpdate()
+		{
+		}
 
 		public void EndUpdate()
 		{
-			if (_updateLevel > 0) _updateLevel--;
 		}
 
 		/// <summary>Empties the query; the metadata stays.</summary>

@@ -18,8 +18,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 	public enum KeywordFormat
 	{
 		UpperCase = 0,
-		LowerCase = 1,
-		AsIs = 2
+		LowerCase = 1
 	}
 
 	public enum SkipKeywordMode
@@ -53,9 +52,6 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			if (plain && !Reserved.Contains(name)) return name;
 			return QuoteBegin + name.Replace(QuoteEnd, QuoteEnd + QuoteEnd) + QuoteEnd;
 		}
-
-		/// <summary>True when the text starts with one of the dialect's opening quotes.</summary>
-		internal virtual bool IsQuoteStart(char c) => c == '"' || c == '[' || c == '`';
 	}
 
 	/// <summary>ANSI SQL with double-quoted identifiers.</summary>
@@ -65,10 +61,6 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 
 	/// <summary>Picks the dialect from the connection; here it reads every quoting style and writes ANSI.</summary>
 	public class AutoSyntaxProvider : GenericSyntaxProvider
-	{
-	}
-
-	public class ODBCSyntaxProvider : GenericSyntaxProvider
 	{
 	}
 

@@ -24,8 +24,6 @@ namespace ActiveQueryBuilder.Core
 			set => QueryBuilder.SQL = value;
 		}
 
-		public Old.SubQuery QueryRoot => QueryBuilder.Query;
-
 		public static implicit operator SQLQuery(Old.QueryBuilder queryBuilder) => queryBuilder == null ? null : new SQLQuery(queryBuilder);
 
 		public static implicit operator Old.QueryBuilder(SQLQuery query) => query?.QueryBuilder;
@@ -73,10 +71,6 @@ namespace ActiveQueryBuilder.Core
 		public DataSourceGroup(Old.DataSourceGroup source) : base(source) { }
 
 		public new Old.DataSourceGroup Source => (Old.DataSourceGroup)base.Source;
-
-		public int Count => Source.Count;
-
-		public DataSourceBase this[int index] => Wrap(Source[index]);
 
 		public static implicit operator DataSourceGroup(Old.DataSourceGroup source) => source == null ? null : new DataSourceGroup(source);
 
