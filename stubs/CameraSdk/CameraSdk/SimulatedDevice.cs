@@ -181,10 +181,20 @@ internal sealed class SimulatedDevice
             return [.. _files];
     }
 
+    /// <summary>Adds a line to the camera's log; while tracing is on (6052) the line is also sent as the trace message (6050).</summary>
     public void Log(string text)
     {
+        string line = $"{DateTime.Now:yyyy-MM-dd HH:mm:ss.fff} {Serial}: {text}";
+        bool trace;
         lock (_lock)
-            _log.Add($"{DateTime.Now:yyyy-MM-dd HH:mm:ss.fff} {Serial}: {text}");
+        {
+            _log.Add(line);
+            trace = _specs.TryGetValue(6052, out var enabled) && enabled.Value.IntValue == PropertyValue.kTrue;
+            if (trace)
+                SetValue(6050, Text(line));
+        }
+        if (trace)
+            PostProperty(6050);
     }
 
     private void PostProperty(uint id) =>
@@ -231,7 +241,7 @@ internal sealed class SimulatedDevice
         Add(4, "Firmware", info, Text("1.0.0"), true);
         Add(14, "Unit Name", info, Text(Serial), true);
         Add(120, "ISO", exposure, Int(100), values: [Int(50, "50"), Int(100, "100"), Int(200, "200"), Int(400, "400"), Int(800, "800"), Int(1600, "1600")]);
-        Add(1000, "Exposure Program", exposure, Int(1, "Manual"), values: [Int(1, "Manual"), Int(2, "Auto"), Int(3, "Shutter Priority"), Int(4, "Aperture Priority")]);
+        Add(1000, "Exposure Program", exposure, Int(1, "Manual"), values: [Int(1, "Manual"), Int(2, "Shutter Priority"), Int(3, "Aperture Priority"), Int(4, "Auto")]);
         Add(1002, "Shutter Speed", exposure, UInt(1000), range: Range(UInt(100), UInt(1_000_000)), unit: "us");
         Add(1003, "Aperture", exposure, UInt(56), range: Range(UInt(28), UInt(220)), unit: "f/10");
         Add(1004, "Exposure Compensation", exposure, Float(0), range: Range(Float(-3), Float(3)), unit: "EV");
@@ -251,5 +261,10 @@ internal sealed class SimulatedDevice
         Add(237, "Custom Information", setup, Text(string.Empty));
         Add(271, "Forward HW Trigger", setup, Bool(false));
         Add(1201, "Ready For Capture", status, Bool(true), true);
+        Add(1206, "Message", status, Text(string.Empty), true);
+        Add(6050, "Trace Message", status, Text(string.Empty), true, level: PropertyUserLevel.SDKEngineer);
+        Add(6051, "Trace Message Acknowledge", status, Bool(false), level: PropertyUserLevel.SDKEngineer);
+        Add(6052, "Trace Enabled", status, Bool(false), level: PropertyUserLevel.SDKEngineer);
+        Add(1027297, "Histogram Updates", status, new PropertyValue(PropertyType.Int64) { IntValue = 0 }, level: PropertyUserLevel.SDKInternal);
     }
 }
