@@ -15,7 +15,7 @@ Public Class CacheKeyCollection
     End Sub
 
     Public Sub New(keys As IEnumerable(Of Object))
-        For Each item In keys
+        For Each item As Object In keys
             Dim value = item
             MyBase.Add(New CacheKey(Of Object)(value))
         Next

@@ -9,12 +9,12 @@ Imports System.Linq
 Public Class MemoryCacheWrapper(Of TValue)
     Implements IDictionary(Of String, TValue)
 
-    Private _memCache As MemoryCache
+    Private _memCache As Runtime.Caching.MemoryCache
 
     ''' <summary>
     ''' The caller supplies the cache and owns its lifetime.
     ''' </summary>
-    Friend Sub New(memCache As MemoryCache)
+    Friend Sub New(memCache As Runtime.Caching.MemoryCache)
         _memCache = memCache
     End Sub
 

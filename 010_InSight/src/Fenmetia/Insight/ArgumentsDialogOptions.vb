@@ -113,6 +113,31 @@ Partial Public Class ArgumentsDialogOptions
 
 	End Sub
 
+	''' <summary>
+	''' The options of a new object, as the name manager reads them when the workbook holds none:
+	''' headers shown, auto format on, default table style for tables, no Excel filter, cells
+	''' shifted, and the per-type refresh mode (popups and pivots refresh automatically).
+	''' </summary>
+	Private Sub SetDefaultsValues()
+		Me.UserDefinedName = Nothing
+		Me.ShowColumnHeaders = True
+		Me.AutoFormat = True
+		Me.ApplyDefaultTableStyle = (_objectType = XDIFObjectType.Table OrElse _objectType = XDIFObjectType.DirectQuery)
+		Me.ApplyExcelFilter = False
+		Select Case _objectType
+			Case XDIFObjectType.Popup, XDIFObjectType.Pivot, XDIFObjectType.PivotChild
+				Me.RefreshMode = RefreshUpdateMode.Automatic
+			Case Else
+				Me.RefreshMode = RefreshUpdateMode.Manual
+		End Select
+		Me.UpdateMode = Insight.UpdateMode.ShiftUpDownLeftRight
+		Me.AboveLeft = False
+		Me.AboveLeftCells = 0
+		Me.BelowRight = False
+		Me.BelowRightCells = 0
+		Me.DistinctValues = Nothing
+	End Sub
+
 	Dim _objectType As XDIFObjectType
 	Dim _xdifObject As XDIFObjectBase
 	Dim _insightStudioMode As Boolean

@@ -193,7 +193,7 @@ Public NotInheritable Class DataDrilldown
             End If
             Try
                 targetColumn.Font.Bold = True
-                targetColumn.Borders.Item(XlBordersIndex.xlEdgeTop).LineStyle = XlLineStyle.xlContinuous
+                targetColumn.Borders(XlBordersIndex.xlEdgeTop).LineStyle = XlLineStyle.xlContinuous
             Catch ex As Exception
                 ' Formatting errors are ignored only on a sheet with protected contents; otherwise
                 ' they propagate.
@@ -234,7 +234,7 @@ Public NotInheritable Class DataDrilldown
                     ' not turned into a number.
                     targetCell.NumberFormat = "@"
                     targetCell.Font.Bold = True
-                    targetCell.Borders.Item(XlBordersIndex.xlEdgeBottom).LineStyle = XlLineStyle.xlContinuous
+                    targetCell.Borders(XlBordersIndex.xlEdgeBottom).LineStyle = XlLineStyle.xlContinuous
                     targetCell.HorizontalAlignment = ha
                     targetCell.VerticalAlignment = va
                 Catch ex As Exception
@@ -417,6 +417,25 @@ Public NotInheritable Class DataDrilldown
             Insight.Configuration.ExcelProviders.Application.ActiveSheet.Names.Add(
             nameManger.DrilldownSheetName, sheetName, DataObject.ForceShowNames)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Writes the drill-down (header, records, footer) from the starting cell and formats it.
+    ''' </summary>
+    Private Function InsertDrilldown(startCell As IRange) As IRange
+        Dim footerNeeded As Boolean = FooterRequired()
+        DestinationRange = CreateShape(startCell)
+        If Not FillRange(DataTableToInsert, True, footerNeeded) Then
+            If footerNeeded OrElse DataTableToInsert.Rows.Count > 0 Then Me.RefreshErrorsoccurred = True
+        End If
+        ApplyStyle()
+        Return DestinationRange
+    End Function
+
+    Public Overrides Sub ApplyStyle()
+        SetRangeColumnWidths(DestinationRange)
+        SetFormats(DestinationRange, True, FooterRequired())
+        ApplyHyperlinks()
     End Sub
 
     Protected Overloads Function CreateShape(startingCell As IRange) As IRange

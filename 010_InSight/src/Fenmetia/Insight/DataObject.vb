@@ -2289,6 +2289,29 @@ Public MustInherit Class DataObject
         End If
     End Function
 
+    ''' <summary>
+    ''' The range a new object fills from its starting cell: one row per record (one for the
+    ''' empty-result message when there is none), plus the header and footer rows, by one
+    ''' column per result column. A Table lays the records across columns instead.
+    ''' </summary>
+    Protected Function CreateShape(startingCell As IRange) As IRange
+        Return CreateShape(startingCell, ExecutionResult, XDIFObject, ObjectType, HeaderRequired(), XDIFObjectBase_AutoGenerateCOlumns.AutoGenerateColumns(XDIFObject), FooterRequired())
+    End Function
+
+    Protected Shared Function CreateShape(startingCell As IRange, table As System.Data.DataTable, xdifObject As XDIFObjectBase, objectType As XDIFObjectType, hasHeader As Boolean, autoColumns As Boolean, hasFooter As Boolean) As IRange
+        If startingCell Is Nothing Then Throw New ArgumentNullException("startingCell")
+        If table Is Nothing Then Throw New ArgumentNullException("table")
+        Dim recordCount As Integer = Math.Max(table.Rows.Count, 1)
+        If hasHeader Then recordCount += 1
+        If hasFooter Then recordCount += 1
+        Dim columnCount As Integer = Math.Max(table.Columns.Count, 1)
+        Dim top As IRange = startingCell.Cells(1, 1)
+        If objectType = XDIFObjectType.Table Then
+            Return startingCell.Worksheet.Range(top.RowFirst, top.RowFirst + columnCount - 1, top.ColumnFirst, top.ColumnFirst + recordCount - 1)
+        End If
+        Return startingCell.Worksheet.Range(top.RowFirst, top.RowFirst + recordCount - 1, top.ColumnFirst, top.ColumnFirst + columnCount - 1)
+    End Function
+
     Protected Function FooterRequired() As Boolean
         If Me.ResultColumns Is Nothing Then Return False
         ' A footer is needed when a column that shows a footer has an aggregate or a grand total

@@ -8,8 +8,8 @@ Namespace Fenmetia.Insight
         Implements IDisposable
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            For Each item In Me.OfType(Of IDisposable)()
-                item.Dispose()
+            For Each disposable In Me.OfType(Of IDisposable)()
+                disposable.Dispose()
             Next
             Clear()
         End Sub

@@ -59,7 +59,7 @@ Public Module IWorkbook_Extensions
     Public Sub RemoveLookupButtonsX(ByVal target As IWorkbook)
         ' Indexes from 0, matching this Worksheets interface.
         For index As Integer = 0 To target.Worksheets.Count - 1
-            Worksheet_LookupButton.RemoveLookupButton(target.Worksheets(index))
+            IRange_lookupButtons.RemoveLookupButton(target.Worksheets(index))
         Next
     End Sub
 

@@ -233,6 +233,15 @@ Partial Public Class NameManager
 		Return GetDestinationRange(True)
 	End Function
 
+	''' <summary>
+	''' The A1 address of the destination range, or #REF! when it no longer resolves.
+	''' </summary>
+	Public Function GetDestinationAddress() As String
+		Dim destination As IRange = GetDestinationRange()
+		If destination Is Nothing Then Return BADREF
+		Return destination.Address(True, True, xlReferenceStyle.xlA1)
+	End Function
+
 	Public Function GetDestinationRange(fixIfRequired As Boolean) As IRange
 		If Worksheet Is Nothing Then
 			Return Nothing

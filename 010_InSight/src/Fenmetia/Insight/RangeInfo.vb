@@ -103,6 +103,16 @@ Namespace Fenmetia.Insight
 
         End Function
 
+        ''' <summary>True when the given sheet row lies within this range's rows.</summary>
+        Public Function IsOverlapingOnRow(row As Integer) As Boolean
+            Return row >= RowFirst AndAlso row <= RowLast
+        End Function
+
+        ''' <summary>True when the given sheet column lies within this range's columns.</summary>
+        Public Function IsOverlapingOnColumn(column As Integer) As Boolean
+            Return column >= ColumnFirst AndAlso column <= ColumnLast
+        End Function
+
         Public Overrides Function ToString() As String
             Return Address
         End Function

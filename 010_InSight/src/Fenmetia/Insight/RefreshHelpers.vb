@@ -199,7 +199,7 @@ Namespace Fenmetia.Insight
                RefreshTracker.BeginRefreshTracking()
             End If
 
-            For Each dObj In range.GetDataObjects()
+            For Each dObj In RangeHelpers.GetDataObjects(range)
                UpdateObject(dObj.UniqueId, range.Application, overrideRefreshMode)
             Next
 
@@ -212,7 +212,7 @@ Namespace Fenmetia.Insight
             If recalculate Then
                Dim relockCells As IList(Of IRange) = Nothing
                If RefreshLockedCells Then
-                  relockCells = range.Unlock()
+                  relockCells = DropFormulasHelper.Unlock(range)
                End If
 
                ' Turn off Refreshing here so that the queries aren't run again.
@@ -277,7 +277,7 @@ Namespace Fenmetia.Insight
                   ' the relock set.
                   If Not w.ProtectContents Then
                      Dim wsName = w.Name
-                     For Each r In w.Unlock
+                     For Each r In DropFormulasHelper.Unlock(w)
                         lockedCells.Add(New KeyValuePair(Of String, String)(wsName, r.Address(True, True, XlReferenceStyle.xlA1, True, Nothing)))
                      Next
                   End If
