@@ -115,7 +115,7 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			FromClause = new DataSourceGroup(queryBuilder, null, this);
 		}
 
-		public SubQuery Owner { get; }
+		public SubQuery Owner { get; internal set; }
 
 		/// <summary>UNION, UNION ALL, EXCEPT or INTERSECT before this part (empty for the first).</summary>
 		public string UnionOperator { get; set; } = string.Empty;
@@ -295,8 +295,6 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 
 		/// <summary>The row's expression (without its aggregate).</summary>
 		public AstNode Expression { get; private set; }
-
-		internal void SetExpressionUnbound(AstNode expression) => Expression = expression;
 
 		internal void SetExpression(AstNode expression)
 		{

@@ -337,32 +337,11 @@ namespace ActiveDatabaseSoftware.ActiveQueryBuilder
 			return query;
 		}
 
+		/// <summary>Moves a union part parsed inside brackets into the enclosing query.</summary>
 		private static UnionSubQuery Rehome(UnionSubQuery part, SubQuery owner)
 		{
-			if (part.Owner == owner) return part;
-			var copy = new UnionSubQuery(part.QueryBuilder, owner) { UnionOperator = part.UnionOperator, Distinct = part.Distinct, Top = part.Top, Tail = part.Tail };
-			copy.QueryColumnList.Items.AddRange(part.QueryColumnList.Items.Select(i => CopyRow(i, copy.QueryColumnList)));
-			copy.FromClause.Items.AddRange(part.FromClause.Items);
-			copy.FromClause.Links.AddRange(part.FromClause.Links);
-			copy.ExtraWhere.AddRange(part.ExtraWhere);
-			copy.ExtraHaving.AddRange(part.ExtraHaving);
-			return copy;
-		}
-
-		private static QueryColumnListItem CopyRow(QueryColumnListItem row, QueryColumnList owner)
-		{
-			var copy = new QueryColumnListItem(owner)
-			{
-				AliasString = row.AliasString,
-				Select = row.Select,
-				Grouping = row.Grouping,
-				AggregateString = row.AggregateString,
-				ConditionType = row.ConditionType
-			};
-			copy.SetExpressionUnbound(row.Expression);
-			for (int k = 0; k < row.ConditionStrings.Count; k++) copy.ConditionStrings[k] = row.ConditionStrings[k];
-			if (row.SortType != ItemSortType.NotSorted) { copy.SortType = row.SortType; copy.SortOrder = row.SortOrder; }
-			return copy;
+			part.Owner = owner;
+			return part;
 		}
 
 		private void Tail(UnionSubQuery last)
