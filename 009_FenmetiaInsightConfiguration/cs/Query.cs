@@ -200,17 +200,27 @@ namespace Fenmetia.Insight.Configuration
         public static string ResolveQueryText(IDataProvider dataProvider, string queryText, ParameterCollection parameters, ICollection<Parameter> resolvedParameters)
         {
             if (string.IsNullOrEmpty(queryText) || parameters == null) return queryText;
-            var prefix = dataProvider == null || string.IsNullOrEmpty(dataProvider.ParameterPrefix) ? "@" : dataProvider.ParameterPrefix;
+            var prefix = Prefix(dataProvider);
             var result = queryText;
             foreach (var parameter in parameters.OrderByDescending(p => p.Name.Length))
             {
-                var pattern = Regex.Escape(prefix + parameter.Name) + @"\b";
+                var pattern = TokenPattern(prefix, parameter.Name);
                 if (!Regex.IsMatch(result, pattern, RegexOptions.IgnoreCase)) continue;
                 var literal = ToSqlLiteral(parameter.QueryValue, dataProvider);
                 result = Regex.Replace(result, pattern, literal.Replace("$", "$$"), RegexOptions.IgnoreCase);
                 if (resolvedParameters != null) resolvedParameters.Add(parameter);
             }
             return result;
+        }
+
+        private static string Prefix(IDataProvider dataProvider)
+        {
+            return dataProvider == null || string.IsNullOrEmpty(dataProvider.ParameterPrefix) ? "@" : dataProvider.ParameterPrefix;
+        }
+
+        private static string TokenPattern(string prefix, string name)
+        {
+            return Regex.Escape(prefix + name) + @"(?![\w])";
         }
 
         /// <summary>The query text with the parameters as NULL, so it parses as plain SQL.</summary>
@@ -232,13 +242,14 @@ namespace Fenmetia.Insight.Configuration
             return ResolveQueryText(dataProvider, clientFilter, parameters);
         }
 
+        /// <summary>A value as SQL text: strings in the provider's text qualifier (default ').</summary>
         private static string ToSqlLiteral(object value, IDataProvider dataProvider)
         {
             if (value == null || value is DBNull) return "NULL";
             if (value is string)
             {
-                var text = (string)value;
-                return text;
+                var qualifier = dataProvider == null || string.IsNullOrEmpty(dataProvider.ParameterTextQualifier) ? "'" : dataProvider.ParameterTextQualifier;
+                return qualifier + ((string)value).Replace(qualifier, qualifier + qualifier) + qualifier;
             }
             if (value is DateTime) return "'" + ((DateTime)value).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'";
             if (value is bool) return ((bool)value) ? "1" : "0";
@@ -256,7 +267,32 @@ namespace Fenmetia.Insight.Configuration
             var command = dbConnection.CreateCommand();
             var provider = Connection.DataProvider;
             var text = Query.ResolvedQueryText(provider.ParameterPrefix, parameters);
-            command.CommandText = ResolveQueryText(provider, text, parameters);
+            if (provider.PassParametersAs == PassParametersAs.Literal || DataProvider.LiteralParameterOverride || parameters == null)
+            {
+                command.CommandText = ResolveQueryText(provider, text, parameters);
+            }
+            else
+            {
+                // The values go to the database as command parameters; only lists of values
+                // (several values for one parameter) are written into the text.
+                var prefix = Prefix(provider);
+                foreach (var parameter in parameters.OrderByDescending(p => p.Name.Length))
+                {
+                    var pattern = TokenPattern(prefix, parameter.Name);
+                    if (!Regex.IsMatch(text, pattern, RegexOptions.IgnoreCase)) continue;
+                    var value = parameter.QueryValue;
+                    if (value is System.Collections.IEnumerable && !(value is string) && !(value is byte[]))
+                    {
+                        text = Regex.Replace(text, pattern, ToSqlLiteral(value, provider).Replace("$", "$$"), RegexOptions.IgnoreCase);
+                        continue;
+                    }
+                    var dbParameter = command.CreateParameter();
+                    dbParameter.ParameterName = prefix + parameter.Name;
+                    dbParameter.Value = value ?? DBNull.Value;
+                    command.Parameters.Add(dbParameter);
+                }
+                command.CommandText = text;
+            }
             if (commandTimeout > 0) command.CommandTimeout = commandTimeout;
             else if (Connection.CommandTimeout > 0) command.CommandTimeout = Connection.CommandTimeout;
             return command;

@@ -1,0 +1,90 @@
+// Stand-in for Microsoft.JScript.JScriptCodeProvider (the .NET Framework's JScript compiler, not on
+// Mono). It compiles the one kind of source its caller gives it — a JScript package with a class
+// whose method returns eval(expr) — into the evaluator below, which evaluates the expression with
+// the Jint JavaScript interpreter (a served package).
+using System;
+using System.CodeDom;
+using System.CodeDom.Compiler;
+using System.IO;
+using System.Text.RegularExpressions;
+
+namespace Microsoft.JScript
+{
+    public class JScriptCodeProvider : CodeDomProvider
+    {
+        public override string FileExtension
+        {
+            get { return "js"; }
+        }
+
+        [Obsolete("Callers of the JScript provider use CreateCompiler.")]
+        public override ICodeCompiler CreateCompiler()
+        {
+            return new EvalCompiler();
+        }
+
+        [Obsolete("Not supported by the stand-in.")]
+        public override ICodeGenerator CreateGenerator()
+        {
+            throw new NotSupportedException();
+        }
+
+        private sealed class EvalCompiler : ICodeCompiler
+        {
+            private static readonly Regex EvalClass = new Regex(
+                @"package\s+(?<package>\w+)\s*\{\s*class\s+(?<class>\w+)\s*\{\s*public\s+function\s+(?<method>\w+)\s*\(\s*\w+\s*:\s*String\s*\)\s*:\s*Object\s*\{\s*return\s+eval\s*\(\s*\w+\s*\)\s*;\s*\}\s*\}\s*\}",
+                RegexOptions.Singleline);
+
+            public CompilerResults CompileAssemblyFromSource(CompilerParameters options, string source)
+            {
+                var results = new CompilerResults(new TempFileCollection());
+                var match = EvalClass.Match(source ?? string.Empty);
+                if (!match.Success || match.Groups["package"].Value != "Evaluator" || match.Groups["class"].Value != "Evaluator" || match.Groups["method"].Value != "Eval")
+                {
+                    results.Errors.Add(new CompilerError(string.Empty, 0, 0, "JS0000", "The JScript stand-in compiles only the Evaluator.Evaluator eval class."));
+                    return results;
+                }
+                results.CompiledAssembly = typeof(global::Evaluator.Evaluator).Assembly;
+                return results;
+            }
+
+            public CompilerResults CompileAssemblyFromSourceBatch(CompilerParameters options, string[] sources)
+            {
+                return CompileAssemblyFromSource(options, sources != null && sources.Length == 1 ? sources[0] : null);
+            }
+
+            public CompilerResults CompileAssemblyFromFile(CompilerParameters options, string fileName)
+            {
+                return CompileAssemblyFromSource(options, File.ReadAllText(fileName));
+            }
+
+            public CompilerResults CompileAssemblyFromFileBatch(CompilerParameters options, string[] fileNames)
+            {
+                return CompileAssemblyFromFile(options, fileNames != null && fileNames.Length == 1 ? fileNames[0] : null);
+            }
+
+            public CompilerResults CompileAssemblyFromDom(CompilerParameters options, CodeCompileUnit compilationUnit)
+            {
+                throw new NotSupportedException();
+            }
+
+            public CompilerResults CompileAssemblyFromDomBatch(CompilerParameters options, CodeCompileUnit[] compilationUnits)
+            {
+                throw new NotSupportedException();
+            }
+        }
+    }
+}
+
+namespace Evaluator
+{
+    /// <summary>The compiled eval class: evaluates a JScript expression and returns its value.</summary>
+    public class Evaluator
+    {
+        public object Eval(string expr)
+        {
+            var engine = new Jint.Engine();
+            return engine.Evaluate(expr ?? string.Empty).ToObject();
+        }
+    }
+}
