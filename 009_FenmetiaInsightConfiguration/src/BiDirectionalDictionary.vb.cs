@@ -27,8 +27,8 @@ namespace Fenmetia.Insight.Configuration
         /// </summary>
         public void Add(TFirst first, TSecond second)
         {
-            Contract.Requires<ArgumentNullException>(first != null);
-            Contract.Requires<ArgumentNullException>(second != null);
+            DebugUtilities.Requires<ArgumentNullException>(first != null);
+            DebugUtilities.Requires<ArgumentNullException>(second != null);
 
             if (firstToSecond.ContainsKey(first))
             {

@@ -415,7 +415,7 @@ namespace Fenmetia.Insight.Configuration
 
         private DBColumn GetColumn(QueryColumnListItem criteriaItem)
         {
-            System.Diagnostics.Contracts.Contract.Requires<ArgumentNullException>(criteriaItem != null, "criteriaItem IsNot Nothing");
+            DebugUtilities.Requires<ArgumentNullException>(criteriaItem != null, "criteriaItem IsNot Nothing");
 
 
             CriteriaItemManager ci = new CriteriaItemManager(criteriaItem, CaseSensitive);

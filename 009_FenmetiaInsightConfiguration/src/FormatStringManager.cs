@@ -159,10 +159,10 @@ namespace Fenmetia.Insight.Configuration
         public static string GetIndexBasedFormatString(IDBColumn column, DataTable DataTable, ParameterCollection @params,
                                                        DataProvider dataProvider, string formatString)
         {
-            Contract.Requires<ArgumentNullException>(column != null);
-            Contract.Requires<ArgumentNullException>(DataTable != null);
-            Contract.Requires<ArgumentNullException>(@params != null);
-            Contract.Requires<ArgumentNullException>(dataProvider != null);
+            DebugUtilities.Requires<ArgumentNullException>(column != null);
+            DebugUtilities.Requires<ArgumentNullException>(DataTable != null);
+            DebugUtilities.Requires<ArgumentNullException>(@params != null);
+            DebugUtilities.Requires<ArgumentNullException>(dataProvider != null);
 
             var fieldNames = new List<string>();
 
@@ -194,9 +194,9 @@ namespace Fenmetia.Insight.Configuration
         public static string GetIndexBasedFormatString(
             string dataFormatString, ICollection<string> fieldNames, ICollection<Parameter> @params, DataProvider dataProvider)
         {
-            Contract.Requires<ArgumentNullException>(fieldNames != null);
-            Contract.Requires<ArgumentNullException>(@params != null);
-            Contract.Requires<ArgumentNullException>(dataProvider != null);
+            DebugUtilities.Requires<ArgumentNullException>(fieldNames != null);
+            DebugUtilities.Requires<ArgumentNullException>(@params != null);
+            DebugUtilities.Requires<ArgumentNullException>(dataProvider != null);
             if (!string.IsNullOrEmpty(dataFormatString))
             {
                 // Every "{" is first hidden as "<<<". Only braces that open a known field or
@@ -316,8 +316,8 @@ namespace Fenmetia.Insight.Configuration
         public static string ResolveIndexBasedFormatString(string dataFormatString, DataTable DataTable, int rowIndex,
                               NamedConfigurationNodeCollection<Parameter> @params, DataType dataType)
         {
-            Contract.Requires<ArgumentNullException>(DataTable != null);
-            Contract.Requires<ArgumentNullException>(@params != null);
+            DebugUtilities.Requires<ArgumentNullException>(DataTable != null);
+            DebugUtilities.Requires<ArgumentNullException>(@params != null);
 
             var fieldValues = new List<object>();
             // One value per column is read from the given row, in column order, so the indices
@@ -369,8 +369,8 @@ namespace Fenmetia.Insight.Configuration
         public static string ResolveIndexBasedFormatString(string dataFormatString, System.Collections.IList fieldValues,
                               NamedConfigurationNodeCollection<Parameter> @params, DataType dataType)
         {
-            Contract.Requires<ArgumentNullException>(fieldValues != null);
-            Contract.Requires<ArgumentNullException>(@params != null);
+            DebugUtilities.Requires<ArgumentNullException>(fieldValues != null);
+            DebugUtilities.Requires<ArgumentNullException>(@params != null);
 
             if (!string.IsNullOrEmpty(dataFormatString))
             {
@@ -745,8 +745,8 @@ namespace Fenmetia.Insight.Configuration
                                                     IEnumerable<Parameter> parameters, string prefix,
                                                     int maxIterations, bool isUserFriendly)
         {
-            Contract.Requires<ArgumentNullException>(inputString != null);
-            Contract.Requires<ArgumentNullException>(parameters != null);
+            DebugUtilities.Requires<ArgumentNullException>(inputString != null);
+            DebugUtilities.Requires<ArgumentNullException>(parameters != null);
 
             var returnValue = inputString;
 

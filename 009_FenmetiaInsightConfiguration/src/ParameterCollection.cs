@@ -197,8 +197,8 @@ namespace Fenmetia.Insight.Configuration
         /// </summary>
         internal void HandleItemReorder(Parameter item)
         {
-            Contract.Requires<ArgumentNullException>(item != null);
-            Contract.Requires<ArgumentException>(item.Parent == this);
+            DebugUtilities.Requires<ArgumentNullException>(item != null);
+            DebugUtilities.Requires<ArgumentException>(item.Parent == this);
             if (this.HasAtLeast(2))
             {
                 base.Remove(item);

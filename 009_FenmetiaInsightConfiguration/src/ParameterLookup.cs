@@ -289,8 +289,8 @@ namespace Fenmetia.Insight.Configuration
         /// </summary>
         public ICollection<DBTable> ResolvedLookupTables(ParameterCollection parameters, Connection connection)
         {
-            Contract.Requires<ArgumentNullException>(parameters != null, "parameters IsNot Nothing");
-            Contract.Requires<ArgumentNullException>(connection != null, "connection IsNot Nothing");
+            DebugUtilities.Requires<ArgumentNullException>(parameters != null, "parameters IsNot Nothing");
+            DebugUtilities.Requires<ArgumentNullException>(connection != null, "connection IsNot Nothing");
             var ret = new List<DBTable>();
 
             var model = connection.GetDBModel();

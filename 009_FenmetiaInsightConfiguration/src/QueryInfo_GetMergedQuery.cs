@@ -13,8 +13,8 @@ namespace Fenmetia.Insight.Configuration
         /// </summary>
         public static QueryInfo GetMergedQuery(QueryInfo target, IQuery other)
         {
-            Contract.Requires<ArgumentNullException>(target != null);
-            Contract.Requires<ArgumentNullException>(other != null);
+            DebugUtilities.Requires<ArgumentNullException>(target != null);
+            DebugUtilities.Requires<ArgumentNullException>(other != null);
 
             var expression = new QueryInfo();
             var result = expression;

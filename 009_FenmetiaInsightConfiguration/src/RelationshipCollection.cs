@@ -21,8 +21,8 @@ namespace Fenmetia.Insight.Configuration
         /// </summary>
         public IList<Relationship> GetRelationships(string fromDBTable, IEnumerable<string> fromKeys, string toDBTable, IEnumerable<string> toKeys, bool caseSensitive)
         {
-            Contract.Requires<ArgumentException>(!String.IsNullOrWhiteSpace(fromDBTable), "fromDBTable is missing");
-            Contract.Requires<ArgumentException>(!String.IsNullOrWhiteSpace(toDBTable), "toDBTable is missing");
+            DebugUtilities.Requires<ArgumentException>(!String.IsNullOrWhiteSpace(fromDBTable), "fromDBTable is missing");
+            DebugUtilities.Requires<ArgumentException>(!String.IsNullOrWhiteSpace(toDBTable), "toDBTable is missing");
             // One flag picks both the string comparison for table names and the comparer for
             // column names, so both are matched the same way.
             var comparison = caseSensitive.GetOrdinalComparison();

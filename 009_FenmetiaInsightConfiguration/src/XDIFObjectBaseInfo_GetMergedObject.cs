@@ -12,8 +12,8 @@ namespace Fenmetia.Insight.Configuration
     {
         public static T GetMergedObject<T>(this T target, IXDIFObjectBase other) where T : XDIFObjectBaseInfo
         {
-            Contract.Requires<ArgumentNullException>(target != null);
-            Contract.Requires<ArgumentNullException>(other != null);
+            DebugUtilities.Requires<ArgumentNullException>(target != null);
+            DebugUtilities.Requires<ArgumentNullException>(other != null);
 
             // A fresh instance of T is created, so T needs a public parameterless constructor.
             var result = Activator.CreateInstance<T>();
