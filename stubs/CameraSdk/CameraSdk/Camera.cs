@@ -93,7 +93,11 @@ public class Camera : IDisposable
     /// <summary>Feature packs are not offered by the simulated camera.</summary>
     public bool SupportsFeaturePackRequests() => false;
 
-    public void EnableFeaturePack(string featurePack) =>
+    /// <summary>
+    /// Unlocks a paid feature pack with the vendor's authorization and returns the number of
+    /// properties it adds. The simulated camera has no feature packs, so every authorization is refused.
+    /// </summary>
+    public int EnableFeaturePack(byte[] authorization) =>
         throw new SdkException(ErrorCode.NotSupported, "The camera takes no feature packs");
 
     private Camera CheckOpen() =>

@@ -81,10 +81,10 @@ public class MetaObject
     public string GetString(ref bool error) { error = false; return Encoding.UTF8.GetString(Bytes); }
     public byte[] GetUBytes(ref bool error) { error = false; return [.. Bytes]; }
 
-    public (uint Numerator, uint Denominator) GetURational(ref bool error) =>
+    public (uint nom, uint denom) GetURational(ref bool error) =>
         Read(8, ref error) ? (BinaryPrimitives.ReadUInt32LittleEndian(Bytes), BinaryPrimitives.ReadUInt32LittleEndian(Bytes.AsSpan(4))) : (0u, 0u);
 
-    public (int Numerator, int Denominator) GetSRational(ref bool error) =>
+    public (int nom, int denom) GetSRational(ref bool error) =>
         Read(8, ref error) ? (BinaryPrimitives.ReadInt32LittleEndian(Bytes), BinaryPrimitives.ReadInt32LittleEndian(Bytes.AsSpan(4))) : (0, 0);
 
     private bool Read(int size, ref bool error)
@@ -107,8 +107,8 @@ public class MetaObject
             MetaData.TypeSLong => GetSLong(ref error),
             MetaData.TypeFloat => GetFloat(ref error),
             MetaData.TypeDouble => GetDouble(ref error),
-            MetaData.TypeRational => GetURational(ref error) is var r && r.Denominator != 0 ? (double)r.Numerator / r.Denominator : 0,
-            MetaData.TypeSRational => GetSRational(ref error) is var s && s.Denominator != 0 ? (double)s.Numerator / s.Denominator : 0,
+            MetaData.TypeRational => GetURational(ref error) is var r && r.denom != 0 ? (double)r.nom / r.denom : 0,
+            MetaData.TypeSRational => GetSRational(ref error) is var s && s.denom != 0 ? (double)s.nom / s.denom : 0,
             MetaData.TypeASCII => double.TryParse(GetString(ref error), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out double d) ? d : 0,
             _ => 0
         };
@@ -122,8 +122,8 @@ public class MetaObject
         {
             MetaData.TypeASCII => GetString(ref error).TrimEnd('\0'),
             MetaData.TypeBlob => Convert.ToHexString(maxBytesInBlob > 0 && Bytes.Length > maxBytesInBlob ? Bytes[..(int)maxBytesInBlob] : Bytes),
-            MetaData.TypeRational => GetURational(ref error) is var r ? $"{r.Numerator}/{r.Denominator}" : null,
-            MetaData.TypeSRational => GetSRational(ref error) is var s ? $"{s.Numerator}/{s.Denominator}" : null,
+            MetaData.TypeRational => GetURational(ref error) is var r ? $"{r.nom}/{r.denom}" : null,
+            MetaData.TypeSRational => GetSRational(ref error) is var s ? $"{s.nom}/{s.denom}" : null,
             MetaData.TypeIFD => string.Empty,
             _ => AsDouble().ToString(System.Globalization.CultureInfo.InvariantCulture)
         };
