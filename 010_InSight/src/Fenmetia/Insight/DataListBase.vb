@@ -519,7 +519,7 @@ Namespace Fenmetia.Insight
             End If
         End Sub
 
-        Private Sub ValidateDestination()
+        Private Overloads Sub ValidateDestination()
             If DestinationRange.ColumnLast = IWorksheet_MaxRowsAndCols.MaxColIndex(Worksheet) _
                AndAlso DestinationRange.RowLast = IWorksheet_MaxRowsAndCols.MaxRowIndex(Worksheet) Then
                 Throw New InsightException("Entire worksheet selected: please select a single cell or range of cells to insert list into.")

@@ -1,3 +1,4 @@
+Imports System.Runtime.CompilerServices
 Imports System.Threading
 
 Namespace Fenmetia.Insight
@@ -10,6 +11,7 @@ Public Module DataTable_MergeWith
 	''' <param name="protectIndexes">RowIndexes that correspond to protected rows. Even if they would otherwise be modified/removed, they will be left unchanged.</param>
 	''' <param name="searchColumnIndexes">The column indexes to compare values when evaluating matching row pairs.</param>
 	''' <param name="originalColumnCount">The column count to compare against if searchColumnIndexes are exhausted.</param>
+	<Extension()>
 	Public Function MergeWith(ByVal target As Data.DataTable, ByVal dataTable2 As Data.DataTable, ByVal searchColumnIndexes As ICollection(Of Integer), ByVal originalColumnCount As Integer, ByVal protectIndexes As ICollection(Of Integer)) As MergeResult
 		' Both steps change protectIndexes in place, so callers see shifted positions afterwards.
 		If target Is Nothing Then Throw New ArgumentNullException("dataTable1")

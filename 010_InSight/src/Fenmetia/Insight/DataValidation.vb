@@ -232,12 +232,12 @@ Namespace Fenmetia.Insight
             Return fillIt
         End Function
 
-        Public Function SetSelectedValues(ByVal values As IList) As Boolean
+        Public Function SetSelectedValues(ByVal values As Collections.IList) As Boolean
             ' Fills the lookup row or column of the active cell.
             Return SetSelectedValues(values, ExcelProviders.Application.ActiveCell)
         End Function
 
-        Public Function SetSelectedValues(ByVal values As IList, ByVal activeCell As IRange) As Boolean
+        Public Function SetSelectedValues(ByVal values As Collections.IList, ByVal activeCell As IRange) As Boolean
             Dim isMergedCell As Boolean = False
             Return FillRange(values, InsertColumnHeaders, GetLookupRange(activeCell, isMergedCell))
         End Function
@@ -267,7 +267,7 @@ Namespace Fenmetia.Insight
             Return values
         End Function
 
-        Private Overloads Function FillRange(ByVal values As IList, ByVal includeColumnHeaders As Boolean, ByVal range As IRange) As Boolean
+        Private Overloads Function FillRange(ByVal values As Collections.IList, ByVal includeColumnHeaders As Boolean, ByVal range As IRange) As Boolean
             Dim selectItems = SelectedItems.GetVisibleSelectItems
             Dim list As IEnumerable(Of Object)
             If TypeOf values Is Object(,) Then
@@ -323,8 +323,8 @@ Namespace Fenmetia.Insight
             Return True
         End Function
 
-        Private Function GetExecutionResultMatchingRowValues(ByVal data As Data.DataTable, ByVal range As IRange) As IList
-            Dim values As IList = Nothing
+        Private Function GetExecutionResultMatchingRowValues(ByVal data As Data.DataTable, ByVal range As IRange) As Collections.IList
+            Dim values As Collections.IList = Nothing
             Dim columnIndex = 0
             Dim selectItemIndex = 1
             ' Picks a key column to find the data row that matches the cell. columnIndex is its
@@ -368,7 +368,7 @@ Namespace Fenmetia.Insight
             End If
             Return values
         End Function
-        Public Function GetExecutionResultFirstRowValues(ByVal data As System.Data.DataTable) As IList
+        Public Function GetExecutionResultFirstRowValues(ByVal data As System.Data.DataTable) As Collections.IList
             Dim values As New ArrayList
             ' An empty table, or one with no columns, yields a single "Empty List" entry.
             If data.Rows.Count > 0 AndAlso data.Rows(0).ItemArray.Length > 0 Then

@@ -94,7 +94,7 @@ Namespace Fenmetia.Insight
             'Get list of formulas to be locked/dropped
             Dim formulasToDrop As IEnumerable(Of String) = GetDroppableFormulas(includeLists)
 
-            Dim formulasDropped As Integer = sheet.UsedRange.DropFormulas(formulasToDrop)
+            Dim formulasDropped As Integer = sheet.UsedRange.DropFormulas(formulasToDrop, DropMode.All)
 
             If includeLists Then DropFormulasHelper.DropLists(sheet)
 
@@ -248,7 +248,7 @@ Namespace Fenmetia.Insight
                 ' A list is dropped only when its whole destination lies inside the range; a
                 ' partial overlap is left alone.
                 If destinationRange.Address(True, True, XlReferenceStyle.xlA1, False, Nothing) = intersect.Address(True, True, XlReferenceStyle.xlA1, False, Nothing) Then
-                    destinationRange.DropFormulas({"LI"})
+                    destinationRange.DropFormulas({"LI"}, DropMode.All)
                     nm.DeleteObjectNames()
                 End If
             Next

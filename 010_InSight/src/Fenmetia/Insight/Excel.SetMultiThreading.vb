@@ -27,7 +27,7 @@ Namespace Fenmetia.Insight
 		Public Function CheckMultiThreadSettings(target As IApplication) As Boolean
 			CheckMultiThreadSettings = False
 			' Multithreading is only supports for 2007 and higher
-			If target.GetExcelVersion > 11 Then
+			If ExcelHelpers.GetExcelVersion(target) > 11 Then
 				Dim threadCount As Integer = target.MultiThreadedCalculation.ThreadCount
 				' Only raises the count and never lowers it, and leaves disabled multithreading
 				' alone: 8 threads become 20, 32 stay 32.

@@ -172,7 +172,7 @@ Public Class ExcelStateManager
             Static screenUpdating As Boolean
             Static screenUpdatingSet As Boolean
             If Not screenUpdatingSet Then
-                Boolean.TryParse(ConfigurationManager.AppSettings("ForceScreenUpdating"), screenUpdating)
+                Boolean.TryParse(System.Configuration.ConfigurationManager.AppSettings("ForceScreenUpdating"), screenUpdating)
                 screenUpdatingSet = True
             End If
             Return screenUpdating
@@ -185,7 +185,7 @@ Public Class ExcelStateManager
             ' is read once. A configured -1 is read again on every call.
             Static delay As Integer = -1
             If delay = -1 Then
-                Integer.TryParse(ConfigurationManager.AppSettings("ScreenUpdateDelay"), delay)
+                Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings("ScreenUpdateDelay"), delay)
             End If
             Return delay
         End Get

@@ -10,10 +10,10 @@ Public Module IRange_HasNonBlankCells
 	<System.Runtime.CompilerServices.Extension()>
 	Public Function HasNonBlankCells(target As IRange) As Boolean
 
-		Dim works As IWorksheet = CType(target.Parent, IWorksheet)
+		Dim works As IWorksheet = CType(target.Worksheet, IWorksheet)
 		' Limiting the search to the used range first keeps SpecialCells from scanning empty parts
 		' of the sheet.
-		Return target.Worksheet.UsedRange.Intersect(target).GetNonBlankCells() IsNot Nothing
+		Return target.Application.Intersect(target.Worksheet.UsedRange, target).GetNonBlankCells() IsNot Nothing
 
 	End Function
 

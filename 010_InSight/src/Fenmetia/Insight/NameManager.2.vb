@@ -622,7 +622,7 @@ Partial Public Class NameManager
 
             Dim arrayValue As New ArrayList
             Const doubleDQ As String = """"""
-            For Each val In splitVal
+            For Each val As String In splitVal
                 ' Drops a lone quote between two non-quote characters, e.g. a"b becomes ab. Then
                 ' "" becomes " and the element is prefixed with "=" for evaluation.
                 Dim newVal = Regex.Replace(val, "([^""])""([^""])", "$1$2")

@@ -32,7 +32,7 @@ Partial Public Class NameManager
 
             Dim dbModel = conn.GetDBModel()
 
-            Dim selectItems = NameManager.GetSelectItems(dbModel)
+            Dim selectItems = GetSelectItems(dbModel)
 
             Return getFixedDestinationRange(target, sourceObject, selectItems)
 

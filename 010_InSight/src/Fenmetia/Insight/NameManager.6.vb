@@ -216,7 +216,7 @@ Partial Public Class NameManager
         End If
 
         If worksheets IsNot Nothing Then
-            For Each worksheet In worksheets
+            For Each worksheet As IWorksheet In worksheets
                 Dim name = worksheet.Names(namePrefix & index.ToString("00"))
                 If name IsNot Nothing Then
                     anyDeleted = True

@@ -498,7 +498,7 @@ Partial Public Class NameManager
 
             Dim selectItemType As QueryItemType
             ' A stored type that does not parse falls back to the default QueryItemType value.
-            If Not QueryItemType.TryParse(ExcelProviders.Application.Evaluate(nameToLoad.Value).ToString, selectItemType) Then selectItemType = Nothing
+            If Not [Enum].TryParse(ExcelProviders.Application.Evaluate(nameToLoad.Value).ToString, selectItemType) Then selectItemType = Nothing
 
             selectItemTypes.Add(selectItemType)
         Next

@@ -256,7 +256,7 @@ Namespace Fenmetia.Insight
             pvt.PivotCache().WorkbookConnection.Name = ConnectionName
 
             ' Allow repeat labels - XL 2010 and later only
-            If pvt.Application.GetExcelVersion() >= 14 Then
+            If ExcelHelpers.GetExcelVersion(pvt.Application) >= 14 Then
                 pvt.RepeatAllLabels(XLPivotFieldRepeatLabels.xlRepeatLabels)
             End If
 
@@ -820,7 +820,7 @@ Namespace Fenmetia.Insight
         ''' </summary>
         Private Function GetValidPivotTableName(name As String) As String
 
-            Dim regex As String = "\b(" & Regex.Escape(If(name, String.Empty)) & ")(\d{2,2})\b"
+            Dim regex As String = "\b(" & Text.RegularExpressions.Regex.Escape(If(name, String.Empty)) & ")(\d{2,2})\b"
             Dim nameRegex As New Regex(regex, RegexOptions.IgnoreCase)
 
             Dim methods = From item In Me.Worksheet.PivotTables()

@@ -41,6 +41,10 @@ Namespace Fenmetia.Insight
             SuppressRange(NameManager.GetResolvedZeroSuppresion(application))
         End Sub
 
+        Public Shared Sub SuppressRange(address As String)
+            SuppressRange(address, ExcelProviders.Application)
+        End Sub
+
         Public Shared Sub SuppressRange(address As String, application As IApplication)
             SuppressRange(application.Range(address))
         End Sub
