@@ -207,9 +207,25 @@ namespace Fenmetia.Insight.Configuration
             }
         }
 
+        private DBModel _model;
+
+        /// <summary>
+        /// The data model of the connection: the data provider's models, bound to this connection
+        /// (built once).
+        /// </summary>
         public DBModel GetDBModel()
         {
-            return DataProvider == null ? null : DataProvider.GetDBModel();
+            if (_model == null && DataProvider != null)
+            {
+                var providerModel = DataProvider.GetDBModel();
+                if (providerModel != null)
+                {
+                    var model = new DBModel(this);
+                    model.MergeWith(providerModel);
+                    _model = model;
+                }
+            }
+            return _model;
         }
 
         public ActiveDatabaseSoftware.ActiveQueryBuilder.QueryBuilder GetQueryBuilder()

@@ -14,7 +14,22 @@ namespace Fenmetia.Insight.Configuration.Tests
         public const string ProvidersXml = @"<RootInfo>
   <DataProviders>
     <DataProvider Name=""PostgreSQL"" Description=""PostgreSQL"" Type=""Npgsql.NpgsqlConnection"" Assembly=""Npgsql""
-                  ConnectionString=""Host=@Server;Database=@Database;Username=@UserName;Password=@Password"" ParameterPrefix=""@"" />
+                  ConnectionString=""Host=@Server;Database=@Database;Username=@UserName;Password=@Password"" ParameterPrefix=""@"">
+      <Models>
+        <Model Name=""Sales"" DefaultSchema=""public"">
+          <DataTables>
+            <DataTable Name=""customers"" Schema=""public"" TableName=""customers"">
+              <DataColumns>
+                <DataColumn Name=""customer_id"" DataType=""Number"" />
+                <DataColumn Name=""name"" DataType=""String"" />
+                <DataColumn Name=""region"" DataType=""String"" />
+                <DataColumn Name=""balance"" DataType=""Number"" />
+              </DataColumns>
+            </DataTable>
+          </DataTables>
+        </Model>
+      </Models>
+    </DataProvider>
   </DataProviders>
 </RootInfo>";
 
