@@ -282,7 +282,7 @@ namespace Fenmetia.Insight.Configuration
                     if (names.Contains(Prefix + candidate + ".resources", StringComparer.OrdinalIgnoreCase))
                     {
                         var name = names.First(n => string.Equals(n, Prefix + candidate + ".resources", StringComparison.OrdinalIgnoreCase));
-                        return new ResourceManager(name.Substring(0, name.Length - ".resources".Length), assembly);
+                        return new ResourceManager(name.Substring(0, name.Length - ".resources".Length), assembly) { IgnoreCase = true };
                     }
                 }
                 return null;

@@ -26,5 +26,13 @@ namespace Fenmetia.Insight.Configuration.Tests
 
             Assert.Equal(new[] { "Alpha Ltd", "Gamma Inc" }, table.Rows.Cast<DataRow>().Select(r => (string)r["name"]));
         }
+
+        [Fact]
+        public void Unknown_connection_number_is_refused_with_its_message()
+        {
+            var error = Assert.Throws<InsightException>(() => ConnectionManager.GetConnection(99));
+
+            Assert.Equal("Connection number 99 is not valid.", error.Message);
+        }
     }
 }
