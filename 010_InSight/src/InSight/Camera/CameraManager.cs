@@ -11,7 +11,7 @@ using InSight.Camera.Alarms;
 using InSight.Camera.Services;
 using InSight.Camera.Threads;
 using InSight.EventGroups;
-using GARTARO.CameraSdk;
+using P1.CameraSdk;
 using P1Infrastructure.DataEvents;
 using P1Infrastructure.DataEventStorage;
 using P1Infrastructure.Logging;
@@ -197,7 +197,7 @@ namespace InSight.Camera {
       // and the constructor, so two scans never rebuild the same entries at once. AddIpCamera,
       // AddUsbCamera and RemoveIpCamera do not take this lock.
       lock (CameraList) {
-        var cList = new List<CameraDescriptor>(GARTARO.CameraSdk.Camera.AvailableCameras());
+        var cList = new List<CameraDescriptor>(P1.CameraSdk.Camera.AvailableCameras());
         foreach (var iSinght in cList) {
           var id = CalculateCameraId(iSinght);
           var connection = "";

@@ -1,8 +1,8 @@
 using System;
 using System.Buffers;
 using System.Runtime.InteropServices;
-using GARTARO.ImageSdk;
-using Rect = GARTARO.ImageSdk.Rect;
+using P1.ImageSdk;
+using Rect = P1.ImageSdk.Rect;
 namespace InSight.Process;
 /// <summary>
 ///     Wrapper for SDK&apos; bitmap class that allows to extract the memory

@@ -13,7 +13,7 @@ using InSight.Project;
 using InSight.TokenPathBuildingService;
 using InSight.UiStatusBar;
 using InSight.Utilities;
-using GARTARO.ImageSdk;
+using P1.ImageSdk;
 using P1Infrastructure.Logging;
 using P1WindowsFoundation.UiMessageBox;
 using P1WindowsFoundation.UiProgressBar;

@@ -1,4 +1,4 @@
-using GARTARO.ImageSdk;
+using P1.ImageSdk;
 using System;
 using System.Collections.Generic;
 

@@ -1,6 +1,6 @@
 using InSight.JsonConverters;
 using InSight.TokenPathBuildingService;
-using GARTARO.ImageSdk;
+using P1.ImageSdk;
 using P1Infrastructure.Logging;
 using System;
 using System.Text.Json.Serialization;

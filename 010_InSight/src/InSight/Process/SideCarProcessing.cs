@@ -6,12 +6,12 @@ using System.Threading.Tasks;
 using InSight.Process.SideCar;
 using InSight.Project;
 using InSight.UiStatusBar;
-using GARTARO.ImageSdk;
+using P1.ImageSdk;
 using P1Infrastructure.Localization;
 using P1Infrastructure.Logging;
 using P1WindowsFoundation.UiMessageBox;
 using P1WindowsFoundation.UiProgressBar;
-using ConvertConfig = GARTARO.ImageSdk.ConvertConfig;
+using ConvertConfig = P1.ImageSdk.ConvertConfig;
 
 namespace InSight.Process
 {

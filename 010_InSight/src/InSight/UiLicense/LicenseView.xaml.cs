@@ -1,4 +1,4 @@
-using GARTARO.CameraSdk;
+using P1.CameraSdk;
 
 using P1Infrastructure.Logging;
 using P1Infrastructure.Localization;

@@ -34,7 +34,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertySpec? spec = camera.Camera.PropertySpec((uint)propertyId);
+            P1.CameraSdk.PropertySpec? spec = camera.Camera.PropertySpec((uint)propertyId);
             if (spec == null)
                 return false;
 
@@ -55,7 +55,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertySpec? spec = camera.Camera.PropertySpec((uint)CameraDefinitions.PropertyId.FocusDriveEncoderCurrentValue);
+            P1.CameraSdk.PropertySpec? spec = camera.Camera.PropertySpec((uint)CameraDefinitions.PropertyId.FocusDriveEncoderCurrentValue);
             if (spec != null)
             {
                 // When the spec has no integer value, all three fields stay 0. A zero range
@@ -92,7 +92,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertySpec? spec = camera.Camera.PropertySpec((uint)CameraDefinitions.PropertyId.FocusDriveDistanceCurrent);
+            P1.CameraSdk.PropertySpec? spec = camera.Camera.PropertySpec((uint)CameraDefinitions.PropertyId.FocusDriveDistanceCurrent);
             if (spec != null)
             {
                 double min = 0, max = 0, current = 0;
@@ -126,7 +126,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertySpec? spec = camera.Camera.PropertySpec((uint)CameraDefinitions.PropertyId.FocusDriveEncoderTarget);
+            P1.CameraSdk.PropertySpec? spec = camera.Camera.PropertySpec((uint)CameraDefinitions.PropertyId.FocusDriveEncoderTarget);
             if (spec != null)
             {
                 uint min = 0, max = 0, target = 0;
@@ -156,7 +156,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertySpec? spec = camera.Camera.PropertySpec((uint)CameraDefinitions.PropertyId.FocusDriveDistanceTarget);
+            P1.CameraSdk.PropertySpec? spec = camera.Camera.PropertySpec((uint)CameraDefinitions.PropertyId.FocusDriveDistanceTarget);
             if (spec != null)
             {
                 double min = 0, max = 0, target = 0;
@@ -195,7 +195,7 @@ public class FocusControlService
             // The value object is read from the camera and changed in place before being written
             // back. This way it keeps whatever type fields the camera reported, and only IntValue
             // changes.
-            GARTARO.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveEncoderTarget);
+            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveEncoderTarget);
             if (valueSpec != null)
             {
                 // A uint above int.MaxValue wraps to a negative int in this cast.
@@ -220,7 +220,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveEncoderTarget);
+            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveEncoderTarget);
             if (valueSpec != null)
             {
                 // A missing IntValue reads as 0, which cannot be told apart from a real encoder
@@ -242,7 +242,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveEncoderCurrentValue);
+            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveEncoderCurrentValue);
             if (valueSpec != null)
             {
                 return (int)(valueSpec.IntValue ?? 0);
@@ -262,7 +262,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveDistanceTarget);
+            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveDistanceTarget);
             if (valueSpec != null)
             {
                 if (valueSpec.FloatValue != null)
@@ -285,7 +285,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveDistanceCurrent);
+            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveDistanceCurrent);
             if (valueSpec != null)
             {
                 if (valueSpec.FloatValue != null)
@@ -308,7 +308,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusMinDistance);
+            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusMinDistance);
             if (valueSpec != null)
             {
                 if (valueSpec.FloatValue != null)
@@ -331,7 +331,7 @@ public class FocusControlService
     {
         try
         {
-            GARTARO.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusMaxDistance);
+            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusMaxDistance);
             if (valueSpec != null)
             {
                 if (valueSpec.FloatValue != null)
@@ -366,7 +366,7 @@ public class FocusControlService
             int target = 0;
             int current = 0;
 
-            GARTARO.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveEncoderTarget);
+            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusDriveEncoderTarget);
             if (valueSpec != null)
             {
                 if (valueSpec.IntValue != null)

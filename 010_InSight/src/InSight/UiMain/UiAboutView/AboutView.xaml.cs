@@ -1,6 +1,6 @@
 using Caliburn.Micro;
 
-using GARTARO.CameraSdk;
+using P1.CameraSdk;
 
 using P1Infrastructure.Logging;
 using P1Infrastructure.Localization;
@@ -66,13 +66,13 @@ namespace InSight.UiMain.UiAboutView
             string versionString = string.Format("{0}.{1} {2}", version.major, version.minor, version.releaseType);
             string buildString = string.Format("{0}", version.build);
 
-            var imageSdkVersion = GARTARO.ImageSdk.Sdk.GetVersion();
+            var imageSdkVersion = P1.ImageSdk.Sdk.GetVersion();
             // A major version of 0 is shown as a build hash instead of a version number.
-            var imageSdk = imageSdkVersion.Major == 0 ? "#" + GARTARO.ImageSdk.Sdk.GetBuildHash() : $"{imageSdkVersion.Major}.{imageSdkVersion.Minor}.{imageSdkVersion.Build}";
-            bool supportsCuda = GARTARO.ImageSdk.Sdk.IsCudaSupported(out var cudaInfo);
+            var imageSdk = imageSdkVersion.Major == 0 ? "#" + P1.ImageSdk.Sdk.GetBuildHash() : $"{imageSdkVersion.Major}.{imageSdkVersion.Minor}.{imageSdkVersion.Build}";
+            bool supportsCuda = P1.ImageSdk.Sdk.IsCudaSupported(out var cudaInfo);
 
-            var cameraSdkVersion = GARTARO.CameraSdk.Sdk.Get.GetVersion();
-            var cameraSdk = cameraSdkVersion.Major == 0 ? "#" + GARTARO.CameraSdk.Sdk.Get.GetBuildHash() : $"{cameraSdkVersion.Major}.{cameraSdkVersion.Minor}.{cameraSdkVersion.Build}";
+            var cameraSdkVersion = P1.CameraSdk.Sdk.Get.GetVersion();
+            var cameraSdk = cameraSdkVersion.Major == 0 ? "#" + P1.CameraSdk.Sdk.Get.GetBuildHash() : $"{cameraSdkVersion.Major}.{cameraSdkVersion.Minor}.{cameraSdkVersion.Build}";
 
             StringBuilder sb = new StringBuilder();
             sb.AppendLine($"Version: {versionString} Build: {buildString} {sdkVersion}");

@@ -24,7 +24,7 @@ using Caliburn.Micro;
 using InSight.ImageFiles;
 using InSight.Process;
 using InSight.Project;
-using GARTARO.ImageSdk;
+using P1.ImageSdk;
 using P1Infrastructure.DataEvents;
 using P1Infrastructure.Localization;
 using P1Infrastructure.Logging;

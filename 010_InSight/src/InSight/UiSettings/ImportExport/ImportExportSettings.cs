@@ -4,7 +4,7 @@ using System.Text.Json;
 
 namespace InSight.UiSettings.ImportExport
 {
-    using GARTARO.ImageSdk;
+    using P1.ImageSdk;
 
     /// <summary>
     /// Reads and writes settings as a flat JSON object of names to serialized strings, and a

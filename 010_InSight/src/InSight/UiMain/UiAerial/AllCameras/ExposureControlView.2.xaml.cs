@@ -5,11 +5,11 @@ using Caliburn.Micro;
 
 using InSight.UiMain.UiCamera;
 
-using GARTARO.CameraSdk;
+using P1.CameraSdk;
 
 namespace InSight.UiMain.UiAerial.AllCameras
 {
-    using Camera = GARTARO.CameraSdk.Camera;
+    using Camera = P1.CameraSdk.Camera;
     /// <summary>
     /// Camera property row for the exposure panel; ValueToText also raises IsVisible so visibility
     /// is re-read on every value change.

@@ -2,8 +2,8 @@ using Caliburn.Micro;
 
 using InSight.UiMain.UiCamera;
 
-using GARTARO.CameraSdk;
-using GARTARO.CameraSdk.Properties;
+using P1.CameraSdk;
+using P1.CameraSdk.Properties;
 using P1Infrastructure.Logging;
 using P1Infrastructure.Localization;
 using P1Infrastructure.Utils;
@@ -13,7 +13,7 @@ using System.Windows.Controls;
 
 namespace InSight.UiMain.UiAerial.AllCameras
 {
-    using Camera = GARTARO.CameraSdk.Camera;
+    using Camera = P1.CameraSdk.Camera;
     /// <summary>
     /// Interaction logic for ExposureProgramView.xaml
     /// </summary>

@@ -11,7 +11,7 @@ using InSight.Project;
 using InSight.UiMain.UiCamera;
 using InSight.UiStatusBar;
 
-using GARTARO.CameraSdk.Utils;
+using P1.CameraSdk.Utils;
 using P1Infrastructure.Localization;
 
 namespace InSight.UiMain.UiAerial.AllCameras

@@ -5,7 +5,7 @@ using Caliburn.Micro;
 
 using InSight.UiMain.UiCamera;
 
-using GARTARO.CameraSdk;
+using P1.CameraSdk;
 
 namespace InSight.UiMain.UiAerial.AllCameras.Touch
 {

@@ -2,8 +2,8 @@ using Caliburn.Micro;
 
 using InSight.UiMain.UiCamera;
 
-using GARTARO.CameraSdk;
-using GARTARO.CameraSdk.Properties;
+using P1.CameraSdk;
+using P1.CameraSdk.Properties;
 using P1Infrastructure.Logging;
 using P1Infrastructure.Localization;
 using P1Infrastructure.Utils;
