@@ -1,0 +1,374 @@
+' The start of the add-ins. Excel loads them through Excel-DNA; neither is to be had here, so this
+' program does their part and no more: it creates the Excel stand-in and hands it to the add-ins
+' (ExcelDnaUtil.Application), loads the add-in assemblies by file name, registers their macros and
+' functions by name so that Application.Run finds them, starts each IExcelAddIn (AutoOpen) and
+' loads each ExcelRibbon (GetCustomUI, onLoad). Then it takes commands, one a line, from a script
+' file or standard input, standing in for the user. Queued macros and OnTime procedures run
+' between commands, when Excel is ready.
+'
+' Usage: mono InsightHost.exe [-d ADDIN-FOLDER] [-a A.dll;B.dll] [-n LIBRARY-NAME] [SCRIPT]   (under xvfb-run -a)
+Imports System.Collections.Concurrent
+Imports System.Configuration
+Imports System.Globalization
+Imports System.IO
+Imports System.Linq.Expressions
+Imports System.Reflection
+Imports System.Text.RegularExpressions
+Imports System.Windows.Forms
+Imports System.Windows.Threading
+Imports System.Xml.Linq
+Imports ExcelDna.Integration
+Imports ExcelDna.Integration.CustomUI
+Imports ExcelDna.Integration.Extensibility
+
+Public Module Program
+
+    Private Xl As Excel.ApplicationClass
+    Private ReadOnly AddIns As New List(Of IExcelAddIn)
+    Private ReadOnly Ribbons As New List(Of Ribbon)
+    Private ReadOnly Commands As New ConcurrentQueue(Of String)
+    Private InputEnded As Boolean
+    Private Busy As Integer          ' > 0 while a command (or the start) runs; a modal form may be open in it
+    Private ResumeAt As Date
+    Private Failures As Integer
+    Private Quitting As Boolean
+
+    ' The types Excel-DNA passes between Excel and a function.
+    Private ReadOnly ExcelTypes As Type() = {GetType(Object), GetType(String), GetType(Double), GetType(Single), GetType(Integer), GetType(Short),
+        GetType(Long), GetType(Boolean), GetType(Date), GetType(Decimal), GetType(Object()), GetType(Object(,)), GetType(Double()), GetType(Double(,))}
+
+    Public Function Main(args As String()) As Integer
+        Dim folder = AppDomain.CurrentDomain.BaseDirectory, script As String = Nothing
+        Dim files = ConfigurationManager.AppSettings("AddIns"), name = ConfigurationManager.AppSettings("LibraryName")
+        Dim i = 0
+        While i < args.Length
+            Select Case args(i)
+                Case "-d" : i += 1 : folder = args(i)
+                Case "-a" : i += 1 : files = args(i)
+                Case "-n" : i += 1 : name = args(i)
+                Case Else : script = args(i)
+            End Select
+            i += 1
+        End While
+        Dim paths = If(files, "").Split({";"c, ","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(f) Path.GetFullPath(Path.Combine(folder, f.Trim()))).ToList()
+
+        ' As Excel-DNA runs the add-ins in a domain of their own, configured by their .xll.config, the
+        ' first add-in's .dll.config (if there) configures the domain the host runs them in.
+        Dim config = If(paths.Count > 0, paths(0) & ".config", "")
+        If AppDomain.CurrentDomain.IsDefaultAppDomain() AndAlso File.Exists(config) Then
+            Dim setup As New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = config}
+            Dim hostArgs = {"-d", folder, "-a", String.Join(";", paths), "-n", name}.Concat(If(script Is Nothing, New String() {}, {script}))
+            Return AppDomain.CreateDomain(name, Nothing, setup).ExecuteAssembly(Assembly.GetEntryAssembly().Location, hostArgs.ToArray())
+        End If
+        DnaLibrary.CurrentLibrary = New DnaLibrary(name)
+
+        Dim reader As New Threading.Thread(
+            Sub()
+                Using input = If(script Is Nothing, Console.In, New StreamReader(script))
+                    Dim line = input.ReadLine()
+                    While line IsNot Nothing
+                        Commands.Enqueue(line)
+                        line = input.ReadLine()
+                    End While
+                End Using
+                InputEnded = True
+            End Sub) With {.IsBackground = True}
+
+        ' Excel's main thread: a message loop, as forms, the Windows Forms context and the dispatcher need one.
+        Dim timer As New Timer With {.Interval = 20}
+        Dim started = False
+        AddHandler timer.Tick, Sub(sender, e)
+                                   If Not started Then
+                                       started = True
+                                       reader.Start()
+                                       Busily(Sub() Start(paths))
+                                   End If
+                                   Pump()
+                               End Sub
+        timer.Start()
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        Application.Run()
+        Environment.Exit(If(Failures > 0, 1, 0))
+        Return 0
+    End Function
+
+    Private Sub Start(paths As List(Of String))
+        Xl = New Excel.ApplicationClass()
+        ExcelDnaUtil.Application = Xl
+        AddHandler ExcelIntegration.Registered, Sub(name, macro) Xl.RegisterMacro(name, macro)
+
+        Dim types As New List(Of Type)
+        For Each file In paths
+            Try
+                types.AddRange(Assembly.LoadFrom(file).GetExportedTypes())
+            Catch ex As Exception
+                Fail(New Exception($"The add-in {file} could not be loaded: {ex.Message}", ex))
+            End Try
+        Next
+
+        ' Public shared methods of public types, taking and giving what Excel can pass, are the
+        ' add-ins' macros and functions, unless they ask for explicit registration.
+        Dim delegates As New List(Of [Delegate]), attributes As New List(Of Object), arguments As New List(Of List(Of Object))
+        For Each m In types.Where(Function(t) Not t.ContainsGenericParameters).SelectMany(Function(t) t.GetMethods(BindingFlags.Public Or BindingFlags.Static Or BindingFlags.DeclaredOnly))
+            Dim attribute = m.GetCustomAttribute(Of ExcelFunctionAttribute)()
+            If m.IsSpecialName OrElse m.IsGenericMethodDefinition OrElse (attribute IsNot Nothing AndAlso attribute.ExplicitRegistration) Then Continue For
+            Dim signature = m.GetParameters().Select(Function(p) p.ParameterType).ToList()
+            If Not signature.All(Function(t) ExcelTypes.Contains(t)) OrElse Not (m.ReturnType Is GetType(Void) OrElse ExcelTypes.Contains(m.ReturnType)) Then Continue For
+            signature.Add(m.ReturnType)
+            delegates.Add([Delegate].CreateDelegate(Expression.GetDelegateType(signature.ToArray()), m))
+            attributes.Add(If(attribute, New ExcelFunctionAttribute()))
+            arguments.Add(New List(Of Object))
+        Next
+        ExcelIntegration.RegisterDelegates(delegates, attributes, arguments)
+
+        For Each t In types.Where(Function(x) GetType(IExcelAddIn).IsAssignableFrom(x) AndAlso Not x.IsAbstract)
+            Dim addIn = DirectCast(Activator.CreateInstance(t), IExcelAddIn)
+            AddIns.Add(addIn)
+            addIn.AutoOpen()
+        Next
+
+        For Each t In types.Where(Function(x) GetType(ExcelRibbon).IsAssignableFrom(x) AndAlso Not x.IsAbstract)
+            Dim ribbon As New Ribbon With {.Instance = DirectCast(Activator.CreateInstance(t), ExcelRibbon)}
+            Dim custom As Array = New Object() {}
+            ribbon.Instance.OnConnection(Xl, ext_ConnectMode.ext_cm_Startup, Nothing, custom)
+            Ribbons.Add(ribbon)
+            Dim xml = ribbon.Instance.GetCustomUI("Microsoft.Excel.Workbook")
+            If String.IsNullOrEmpty(xml) Then Continue For
+            ribbon.Xml = XElement.Parse(xml)
+            Dim onLoad = ribbon.Xml.Attribute("onLoad")
+            If onLoad IsNot Nothing Then ribbon.Call(onLoad.Value, ribbon)
+        Next
+
+        Xl.Workbooks.Add()
+        Console.WriteLine($"ready: {AddIns.Count} add-in(s), {Ribbons.Count} ribbon(s), {ExcelIntegration.Functions.Count} macro(s) and function(s)")
+    End Sub
+
+    ''' <summary>Each tick of Excel's message loop: the dispatcher's work, queued macros and due procedures when ready, then the next command.</summary>
+    Private Sub Pump()
+        Dim frame As New DispatcherFrame()
+        Dispatcher.CurrentDispatcher.BeginInvoke(DispatcherPriority.Background, New Action(Sub() frame.Continue = False))
+        Dispatcher.PushFrame(frame)
+
+        If Busy > 0 Then
+            ' Excel is inside a command (a modal form is open): only the form commands are taken.
+            Dim pending As String = Nothing
+            If Not Commands.TryPeek(pending) OrElse Not Regex.IsMatch(pending, "^\s*(forms|click|close)\b", RegexOptions.IgnoreCase) Then Return
+        Else
+            Busily(Sub()
+                       ExcelAsyncUtil.RunQueuedMacros(AddressOf Fail)
+                       Xl.RunDueProcedures()
+                   End Sub)
+            If Date.Now < ResumeAt Then Return
+        End If
+
+        Dim line As String = Nothing
+        If Not Commands.TryDequeue(line) Then
+            If InputEnded AndAlso Busy = 0 Then Quit()
+            Return
+        End If
+        Busily(Sub() Execute(line))
+    End Sub
+
+    ''' <summary>
+    ''' Runs what Excel does for a command. A form it opens modally runs a message loop of its own,
+    ''' in which a timer of this level takes the form commands (a timer does not tick inside its own tick).
+    ''' </summary>
+    Private Sub Busily(work As Action)
+        Busy += 1
+        Dim timer As New Timer With {.Interval = 20}
+        AddHandler timer.Tick, Sub(sender, e) Pump()
+        timer.Start()
+        Try
+            work()
+        Catch ex As Exception
+            Fail(ex)
+        Finally
+            timer.Dispose()
+            Busy -= 1
+        End Try
+    End Sub
+
+    Private Sub Execute(line As String)
+        Dim words = Regex.Matches(line, """([^""]*)""|(\S+)").Cast(Of Match)().Select(Function(w) If(w.Groups(1).Success, w.Groups(1).Value, w.Value)).ToList()
+        If words.Count = 0 OrElse words(0).StartsWith("#") Then Return
+        Dim rest = words.Skip(1).ToList()
+        Select Case words(0).ToLowerInvariant()
+            Case "press" : Press(rest(0), rest.Skip(1).ToList())
+            Case "run" : Show(Xl.GetType().GetMethod("Run").Invoke(Xl, New Object() {rest(0)}.Concat(rest.Skip(1).Select(AddressOf ToValue)).Concat(New Object(29) {}).Take(31).ToArray()))
+            Case "set"
+                Dim value = Regex.Match(line, "^\s*\S+\s+\S+\s?(.*)$").Groups(1).Value
+                If value.StartsWith("=") Then Xl.Range(rest(0)).Formula = value Else Xl.Range(rest(0)).Value = ToValue(value)
+            Case "get" : Show(If(Xl.Range(rest(0)).Value, ""))
+            Case "select"
+                Dim target = Xl.Range(rest(0))
+                target.Worksheet.Activate()
+                target.Select()
+            Case "rightclick" : Xl.RightClick(Xl.Range(rest(0)))
+            Case "doubleclick" : Xl.DoubleClick(Xl.Range(rest(0)))
+            Case "open" : Xl.Workbooks.Open(Path.GetFullPath(rest(0)))
+            Case "new" : Xl.Workbooks.Add()
+            Case "controls"
+                For Each ribbon In Ribbons.Where(Function(r) r.Xml IsNot Nothing)
+                    For Each control In ribbon.Xml.Descendants().Where(Function(c) c.Attribute("id") IsNot Nothing AndAlso c.Attribute("onAction") IsNot Nothing)
+                        Console.WriteLine($"{control.Attribute("id").Value}{If(ribbon.IsOn(control, "visible"), "", " (hidden)")}{If(ribbon.IsOn(control, "enabled"), "", " (disabled)")}")
+                    Next
+                Next
+            Case "forms"
+                For Each form As Form In Application.OpenForms
+                    If form.Visible Then Console.WriteLine($"{form.Name}: {form.Text}")
+                Next
+            Case "click"
+                Dim control = FindForm(rest(0)).Controls.Find(rest(1), True).FirstOrDefault()
+                If control Is Nothing Then Throw New ArgumentException($"No control {rest(1)} on {rest(0)}")
+                If TypeOf control Is IButtonControl Then DirectCast(control, IButtonControl).PerformClick() Else control.GetType().GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control, {EventArgs.Empty})
+            Case "close" : FindForm(If(rest.FirstOrDefault(), "")).Close()
+            Case "wait" : ResumeAt = Date.Now.AddMilliseconds(If(rest.Count > 0, CInt(rest(0)), 1000))
+            Case "quit" : Quit()
+            Case Else : Throw New ArgumentException($"Unknown command: {line}")
+        End Select
+    End Sub
+
+    ''' <summary>Presses a ribbon control as the user would: its onAction, with the control and, for a check box or gallery, what was chosen.</summary>
+    Private Sub Press(id As String, given As List(Of String))
+        For Each ribbon In Ribbons.Where(Function(r) r.Xml IsNot Nothing)
+            ' A control of the ribbon XML, or of the content a dynamic menu shows when opened.
+            Dim control = ribbon.Xml.Descendants().FirstOrDefault(Function(c) CStr(c.Attribute("id")) = id)
+            If control Is Nothing Then
+                control = ribbon.Xml.Descendants().Where(Function(c) c.Attribute("getContent") IsNot Nothing AndAlso ribbon.IsOn(c, "visible")).
+                    SelectMany(Function(menu) XElement.Parse(CStr(ribbon.Call(menu.Attribute("getContent").Value, New RibbonControl(menu)))).DescendantsAndSelf()).
+                    FirstOrDefault(Function(c) CStr(c.Attribute("id")) = id)
+            End If
+            If control Is Nothing Then Continue For
+            If Not ribbon.IsOn(control, "visible") OrElse Not ribbon.IsOn(control, "enabled") Then Throw New InvalidOperationException($"The control {id} can't be pressed now.")
+            Dim action = CStr(control.Attribute("onAction"))
+            If action Is Nothing Then Throw New InvalidOperationException($"The control {id} has no onAction.")
+            Dim args As New List(Of Object) From {New RibbonControl(control)}
+            If control.Name.LocalName = "checkBox" OrElse control.Name.LocalName = "toggleButton" Then
+                ' Pressing turns it over, unless the command says which way.
+                Dim pressed = control.Attribute("getPressed")
+                args.Add(If(given.Count > 0, CBool(given(0)), Not (pressed IsNot Nothing AndAlso CBool(ribbon.Call(pressed.Value, args(0))))))
+            Else
+                args.AddRange(given)
+            End If
+            ribbon.Call(action, args.ToArray())
+            Return
+        Next
+        Throw New ArgumentException($"No ribbon control {id}")
+    End Sub
+
+    Private Function FindForm(name As String) As Form
+        Dim forms = Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible).ToList()
+        Dim form = If(name = "", forms.LastOrDefault(), forms.LastOrDefault(Function(f) String.Equals(f.Name, name, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(f.Text, name, StringComparison.OrdinalIgnoreCase)))
+        If form Is Nothing Then Throw New ArgumentException($"No open form {name}")
+        Return form
+    End Function
+
+    Private Sub Quit()
+        If Quitting Then Return
+        Quitting = True
+        For Each ribbon In Ribbons
+            Dim custom As Array = New Object() {}
+            ribbon.Instance.OnBeginShutdown(custom)
+        Next
+        For Each addIn In AddIns
+            addIn.AutoClose()
+        Next
+        For Each ribbon In Ribbons
+            Dim custom As Array = New Object() {}
+            ribbon.Instance.OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, custom)
+        Next
+        Xl.Quit()
+        Application.Exit()
+    End Sub
+
+    ''' <summary>What the user types: a number, TRUE/FALSE, or text.</summary>
+    Private Function ToValue(text As String) As Object
+        Dim number As Double, flag As Boolean
+        If Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, number) Then Return number
+        If Boolean.TryParse(text, flag) Then Return flag
+        Return text
+    End Function
+
+    ''' <summary>Writes a value, or the rows of an array tab-separated.</summary>
+    Private Sub Show(value As Object)
+        Dim cells = TryCast(value, Object(,))
+        If cells Is Nothing Then
+            If value IsNot Nothing Then Console.WriteLine(Convert.ToString(value, CultureInfo.InvariantCulture))
+            Return
+        End If
+        For r = cells.GetLowerBound(0) To cells.GetUpperBound(0)
+            Dim row = r
+            Console.WriteLine(String.Join(vbTab, Enumerable.Range(cells.GetLowerBound(1), cells.GetLength(1)).Select(Function(c) Convert.ToString(cells(row, c), CultureInfo.InvariantCulture))))
+        Next
+    End Sub
+
+    Private Sub Fail(ex As Exception)
+        While TypeOf ex Is TargetInvocationException AndAlso ex.InnerException IsNot Nothing
+            ex = ex.InnerException
+        End While
+        Failures += 1
+        Console.WriteLine($"error: {ex.GetType().Name}: {ex.Message}")
+    End Sub
+
+    ''' <summary>A loaded ribbon: the add-in's ExcelRibbon, its XML, and the IRibbonUI Office hands to onLoad.</summary>
+    Private Class Ribbon
+        Implements IRibbonUI
+
+        Public Instance As ExcelRibbon
+        Public Xml As XElement
+
+        ''' <summary>Calls a callback of the ribbon by name, as Office does (case aside).</summary>
+        Public Function [Call](name As String, ParamArray args As Object()) As Object
+            Dim method = Instance.GetType().GetMethods().FirstOrDefault(Function(m) String.Equals(m.Name, name, StringComparison.OrdinalIgnoreCase) AndAlso m.GetParameters().Length = args.Length)
+            If method Is Nothing Then Throw New MissingMethodException(Instance.GetType().Name, name)
+            Dim ps = method.GetParameters()
+            Return method.Invoke(Instance, args.Select(Function(a, i) If(a Is Nothing OrElse ps(i).ParameterType.IsInstanceOfType(a), a, Convert.ChangeType(a, ps(i).ParameterType, CultureInfo.InvariantCulture))).ToArray())
+        End Function
+
+        ''' <summary>Whether a control and the groups and tabs around it are visible (or enabled), by attribute or get callback.</summary>
+        Public Function IsOn(control As XElement, what As String) As Boolean
+            For Each e In If(what = "visible", control.AncestorsAndSelf(), {control})
+                Dim getter = e.Attribute("get" & Char.ToUpper(what(0)) & what.Substring(1))
+                If getter IsNot Nothing AndAlso Not CBool([Call](getter.Value, New RibbonControl(e))) Then Return False
+                If String.Equals(CStr(e.Attribute(what)), "false", StringComparison.OrdinalIgnoreCase) Then Return False
+            Next
+            Return True
+        End Function
+
+        ' Office asks the callbacks again after an invalidation; the host asks them each time it shows or presses a control.
+        Public Sub Invalidate() Implements IRibbonUI.Invalidate
+        End Sub
+
+        Public Sub InvalidateControl(ControlID As String) Implements IRibbonUI.InvalidateControl
+        End Sub
+    End Class
+
+    ''' <summary>The control a callback is made for: its id and tag from the ribbon XML, in the active window.</summary>
+    Private Class RibbonControl
+        Implements IRibbonControl
+
+        Private ReadOnly _element As XElement
+
+        Public Sub New(element As XElement)
+            _element = element
+        End Sub
+
+        Public ReadOnly Property Id As String Implements IRibbonControl.Id
+            Get
+                Return CStr(_element.Attribute("id"))
+            End Get
+        End Property
+
+        Public ReadOnly Property Tag As String Implements IRibbonControl.Tag
+            Get
+                Return CStr(_element.Attribute("tag"))
+            End Get
+        End Property
+
+        Public ReadOnly Property Context As Object Implements IRibbonControl.Context
+            Get
+                Return Xl.ActiveWindow
+            End Get
+        End Property
+    End Class
+End Module
