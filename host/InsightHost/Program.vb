@@ -152,14 +152,14 @@ Public Module Program
         If Busy > 0 Then
             ' Excel is inside a command (a modal form is open): only the form commands are taken.
             Dim pending As String = Nothing
-            If Not Commands.TryPeek(pending) OrElse Not Regex.IsMatch(pending, "^\s*(forms|click|close)\b", RegexOptions.IgnoreCase) Then Return
+            If Not Commands.TryPeek(pending) OrElse Not Regex.IsMatch(pending, "^\s*(forms|click|close|wait)\b", RegexOptions.IgnoreCase) Then Return
         Else
             Busily(Sub()
                        ExcelAsyncUtil.RunQueuedMacros(AddressOf Fail)
                        Xl.RunDueProcedures()
                    End Sub)
-            If Date.Now < ResumeAt Then Return
         End If
+        If Date.Now < ResumeAt Then Return
 
         Dim line As String = Nothing
         If Not Commands.TryDequeue(line) Then
