@@ -63,7 +63,8 @@ namespace System.Threading.Tasks.Schedulers
                 if (_runningWorkers >= _concurrencyLevel || !HasWork()) return;
                 _runningWorkers++;
             }
-            Task.Factory.StartNew(Work, CancellationToken.None, TaskCreationOptions.None, _targetScheduler);
+            // Workers block for as long as their queries run, so each gets its own thread on the default scheduler.
+            Task.Factory.StartNew(Work, CancellationToken.None, TaskCreationOptions.LongRunning, _targetScheduler);
         }
 
         private bool HasWork() => _ownQueue.Count > 0 || _queues.Any(q => q.Count > 0);

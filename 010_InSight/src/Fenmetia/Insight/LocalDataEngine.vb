@@ -160,7 +160,10 @@ Namespace Fenmetia.Insight
                 CngKey.Create(CngAlgorithm.Rsa, Me.MasterEncryptionKeyContainerName, keyCreationParameters)
 
             Catch ex As Exception When TypeOf ex Is CryptographicException OrElse
-                                   TypeOf ex Is UnauthorizedAccessException
+                                   TypeOf ex Is UnauthorizedAccessException OrElse
+                                   TypeOf ex Is NotImplementedException OrElse
+                                   TypeOf ex Is PlatformNotSupportedException
+                ' Without a key store (CNG is Windows only) the encrypted disk cache stays off.
                 Me.MasterEncryptionKeyInitialised = False
 
             End Try
