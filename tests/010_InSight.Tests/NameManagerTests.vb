@@ -1,0 +1,34 @@
+''' <summary>
+''' Object settings kept in Excel names, written and read through the Excel provider.
+''' </summary>
+<Collection("Insight")>
+Public Class NameManagerTests
+
+    Private ReadOnly _workbook As IWorkbook
+
+    Public Sub New()
+        Dim application = TestSetup.Application
+        Globals.ApplicationInformation = New ApplicationInfo(New Version(1, 0, 9000, 0), "64-bit", Nothing, String.Empty, application)
+        _workbook = application.Workbooks.Add()
+    End Sub
+
+    <Fact>
+    Public Sub LongString_IsSplitOverNames_AndReadBackWhole()
+        Dim text = String.Concat(Enumerable.Range(0, 60).Select(Function(i) $"item {i:00};"))
+
+        NameManager.SaveLongString("xdifLongText", text, False, _workbook)
+
+        Assert.NotNull(_workbook.Names("xdifLongText_strPart02"))
+        Assert.Equal(text, NameManager.GetLongString("xdifLongText", _workbook.Names))
+    End Sub
+
+    <Fact>
+    Public Sub LongString_WrittenShorter_DropsTheOldParts()
+        NameManager.SaveLongString("xdifShrinking", New String("a"c, 600), False, _workbook)
+        NameManager.SaveLongString("xdifShrinking", "short", False, _workbook)
+
+        Assert.Null(_workbook.Names("xdifShrinking_strPart02"))
+        Assert.Equal("short", NameManager.GetLongString("xdifShrinking", _workbook.Names))
+    End Sub
+
+End Class
