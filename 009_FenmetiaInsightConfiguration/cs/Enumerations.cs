@@ -76,7 +76,7 @@ namespace Fenmetia.Insight.Configuration
 
     public enum BuildModelType { Table = 0, Wildcard }
 
-    public enum QueryItemType { Column = 0, Value, Formula, QueryColumn, SkippedColumn, SpecialColumn, CustomDBQuery, TryParse }
+    public enum QueryItemType { Column = 0, Value, Formula, Function = Formula, QueryColumn, SkippedColumn, SpecialColumn, CustomDBQuery, TryParse }
 
     /// <summary>What to do with an object's links and formulas when it is dropped from a sheet.</summary>
     public enum DropMode { None = 0, All, DropLinks, LeaveLinks, Formulas, Lock }

@@ -23,16 +23,16 @@ namespace Fenmetia.Insight.Configuration
 
         public QueryItem(QueryItemType itemType, DBColumn column, string alias, IEnumerable<IDBTable> tablePath)
         {
-            ItemType = itemType;
+            Type = itemType;
             Column = column;
             _alias = alias;
             Path = tablePath == null ? new List<IDBTable>() : tablePath.ToList();
             IsValid = true;
         }
 
-        private readonly string _alias;
+        private string _alias;
 
-        public QueryItemType ItemType { get; private set; }
+        public QueryItemType Type { get; set; }
 
         public DBColumn Column { get; private set; }
 
@@ -48,6 +48,23 @@ namespace Fenmetia.Insight.Configuration
                 if (Column == null) return null;
                 return string.IsNullOrEmpty(Column.Alias) ? Column.Name : Column.Alias;
             }
+            set { _alias = value; }
+        }
+
+        /// <summary>The path as stored with a list in the workbook (PathStr).</summary>
+        public string TablePathStr
+        {
+            get { return PathStr; }
+        }
+
+        /// <summary>The alias of the column's own table (the last of the path).</summary>
+        public string TableAlias
+        {
+            get
+            {
+                var table = Path.LastOrDefault() ?? (Column == null ? null : Column.Table);
+                return table == null ? null : table.Alias;
+            }
         }
 
         /// <summary>The path as text: each table as Schema.TableName|Alias, separated by ';' (see PathItem).</summary>
@@ -60,12 +77,12 @@ namespace Fenmetia.Insight.Configuration
 
         public bool IsSkipped
         {
-            get { return ItemType == QueryItemType.SkippedColumn; }
+            get { return Type == QueryItemType.SkippedColumn; }
         }
 
         public bool IsFunction
         {
-            get { return ItemType == QueryItemType.Formula || ItemType == QueryItemType.CustomDBQuery; }
+            get { return Type == QueryItemType.Formula || Type == QueryItemType.CustomDBQuery; }
         }
 
         public override string ToString()
@@ -74,20 +91,121 @@ namespace Fenmetia.Insight.Configuration
         }
     }
 
+    /// <summary>A column of a list as it is laid out on the sheet.</summary>
     public class SelectItem : QueryItem
     {
+        public SelectItem(DBColumn column)
+            : this(column, column == null || column.Table == null ? null : new[] { column.Table })
+        {
+        }
+
         public SelectItem(DBColumn column, IEnumerable<IDBTable> tablePath)
             : base(QueryItemType.Column, column, tablePath)
         {
+            Visible = true;
         }
 
         public SelectItem(DBColumn column, string alias, IEnumerable<IDBTable> tablePath)
             : base(QueryItemType.Column, column, alias, tablePath)
         {
+            Visible = true;
+        }
+
+        /// <summary>A column with its client aggregate (group) and whether a pivot shows its detail.</summary>
+        public SelectItem(DBColumn column, IEnumerable<IDBTable> tablePath, string group, bool showDetail)
+            : this(column, tablePath)
+        {
+            Group = group;
+            ShowDetail = showDetail;
         }
 
         /// <summary>The database aggregate of the column ("SUM", "COUNT" ...), none when empty.</summary>
         public string DBAggregate { get; set; }
+
+        /// <summary>The client aggregate (a ColumnAggregate name: "Sum", "Count" ...), none when empty.</summary>
+        public string Group { get; set; }
+
+        /// <summary>The formula of a function column ({$n} stands for column n).</summary>
+        public string Formula { get; set; }
+
+        public bool Visible { get; set; }
+
+        public bool ShowDetail { get; set; }
+
+        /// <summary>The column's cells on the sheet.</summary>
+        public Fenmetia.Insight.Interfaces.Excel.IRange Range { get; set; }
+
+        public bool IsAggregate()
+        {
+            ColumnAggregate aggregate;
+            return (!string.IsNullOrEmpty(Group) && Enum.TryParse(Group, true, out aggregate) && aggregate != ColumnAggregate.NoSelectedAggregate)
+                || !string.IsNullOrEmpty(DBAggregate);
+        }
+
+        /// <summary>Takes the settings of the list's column definition of the same field.</summary>
+        public void MergeColumn(Column column)
+        {
+            if (column == null) return;
+            if (!string.IsNullOrEmpty(column.HeaderText)) ColumnAlias = column.HeaderText;
+            if (!string.IsNullOrEmpty(column.Formula)) Formula = column.Formula;
+            Visible = column.Visible;
+        }
+
+        /// <summary>A placeholder for a column the query does not give (keeps the positions).</summary>
+        public static SelectItem GetSkippedSelectItem(string name)
+        {
+            return new SelectItem(new DBColumn(name, null, (IDBTable)null), name, null) { Type = QueryItemType.SkippedColumn };
+        }
+
+        /// <summary>A column computed by a formula on the sheet.</summary>
+        public static SelectItem GetFunctionSelectItem(string name, string group, string formula)
+        {
+            return new SelectItem(new DBColumn(name, null, (IDBTable)null), name, null) { Type = QueryItemType.Formula, Group = group, Formula = formula };
+        }
+
+        /// <summary>One item per column of a query result.</summary>
+        public static SelectItemCollection GetSelectItemsFromExecutionResult(System.Data.DataTable result)
+        {
+            var items = new SelectItemCollection();
+            if (result == null) return items;
+            foreach (System.Data.DataColumn dataColumn in result.Columns)
+            {
+                items.Add(new SelectItem(new DBColumn(dataColumn.ColumnName, null, (IDBTable)null), dataColumn.ColumnName, null));
+            }
+            return items;
+        }
+
+        /// <summary>
+        /// The items of a query result laid out by the object's column definitions: each defined
+        /// column takes the result column of its field (a formula column needs none); with
+        /// autoGenerateColumns the result columns without a definition follow.
+        /// </summary>
+        public static SelectItemCollection GetSelectItemsFromExecutionResultAndColumns(System.Data.DataTable result, IEnumerable<Column> columns, bool autoGenerateColumns, IEnumerable<IDBTable> tables)
+        {
+            var fromResult = GetSelectItemsFromExecutionResult(result);
+            var items = new SelectItemCollection();
+            var used = new HashSet<SelectItem>();
+            foreach (var column in columns ?? Enumerable.Empty<Column>())
+            {
+                var field = string.IsNullOrEmpty(column.DataField) ? column.Name : column.DataField;
+                var item = fromResult.FirstOrDefault(i => string.Equals(i.ColumnAlias, field, StringComparison.OrdinalIgnoreCase));
+                if (item == null)
+                {
+                    item = string.IsNullOrEmpty(column.Formula) ? GetSkippedSelectItem(column.HeaderText ?? field) : GetFunctionSelectItem(column.HeaderText ?? column.Name, null, column.Formula);
+                }
+                else
+                {
+                    used.Add(item);
+                }
+                item.MergeColumn(column);
+                items.Add(item);
+            }
+            if (autoGenerateColumns)
+            {
+                items.AddRange(fromResult.Where(i => !used.Contains(i)));
+            }
+            return items;
+        }
     }
 
     public class SortItem : QueryItem
@@ -107,6 +225,67 @@ namespace Fenmetia.Insight.Configuration
         public SelectItemCollection() { }
 
         public SelectItemCollection(IEnumerable<SelectItem> items) : base(items) { }
+
+        public IEnumerable<SelectItem> GetVisibleSelectItems()
+        {
+            return this.Where(item => item.Visible).ToList();
+        }
+
+        public IEnumerable<SelectItem> GetAggregateItems()
+        {
+            return this.Where(item => item.IsAggregate()).ToList();
+        }
+
+        /// <summary>The items a pivot groups by: the visible ones without an aggregate.</summary>
+        public IEnumerable<SelectItem> GetGroupedItems()
+        {
+            return this.Where(item => item.Visible && !item.IsSkipped && !item.IsAggregate()).ToList();
+        }
+
+        public string GetUniqueColumnAlias(QueryItem queryItem)
+        {
+            return GetUnqiueColumnAlias(queryItem);
+        }
+
+        /// <summary>A pivot table needs at least one aggregated (data) column.</summary>
+        public void ValidateAggregates(XDIFObjectType objectType)
+        {
+            if ((objectType == XDIFObjectType.PivotTable || objectType == XDIFObjectType.TabularPivotTable) && Count > 0 && !this.Any(item => item.IsAggregate()))
+            {
+                throw new InsightException("A pivot table needs at least one column with an aggregate.");
+            }
+        }
+
+        /// <summary>Takes the column aliases from the header cells of the range (row, or column of a horizontal list).</summary>
+        public void LoadColumnAliasesFromRange(Fenmetia.Insight.Interfaces.Excel.IRange range, XDIFObjectType objectType)
+        {
+            if (range == null) return;
+            var horizontal = objectType == XDIFObjectType.HorizontalList;
+            for (int i = 0; i < Count; i++)
+            {
+                var cell = horizontal ? range[i + 1, 1] : range[1, i + 1];
+                var text = cell == null || cell.Value2 == null ? null : Convert.ToString(cell.Value2);
+                if (!string.IsNullOrEmpty(text)) this[i].ColumnAlias = text;
+            }
+        }
+
+        /// <summary>
+        /// A function column's formula with its {$n} tokens as the addresses of the row's cells in
+        /// column n (counted from the object's first column; rows and columns swap for a
+        /// horizontal list). An empty formula gives "[Enter formula here]".
+        /// </summary>
+        public string GetResolvedFormula(string formula, Fenmetia.Insight.Interfaces.Excel.IRange target, XDIFObjectType objectType, bool hasHeader, int rowIndex, bool absolute)
+        {
+            if (string.IsNullOrWhiteSpace(formula)) return "[Enter formula here]";
+            var horizontal = objectType == XDIFObjectType.HorizontalList;
+            var row = rowIndex + (hasHeader ? 2 : 1);
+            return System.Text.RegularExpressions.Regex.Replace(formula, @"\{\$(\d+)\}", m =>
+            {
+                var column = int.Parse(m.Groups[1].Value);
+                var cell = horizontal ? target[column, row] : target[row, column];
+                return cell.get_Address(absolute, absolute);
+            });
+        }
     }
 
     /// <summary>Compares query items by column, and optionally by alias and table path.</summary>

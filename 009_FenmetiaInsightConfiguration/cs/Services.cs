@@ -32,3 +32,19 @@ namespace Fenmetia.Insight.Configuration
         void Terminate();
     }
 }
+
+namespace Fenmetia.Insight.Configuration
+{
+    /// <summary>
+    /// A data provider's licence manager (named by DataProvider.LicenseManagerAssembly and
+    /// LicenseManagerType): it holds the user's session on the data source and counts the users.
+    /// </summary>
+    public interface ILicenseManager
+    {
+        void BeginSession(LicenseSessionInfo sessionInfo);
+
+        void EndSession();
+
+        int GetUserCount();
+    }
+}

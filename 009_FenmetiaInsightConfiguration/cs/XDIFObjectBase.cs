@@ -72,7 +72,7 @@ namespace Fenmetia.Insight.Configuration
     /// Runtime form of an Insight object: built from its configuration (IXDIFObjectBase) and merged
     /// with extensions of the same name.
     /// </summary>
-    public abstract class XDIFObjectBase : NamedConfigurationNode, IXDIFObjectBase
+    public abstract partial class XDIFObjectBase : NamedConfigurationNode, IXDIFObjectBase
     {
         private string _description;
         private ParameterCollection _parameters;

@@ -6,7 +6,7 @@ using Microsoft.VisualBasic.CompilerServices;
 
 namespace Fenmetia.Insight.Configuration
 {
-    public class Category : NamedConfigurationNode, ICategory
+    public partial class Category : NamedConfigurationNode, ICategory
     {
         #region "Private Member Variables"
 

@@ -5,7 +5,7 @@ namespace Fenmetia.Insight.Configuration
     /// <summary>
     /// 欄位資訊
     /// </summary>
-    public class Column : NamedConfigurationNode, IColumn
+    public partial class Column : NamedConfigurationNode, IColumn
     {
 
         private string _cellFormatString;

@@ -11,7 +11,7 @@ using ActiveDatabaseSoftware.ActiveQueryBuilder;
 
 namespace Fenmetia.Insight.Configuration
 {
-    public class DBColumn : NamedConfigurationNode, IDBColumn
+    public partial class DBColumn : NamedConfigurationNode, IDBColumn
     {
         private readonly string _originalAlias;
         private IDBColumn _DBColumn;

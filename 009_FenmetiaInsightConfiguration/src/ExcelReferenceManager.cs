@@ -8,7 +8,7 @@ namespace Fenmetia.Insight.Configuration
     /// <summary>
     /// Handles parsing and resolving excel reference.
     /// </summary>
-    public sealed class ExcelReferenceManager
+    public sealed partial class ExcelReferenceManager
     {
         // references a range of cells.
         private const string _referenceExpression = @"(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}|\$?([A-Za-z]+):\$?([A-Za-z]+))|(\$?([1-9]+):\$?([1-9]+))";

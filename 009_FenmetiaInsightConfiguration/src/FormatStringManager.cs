@@ -16,7 +16,7 @@ namespace Fenmetia.Insight.Configuration
     /// <summary>
     /// I/O functions For working With FormatStrings.
     /// </summary>
-    public class FormatStringManager
+    public partial class FormatStringManager
     {
         /// <summary>
         /// Constructor stub For each class.
@@ -782,7 +782,7 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>
         /// The Maximum number of allowed formula Characters.
         /// </summary>
-        private static readonly int MaxFormulaLength = 32767;
+        public static readonly int MaxFormulaLength = 32767;
 
         private static readonly string ArrayStringTooLongErrorMessage = "Array String too Long";
     }

@@ -8,7 +8,7 @@ namespace Fenmetia.Insight.Configuration
     /// <summary>
     /// Configuration of a worksheet function.
     /// </summary>
-    public class Function : XDIFObjectBase, IFunction 
+    public partial class Function : XDIFObjectBase, IFunction 
     {
         /// <summary>
         /// Max allowed count of parameters (now 30, but theoretically could be more)

@@ -7,7 +7,7 @@ namespace Fenmetia.Insight.Configuration
     /// <summary>
     /// Configuration of a list and the ribbon buttons for each list layout it can be shown as.
     /// </summary>
-    public class List : XDIFObjectBase, IList
+    public partial class List : XDIFObjectBase, IList
     {
         #region private member variables
 

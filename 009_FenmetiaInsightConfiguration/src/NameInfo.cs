@@ -1,6 +1,6 @@
 namespace Fenmetia.Insight.Configuration
 {
-	public class NameInfo
+	public partial class NameInfo
 	{
 		#region Declarations
 		string _uniqueId;

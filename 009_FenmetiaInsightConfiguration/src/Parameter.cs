@@ -13,7 +13,7 @@ namespace Fenmetia.Insight.Configuration
     /// A report or query parameter whose settings come from the constructor and are filled in by
     /// merging with reference definitions; string-typed flags stay unparsed until read.
     /// </summary>
-    public class Parameter : NamedConfigurationNode, IParameter
+    public partial class Parameter : NamedConfigurationNode, IParameter
     {
 
         #region Fields

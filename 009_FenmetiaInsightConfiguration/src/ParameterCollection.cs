@@ -11,7 +11,7 @@ using Fenmetia.Insight.Interfaces.Excel;
 
 namespace Fenmetia.Insight.Configuration
 {
-    public class ParameterCollection : NamedConfigurationNodeCollection<Parameter>, System.ICloneable
+    public partial class ParameterCollection : NamedConfigurationNodeCollection<Parameter>, System.ICloneable
     {
         private Query lastCheckedQuery;
         private IList<Parameter> lastResult;

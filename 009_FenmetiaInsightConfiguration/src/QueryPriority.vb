@@ -6,5 +6,7 @@ Public Enum QueryPriority
     NotSet
     High
     Normal
+    Low
+    Medium = Normal
 End Enum
 End Namespace

@@ -32,6 +32,16 @@ Public Enum StringSearchOption
     doSearchThroughStrings = IncludeAllText
     findAllQuotesAreClosing = IgnoreQuotedText
     doubleQuoteIsEscapeCharacter = IgnoreTextInDoubledQuotes
+    No = IncludeAllText
+    BothQuotes = IgnoreQuotedText
+    RespectQuotes = IgnoreQuotedText
+    BothWithNestedLiterals = IgnoreTextInDoubledQuotes
+
+    ''' <summary>
+    ''' Like CaseSensitive, a quote-aware search that never toggles; the comparison ignores case.
+    ''' </summary>
+    IgnoreCase = 4
+    CaseInsensitive = IgnoreCase
 
 End Enum
 End Namespace

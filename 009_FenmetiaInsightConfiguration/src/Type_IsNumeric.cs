@@ -7,7 +7,7 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>
         /// Determines whether a type is numeric: any primitive type other than Char, or Decimal.
         /// </summary>
-        public static bool IsNumericType(Type type)
+        public static bool IsNumericType(this Type type)
         {
             // && binds tighter than ||, so decimal counts as numeric even though it is not
             // primitive. Bool counts as numeric here.

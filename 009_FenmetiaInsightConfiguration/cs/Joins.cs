@@ -1,0 +1,259 @@
+// Members of this library's own classes that the parts using it call (010's list, function and
+// lookup requests, the name manager, the ribbon's categories) but that the first commit's files
+// do not hold. Each class here is the rest of the partial class of the same name in ../src.
+namespace Fenmetia.Insight.Configuration
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Linq;
+    using System.Text.RegularExpressions;
+    using Fenmetia.Insight.Interfaces.Excel;
+
+    public partial class DBColumn
+    {
+        /// <summary>The narrowest the column is shown (its display width), -1 where none is set.</summary>
+        public int MinWidth
+        {
+            get { return DisplayWidth > 0 ? DisplayWidth : -1; }
+        }
+
+        /// <summary>The widest the column is shown, -1 where none is set.</summary>
+        public int MaxWidth
+        {
+            get { return -1; }
+        }
+    }
+
+    public partial class List
+    {
+        /// <summary>The configured column definitions of the list (null where it has none).</summary>
+        public ColumnInfo[] ColumnInfos
+        {
+            get { return _listInfo.Columns; }
+        }
+    }
+
+    public partial class Category
+    {
+        /// <summary>Categories with a description of their own are grouped in a sub menu of that name.</summary>
+        public bool HasSubMenu
+        {
+            get { return !string.IsNullOrWhiteSpace(_description) && !string.Equals(_description, Name, StringComparison.Ordinal); }
+        }
+    }
+
+    public partial class Function
+    {
+        /// <summary>The arguments of the function's call in a cell formula (=NAME(a, b, c)), as written.</summary>
+        public IList<string> GetUserValuesFromFormulaText(string formula)
+        {
+            if (string.IsNullOrEmpty(formula)) return new List<string>();
+            var match = Regex.Match(formula, Regex.Escape(Name) + @"\s*\(", RegexOptions.IgnoreCase);
+            if (!match.Success) return new List<string>();
+            return StringHelper.GetParameterValues(formula, match.Index + match.Length, false, true).Values.ToList();
+        }
+    }
+
+    public partial class Column
+    {
+        /// <summary>
+        /// Resolves a visibility that is an expression of parameters with their values; the column
+        /// is then visible or not by the result.
+        /// </summary>
+        public void ResolveVisibility(ParameterCollection parameters, Connection connection)
+        {
+            bool visible;
+            if (string.IsNullOrWhiteSpace(_visible) || bool.TryParse(_visible, out visible)) return;
+            var expression = QueryExecuter.ResolveQueryText(connection == null ? null : connection.DataProvider, _visible, parameters);
+            try
+            {
+                _visible = Convert.ToBoolean(Evaluator.EvalToObject("=" + expression.Replace("<>", "!=").Replace("=", "==").Replace("!==", "!=").Replace("<==", "<=").Replace(">==", ">="))).ToString();
+            }
+            catch (Exception)
+            {
+                _visible = bool.FalseString;
+            }
+        }
+    }
+
+    public partial class Parameter
+    {
+        /// <summary>Sets the data type (a prefetch item takes its column's).</summary>
+        public void SetDataType(DataType dataType)
+        {
+            _dataType = dataType;
+        }
+    }
+
+    public partial class NameInfo
+    {
+        public NameInfo(string uniqueId, string destinationName, string sourceObjectDescription, IXDIFObjectBase sourceObject, string address, bool isValid, string sourceObjectShortDescription, string userDefinedName, XDIFObjectType objectType, string sourceObjectName)
+            : this(uniqueId, destinationName, sourceObjectDescription, sourceObject, address, isValid, sourceObjectShortDescription, userDefinedName, objectType)
+        {
+            SourceObjectName = sourceObjectName;
+        }
+
+        /// <summary>The name of the object the range was made from.</summary>
+        public string SourceObjectName { get; private set; }
+    }
+
+    public partial class ParameterCollection
+    {
+        public static ParameterCollection CreateRuntimeParameters(XDIFObjectBase xdifObject, Connection connection, IEnumerable<IArgument> arguments, FilterItemCollection filterItems, bool includeConnectionParameters)
+        {
+            ParameterCollection parameters = new ParameterCollection(xdifObject, (IEnumerable<IParameter>)xdifObject.Parameters);
+            parameters.LoadRuntimeParameters(connection, arguments, filterItems, includeConnectionParameters, xdifObject.Query);
+            return parameters;
+        }
+
+        /// <summary>Adds the filter parameters (the connection is the one the filters run on).</summary>
+        public void AddFilterParameters(IEnumerable<FilterItem> filters, Connection connection)
+        {
+            AddFilterParameters(filters);
+        }
+
+        /// <summary>
+        /// Adds the parameters of source that those already here refer to in their values
+        /// (prefix+name), and in turn theirs; with overwrite, ones of the same name are replaced.
+        /// </summary>
+        public void AddPrecedentParameters(ParameterCollection source, Connection connection, bool overwrite)
+        {
+            if (source == null) return;
+            var prefix = connection == null || connection.DataProvider == null ? "@" : connection.DataProvider.ParameterPrefix;
+            var pending = new Queue<Parameter>(this.ToList());
+            while (pending.Count > 0)
+            {
+                var parameter = pending.Dequeue();
+                var text = parameter.UserValue == null || parameter.UserValue.Value == null ? null : Convert.ToString(parameter.UserValue.Value);
+                if (string.IsNullOrEmpty(text) || !text.Contains(prefix)) continue;
+                foreach (var precedent in source.Where(p => Regex.IsMatch(text, Regex.Escape(prefix + p.Name) + @"(?!\w)", RegexOptions.IgnoreCase)))
+                {
+                    if (Contains(precedent.Name))
+                    {
+                        if (!overwrite) continue;
+                        Remove(this[precedent.Name]);
+                    }
+                    Add(precedent, false);
+                    pending.Enqueue(precedent);
+                }
+            }
+        }
+
+        /// <summary>The parameters the query's client filter uses.</summary>
+        public IList<Parameter> GetParametersUsedByQueryClientFilter(Query query, Connection connection)
+        {
+            var filter = query == null ? null : query.ClientFilter;
+            if (string.IsNullOrEmpty(filter)) return new List<Parameter>();
+            var prefix = connection == null || connection.DataProvider == null ? "@" : connection.DataProvider.ParameterPrefix;
+            return this.Where(p => Regex.IsMatch(filter, Regex.Escape(prefix + p.Name) + @"(?!\w)", RegexOptions.IgnoreCase)).ToList();
+        }
+
+        /// <summary>The values of the parameters the query's client filter uses (for result cache keys).</summary>
+        public IList<object> GetQueryClientFilterCacheKeys(Query query, Connection connection)
+        {
+            return GetParametersUsedByQueryClientFilter(query, connection).Select(p => p.QueryValue ?? DBNull.Value).ToList();
+        }
+    }
+
+    public partial class ExcelReferenceManager
+    {
+        private static readonly Regex _cellExpression = new Regex(@"\$?(?<column>[A-Za-z]{1,3})?\$?(?<row>\d+)?$");
+
+        private static IEnumerable<Match> Cells(string address)
+        {
+            var text = address ?? string.Empty;
+            var bang = text.LastIndexOf('!');
+            if (bang >= 0) text = text.Substring(bang + 1);
+            return text.Split(':').Select(part => _cellExpression.Match(part.Trim())).Where(m => m.Success);
+        }
+
+        private static int ColumnNumber(string letters)
+        {
+            return letters.ToUpperInvariant().Aggregate(0, (n, c) => n * 26 + (c - 'A' + 1));
+        }
+
+        /// <summary>The first row of an address (A1 style), 0 when it names none.</summary>
+        public static int GetRow(string address)
+        {
+            var match = Cells(address).FirstOrDefault(m => m.Groups["row"].Success);
+            return match == null ? 0 : int.Parse(match.Groups["row"].Value);
+        }
+
+        public static int GetRowLast(string address)
+        {
+            var match = Cells(address).LastOrDefault(m => m.Groups["row"].Success);
+            return match == null ? 0 : int.Parse(match.Groups["row"].Value);
+        }
+
+        /// <summary>The first column number of an address (A1 style), 0 when it names none.</summary>
+        public static int GetColumn(string address)
+        {
+            var match = Cells(address).FirstOrDefault(m => m.Groups["column"].Success);
+            return match == null ? 0 : ColumnNumber(match.Groups["column"].Value);
+        }
+
+        public static int GetColumnLast(string address)
+        {
+            var match = Cells(address).LastOrDefault(m => m.Groups["column"].Success);
+            return match == null ? 0 : ColumnNumber(match.Groups["column"].Value);
+        }
+
+        /// <summary>Whether the formula refers to another workbook, other than through one of the given external links.</summary>
+        public static bool ReferencesOtherWorkbook(string formula, string currentWorkBookName, IEnumerable<string> externalLinks)
+        {
+            var allowed = new HashSet<string>((externalLinks ?? Enumerable.Empty<string>()).Select(l => System.IO.Path.GetFileName(l ?? string.Empty)), StringComparer.OrdinalIgnoreCase);
+            return GetOtherWorkbookReferences(formula, currentWorkBookName).Any(reference => !allowed.Contains(reference.Trim('\'', '[', ']')));
+        }
+    }
+
+    public partial class FormatStringManager
+    {
+        /// <summary>
+        /// A text too long for one formula string (over 255 characters) as a concatenation of
+        /// quoted parts ("..."&"...").
+        /// </summary>
+        public static string ResolveLongString(string value)
+        {
+            const int partLength = 255;
+            if (value == null || value.Length <= partLength) return value;
+            var parts = new List<string>();
+            for (int i = 0; i < value.Length; i += partLength)
+            {
+                parts.Add("\"" + value.Substring(i, Math.Min(partLength, value.Length - i)).Replace("\"", "\"\"") + "\"");
+            }
+            return string.Join("&", parts);
+        }
+    }
+
+    public abstract partial class XDIFObjectBase
+    {
+        /// <summary>The text of the object's result query (null where it has none).</summary>
+        public string ResultQueryText
+        {
+            get { return ResultQuery == null ? null : ResultQuery.SQL; }
+        }
+
+        /// <summary>The parameters the user sees (and gives values for), in order.</summary>
+        public IList<Parameter> VisibleParameters
+        {
+            get { return Parameters.Where(p => p.IsVisible).ToList(); }
+        }
+
+        /// <summary>The rows the object's query keeps with its definition.</summary>
+        public QueryDataInfo QueryData
+        {
+            get { return Query == null ? null : Query.QueryData; }
+        }
+
+        /// <summary>Whether a menu starts a new group before the object (option "BeginGroup").</summary>
+        public virtual bool BeginGroup
+        {
+            get
+            {
+                var option = Options == null ? null : Options["BeginGroup"];
+                bool value;
+                return option != null && bool.TryParse(option.Value, out value) && value;
+            }
+        }
+    }
+}
