@@ -26,7 +26,7 @@ public class TitleBarViewModel : PropertyChangedBase
     /// <param name="close">What the close button does.</param>
     /// <param name="closeOnly">True for a window that is not resized: no maximise button.</param>
     /// <param name="title">The title; the window's title when null or empty.</param>
-    public TitleBarViewModel(UiWindow window, Action close, bool closeOnly, string title = null)
+    public TitleBarViewModel(UiWindow window, Action close, bool closeOnly = false, string title = null)
     {
         _window = window;
         _close = close;

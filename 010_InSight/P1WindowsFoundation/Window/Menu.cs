@@ -21,7 +21,7 @@ public interface IMenuViewModel
 /// </summary>
 public class Menu
 {
-    private readonly object _viewModel;
+    private object _viewModel;
     private readonly IPreviewKeyboardHandler _keyboardHandler;
     private bool _isVisible = true;
 
@@ -35,7 +35,12 @@ public class Menu
 
     public string Name { get; }
 
-    public object ViewModel => _viewModel;
+    /// <summary>The model whose properties the option entries toggle; entries added later use the new one.</summary>
+    public object ViewModel
+    {
+        get => _viewModel;
+        set => _viewModel = value;
+    }
 
     /// <summary>The WPF menu item that holds the entries.</summary>
     public MenuItem MenuItem { get; }
@@ -72,20 +77,26 @@ public class Menu
 
     public MenuItem AddOptionMenu(string title, string propertyName, Key key = Key.None, ModifierKeys modifierKeys = ModifierKeys.None, string toolTip = "")
     {
+        var model = _viewModel;
         var item = NewItem(title, key, modifierKeys, toolTip, null);
         item.IsCheckable = true;
-        item.SetBinding(MenuItem.IsCheckedProperty, new Binding(propertyName) { Source = _viewModel, Mode = BindingMode.TwoWay });
+        item.SetBinding(MenuItem.IsCheckedProperty, new Binding(propertyName) { Source = model, Mode = BindingMode.TwoWay });
         MenuItem.Items.Add(item);
         AddKey(key, modifierKeys, title, () =>
         {
-            var property = _viewModel?.GetType().GetProperty(propertyName, BindingFlags.Public | BindingFlags.Instance);
+            var property = model?.GetType().GetProperty(propertyName, BindingFlags.Public | BindingFlags.Instance);
             if (item.IsEnabled && property != null && property.CanWrite && property.PropertyType == typeof(bool))
-                property.SetValue(_viewModel, !(bool)property.GetValue(_viewModel));
+                property.SetValue(model, !(bool)property.GetValue(model));
         });
         return item;
     }
 
-    public void AddMenuSeparator() => MenuItem.Items.Add(new Separator());
+    public Separator AddMenuSeparator()
+    {
+        var separator = new Separator();
+        MenuItem.Items.Add(separator);
+        return separator;
+    }
 
     /// <summary>Removes every entry and its shortcut.</summary>
     public void Clear()

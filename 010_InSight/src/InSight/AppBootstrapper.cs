@@ -86,11 +86,10 @@ namespace InSight
             if (arguments.CheckCommandLineArgument("-test"))
                 _programOptions.IsTestMode = true;
 
-            var assemblyVersion = typeof(AppBootstrapper).Assembly.GetName().Version ?? new Version(1, 0, 0);
             const string releaseType = "Release";
             const string copyright = "Copyright IxdeVik";
-            var version = new ApplicationVersion(assemblyVersion.Major, assemblyVersion.Minor, assemblyVersion.Build, releaseType, copyright);
-            var splash = new SplashScreenController(assemblyVersion.Major, assemblyVersion.Minor, assemblyVersion.Build, releaseType, copyright, _programOptions.ProgramName);
+            var version = new ApplicationVersion(Version.Major, Version.Minor, Version.Build, releaseType, copyright);
+            var splash = new SplashScreenController(Version.Major, Version.Minor, Version.Build, releaseType, copyright, _programOptions.ProgramName);
 
             try
             {

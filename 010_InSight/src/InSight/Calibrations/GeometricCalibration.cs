@@ -27,7 +27,7 @@ public class GeometricCalibration
     /// Focal length maps to c and pixel size to h; all values pass through unchanged in their
     /// units.
     /// </summary>
-    public static explicit operator GeometricCorrection(GeometricCalibration g)
+    public static implicit operator GeometricCorrection(GeometricCalibration g)
     {
         var p = new GeometricCorrection
         {

@@ -96,8 +96,8 @@ namespace InSight.Camera {
 
         var isLeadCamera = IsLeadCamera(cameraProxy);
         var triggerValue = (isEnabled && isLeadCamera)
-                               ? CameraHwTriggerService.TriggerValue.kFwOnly
-                               : CameraHwTriggerService.TriggerValue.kDisabled;
+                               ? CameraHwTriggerService.TriggerValue.kTriggerOn
+                               : CameraHwTriggerService.TriggerValue.kTriggerOff;
         _cameraHwTriggerService.SetHwTrigger(cameraProxy, triggerValue);
         cameraProxy.UpdateHwForwardTriggering();
       }
@@ -241,7 +241,7 @@ namespace InSight.Camera {
             else {
               cameraProxy = new CameraProxy(AlarmManager, CaptureManager, _cameraSetupService, _focusControlService,
                                             _cameraSettingsStorage, _cameraSettingsStorageGroup,
-                                            serialNumber: iSinght?.SerialNum ?? "", ipAddress: iSinght?.IPv4 ?? "",
+                                            serialNo: iSinght?.SerialNum ?? "", ipAddress: iSinght?.IPv4 ?? "",
                                             name: iSinght?.Name ?? "?") {
                 IsExpected = false,
                 Connected = iSinght.IsOpen,
@@ -294,7 +294,7 @@ namespace InSight.Camera {
 
     public CameraProxy AddIpCamera(string name, string ipAddress) {
       var cameraProxy = new CameraProxy(AlarmManager, CaptureManager, _cameraSetupService, _focusControlService,
-                                        _cameraSettingsStorage, _cameraSettingsStorageGroup, serialNumber: "",
+                                        _cameraSettingsStorage, _cameraSettingsStorageGroup, serialNo: "",
                                         ipAddress: ipAddress, name: name) {
         IsExpected = false,
         Connected = false,
@@ -338,7 +338,7 @@ namespace InSight.Camera {
       else {
         cameraProxy = new CameraProxy(AlarmManager, CaptureManager, _cameraSetupService, _focusControlService,
                                       _cameraSettingsStorage, _cameraSettingsStorageGroup,
-                                      serialNumber: serialNumber, ipAddress: string.Empty, name: null) {
+                                      serialNo: serialNumber, ipAddress: string.Empty, name: null) {
           Connected = false,
           Available = false,
           Connection = string.Empty

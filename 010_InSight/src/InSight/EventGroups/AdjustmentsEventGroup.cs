@@ -22,7 +22,7 @@ namespace InSight.EventGroups
         public DataEvent<bool> WhiteBalancePicker { get; set; }
 
         public DataEvent<List<Point>> WhiteBalanceGainPoints { get; set; }
-        public DataEvent<(float, float, float)> WhiteBalanceGainValue { get; set; }
+        public DataEvent<(float gainRed, float gainGreen, float gainBlue)> WhiteBalanceGainValue { get; set; }
 
         public DataEvent<float> AerialDehazing { get; set; }
 

@@ -38,7 +38,7 @@ internal class ImageFile : PropertyChangedBase, IEquatable<ImageFile>
         _uiConfigurationEventGroup = uiConfigurationEventGroup;
         FileName = Path.GetFileName(imageData.AbsoluteRawPath);
 
-        ImageData.PropertyChanged<ImageData, ImageFile>(this, static (image, a, args) => a.OnImageDataPropertyChanged(image, args));
+        EngineUtils.WeakEventHandler.PropertyChanged<ImageData, ImageFile>(ImageData, this, static (image, a, args) => a.OnImageDataPropertyChanged(image, args));
     }
     /// <summary>
     /// Runs on a worker thread started by the Thumbnail getter. The preview is assumed to be packed

@@ -944,7 +944,7 @@ namespace InSight.ImageFiles
                 // changed there.
                 Execute.OnUIThread(() =>
                                    {
-                                       previewImages = Images.Where(i => i.ImageData.PreviewState == PreviewState.InitialState && !i.IsNewPreviewCreated).ToList();
+                                       previewImages = Images.Where(i => i.ImageData.PreviewState == PreviewState.Unknown && !i.IsNewPreviewCreated).ToList();
                                    });
 
                 foreach (var fileinfo in previewImages)

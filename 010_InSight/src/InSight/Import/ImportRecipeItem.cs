@@ -31,7 +31,7 @@ internal class ImportRecipeItem : PropertyChangedBase, IRecipeItem
     /// </summary>
     private void SubscribeToFileNameService(IFileNameBuildingService service)
     {
-        service.PropertyChanged<IFileNameBuildingService, ImportRecipeItem>(this,
+        EngineUtils.WeakEventHandler.PropertyChanged<IFileNameBuildingService, ImportRecipeItem>(service, this,
             static (_, b, __) => b.UpdateExampleDestination());
     }
     public event Action OnChanged;

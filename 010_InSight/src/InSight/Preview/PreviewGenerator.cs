@@ -8,6 +8,7 @@ using P1WindowsFoundation.UiMessageBox;
 using System.IO;
 using System.Text;
 using System.Windows.Media.Imaging;
+using BitmapImage = System.Windows.Media.Imaging.BitmapImage;
 
 namespace InSight.Preview;
 

@@ -111,8 +111,8 @@ internal class DistributedProcessManager
 
                 if (File.Exists(job.OutputFile))
                 {
-                    // Only UseGlobalSetting asks the user; other modes decide with no prompt.
-                    if (processRecipe.OverwriteMode == ProcessRecipe.OverwriteModeType.UseGlobalSetting) 
+                    // Only Ask asks the user; other modes decide with no prompt.
+                    if (processRecipe.OverwriteMode == ProcessRecipe.OverwriteModeType.Ask) 
                     {
                         bool shallWeProceed = await _overwriteAskViewModel.ShallWeProceed(job.OutputFile);
                         if (shallWeProceed)

@@ -347,11 +347,11 @@ namespace InSight.Process
 
       Logger.LogDebug($"Processing to {Path.GetFileName(newName)}...");
 
-      // AskUser behaves like overwrite here. Skip returns false, so the skipped cluster is counted
+      // Ask behaves like overwrite here. Skip returns false, so the skipped cluster is counted
       // as failed.
       if (File.Exists(newName))
       {
-        if (_processRecipe.OverwriteMode == ProcessRecipe.OverwriteModeType.AskUser)
+        if (_processRecipe.OverwriteMode == ProcessRecipe.OverwriteModeType.Ask)
         {
           Logger.LogWarning("Sidecar processing does not handle the overwrite ask option, it will be overwritten");
         }
@@ -601,7 +601,7 @@ namespace InSight.Process
             // The shared recipe is overwritten for every image, so after the loop it holds the
             // config of the last image that had one.
             _processRecipe.ConvertConfigSerialized = processSpec.ConvertConfigSerialized;
-            (bool, string) result = await _processManager.ProcessFile(imageData.AbsoluteRawPath, _processRecipe, imageData);
+            var result = await _processManager.ProcessFile(imageData.AbsoluteRawPath, _processRecipe, imageData);
             processOk = result.Item1;
           }
         }

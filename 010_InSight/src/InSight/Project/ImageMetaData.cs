@@ -167,7 +167,7 @@ internal class ImageMetaData
         }
         catch (Exception ex)
         {
-            Logger.LogError($"{nameof(ImageMetadataEntity)}: failed getting imu data from raw image. " + ex.Message);
+            Logger.LogError($"{nameof(ImageMetaData)}: failed getting imu data from raw image. " + ex.Message);
         }
 
         if (imu != null)
@@ -197,7 +197,7 @@ internal class ImageMetaData
         }
         catch (Exception ex)
         {
-            Logger.LogError($"{nameof(ImageMetadataEntity)}: failed getting gps data from raw image. " + ex.Message);
+            Logger.LogError($"{nameof(ImageMetaData)}: failed getting gps data from raw image. " + ex.Message);
         }
 
         if (gpsData != null)

@@ -256,8 +256,8 @@ namespace InSight.Test
 
             if (string.IsNullOrEmpty(importRecipe.DestinationRootDirectory))
             {
-                string msg = Strings.Lookup("Message.Message", "DestinationRootDirectory not specified on the selected copy recipe (" + importRecipe.Name + "). Please specify this value and try again.");
-                await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Copy Image Files"), msg, null, true);
+                string recipeMsg = Strings.Lookup("Message.Message", "DestinationRootDirectory not specified on the selected copy recipe (" + importRecipe.Name + "). Please specify this value and try again.");
+                await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Copy Image Files"), recipeMsg, null, true);
                 return false;
             }
 

@@ -291,7 +291,7 @@ namespace InSight.UiAppRegistration
                     FileName = url,
                     UseShellExecute = true,
                 };
-                Process.Start(psi);
+                System.Diagnostics.Process.Start(psi);
             } catch (Exception ex)
             {
                 Logger.LogInformation("URL did not work. " + ex.Message);

@@ -603,7 +603,7 @@ namespace InSight.UiImagesPanel
                     string path			= imageFile.ImageData.AbsoluteRawPath;
 					// The /select switch makes the file explorer open the folder with the file
 					// highlighted. The quotes keep paths with spaces intact.
-					Process.Start("explorer.exe", "/select,\"" + path + "\"");
+					System.Diagnostics.Process.Start("explorer.exe", "/select,\"" + path + "\"");
                 }
                 catch (Exception e)
 				{
@@ -622,7 +622,7 @@ namespace InSight.UiImagesPanel
                 try
                 {
                     string path = imageFile.ImageData.LastProcessFilePath;
-                    Process.Start("explorer.exe", "/select,\"" + path + "\"");
+                    System.Diagnostics.Process.Start("explorer.exe", "/select,\"" + path + "\"");
                 }
                 catch (Exception e)
                 {

@@ -458,7 +458,7 @@ namespace InSight.UiLicense
                 {
                     UseShellExecute = true,
                 };
-                Process.Start(sInfo);
+                System.Diagnostics.Process.Start(sInfo);
             }
             catch (System.Exception ex)
             {

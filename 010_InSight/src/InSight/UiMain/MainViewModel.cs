@@ -797,9 +797,9 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
                             _uiConfigurationEventGroup.IsCudaUsed.Data = false;
                             break;
                         case UiConfigurationEventGroup.ImageSdkProcessType.CUDA:
-                        // Auto is treated exactly like CUDA. If the SDK throws, IsCudaUsed keeps
+                        // Automatic is treated exactly like CUDA. If the SDK throws, IsCudaUsed keeps
                         // its previous value.
-                        case UiConfigurationEventGroup.ImageSdkProcessType.Auto:
+                        case UiConfigurationEventGroup.ImageSdkProcessType.Automatic:
                             P1.ImageSdk.Sdk.SetArchitecture(Sdk.Architecture.kArchCuda);
                             _uiConfigurationEventGroup.IsCudaUsed.Data = true;
                             break;

@@ -308,7 +308,7 @@ public class FocusControlService
     {
         try
         {
-            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusMinDistance);
+            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.AutoFocusMinDistance);
             if (valueSpec != null)
             {
                 if (valueSpec.FloatValue != null)
@@ -331,7 +331,7 @@ public class FocusControlService
     {
         try
         {
-            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.FocusMaxDistance);
+            P1.CameraSdk.PropertyValue valueSpec = camera.Camera.Property((uint)CameraDefinitions.PropertyId.AutoFocusMaxDistance);
             if (valueSpec != null)
             {
                 if (valueSpec.FloatValue != null)

@@ -72,7 +72,7 @@ internal class ImageFileCheckService
         if (_cameraManager.CameraList.TryGetValue(args.CameraId, out CameraProxy? camera))
         {
             // The alarm is permanent, so a later image with valid GPS does not clear it here.
-            camera.AlarmList.AddAlarm(alarmId, isPermanent: true, message);
+            camera.AlarmList.AddAlarm(alarmId, doNotAddIfAlreadyInList: true, message);
         }
     }
 

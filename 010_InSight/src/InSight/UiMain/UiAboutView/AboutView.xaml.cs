@@ -161,7 +161,7 @@ namespace InSight.UiMain.UiAboutView
             {
                 // Shell execute lets the OS open the link with its default handler; failures are
                 // only logged.
-                Process.Start(new ProcessStartInfo
+                System.Diagnostics.Process.Start(new ProcessStartInfo
                 {
                     FileName = link,
                     UseShellExecute = true // Required for .NET Core / .NET 5+

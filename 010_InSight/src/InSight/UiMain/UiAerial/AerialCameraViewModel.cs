@@ -7,6 +7,7 @@ using System.Windows;
 using System.Windows.Input;
 using System.Windows.Controls;
 using System.Windows.Forms;
+using StatusBar = InSight.UiStatusBar.StatusBar;
 using Caliburn.Micro;
 using InSight.Camera;
 using InSight.Camera.Alarms;

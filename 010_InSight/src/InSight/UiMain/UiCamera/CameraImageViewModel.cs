@@ -18,6 +18,7 @@ using InSight.Camera.Services;
 using System.Windows.Input;
 using System.Windows.Data;
 using System.Windows.Forms;
+using StatusBar = InSight.UiStatusBar.StatusBar;
 
 namespace InSight.UiMain.UiCamera
 {
@@ -164,7 +165,7 @@ namespace InSight.UiMain.UiCamera
                     // Mark manual capture trigger for latency measurement
                     _imageReceiverThread?.Metrics?.RecordManualTrigger();
                     
-                    _captureManager.TriggerCapture(_cameraProxy.Id, "ManualCapture");
+                    _captureManager.TriggerCapture(new[] { _cameraProxy.Id }, "ManualCapture");
                 }
             }
             catch (System.Exception)

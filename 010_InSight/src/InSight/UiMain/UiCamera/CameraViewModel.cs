@@ -6,6 +6,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
+using ProgressBar = InSight.UiMain.UiProgressBar.ProgressBar;
 using System.Windows.Input;
 using System.Windows.Threading;
 using Caliburn.Micro;

@@ -27,7 +27,7 @@ namespace InSight.UiMain.UiCamera
             _cameraProxy = cameraProxy;
             _onClose = onClose;
 
-            PropertyModel = new PropertyBrowserViewModel(keyboardHandler, windowManager, cameraProxy, showPresets: true, useImageSize: true);
+            PropertyModel = new PropertyBrowserViewModel(keyboardHandler, windowManager, cameraProxy);
             ImageModel = new CameraImageViewModel(cameraProxy, cameraEventGroup.CaptureFolder, onImageReceived, selectImageForViewing, captureManager);
             PropertyModel.ConnectedEvent += OnCameraConnectedChange;
         }

@@ -1001,7 +1001,7 @@ namespace InSight.UiMain.UiCopyView
             var folder = _path;
             if (Directory.Exists(folder))
             {
-                Process.Start(new ProcessStartInfo("explorer.exe", $"{folder}"));
+                System.Diagnostics.Process.Start(new ProcessStartInfo("explorer.exe", $"{folder}"));
             }
             else
             {
@@ -1014,7 +1014,7 @@ namespace InSight.UiMain.UiCopyView
             var folder = DestinationPath;
             if (Directory.Exists(folder))
             {
-                Process.Start(new ProcessStartInfo("explorer.exe", $"{folder}"));
+                System.Diagnostics.Process.Start(new ProcessStartInfo("explorer.exe", $"{folder}"));
             }
             else
             {

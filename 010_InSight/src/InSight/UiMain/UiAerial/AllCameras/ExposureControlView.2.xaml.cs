@@ -14,7 +14,7 @@ namespace InSight.UiMain.UiAerial.AllCameras
     /// Camera property row for the exposure panel; ValueToText also raises IsVisible so visibility
     /// is re-read on every value change.
     /// </summary>
-    internal class ExposureControlViewModel : Properties.PropertyListViewModel
+    internal class ExposureControlViewModel : UiCamera.Properties.PropertyListViewModel
     {
         public ExposureControlViewModel(Camera camera, uint propertyId, string name = null)
             : base(null, null, camera, propertyId, name, null)

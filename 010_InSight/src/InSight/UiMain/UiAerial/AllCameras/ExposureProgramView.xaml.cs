@@ -3,7 +3,6 @@ using Caliburn.Micro;
 using InSight.UiMain.UiCamera;
 
 using P1.CameraSdk;
-using P1.CameraSdk.Properties;
 using P1Infrastructure.Logging;
 using P1Infrastructure.Localization;
 using P1Infrastructure.Utils;
@@ -29,7 +28,7 @@ namespace InSight.UiMain.UiAerial.AllCameras
     /// Exposure program selector; IncrementName and DecrementName are the labels for its two step
     /// buttons.
     /// </summary>
-    internal class ExposureProgramViewModel : Properties.PropertyListViewModel
+    internal class ExposureProgramViewModel : UiCamera.Properties.PropertyListViewModel
     {
         public string IncrementName { get; } = "Aut";
 

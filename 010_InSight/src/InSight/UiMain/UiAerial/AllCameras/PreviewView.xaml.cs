@@ -11,7 +11,6 @@ using InSight.Project;
 using InSight.UiMain.UiCamera;
 using InSight.UiStatusBar;
 
-using P1.CameraSdk.Utils;
 using P1Infrastructure.Localization;
 
 namespace InSight.UiMain.UiAerial.AllCameras

@@ -8,4 +8,5 @@ internal enum TextBoxValidationAction
     Color,    // Show red text color if not accepted
     Reject,   // Ignore input if not accepted
     Any,      // Ignore accept criteria
+    LostFocus, // Check the range when the box loses focus
 }

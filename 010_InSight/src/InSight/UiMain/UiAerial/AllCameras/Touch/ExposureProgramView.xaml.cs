@@ -3,7 +3,6 @@ using Caliburn.Micro;
 using InSight.UiMain.UiCamera;
 
 using P1.CameraSdk;
-using P1.CameraSdk.Properties;
 using P1Infrastructure.Logging;
 using P1Infrastructure.Localization;
 using P1Infrastructure.Utils;
