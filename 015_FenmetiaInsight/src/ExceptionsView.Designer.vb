@@ -81,7 +81,7 @@ Partial Class ExceptionsView
         '
         Me.FilterButton.Anchor = System.Windows.Forms.AnchorStyles.Right
         Me.FilterButton.AutoSize = True
-        Me.FilterButton.Image = Global.My.Resources.Resources.arrowDOWN
+        Me.FilterButton.Image = My.Resources.Resources.arrowDOWN
         Me.FilterButton.ImeMode = System.Windows.Forms.ImeMode.NoControl
         Me.FilterButton.Location = New System.Drawing.Point(481, 3)
         Me.FilterButton.Name = "FilterButton"
