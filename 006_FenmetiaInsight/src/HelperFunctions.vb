@@ -14,13 +14,14 @@ Public Class HelperFunctions
                                   Dim credServiceUri As New Uri("net.pipe://localhost/Credentials")
                                   Dim credServiceHost As New ServiceHost(GetType(CredentialsService), credServiceUri)
                                   CType(credServiceHost.Description.Behaviors(GetType(ServiceDebugBehavior)), ServiceDebugBehavior).IncludeExceptionDetailInFaults = True
-                                  credServiceHost.AddServiceEndpoint(GetType(Configuration.ICredentialsService), credServiceBinding, credServiceUri)
+                                  ' Endpoints named in the program's configuration take the named pipe's place.
+                                  If credServiceHost.Description.Endpoints.Count = 0 Then credServiceHost.AddServiceEndpoint(GetType(Configuration.ICredentialsService), credServiceBinding, credServiceUri)
                                   credServiceHost.Open()
 
                                   Dim licServiceUri As New Uri("net.pipe://localhost/Licensing")
                                   Dim licServiceHost As New ServiceHost(GetType(LicenceService), licServiceUri)
                                   CType(licServiceHost.Description.Behaviors(GetType(ServiceDebugBehavior)), ServiceDebugBehavior).IncludeExceptionDetailInFaults = True
-                                  licServiceHost.AddServiceEndpoint(GetType(Configuration.ILicenceService), credServiceBinding, licServiceUri)
+                                  If licServiceHost.Description.Endpoints.Count = 0 Then licServiceHost.AddServiceEndpoint(GetType(Configuration.ILicenceService), credServiceBinding, licServiceUri)
                                   licServiceHost.Open()
                               End Sub)
 

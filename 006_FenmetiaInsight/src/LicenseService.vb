@@ -28,12 +28,10 @@ Public Class LicenceService
 
     If Not LicenseChecker.IsStarted(c) Then
       LicenseChecker.Start(c)
-      ' A stored error is thrown once and then cleared, but only on the call that restarts the
-      ' checker.
-      If (ex IsNot Nothing) Then
-        ex = LicenseChecker.GetLastError(c)
-        LicenseChecker.ClearLastError(c)
-      End If
+      ' The error of this start (or a stored one) is thrown once and then cleared, so the next
+      ' Check starts the checker again.
+      ex = LicenseChecker.GetLastError(c)
+      LicenseChecker.ClearLastError(c)
     End If
     If ex IsNot Nothing Then
       Throw ex
