@@ -15,6 +15,19 @@ namespace Fenmetia.Insight.Configuration
         [DllImport("Kernel32.dll", CharSet = CharSet.Ansi, SetLastError = true, ExactSpelling = true)]
         private static extern int WTSGetActiveConsoleSessionId();
 
+        /// <summary>Kernel32's console session; where it cannot be had (Mono), this process's session.</summary>
+        private static int ActiveConsoleSessionId()
+        {
+            try
+            {
+                return WTSGetActiveConsoleSessionId();
+            }
+            catch (Exception ex) when (ex is EntryPointNotFoundException || ex is DllNotFoundException)
+            {
+                return System.Diagnostics.Process.GetCurrentProcess().SessionId;
+            }
+        }
+
         private readonly Connection _connection;
         private readonly string _appVersion;
         private readonly string _machineName;
@@ -27,7 +40,7 @@ namespace Fenmetia.Insight.Configuration
             // The active console session ID, not necessarily the session this process runs in;
             // values can repeat across machines, which is why the machine name is combined with
             // it.
-            _sessionId = WTSGetActiveConsoleSessionId();
+            _sessionId = ActiveConsoleSessionId();
             _connection = connection;
             _appVersion = appVersion;
         }
