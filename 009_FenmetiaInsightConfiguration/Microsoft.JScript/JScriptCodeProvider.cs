@@ -1,11 +1,13 @@
 // Stand-in for Microsoft.JScript.JScriptCodeProvider (the .NET Framework's JScript compiler, not on
 // Mono). It compiles the one kind of source its caller gives it — a JScript package with a class
-// whose method returns eval(expr) — into the evaluator below, which evaluates the expression with
-// the Jint JavaScript interpreter (a served package).
+// whose method returns eval(expr) — into an in-memory class of that name whose method evaluates
+// the expression with the Jint JavaScript interpreter (a served package).
 using System;
 using System.CodeDom;
 using System.CodeDom.Compiler;
 using System.IO;
+using System.Reflection;
+using System.Reflection.Emit;
 using System.Text.RegularExpressions;
 
 namespace Microsoft.JScript
@@ -39,12 +41,23 @@ namespace Microsoft.JScript
             {
                 var results = new CompilerResults(new TempFileCollection());
                 var match = EvalClass.Match(source ?? string.Empty);
-                if (!match.Success || match.Groups["package"].Value != "Evaluator" || match.Groups["class"].Value != "Evaluator" || match.Groups["method"].Value != "Eval")
+                if (!match.Success)
                 {
-                    results.Errors.Add(new CompilerError(string.Empty, 0, 0, "JS0000", "The JScript stand-in compiles only the Evaluator.Evaluator eval class."));
+                    results.Errors.Add(new CompilerError(string.Empty, 0, 0, "JS0000", "The JScript stand-in compiles only a package class whose method returns eval of its argument."));
                     return results;
                 }
-                results.CompiledAssembly = typeof(global::Evaluator.Evaluator).Assembly;
+                // package P { class C { public function M(expr : String) : Object { return eval(expr); } } }
+                var assembly = AppDomain.CurrentDomain.DefineDynamicAssembly(new AssemblyName("JScript." + match.Groups["package"].Value + "." + Guid.NewGuid().ToString("N")), AssemblyBuilderAccess.Run);
+                var module = assembly.DefineDynamicModule("JScript");
+                var type = module.DefineType(match.Groups["package"].Value + "." + match.Groups["class"].Value, TypeAttributes.Public | TypeAttributes.Class);
+                type.DefineDefaultConstructor(MethodAttributes.Public);
+                var method = type.DefineMethod(match.Groups["method"].Value, MethodAttributes.Public, typeof(object), new[] { typeof(string) });
+                var il = method.GetILGenerator();
+                il.Emit(OpCodes.Ldarg_1);
+                il.Emit(OpCodes.Call, typeof(JScriptEval).GetMethod(nameof(JScriptEval.Eval)));
+                il.Emit(OpCodes.Ret);
+                type.CreateType();
+                results.CompiledAssembly = assembly;
                 return results;
             }
 
@@ -74,17 +87,13 @@ namespace Microsoft.JScript
             }
         }
     }
-}
 
-namespace Evaluator
-{
-    /// <summary>The compiled eval class: evaluates a JScript expression and returns its value.</summary>
-    public class Evaluator
+    /// <summary>JScript's eval of an expression, on Jint.</summary>
+    public static class JScriptEval
     {
-        public object Eval(string expr)
+        public static object Eval(string expr)
         {
-            var engine = new Jint.Engine();
-            return engine.Evaluate(expr ?? string.Empty).ToObject();
+            return new Jint.Engine().Evaluate(expr ?? string.Empty).ToObject();
         }
     }
 }

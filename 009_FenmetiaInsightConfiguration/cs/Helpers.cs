@@ -133,10 +133,10 @@ namespace Fenmetia.Insight.Configuration
         }
 
         /// <summary>The tokens {name} of a text, in order.</summary>
-        public static IEnumerable<string> GetTokens(string text)
+        public static ICollection<string> GetTokens(string text)
         {
-            if (string.IsNullOrEmpty(text)) return Enumerable.Empty<string>();
-            return Regex.Matches(text, @"\{([^{}]+)\}").Cast<Match>().Select(m => m.Groups[1].Value);
+            if (string.IsNullOrEmpty(text)) return new List<string>();
+            return Regex.Matches(text, @"\{([^{}]+)\}").Cast<Match>().Select(m => m.Groups[1].Value).ToList();
         }
     }
 
@@ -413,6 +413,13 @@ namespace Fenmetia.Insight.Configuration
         {
             return _document.GetElementsByTagName(elementName).OfType<XmlElement>()
                 .Where(e => attributeName == null || e.GetAttribute(attributeName) == attributeValue);
+        }
+
+        /// <summary>The values of an attribute on every element of that name that has it.</summary>
+        public IEnumerable<string> GetElementAttributeValues(string elementName, string attributeName)
+        {
+            return _document.GetElementsByTagName(elementName).OfType<XmlElement>()
+                .Where(e => e.HasAttribute(attributeName)).Select(e => e.GetAttribute(attributeName)).ToList();
         }
 
         public bool ContainsElement(string elementName, string attributeName, string attributeValue)

@@ -149,6 +149,8 @@ namespace Fenmetia.Insight.Configuration
         [XmlAttribute] public int GalleryRows { get; set; }
         [XmlAttribute] public ListMenuType VisibleListMenus { get; set; }
         [XmlAttribute] public string Visible { get; set; }
+        /// <summary>Whether the ribbon starts a new group before the category.</summary>
+        [XmlAttribute] public bool BeginGroup { get; set; }
     }
 
     /// <summary>A connection to a database through a data provider.</summary>

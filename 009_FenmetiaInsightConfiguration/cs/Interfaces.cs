@@ -275,6 +275,7 @@ namespace Fenmetia.Insight.Configuration
         int GalleryRows { get; }
         ListMenuType VisibleListMenus { get; }
         string Visible { get; }
+        bool BeginGroup { get; }
     }
 
     public interface IMenuItem : INamedConfigurationNode

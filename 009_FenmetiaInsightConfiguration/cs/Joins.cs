@@ -8,6 +8,7 @@ namespace Fenmetia.Insight.Configuration
     using System.Linq;
     using System.Text.RegularExpressions;
     using Fenmetia.Insight.Interfaces.Excel;
+    using ActiveDatabaseSoftware.ActiveQueryBuilder;
 
     public partial class DBColumn
     {
@@ -35,6 +36,14 @@ namespace Fenmetia.Insight.Configuration
 
     public partial class Category
     {
+        private bool _beginGroup;
+
+        /// <summary>Whether the ribbon starts a new group before the category.</summary>
+        public bool BeginGroup
+        {
+            get { return _beginGroup; }
+        }
+
         /// <summary>Categories with a description of their own are grouped in a sub menu of that name.</summary>
         public bool HasSubMenu
         {
@@ -99,6 +108,22 @@ namespace Fenmetia.Insight.Configuration
 
     public partial class ParameterCollection
     {
+        /// <summary>Evaluates the user values of some parameters (their references to the collection's resolved).</summary>
+        public void EvaluateUserValues(string prefix, IEnumerable<Parameter> parameters)
+        {
+            if (string.IsNullOrEmpty(prefix)) throw new ArgumentException("No provider prefix specified.");
+            foreach (var parameter in (parameters ?? Enumerable.Empty<Parameter>()).ToList())
+            {
+                if (parameter == null || parameter.UserValue.Value is Array || ReferenceEquals(parameter.UserValue.Value, DBNull.Value) || parameter.HasResolvedUserValue) continue;
+                if (parameter.EvalValue(this, prefix, 1000)) parameter.HasResolvedUserValue = true;
+            }
+        }
+
+        public void EvaluateUserValues(string prefix, Parameter parameter)
+        {
+            EvaluateUserValues(prefix, new[] { parameter });
+        }
+
         public static ParameterCollection CreateRuntimeParameters(XDIFObjectBase xdifObject, Connection connection, IEnumerable<IArgument> arguments, FilterItemCollection filterItems, bool includeConnectionParameters)
         {
             ParameterCollection parameters = new ParameterCollection(xdifObject, (IEnumerable<IParameter>)xdifObject.Parameters);
@@ -172,30 +197,30 @@ namespace Fenmetia.Insight.Configuration
             return letters.ToUpperInvariant().Aggregate(0, (n, c) => n * 26 + (c - 'A' + 1));
         }
 
-        /// <summary>The first row of an address (A1 style), 0 when it names none.</summary>
-        public static int GetRow(string address)
+        /// <summary>The first row of an address (A1 style), null when it names none (a whole column).</summary>
+        public static int? GetRow(string address)
         {
             var match = Cells(address).FirstOrDefault(m => m.Groups["row"].Success);
-            return match == null ? 0 : int.Parse(match.Groups["row"].Value);
+            return match == null ? (int?)null : int.Parse(match.Groups["row"].Value);
         }
 
-        public static int GetRowLast(string address)
+        public static int? GetRowLast(string address)
         {
             var match = Cells(address).LastOrDefault(m => m.Groups["row"].Success);
-            return match == null ? 0 : int.Parse(match.Groups["row"].Value);
+            return match == null ? (int?)null : int.Parse(match.Groups["row"].Value);
         }
 
-        /// <summary>The first column number of an address (A1 style), 0 when it names none.</summary>
-        public static int GetColumn(string address)
+        /// <summary>The first column number of an address (A1 style), null when it names none (a whole row).</summary>
+        public static int? GetColumn(string address)
         {
             var match = Cells(address).FirstOrDefault(m => m.Groups["column"].Success);
-            return match == null ? 0 : ColumnNumber(match.Groups["column"].Value);
+            return match == null ? (int?)null : ColumnNumber(match.Groups["column"].Value);
         }
 
-        public static int GetColumnLast(string address)
+        public static int? GetColumnLast(string address)
         {
             var match = Cells(address).LastOrDefault(m => m.Groups["column"].Success);
-            return match == null ? 0 : ColumnNumber(match.Groups["column"].Value);
+            return match == null ? (int?)null : ColumnNumber(match.Groups["column"].Value);
         }
 
         /// <summary>Whether the formula refers to another workbook, other than through one of the given external links.</summary>
@@ -209,10 +234,30 @@ namespace Fenmetia.Insight.Configuration
     public partial class FormatStringManager
     {
         /// <summary>
+        /// As ReplaceParameterTokens(target, parameters, connection), for a text shown to the user
+        /// (a column header): a value that comes out wrapped in the quote character loses it.
+        /// </summary>
+        public static string ReplaceParameterTokens(string target, ParameterCollection parameters, Connection connection, bool isUserFriendly, char quoteChar)
+        {
+            var result = ReplaceParameterTokens(target, parameters, connection);
+            if (!isUserFriendly && result != null && result.Length >= 2 && result[0] == quoteChar && result[result.Length - 1] == quoteChar)
+            {
+                result = result.Substring(1, result.Length - 2);
+            }
+            return result;
+        }
+
+        /// <summary>
         /// A text too long for one formula string (over 255 characters) as a concatenation of
         /// quoted parts ("..."&"...").
         /// </summary>
         public static string ResolveLongString(string value)
+        {
+            return ResolveLongString(value, ",");
+        }
+
+        /// <summary>As ResolveLongString, the parts joined by CONCATENATE with the given list separator.</summary>
+        public static string ResolveLongString(string value, string listSeparator)
         {
             const int partLength = 255;
             if (value == null || value.Length <= partLength) return value;
@@ -221,7 +266,44 @@ namespace Fenmetia.Insight.Configuration
             {
                 parts.Add("\"" + value.Substring(i, Math.Min(partLength, value.Length - i)).Replace("\"", "\"\"") + "\"");
             }
-            return string.Join("&", parts);
+            return "CONCATENATE(" + string.Join(string.IsNullOrEmpty(listSeparator) ? "," : listSeparator, parts) + ")";
+        }
+    }
+
+    public partial class Table
+    {
+        /// <summary>Whether a column of the table shows a footer (text or aggregate).</summary>
+        public bool HasColumnFooters
+        {
+            get { return Columns.Any(c => c.ShowFooter && (c.FooterAggregate != FooterAggregate.None || !string.IsNullOrEmpty(c.FooterText))); }
+        }
+    }
+
+    public partial class Evaluator
+    {
+        /// <summary>Evaluates the statement (an object's URL or text formula).</summary>
+        public static string EvalToString(string statement, XDIFObjectBase xdifObject)
+        {
+            return EvalToString(statement);
+        }
+    }
+
+    public abstract partial class ActiveQueryBuilderHelper
+    {
+        /// <summary>The connection's query builder (its SQL cleared), or null where it cannot be had.</summary>
+        public static QueryBuilder GetSQLQuery(Connection connection)
+        {
+            return connection == null ? null : GetQueryBuilder(connection);
+        }
+
+        public static string TidySQL(string sql, bool expandVirtualFieldsAndTables, Connection connection)
+        {
+            return TidySQL(sql, connection, expandVirtualFieldsAndTables);
+        }
+
+        public static string TidySQL(QueryBuilder qb, bool expandVirtualTablesAndFields, Connection connection)
+        {
+            return TidySQL(qb, expandVirtualTablesAndFields);
         }
     }
 

@@ -147,5 +147,92 @@ namespace Fenmetia.Insight.Configuration
         {
             return value == null || value is DBNull ? (object)string.Empty : value;
         }
+
+        /// <summary>Null and DBNull as the empty value of the data type (0, False or an empty string).</summary>
+        public static object HandleNull(DataType dataType, object value)
+        {
+            if (value != null && !(value is DBNull)) return value;
+            switch (dataType)
+            {
+                case DataType.Number:
+                case DataType.Numeric:
+                case DataType.Integer:
+                case DataType.Whole:
+                case DataType.Double:
+                case DataType.Decimal:
+                case DataType.Currency:
+                    return 0d;
+                case DataType.Boolean:
+                    return false;
+                default:
+                    return string.Empty;
+            }
+        }
+
+        /// <summary>A function's null result as the empty value of its return type; other objects as HandleNull.</summary>
+        public static object HandleNull(XDIFObjectBase xdifObject, object value)
+        {
+            var function = xdifObject as Function;
+            return function == null ? HandleNull(value) : HandleNull(function.ReturnDataType, value);
+        }
+
+        /// <summary>An empty Excel cell (null or empty) as the empty value of the data type.</summary>
+        public static object HandleExcelEmpty(DataType dataType, object value)
+        {
+            if (value is string && ((string)value).Length == 0) value = null;
+            return HandleNull(dataType, value);
+        }
+
+        /// <summary>The value a function returns when it has no result (#N/A).</summary>
+        public static object NoValue(XDIFObjectBase xdifObject)
+        {
+            return xlError.xlErrNA;
+        }
+
+        /// <summary>The user values with their cell references qualified by the sheet's name.</summary>
+        public static ICollection<string> FullyQualifyReferences(IEnumerable<string> userValues, string worksheetName)
+        {
+            if (userValues == null) return new List<string>();
+            return userValues.Select(value => value != null && ExcelReferenceManager.ContainsReference(value) && ExcelReferenceManager.IsUnqualifiedReference(value)
+                ? ExcelReferenceManager.FullyQualifyReference(value, worksheetName)
+                : value).ToList();
+        }
+
+        /// <summary>
+        /// Makes the list hold one value a visible parameter and then filterCount filter values:
+        /// missing values are added empty, extra ones dropped.
+        /// </summary>
+        public static void ResizeUserValuesCollection(IList<string> userValues, IEnumerable<Parameter> parameters, int filterCount)
+        {
+            if (userValues == null) return;
+            var count = (parameters == null ? 0 : parameters.Count(p => p.IsVisible)) + filterCount;
+            while (userValues.Count < count) userValues.Add(string.Empty);
+            while (userValues.Count > count) userValues.RemoveAt(userValues.Count - 1);
+        }
+
+        /// <summary>
+        /// Puts values saved in the order of parameterNames (the names stored with the object) in
+        /// the order of the parameters now, then the filterCount filter values after them.
+        /// </summary>
+        public static void FixUserValuesCollection(IList<string> userValues, IEnumerable<Parameter> parameters, IEnumerable<string> parameterNames, int filterCount)
+        {
+            if (userValues == null || parameters == null) return;
+            var names = (parameterNames ?? Enumerable.Empty<string>()).ToList();
+            var visible = parameters.Where(p => p.IsVisible).ToList();
+            var saved = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            for (int i = 0; i < names.Count && i < userValues.Count; i++)
+            {
+                if (names[i] != null && !saved.ContainsKey(names[i])) saved[names[i]] = userValues[i];
+            }
+            var filters = userValues.Skip(names.Count > 0 ? names.Count : visible.Count).Take(filterCount).ToList();
+            var ordered = names.Count > 0
+                ? visible.Select(p => saved.TryGetValue(p.Name, out var value) ? value : string.Empty).ToList()
+                : userValues.Take(visible.Count).ToList();
+            userValues.Clear();
+            foreach (var value in ordered) userValues.Add(value);
+            while (userValues.Count < visible.Count) userValues.Add(string.Empty);
+            foreach (var value in filters) userValues.Add(value);
+            while (userValues.Count < visible.Count + filterCount) userValues.Add(string.Empty);
+        }
     }
 }

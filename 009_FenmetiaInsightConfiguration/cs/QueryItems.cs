@@ -152,7 +152,7 @@ namespace Fenmetia.Insight.Configuration
         }
 
         /// <summary>A placeholder for a column the query does not give (keeps the positions).</summary>
-        public static SelectItem GetSkippedSelectItem(string name)
+        public static SelectItem GetSkippedSelectItem(string name = null)
         {
             return new SelectItem(new DBColumn(name, null, (IDBTable)null), name, null) { Type = QueryItemType.SkippedColumn };
         }
@@ -666,7 +666,7 @@ namespace Fenmetia.Insight.Configuration
     }
 
     /// <summary>Runtime form of a table (a list shown as an Excel table).</summary>
-    public class Table : XDIFObjectBase, ITable
+    public partial class Table : XDIFObjectBase, ITable
     {
         private readonly IXDIFObjectBase _info;
         private string _autoGenerateColumns;

@@ -20,7 +20,7 @@ using DataType = Fenmetia.Insight.Interfaces.Excel.DataType;
 
 namespace Fenmetia.Insight.Configuration
 {
-	public abstract class ActiveQueryBuilderHelper
+	public abstract partial class ActiveQueryBuilderHelper
 	{
 		private const string openCurlyBracketReplacement = "_openCurlyBracket_";
 
@@ -2384,7 +2384,7 @@ namespace Fenmetia.Insight.Configuration
 			return sQLExpressionColumn;
 		}
 
-		internal static bool HasSelect(QueryBuilder qb)
+		public static bool HasSelect(QueryBuilder qb)
 		{
 			bool result;
 			// A statement counts as a select only if it has output columns and either uses

@@ -51,6 +51,7 @@ namespace Fenmetia.Insight.Configuration
         /// </summary>
         internal void MergeWith(ICategory ICategory)
         {
+            _beginGroup |= ICategory.BeginGroup;
             if (string.IsNullOrWhiteSpace(_description) || (ICategory.Extension && !string.IsNullOrWhiteSpace(ICategory.Description)))
             {
                 _description = ICategory.Description;

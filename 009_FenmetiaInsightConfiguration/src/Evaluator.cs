@@ -5,7 +5,7 @@ using Microsoft.JScript;
 
 namespace Fenmetia.Insight.Configuration
 {
-    public class Evaluator
+    public partial class Evaluator
     {
         private static object slock;
         private static object _evaluator;

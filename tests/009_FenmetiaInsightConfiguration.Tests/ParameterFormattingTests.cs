@@ -30,6 +30,17 @@ namespace Fenmetia.Insight.Configuration.Tests
         }
 
         [Fact]
+        public void Formula_default_is_evaluated()
+        {
+            var list = ConfigurationManager.Instance.Lists("Customers");
+            var connection = ConnectionManager.GetConnection(1);
+
+            var parameters = ParameterCollection.CreateRuntimeParameters(list, connection);
+
+            Assert.Equal(42d, parameters["Top"].QueryValue);
+        }
+
+        [Fact]
         public void Argument_overrides_the_parameter_default()
         {
             var list = ConfigurationManager.Instance.Lists("Customers");

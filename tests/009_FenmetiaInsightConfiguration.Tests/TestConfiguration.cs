@@ -43,7 +43,10 @@ namespace Fenmetia.Insight.Configuration.Tests
   <Lists>
     <List Name=""Customers"" DisplayName=""Customers"" ConnectionNo=""1"">
       <Query><QueryText>SELECT name FROM customers WHERE region = @Region ORDER BY name</QueryText></Query>
-      <Parameters><Parameter Name=""Region"" DefaultValue=""North"" /></Parameters>
+      <Parameters>
+        <Parameter Name=""Region"" DefaultValue=""North"" />
+        <Parameter Name=""Top"" DataType=""Number"" DefaultValue=""=2*21"" />
+      </Parameters>
     </List>
   </Lists>
 </RootInfo>";
