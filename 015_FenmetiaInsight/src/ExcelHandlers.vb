@@ -331,5 +331,53 @@ Namespace Fenmetia.Insight
 			lastSelectionChanged = Now
 		End Sub
 
+		''' <summary>
+		''' A workbook opened while the add-in is active gets its objects' triggers, and is refreshed
+		''' if it asks for that (queued, so Excel has finished opening it). Sheet activations while
+		''' it opens are ignored.
+		''' </summary>
+		Public Shared Sub WorkbookOpen(ByVal Wb As IWorkbook)
+			ExcelWindow.Handle = New IntPtr(Wb.Application.Hwnd)
+			If Not InsightAddIn.IsActivated Then Return
+			_workbookOpening = True
+			Try
+				TriggerHelper.AddOrUpdateTriggers(Wb)
+			Catch ex As Exception
+				Trace.WriteLine($"Unable to add the triggers of {Wb.Name}: {ex.Message}", "Error")
+			Finally
+				_workbookOpening = False
+			End Try
+			ExcelAsyncUtil.QueueAsMacro(Sub()
+											Try
+												InsightAddIn.RefreshWorkbookIfRequired()
+											Catch ex As Exception
+												XDIFMsgBox.ShowEx(ex)
+											End Try
+										End Sub)
+		End Sub
+
+		''' <summary>
+		''' The lookup buttons are drawn on the sheets only while the workbook is open: they go
+		''' before it closes.
+		''' </summary>
+		Public Shared Sub WorkbookBeforeClose(ByVal Wb As IWorkbook, ByVal Cancel As Boolean)
+			Try
+				Wb.RemoveLookupButtonsX()
+			Catch ex As Exception
+				Trace.WriteLine($"Unable to remove the lookup buttons of {Wb.Name}: {ex.Message}", "Error")
+			End Try
+		End Sub
+
+		''' <summary>
+		''' Lookup buttons are not saved with the workbook.
+		''' </summary>
+		Public Shared Sub WorkbookBeforeSave(ByVal Wb As IWorkbook, ByVal SaveAsUI As Boolean, ByVal Cancel As Boolean)
+			Try
+				Wb.RemoveLookupButtonsX()
+			Catch ex As Exception
+				Trace.WriteLine($"Unable to remove the lookup buttons of {Wb.Name}: {ex.Message}", "Error")
+			End Try
+		End Sub
+
 	End Class
 End Namespace

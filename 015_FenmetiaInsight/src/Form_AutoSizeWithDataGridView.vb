@@ -25,7 +25,7 @@ Friend Module Form_AutosizeWithDataGridView
   '' <param name="dataGridView">The DataGridView to fit form to.</param>
   '' <param name="dataTable">The DataTable that will populate dataGridView.</param>
   '' <remarks></remarks>
-  Friend Sub AutosizeWithDataGridView(ByVal target As Form, ByVal dataGridView As DataGridView, ByVal dataTable As DataTable)
+  Friend Sub AutosizeWithDataGridView(ByVal target As Form, ByVal dataGridView As DataGridView, ByVal dataTable As System.Data.DataTable)
     ' The limit is the working area of the screen holding the form's top-left corner.
     AutosizeWithDataGridView(target, dataGridView, dataTable, Screen.GetWorkingArea(target.Location).Width)
   End Sub
@@ -38,7 +38,7 @@ Friend Module Form_AutosizeWithDataGridView
   '' <param name="dataGridView">The DataGridView to fit form to.</param>
   '' <param name="dataTable">The DataTable that will populate dataGridView.</param>
   '' <param name="maxWidth">The maximum usable width.</param>
-  Friend Sub AutosizeWithDataGridView(ByVal target As Form, ByVal dataGridView As DataGridView, ByVal dataTable As DataTable, ByVal maxWidth As Integer)
+  Friend Sub AutosizeWithDataGridView(ByVal target As Form, ByVal dataGridView As DataGridView, ByVal dataTable As System.Data.DataTable, ByVal maxWidth As Integer)
     Dim neededWidth As Integer = Math.Max(dataGridView.Margin.Left, dataGridView.Margin.Right)
     ' Here the scroll bar width is always added, whatever the row count.
     neededWidth += ResizeDataGridViewColumns(dataGridView, dataTable) + SystemInformation.VerticalScrollBarWidth
@@ -59,7 +59,7 @@ Friend Module Form_AutosizeWithDataGridView
 '  ' </summary>
 '  ' <param name="dataGridView">The DataGridView control.</param>
 '  ' <returns>Total needed width.</returns>
-Private Function ResizeDataGridViewColumns(ByRef dataGridView As DataGridView, ByVal dataTable As DataTable) As Integer
+Private Function ResizeDataGridViewColumns(ByRef dataGridView As DataGridView, ByVal dataTable As System.Data.DataTable) As Integer
   ' As a side effect, the MinimumWidth of every visible column is set. The return value is the sum
   ' for visible columns only.
   Dim totalWidth As Integer = 0

@@ -59,7 +59,7 @@ Friend Class FunctionWizardManager
             Return False
         ElseIf String.Equals("MSO Generic Control Container", windowTitle) Then
             Return False
-        ElseIf Text.RegularExpressions.Regex.IsMatch(windowTitle, "\bExcel\b") Then
+        ElseIf System.Text.RegularExpressions.Regex.IsMatch(windowTitle, "\bExcel\b") Then
             Return False
         Else
             Return True
@@ -106,7 +106,7 @@ Friend Class FunctionWizardManager
 
     Private Shared Function GetClassName(hwnd As IntPtr) As String
 
-        Dim className As New Text.StringBuilder("", 256)
+        Dim className As New System.Text.StringBuilder("", 256)
 
         ' The buffer holds 256 characters. A zero return means the call failed, and an empty class
         ' name is returned.

@@ -8,7 +8,7 @@ Public Module IApplication_Extensions
 ''' method tests for that possibility, and returns a better value. The drawback is that this method cannot find the
 ''' instance of Excel that is being used by the server -- if Excel is running as a server.
 ''' </summary>
-  <EditorBrowsable(EditorBrowsableState.Always)>
+  <EditorBrowsable(EditorBrowsableState.Always), Runtime.CompilerServices.Extension()>
   Public Function NativeWindow(target As IApplication) As System.Windows.Forms.NativeWindow
     Dim nw As New System.Windows.Forms.NativeWindow
 

@@ -78,6 +78,8 @@ Namespace Fenmetia.Insight
       AddHandler application.WorkbookBeforeSave, AddressOf ExcelHandlers.WorkbookBeforeSave
       AddHandler application.AfterCalculate, AddressOf ExcelHandlers.AfterCalculate
       AddHandler application.SheetPivotTableUpdate, AddressOf ExcelHandlers.SheetPivotTableUpdate
+      AddHandler application.WindowActivate, AddressOf ExcelHandlers.WindowActivate
+      AddHandler application.WindowDeactivate, AddressOf ExcelHandlers.WorkbookDeactivate
 
     End Sub
 #End Region
@@ -627,7 +629,7 @@ Namespace Fenmetia.Insight
           Try
             mysm.SetToManual()
 
-            hiddenLookupButtonRemoved = Worksheet_LookupButton.RemoveLookupButton(activeSheet)
+            hiddenLookupButtonRemoved = IRange_lookupButtons.RemoveLookupButton(activeSheet)
 
             unsuppressionRequired = False
             If (NameManager.GetZeroSuppresion(ExcelProviders.Application) IsNot Nothing AndAlso
@@ -676,7 +678,7 @@ Namespace Fenmetia.Insight
             activeSheet.Select(True)
 
             If hiddenLookupButtonRemoved Then
-              IRange_ShowLookupButton.EnsureLookupButton(activeCell)
+              IRange_lookupButtons.EnsureLookupButton(activeCell)
             End If
 
             mysm.RestoreState()

@@ -98,7 +98,7 @@ Public NotInheritable Class InsightRibbon
 #End Region
 
     Public Shared Sub ListAndTableManager_Command()
-        ObjectManager(ObjectManagerMode.ListsAndTables)
+        SharedCallbacks.ObjectManager(ObjectManagerMode.ListsAndTables)
     End Sub
 
 
@@ -167,11 +167,11 @@ Public NotInheritable Class InsightRibbon
 
 
     Public Sub ListAndTableManagerButton_Action(control As ExcelDna.Integration.CustomUI.IRibbonControl)
-        ObjectManager(ObjectManagerMode.ListsAndTables)
+        SharedCallbacks.ObjectManager(ObjectManagerMode.ListsAndTables)
     End Sub
 
     Public Sub VisualisationManagerButton_Action(control As ExcelDna.Integration.CustomUI.IRibbonControl)
-        ObjectManager(ObjectManagerMode.Visualisations)
+        SharedCallbacks.ObjectManager(ObjectManagerMode.Visualisations)
     End Sub
 
     Public Function DashboardModeGetPressed_Action(control As IRibbonControl) As Boolean
@@ -385,7 +385,7 @@ Public NotInheritable Class InsightRibbon
     End Sub
 
     Public Sub AboutButton_Action(control As ExcelDna.Integration.CustomUI.IRibbonControl)
-        About()
+        SharedCallbacks.About()
     End Sub
 
     Public Sub DeleteDrillDownButton_Action(control As ExcelDna.Integration.CustomUI.IRibbonControl)
@@ -923,7 +923,7 @@ Public NotInheritable Class InsightRibbon
             message = "<menu xmlns='http://schemas.microsoft.com/office/2006/01/customui' itemSize='normal'>" &
                             "<button id='disabledButton' label='" & "Function wizard open." & "' enabled='false'/>" &
                       "</menu>"
-        ElseIf IsSmartViewWindowOpen(GetType(InsightForm(Of DiagnosticsExplorer)), GetType(PleaseWait)) Then
+        ElseIf IsSmartViewWindowOpen({GetType(InsightForm(Of DiagnosticsExplorer)), GetType(PleaseWait)}) Then
             message = "<menu xmlns='http://schemas.microsoft.com/office/2006/01/customui' itemSize='normal'>" &
                             "<button id='disabledButton' label='" & AppSettingshelpers.ProductName & " dialog open." & "' enabled='false'/>" &
                       "</menu>"

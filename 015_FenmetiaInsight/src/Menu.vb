@@ -146,7 +146,7 @@ Public Class Menu
 
                 ' No object-specific entries are added while a window of either type is open.
                 ' Drill-down and compare still run.
-                If rangeNameManager IsNot Nothing AndAlso Not WindowsHelpers.IsSmartViewWindowOpen(GetType(InsightForm(Of DiagnosticsExplorer)), GetType(PleaseWait)) Then
+                If rangeNameManager IsNot Nothing AndAlso Not WindowsHelpers.IsSmartViewWindowOpen({GetType(InsightForm(Of DiagnosticsExplorer)), GetType(PleaseWait)}) Then
                     Dim objectType As XDIFObjectType = rangeNameManager.GetObjectType()
                     ' Exit Sub here also skips the drill-down and compare entries added below.
                     If objectType = XDIFObjectType.Undefined Then

@@ -1076,6 +1076,45 @@ Namespace Fenmetia.Insight
         ''' <remarks>
         ''' If the user cancels the insert function dialog then the formula is restored
         ''' </remarks>
+        ''' <summary>
+        ''' Asks which configured visualisation to insert, and inserts it at the active cell.
+        ''' </summary>
+        <ExcelDna.Integration.ExcelFunction(IsHidden:=True, IsMacroType:=True)> _
+        Public Shared Function XDIFInsertVisualisation() As Object
+            Try
+                SharedCallbacks.CheckExcelIsReady()
+                Using selectSource As New SelectSourceObject With {.ObjectType = XDIFObjectType.Visualisation}
+                    If selectSource.ShowDialog(ExcelWindow.GetWin32Window) = DialogResult.OK AndAlso selectSource.SelectedObject IsNot Nothing Then
+                        XDIFInsertVisualisationByName(selectSource.SelectedObject.Name)
+                    End If
+                End Using
+            Catch ex As Exception
+                XDIFMsgBox.ShowEx(ex)
+            End Try
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' Inserts the configured visualisation of that name at the active cell.
+        ''' </summary>
+        <ExcelDna.Integration.ExcelFunction(IsHidden:=True, IsMacroType:=True)> _
+        Public Shared Function XDIFInsertVisualisationByName(visualisationName As String) As Object
+            Dim stateManager As New ExcelStateManager()
+            Try
+                SharedCallbacks.CheckExcelIsReady()
+                Dim visualisation = VisualisationManager.Visualisations(visualisationName)
+                If visualisation Is Nothing Then
+                    Throw New InsightException(String.Format("The visualisation '{0}' is not configured.", visualisationName))
+                End If
+                Dim dataVisualisation As New DataVisualisation(ExcelProviders.Application.ActiveCell, visualisation)
+                dataVisualisation.Build()
+            Catch ex As Exception
+                XDIFMsgBox.ShowEx(New InsightException(String.Format("Unable to insert visualisation '{0}'.", visualisationName), ex))
+                stateManager.RestoreState()
+            End Try
+            Return Nothing
+        End Function
+
         <ExcelDna.Integration.ExcelFunction(IsHidden:=True, IsMacroType:=True)> _
         Public Shared Function XDIFInsertFunction(Optional functionName As String = "") As Object
 

@@ -2,7 +2,7 @@ Imports Fenmetia.Insight.Configuration
 
 Namespace Fenmetia.Insight
     ''' <summary>
-    ''' Lets the user pick the configured list or table to insert (ObjectType tells which), by
+    ''' Lets the user pick the configured list, table or visualisation to insert (ObjectType tells which), by
     ''' category. SelectedObject is the choice after OK.
     ''' </summary>
     Friend Class SelectSourceObject
@@ -44,6 +44,9 @@ Namespace Fenmetia.Insight
             If ObjectType = XDIFObjectType.Table Then
                 Text = "Insert Table"
                 objects = TableManager.Tables.Cast(Of XDIFObjectBase)()
+            ElseIf ObjectType = XDIFObjectType.Visualisation Then
+                Text = "Insert Visualisation"
+                objects = VisualisationManager.Visualisations.Cast(Of XDIFObjectBase)()
             Else
                 Text = "Insert List"
                 objects = ListManager.Lists.Cast(Of XDIFObjectBase)()
