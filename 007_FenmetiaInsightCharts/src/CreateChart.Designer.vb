@@ -49,11 +49,11 @@ Partial Class CreateChart
         Me.TabPage2 = New System.Windows.Forms.TabPage()
         Me.DataGridView2 = New System.Windows.Forms.DataGridView()
         Me.TableLayoutPanel1 = New System.Windows.Forms.TableLayoutPanel()
-        Me.ItemRangeButton = New RefEditButton()
-        Me.ChartTitleButton = New RefEditButton()
+        Me.ItemRangeButton = New RefEditButtonControl()
+        Me.ChartTitleButton = New RefEditButtonControl()
         Me.LabelsCheckBox = New System.Windows.Forms.CheckBox()
         Me.QuantityRangeTextBox = New System.Windows.Forms.TextBox()
-        Me.QuantityRangeButton = New RefEditButton()
+        Me.QuantityRangeButton = New RefEditButtonControl()
         Me.SortComboBox = New System.Windows.Forms.ComboBox()
         Me.SortLabel = New System.Windows.Forms.Label()
         Me.SeriesNamesErrorProvider = New System.Windows.Forms.ErrorProvider(Me.components)
@@ -528,9 +528,9 @@ Partial Class CreateChart
     Friend WithEvents FormDescriptionLabel As System.Windows.Forms.Label
     Friend WithEvents Panel1 As System.Windows.Forms.Panel
     Friend WithEvents TableLayoutPanel1 As System.Windows.Forms.TableLayoutPanel
-    Friend WithEvents QuantityRangeButton As RefEditButton
-    Friend WithEvents ItemRangeButton As RefEditButton
-    Friend WithEvents ChartTitleButton As RefEditButton
+    Friend WithEvents QuantityRangeButton As RefEditButtonControl
+    Friend WithEvents ItemRangeButton As RefEditButtonControl
+    Friend WithEvents ChartTitleButton As RefEditButtonControl
     Friend WithEvents TabControl1 As TabControl
     Friend WithEvents TabPage1 As TabPage
     Friend WithEvents TabPage2 As TabPage

@@ -75,9 +75,9 @@ Public Class BudgetImport
                         ' With periods in one row, start items run down the rows. With periods in
                         ' one column, start items run across the columns.
                         If vPeriodRange.RowFirst = vPeriodRange.RowLast Then
-                            vRange = Application.Cells(vStartRange.RowFirst + vNoms, vPeriodRange.ColumnFirst + vIdx)
+                            vRange = ExcelProviders.Application.Cells(vStartRange.RowFirst + vNoms, vPeriodRange.ColumnFirst + vIdx)
                         Else
-                            vRange = Application.Cells(vPeriodRange.RowFirst + vIdx, vStartRange.ColumnFirst + vNoms)
+                            vRange = ExcelProviders.Application.Cells(vPeriodRange.RowFirst + vIdx, vStartRange.ColumnFirst + vNoms)
                         End If
                         If vRange.EntireRow.Hidden OrElse vRange.EntireColumn.Hidden Then
                             Continue For
@@ -119,7 +119,7 @@ Public Class BudgetImport
         Dim vPeriodList As New List(Of String)
         For vCol As Integer = periodRange.ColumnFirst To periodRange.ColumnLast
             For vRow As Integer = periodRange.RowFirst To periodRange.RowLast
-                Dim vPeriod As String = CStr(Application.Cells(vRow, vCol).Value(XlRangeValueDataType.xlRangeValueDefault))
+                Dim vPeriod As String = CStr(ExcelProviders.Application.Cells(vRow, vCol).Value(XlRangeValueDataType.xlRangeValueDefault))
                 If String.IsNullOrWhiteSpace(vPeriod) OrElse Not vPeriod.Contains(".") OrElse vPeriod.Split(".").Length < 2 Then
                     Return Nothing
                 End If
@@ -141,7 +141,7 @@ Public Class BudgetImport
         For vCol As Integer = range.ColumnFirst To range.ColumnLast
             For vRow As Integer = range.RowFirst To range.RowLast
                 Dim vVal As Object = _
-                    Application.Cells(vRow, vCol).Value(XlRangeValueDataType.xlRangeValueDefault)
+                    ExcelProviders.Application.Cells(vRow, vCol).Value(XlRangeValueDataType.xlRangeValueDefault)
                 vVal = UserValuesManager.HandleExcelEmpty(DataType.String, vVal)
                 vStrList.Add(vVal.ToString)
             Next
@@ -154,7 +154,7 @@ Public Class BudgetImport
         If vImportItems Is Nothing Then Return
         ' Checked after the items are gathered, so range problems are reported before protection
         ' problems.
-        If Application.ActiveWorkbook.ProtectWindows OrElse Application.ActiveWorkbook.ProtectStructure Then
+        If ExcelProviders.Application.ActiveWorkbook.ProtectWindows OrElse ExcelProviders.Application.ActiveWorkbook.ProtectStructure Then
             XDIFMsgBox.ShowMsg("Cannot build import sheet as this workbook is protected. To remove protection use the Unprotect Workbook command. You may be prompted for a password.")
             Exit Sub
         End If
@@ -165,7 +165,7 @@ Public Class BudgetImport
             vMgr.SetToManual()
             ExcelSheetManager.InsertSheet("Import Sheet")
             Dim vTable As New Fenmetia.Insight.Configuration.Table(New TableInfo())
-            Dim vTab As New DataTable
+            Dim vTab As New System.Data.DataTable
             vTab.Columns.Add("Budget Code")
             vTab.Columns.Add("Nominal")
             vTab.Columns.Add("Account")
@@ -184,7 +184,7 @@ Public Class BudgetImport
             Next
             ' The first row holds the column headers and is made bold.
             Dim vRange As IRange = DataObject.CreateShape(
-                Application.ActiveCell, vTab, vTable, XDIFObjectType.Util, True, True, False)
+                ExcelProviders.Application.ActiveCell, vTab, vTable, XDIFObjectType.Util, True, True, False)
             vRange.Rows(1).Font.Bold = True
             ' Cells are set to text before filling, so Excel keeps codes and values as entered,
             ' including leading zeros.

@@ -44,10 +44,10 @@ Partial Class DefineBudgetRanges
         Me.PeriodTextBox = New System.Windows.Forms.TextBox()
         Me.Label12 = New System.Windows.Forms.Label()
         Me.ClearButton = New System.Windows.Forms.Button()
-        Me.BudgetCodeButton = New Fenmetia.Insight.Dream.RefEditButton()
-        Me.PeriodButton = New Fenmetia.Insight.Dream.RefEditButton()
-        Me.NominalSegment1Button = New Fenmetia.Insight.Dream.RefEditButton()
-        Me.AccountSegment1Button = New Fenmetia.Insight.Dream.RefEditButton()
+        Me.BudgetCodeButton = New Fenmetia.Insight.RefEditButtonControl()
+        Me.PeriodButton = New Fenmetia.Insight.RefEditButtonControl()
+        Me.NominalSegment1Button = New Fenmetia.Insight.RefEditButtonControl()
+        Me.AccountSegment1Button = New Fenmetia.Insight.RefEditButtonControl()
         Me.TableLayoutPanel1.SuspendLayout()
         Me.SegmentsGroupBox.SuspendLayout()
         Me.NominalSegmentsGroupBox.SuspendLayout()
@@ -360,8 +360,8 @@ Partial Class DefineBudgetRanges
     Friend WithEvents PeriodTextBox As System.Windows.Forms.TextBox
     Friend WithEvents Label12 As System.Windows.Forms.Label
     Friend WithEvents ClearButton As System.Windows.Forms.Button
-    Friend WithEvents NominalSegment1Button As Fenmetia.Insight.Dream.RefEditButton
-    Friend WithEvents AccountSegment1Button As Fenmetia.Insight.Dream.RefEditButton
-    Friend WithEvents BudgetCodeButton As Fenmetia.Insight.Dream.RefEditButton
-    Friend WithEvents PeriodButton As Fenmetia.Insight.Dream.RefEditButton
+    Friend WithEvents NominalSegment1Button As Fenmetia.Insight.RefEditButtonControl
+    Friend WithEvents AccountSegment1Button As Fenmetia.Insight.RefEditButtonControl
+    Friend WithEvents BudgetCodeButton As Fenmetia.Insight.RefEditButtonControl
+    Friend WithEvents PeriodButton As Fenmetia.Insight.RefEditButtonControl
 End Class

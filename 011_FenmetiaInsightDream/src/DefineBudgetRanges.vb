@@ -87,7 +87,7 @@ Public Class DefineBudgetRanges
         Me.Opacity = 0
         ' Tag must hold the paired TextBox, set in Load; a picker button without a Tag would fail
         ' on the first access to textBox.Text.
-        Dim textBox = CType(CType(sender, RefEditButton).Tag, System.Windows.Forms.TextBox)
+        Dim textBox = CType(CType(sender, RefEditButtonControl).Tag, System.Windows.Forms.TextBox)
 
         Dim rangeReference As Object = ExcelProviders.Application.InputBox("Select a Range", textBox.Text)
         textBox.Focus()
