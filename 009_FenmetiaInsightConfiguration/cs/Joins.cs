@@ -108,6 +108,18 @@ namespace Fenmetia.Insight.Configuration
 
     public partial class ParameterCollection
     {
+        /// <summary>The parameter of that name, added (with no value) where there is none.</summary>
+        public Parameter GetOrAdd(string name)
+        {
+            var parameter = this[name];
+            if (parameter == null)
+            {
+                parameter = new Parameter(name);
+                Add(parameter, true);
+            }
+            return parameter;
+        }
+
         /// <summary>Evaluates the user values of some parameters (their references to the collection's resolved).</summary>
         public void EvaluateUserValues(string prefix, IEnumerable<Parameter> parameters)
         {
