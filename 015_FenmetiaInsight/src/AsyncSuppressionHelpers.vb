@@ -41,7 +41,7 @@ Namespace Fenmetia.Insight
             ' Only cells inside the sheet's used range are considered.
             Dim rangeIntersect As IRange = range.Application.Intersect(range, range.Worksheet.UsedRange)
             ' Multiple areas are joined with commas into one address string.
-            Dim address = String.Join(",", rangeIntersect.Areas.Select(Function(area) area.Address(True, True, m1:=True)))
+            Dim address = String.Join(",", rangeIntersect.Areas.Select(Function(area) area.Address(True, True, external:=True)))
             ' Captured on the calling thread so that the #N/A check runs back on this thread.
             Dim dispatcher = System.Windows.Threading.Dispatcher.CurrentDispatcher
 

@@ -92,6 +92,37 @@ Public MustInherit Class SharedCallbacks
         frmabt.ShowDialog(ExcelWindow.GetWin32Window())
     End Sub
 
+    ''' <summary>
+    ''' Asks for the cells whose values the automation changes (the selection by default), saves
+    ''' them as the workbook's automation ranges, and sets up the automation sheet: created when
+    ''' missing, with its instructions and one column per cell, headed "Cell 1".."Cell n".
+    ''' </summary>
+    Friend Shared Sub DefineAutomationRanges()
+        Dim excelStateManager As New ExcelStateManager()
+        Try
+            CheckExcelIsReady()
+            Dim application = ExcelProviders.Application
+            Dim selection = TryCast(application.Selection, IRange)
+            Dim initial = If(selection Is Nothing, "", selection.Address(True, True, XlReferenceStyle.xlA1, False, Nothing))
+            Dim target = application.RangeInputBox(ResourceHelper.GetString("InsightStrings", "Select_A_Range"), initial)
+            If target Is Nothing Then Exit Sub
+
+            Dim cells = target.Areas.SelectMany(Function(area) area.Cells.Cast(Of IRange)()).ToList()
+            NameManager.SaveAutomationRanges(cells, application)
+
+            If AutomationSheetHelper.AutomationSheet Is Nothing Then
+                Dim activeSheet = application.ActiveSheet
+                AutomationSheetHelper.CreateAutomationSheet()
+                AutomationSheetHelper.PopulateAutomationSheetInstructions()
+                activeSheet.Activate()
+            End If
+            AutomationSheetHelper.PopulateAutomationSheetHeaders(cells.Select(Function(c) c.Value).ToList(), cells)
+        Catch ex As Exception
+            XDIFMsgBox.ShowEx(ex)
+            excelStateManager.RestoreState()
+        End Try
+    End Sub
+
     Friend Shared Sub AutomationPrint()
         Try
             ' Each automation first checks that Excel is ready; every failure is shown rather than
