@@ -360,10 +360,10 @@ namespace InSight.Camera
             var targetEncoderRange = _focusControlService.GetMinMaxTargetEncoder(this);
             var currentDistanceRange = _focusControlService.GetMinMaxCurrentDistance(this);
 
-            _minEncoderTarget = (int)targetEncoderRange.min;
-            _maxEncoderTarget = (int)targetEncoderRange.max;
-            _minTargetDistance = currentDistanceRange.min;
-            _maxTargetDistance = currentDistanceRange.max;
+            _minEncoderTarget = (int)targetEncoderRange.Min;
+            _maxEncoderTarget = (int)targetEncoderRange.Max;
+            _minTargetDistance = currentDistanceRange.Min;
+            _maxTargetDistance = currentDistanceRange.Max;
 
             RefreshFocusState();
             ChangedEvent?.Invoke();
