@@ -91,7 +91,9 @@ namespace Fenmetia.Insight.Configuration
         {
             EndpointAddress endpointAddress = new EndpointAddress(credantialsServiceAddress);
 
-            ChannelFactory<ICredentialsService> pipeFactory = new ChannelFactory<ICredentialsService>(getChannelBinding(), endpointAddress);
+            // A client endpoint named in the host's configuration takes the named pipe's place
+            // (as the License Manager's service endpoints do; pipes do not run under Mono).
+            ChannelFactory<ICredentialsService> pipeFactory = ConfiguredFactory<ICredentialsService>() ?? new ChannelFactory<ICredentialsService>(getChannelBinding(), endpointAddress);
 
             return pipeFactory.CreateChannel();
         }
@@ -104,9 +106,26 @@ namespace Fenmetia.Insight.Configuration
         {
             EndpointAddress endpointAddress = new EndpointAddress(licenseServiceAddress);
 
-            ChannelFactory<ILicenceService> pipeFactory = new ChannelFactory<ILicenceService>(getChannelBinding(), endpointAddress);
+            ChannelFactory<ILicenceService> pipeFactory = ConfiguredFactory<ILicenceService>() ?? new ChannelFactory<ILicenceService>(getChannelBinding(), endpointAddress);
 
             return pipeFactory.CreateChannel();
+        }
+
+        /// <summary>The factory of the client endpoint the configuration names for the contract, or null where it names none.</summary>
+        private static ChannelFactory<T> ConfiguredFactory<T>()
+        {
+            try
+            {
+                return new ChannelFactory<T>("*");
+            }
+            catch (InvalidOperationException)
+            {
+                return null;
+            }
+            catch (System.Configuration.ConfigurationException)
+            {
+                return null;
+            }
         }
 
 
