@@ -59,6 +59,13 @@ namespace Fenmetia.Insight.Configuration.Tests
   </Functions>
 </RootInfo>";
 
+        public const string UpgradeXml = @"<RootInfo>
+  <WorkbookUpgrade Name=""Version4"" Enabled=""true"">
+    <ConversionMaps><Mapping Name=""Customers"" From=""OldCustomers"" To=""Customers"" Type=""List"" Enabled=""true"" /></ConversionMaps>
+    <Messages><Message Name=""MigrateObjects"">Migrate the old objects?</Message></Messages>
+  </WorkbookUpgrade>
+</RootInfo>";
+
         public const string ListExtensionXml = @"<RootInfo>
   <Lists>
     <List Name=""Customers"" Extension=""true"" DisplayName=""All customers"" />
@@ -66,6 +73,11 @@ namespace Fenmetia.Insight.Configuration.Tests
 </RootInfo>";
 
         public static string Folder { get; private set; }
+
+        public static string ConfigPath
+        {
+            get { return Path.Combine(Folder, "Config"); }
+        }
 
         /// <summary>Writes the files, points the registry at them and loads the configuration.</summary>
         public static void Load(string connectionsXml = ConnectionsXml)
@@ -76,6 +88,7 @@ namespace Fenmetia.Insight.Configuration.Tests
             File.WriteAllText(Path.Combine(Folder, "Providers.xml"), ProvidersXml);
             File.WriteAllText(Path.Combine(Folder, "Insight.con"), connectionsXml);
             File.WriteAllText(Path.Combine(configPath, "Customers.list"), ListXml);
+            File.WriteAllText(Path.Combine(configPath, "Version4.xdf"), UpgradeXml);
             using (var zip = new ZipFile())
             {
                 zip.AddEntry("Balance.function", FunctionXml);
