@@ -2292,19 +2292,21 @@ Public MustInherit Class DataObject
     ''' <summary>
     ''' The range a new object fills from its starting cell: one row per record (one for the
     ''' empty-result message when there is none), plus the header and footer rows, by one
-    ''' column per result column. A Table lays the records across columns instead.
+    ''' column per shown column. A Table lays the records across columns instead.
     ''' </summary>
-    Protected Function CreateShape(startingCell As IRange) As IRange
-        Return CreateShape(startingCell, ExecutionResult, XDIFObject, ObjectType, HeaderRequired(), XDIFObjectBase_AutoGenerateCOlumns.AutoGenerateColumns(XDIFObject), FooterRequired())
-    End Function
-
     Protected Shared Function CreateShape(startingCell As IRange, table As System.Data.DataTable, xdifObject As XDIFObjectBase, objectType As XDIFObjectType, hasHeader As Boolean, autoColumns As Boolean, hasFooter As Boolean) As IRange
         If startingCell Is Nothing Then Throw New ArgumentNullException("startingCell")
         If table Is Nothing Then Throw New ArgumentNullException("table")
         Dim recordCount As Integer = Math.Max(table.Rows.Count, 1)
         If hasHeader Then recordCount += 1
         If hasFooter Then recordCount += 1
-        Dim columnCount As Integer = Math.Max(table.Columns.Count, 1)
+        ' Generated columns follow the result; configured ones show only when visible.
+        Dim columnCount As Integer = table.Columns.Count
+        If Not autoColumns Then
+            Dim columns As IEnumerable(Of Column) = If(TryCast(xdifObject, DrillDown)?.Columns, TryCast(xdifObject, Table)?.Columns)
+            If columns IsNot Nothing AndAlso columns.Any() Then columnCount = columns.Count(Function(column) column.Visible)
+        End If
+        columnCount = Math.Max(columnCount, 1)
         Dim top As IRange = startingCell.Cells(1, 1)
         If objectType = XDIFObjectType.Table Then
             Return startingCell.Worksheet.Range(top.RowFirst, top.RowFirst + columnCount - 1, top.ColumnFirst, top.ColumnFirst + recordCount - 1)

@@ -211,7 +211,7 @@ Partial Public Class NameManager
             End If
 
             '6. save alias name
-            If Not String.IsNullOrWhiteSpace(selectItem.ColumnAlias(False)) Then
+            If Not String.IsNullOrWhiteSpace(selectItem.ColumnAlias) Then
                 Try
                     ' A failure to store the alias is ignored, so the group name is still written.
                     .Add(SelectItemAlias(position), selectItem.ColumnAlias, DataObject.ForceShowNames)
