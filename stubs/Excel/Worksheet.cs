@@ -62,7 +62,7 @@ namespace Excel
         public System.Collections.IEnumerator GetEnumerator() => List.ToList().GetEnumerator();
     }
 
-    public class Worksheet : MarshalByRefObject
+    public partial class Worksheet : MarshalByRefObject
     {
         public const int MaxRows = 1048576;
         public const int MaxColumns = 16384;
