@@ -430,7 +430,9 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
         _helpViewModel = new HelpViewModel("Help", AddLocalShortcut, RemoveLocalShortcut, _shortCutViewModel);
         _thumbnailViewModel.ShortCutView = _shortCutViewModel;
         _aboutViewModel = new AboutViewModel("About", AddLocalShortcut, RemoveLocalShortcut, version, programOptions);
-        _settingsViewModel = new SettingsViewModel("Settings", this.AddLocalShortcut, this.RemoveLocalShortcut, null,
+        UiCamera.Dialogs.CameraHwSynchSetupViewModel hwSynchSetup = null;
+        _settingsViewModel = new SettingsViewModel("Settings", this.AddLocalShortcut, this.RemoveLocalShortcut,
+            _cameraManager == null ? null : () => OpenWindowWithModel(hwSynchSetup ??= new UiCamera.Dialogs.CameraHwSynchSetupViewModel(_keyboardHandler, _cameraManager, cameraEventGroup)),
             programOptions, uiConfigurationEventGroup, cameraEventGroup, keyboardHandler, dataEventStorage
             , _windowManager
         );
