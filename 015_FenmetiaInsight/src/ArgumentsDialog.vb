@@ -277,7 +277,7 @@ Public Class ArgumentsDialog
     ''' Created once per dialog instance, so later changes of the active sheet are not seen by this
     ''' converter.
     ''' </summary>
-    Private ReadOnly Property ExcelUserValueConverter As ExcelUserValueConverter = New ExcelUserValueConverter(ExcelProviders.Application.ActiveSheet, InsightStudioMode, ApplicationInformation.ArrayColumnSeparator, DataObject.ForceShowNames)
+    Private ReadOnly Property ExcelUserValueConverter As Configuration.ExcelUserValueConverter = New Configuration.ExcelUserValueConverter(ExcelProviders.Application.ActiveSheet, InsightStudioMode, ApplicationInformation.ArrayColumnSeparator, DataObject.ForceShowNames)
 
 #End Region
 
