@@ -149,13 +149,20 @@ public static class Message
 
     private static void Invoke(FrameworkElement source, string methodName, string[] parameters, object eventArgs)
     {
-        var target = source.DataContext;
-        if (target == null)
-            return;
-        var methods = target.GetType().GetMethods(BindingFlags.Public | BindingFlags.Instance)
-            .Where(m => m.Name == methodName && m.GetParameters().Length == parameters.Length).ToList();
-        var method = methods.FirstOrDefault()
-            ?? throw new InvalidOperationException($"No target method {methodName} with {parameters.Length} parameters on {target.GetType().Name}.");
+        // The target is the nearest DataContext up the tree that has the method (so an element in
+        // an item template reaches the view's model).
+        object target = null;
+        MethodInfo method = null;
+        for (DependencyObject current = source; current != null && method == null; current = Parent(current))
+        {
+            if (current is not FrameworkElement element || element.DataContext == null)
+                continue;
+            method = element.DataContext.GetType().GetMethods(BindingFlags.Public | BindingFlags.Instance)
+                .FirstOrDefault(m => m.Name == methodName && m.GetParameters().Length == parameters.Length);
+            target = element.DataContext;
+        }
+        if (method == null)
+            throw new InvalidOperationException($"No target found for method {methodName} with {parameters.Length} parameters.");
         var context = new ActionExecutionContext
         {
             Source = source,
@@ -175,6 +182,13 @@ public static class Message
             task.ContinueWith(t => Execute.OnUIThread(() => throw t.Exception.InnerException), TaskContinuationOptions.OnlyOnFaulted);
     }
 
+    private static DependencyObject Parent(DependencyObject element) => element switch
+    {
+        ContextMenu menu => menu.PlacementTarget,
+        System.Windows.Media.Visual or System.Windows.Media.Media3D.Visual3D => System.Windows.Media.VisualTreeHelper.GetParent(element) ?? LogicalTreeHelper.GetParent(element),
+        _ => LogicalTreeHelper.GetParent(element),
+    };
+
     private static DependencyObject FindView(DependencyObject element)
     {
         DependencyObject current = element;
@@ -182,7 +196,7 @@ public static class Message
         {
             if (current is UserControl or Window)
                 return current;
-            current = LogicalTreeHelper.GetParent(current) ?? System.Windows.Media.VisualTreeHelper.GetParent(current);
+            current = Parent(current);
         }
         return element;
     }
