@@ -50,8 +50,8 @@ Public NotInheritable Class NetSuiteLicenseManager
 		'Get the parameters from the connection
 		With sessionInfo.Connection
 			_webserviceCredentials = New NetSuiteWebServiceCredential(
-				serviceUrl:=If(.Parameters.Item("NetSuiteWebServiceUrl")?.UserValue?.Value?.ToString(), Nothing),
-				url:=If(.Parameters.Item("NetSuiteUrl")?.UserValue?.Value?.ToString(), Nothing),
+				webServiceUrl:=If(.Parameters.Item("NetSuiteWebServiceUrl")?.UserValue?.Value?.ToString(), Nothing),
+				systemUrl:=If(.Parameters.Item("NetSuiteUrl")?.UserValue?.Value?.ToString(), Nothing),
 				userName:=.UserName, password:=.DecryptedPassword,
 				accountNumber:=If(.Parameters.Item("NetSuiteAccountNo")?.UserValue?.Value?.ToString(), Nothing),
 				roleId:=If(.Parameters.Item("NetSuiteRoleId")?.UserValue?.Value?.ToString(), Nothing),
