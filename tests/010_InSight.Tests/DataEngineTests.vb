@@ -35,6 +35,23 @@ Public Class DataEngineTests
     End Sub
 
     <Fact>
+    Public Sub ARefresh_RunsTheQueriesAgain_OnceForTheWholeRefresh()
+        Dim engine As New LocalDataEngine
+        Dim before = engine.ExecuteQueryAsync(New ExecuteListRequest(List("Customers"), Arguments("West"), Connection(), Nothing, Nothing, Nothing)).Result
+        Threading.Thread.Sleep(20)
+        RefreshTracker.BeginRefreshTracking()
+        Try
+            Dim during = engine.ExecuteQueryAsync(New ExecuteListRequest(List("Customers"), Arguments("West"), Connection(), Nothing, Nothing, Nothing)).Result
+            Dim again = engine.ExecuteQueryAsync(New ExecuteListRequest(List("Customers"), Arguments("West"), Connection(), Nothing, Nothing, Nothing)).Result
+
+            Assert.NotSame(before.Table, during.Table)
+            Assert.Same(during.Table, again.Table)
+        Finally
+            RefreshTracker.EndRefreshTracking()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Reset_EmptiesTheCache()
         Dim engine As New LocalDataEngine
         Dim first = engine.ExecuteQueryAsync(New ExecuteListRequest(List("Customers"), Arguments("East"), Connection(), Nothing, Nothing, Nothing)).Result

@@ -57,7 +57,7 @@ Friend Module TestSetup
         ConfigurationManager.Reset()
         ConnectionManager.LoadFromConfigurationManager()
         ListManager.LoadFromConfigurationManager()
-        ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True).Wait()
+        ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
         _loaded = True
     End Sub
 

@@ -36,7 +36,8 @@ Namespace Fenmetia.Insight
             _Arguments = If(arguments, Enumerable.Empty(Of Interfaces.Excel.IArgument))
             _Connection = connection
             _SelectItems = selectItems
-            CachePolicy = New CachePolicy
+            ' Results cached since the last refresh began serve the request.
+            CachePolicy = New CachePolicy With {.Timestamp = RefreshTracker.RefreshStartTime}
             MaxRecords = If(connection IsNot Nothing AndAlso connection.MaxRecords > 0, connection.MaxRecords, MaxRecordsDefault)
             If connection IsNot Nothing Then CommandTimeout = connection.CommandTimeout
             ValidationOptions = RequestValidationOptions.RequiredParameters Or RequestValidationOptions.RestrictedParameters Or RequestValidationOptions.SupportedConnection
