@@ -10,7 +10,7 @@ namespace Fenmetia.Insight.Configuration
     using System.Xml.Serialization;
 
     /// <summary>An upgrade of workbooks made with older configurations (conversion of objects).</summary>
-    public interface IWorkbookUpgrade
+    public interface IWorkbookUpgrade : INamedConfigurationNode
     {
         IEnumerable<IConversionMap> ConversionMaps { get; }
         bool Enabled { get; }
@@ -19,7 +19,7 @@ namespace Fenmetia.Insight.Configuration
     }
 
     /// <summary>One conversion of a workbook upgrade: an object name From becomes To.</summary>
-    public interface IConversionMap
+    public interface IConversionMap : INamedConfigurationNode
     {
         bool Enabled { get; }
         string From { get; }

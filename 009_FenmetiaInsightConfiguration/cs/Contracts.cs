@@ -11,9 +11,19 @@ namespace Fenmetia.Insight.Configuration
 {
     public static class CustomContract
     {
+        public static void Requires(bool condition)
+        {
+            if (!condition) throw new ArgumentException("Precondition failed.");
+        }
+
         public static void Requires(bool condition, string message)
         {
             if (!condition) throw new ArgumentException(message);
+        }
+
+        public static void Requires<TException>(bool condition) where TException : Exception, new()
+        {
+            if (!condition) throw new TException();
         }
     }
 

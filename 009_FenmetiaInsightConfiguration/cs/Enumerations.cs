@@ -59,7 +59,7 @@ namespace Fenmetia.Insight.Configuration
     public enum ListMenuType
     {
         NotSet = 0, None = NotSet, List, Column, Row, Table, SingleCell,
-        InsertAsColumn, InsertAsRow, InsertAsPopup, InsertAsPivotTable,
+        InsertAsColumn, InsertAsRow, InsertAsPopup, InsertAsPivotTable, PivotTable = InsertAsPivotTable,
     }
 
     public enum ResultOrder { Default = 0, Ascending, Descending, None }

@@ -21,6 +21,7 @@ namespace Fenmetia.Insight.Configuration
         QueryInfo Query { get; }
         QueryInfo ResultQuery { get; }
         QueryInfo PrefetchQuery { get; }
+        bool IsQueryEditPossible { get; }
     }
 
     public interface IListTableBase : IXDIFObjectBase

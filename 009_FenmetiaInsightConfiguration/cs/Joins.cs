@@ -10,6 +10,120 @@ namespace Fenmetia.Insight.Configuration
     using Fenmetia.Insight.Interfaces.Excel;
     using ActiveDatabaseSoftware.ActiveQueryBuilder;
 
+    public partial class QueryItemCollection<T>
+    {
+        public string GetUniqueColumnAlias(QueryItem queryItem)
+        {
+            return GetUnqiueColumnAlias(queryItem);
+        }
+
+        /// <summary>As GetUniqueColumnAlias, unique also against the given names (e.g. the parameters').</summary>
+        public string GetUniqueColumnAlias(QueryItem queryItem, IEnumerable<string> otherNames)
+        {
+            var alias = GetUnqiueColumnAlias(queryItem);
+            var taken = new HashSet<string>(otherNames ?? Enumerable.Empty<string>(), StringComparer.OrdinalIgnoreCase);
+            var unique = alias;
+            for (int i = 2; taken.Contains(unique) || this.Any(item => string.Equals(item.ColumnAlias, unique, StringComparison.Ordinal) && !ReferenceEquals(item, queryItem)); i++)
+            {
+                unique = alias + " " + i;
+            }
+            return unique;
+        }
+    }
+
+    public partial class FilterItemCollection
+    {
+        /// <summary>A parameter name for the filter (its alias without non-word characters) that none of the names has, numbered where needed.</summary>
+        public static string GetUniqueParamName(FilterItem filter, IEnumerable<string> names)
+        {
+            var taken = new HashSet<string>(names ?? Enumerable.Empty<string>(), StringComparer.OrdinalIgnoreCase);
+            var name = Regex.Replace(filter.ColumnAlias ?? string.Empty, "\\W", "");
+            var unique = name;
+            for (int i = 2; taken.Contains(unique); i++) unique = name + i;
+            return unique;
+        }
+    }
+
+    public partial class AppSettingshelpers
+    {
+        private static bool? _enableLogging;
+
+        /// <summary>Whether the add-in writes a log file (appSettings EnableLogging; set from the ribbon).</summary>
+        public static bool EnableLogging
+        {
+            get
+            {
+                bool value;
+                if (!_enableLogging.HasValue && bool.TryParse(SafeConfigurationManager.AppSettings["EnableLogging"], out value)) _enableLogging = value;
+                return _enableLogging.HasValue && _enableLogging.Value;
+            }
+            set { _enableLogging = value; }
+        }
+
+        /// <summary>Whether events (first-chance exceptions, traces) are collected for the diagnostics view.</summary>
+        public static bool LogEvents
+        {
+            get
+            {
+                bool result;
+                bool.TryParse(SafeConfigurationManager.AppSettings["LogEvents"], out result);
+                return result;
+            }
+        }
+
+        /// <summary>Log files older than this many days are deleted (a negative number keeps them).</summary>
+        public static int DeleteLogsAfterDays
+        {
+            get
+            {
+                int result;
+                if (!int.TryParse(SafeConfigurationManager.AppSettings["DeleteLogsAfterDays"], out result)) result = 30;
+                return result;
+            }
+        }
+
+        /// <summary>The most events the diagnostics view keeps.</summary>
+        public static int MaxEventsToLog
+        {
+            get
+            {
+                int result;
+                if (!int.TryParse(SafeConfigurationManager.AppSettings["MaxEventsToLog"], out result) || result <= 0) result = 1000;
+                return result;
+            }
+        }
+    }
+
+    public sealed partial class LicenseHelper
+    {
+        /// <summary>Days until the licence expires (negative once it has).</summary>
+        public static int DaysRemaining(LicenseInfo license)
+        {
+            return (license.ExpiryDate.Date - DateTime.Today).Days;
+        }
+
+        /// <summary>Whether the licence expires within the next 30 days (the user is warned).</summary>
+        public static bool IsExpiring(LicenseInfo license)
+        {
+            var days = DaysRemaining(license);
+            return days >= 0 && days <= 30;
+        }
+    }
+
+    public abstract partial class FileHelpers
+    {
+        /// <summary>Deletes the files of the folder matching the pattern that were last written more than the given days ago.</summary>
+        public static void DeleteOldFiles(string folder, string searchPattern, int days)
+        {
+            if (string.IsNullOrEmpty(folder) || !System.IO.Directory.Exists(folder)) return;
+            var limit = DateTime.Now.AddDays(-days);
+            foreach (var file in new System.IO.DirectoryInfo(folder).GetFiles(searchPattern))
+            {
+                if (file.LastWriteTime < limit) TryDeleteFile(file.FullName);
+            }
+        }
+    }
+
     public partial class DBColumn
     {
         /// <summary>The narrowest the column is shown (its display width), -1 where none is set.</summary>
@@ -87,6 +201,22 @@ namespace Fenmetia.Insight.Configuration
 
     public partial class Parameter
     {
+        /// <summary>A parameter for a filter on a list's column (its lookup made by the task).</summary>
+        public Parameter(string name, FilterItem filterItem, Connection connection, System.Threading.Tasks.Task<ParameterLookup> lookupTask)
+            : this(name, filterItem.ColumnAlias, filterItem.Column.DataType, true, false, lookupTask)
+        {
+            FilterItem = filterItem;
+        }
+
+        /// <summary>The filter a filter parameter stands for (null for other parameters).</summary>
+        public FilterItem FilterItem { get; private set; }
+
+        /// <summary>The task that makes the parameter's lookup, where it is made on demand.</summary>
+        public System.Threading.Tasks.Task<ParameterLookup> GenerateLookupTask
+        {
+            get { return _generateLookupTask; }
+        }
+
         /// <summary>Sets the data type (a prefetch item takes its column's).</summary>
         public void SetDataType(DataType dataType)
         {
@@ -321,6 +451,17 @@ namespace Fenmetia.Insight.Configuration
 
     public abstract partial class XDIFObjectBase
     {
+        /// <summary>
+        /// The object's runtime parameters with the given user values (the dialog's current ones),
+        /// resolved through the application.
+        /// </summary>
+        public ParameterCollection GetRuntimeParameterCollection(IApplication application, IEnumerable<object> userValues)
+        {
+            var connection = ConnectionManager.GetConnection(this, null);
+            var arguments = userValues == null ? null : application.CreateArgumentCollection(userValues);
+            return ParameterCollection.CreateRuntimeParameters(this, connection, arguments);
+        }
+
         /// <summary>The text of the object's result query (null where it has none).</summary>
         public string ResultQueryText
         {

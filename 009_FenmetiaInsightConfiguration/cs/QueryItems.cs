@@ -210,6 +210,11 @@ namespace Fenmetia.Insight.Configuration
 
     public class SortItem : QueryItem
     {
+        public SortItem(DBColumn column, IEnumerable<IDBTable> tablePath)
+            : this(column, tablePath, "Asc")
+        {
+        }
+
         public SortItem(DBColumn column, IEnumerable<IDBTable> tablePath, string sort)
             : base(QueryItemType.Column, column, tablePath)
         {
@@ -240,11 +245,6 @@ namespace Fenmetia.Insight.Configuration
         public IEnumerable<SelectItem> GetGroupedItems()
         {
             return this.Where(item => item.Visible && !item.IsSkipped && !item.IsAggregate()).ToList();
-        }
-
-        public string GetUniqueColumnAlias(QueryItem queryItem)
-        {
-            return GetUnqiueColumnAlias(queryItem);
         }
 
         /// <summary>A pivot table needs at least one aggregated (data) column.</summary>

@@ -60,6 +60,12 @@ namespace Fenmetia.Insight.Configuration
         [XmlElement("PrefetchQuery")]
         public QueryInfo PrefetchQuery { get; set; }
 
+        [XmlIgnore]
+        public bool IsQueryEditPossible
+        {
+            get { return Query != null && Query.IsQueryEditPossible; }
+        }
+
         /// <summary>True when this object only extends one of the same name.</summary>
         [XmlIgnore]
         public bool IsExtension

@@ -9,7 +9,7 @@ namespace Fenmetia.Insight.Configuration
     /// Static settings read from the application's appSettings, each falling back to a fixed
     /// default when the key is absent or fails to parse.
     /// </summary>
-    public class AppSettingshelpers
+    public partial class AppSettingshelpers
     {
         private static bool? _developerMode;
         public static bool DeveloperMode

@@ -6,5 +6,6 @@ Public Enum ConversionMapType
     List
     QueryPath
     QueryColumn
+    TypeToName
 End Enum
 End Namespace

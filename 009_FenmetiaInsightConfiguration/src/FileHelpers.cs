@@ -11,7 +11,7 @@ namespace Fenmetia.Insight.Configuration
     /// <summary>
     ///   Various helper functions related to the System.IO namespace.
     /// </summary>
-    public abstract class FileHelpers
+    public abstract partial class FileHelpers
     {
 
         const int DELETEATTEMPTS = 10;

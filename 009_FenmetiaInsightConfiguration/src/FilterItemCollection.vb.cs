@@ -4,7 +4,7 @@ using System.Linq;
 
 namespace Fenmetia.Insight.Configuration
 {
-    public class FilterItemCollection : QueryItemCollection<FilterItem>, ICloneable
+    public partial class FilterItemCollection : QueryItemCollection<FilterItem>, ICloneable
     {
         public FilterItemCollection(IEnumerable<FilterItem> filterItems)
             : base(filterItems)

@@ -8,7 +8,7 @@ using Microsoft.VisualBasic;
 namespace Fenmetia.Insight.Configuration
 {
 
-    public sealed class LicenseHelper
+    public sealed partial class LicenseHelper
     {
         const string DefaultSeed = "SEED_PLACEHOLDER";
 

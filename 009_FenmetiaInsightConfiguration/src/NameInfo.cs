@@ -66,6 +66,7 @@ namespace Fenmetia.Insight.Configuration
 		public string UserDefinedName
 		{
 			get { return _userDefinedName; }
+			set { _userDefinedName = value; }
 		}
 
 		/// <summary>

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 
 namespace Fenmetia.Insight.Configuration {
-	public class QueryItemCollection<T> : List<T> where T : QueryItem {
+	public partial class QueryItemCollection<T> : List<T> where T : QueryItem {
 		public QueryItemCollection(IEnumerable<T> queryItems)
 			: base(queryItems) { }
 
