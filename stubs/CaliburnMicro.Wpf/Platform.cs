@@ -74,22 +74,49 @@ public class XamlPlatformProvider : IPlatformProvider
         element.LayoutUpdated += updated;
     }
 
+    /// <summary>
+    /// How a model closes: its conductor closes it when it has one; else a view that is a window
+    /// (or anything with Close) closes, or a popup (IsOpen) hides. A view that is only part of a
+    /// window leaves the window open.
+    /// </summary>
     public Func<CancellationToken, Task> GetViewCloseAction(object viewModel, ICollection<object> views, bool? dialogResult)
     {
-        return ct =>
+        if (viewModel is IChild { Parent: IConductor conductor })
+            return ct => conductor.DeactivateItemAsync(viewModel, true, ct);
+
+        foreach (var view in views)
         {
-            foreach (var candidate in views)
+            if (view is Window window)
             {
-                var window = candidate as Window ?? (candidate as DependencyObject != null ? Window.GetWindow((DependencyObject)candidate) : null);
-                if (window == null)
-                    continue;
-                if (dialogResult != null && System.Windows.Interop.ComponentDispatcher.IsThreadModal)
-                    window.DialogResult = dialogResult;
-                else
-                    window.Close();
-                break;
+                return ct =>
+                {
+                    if (dialogResult == null)
+                    {
+                        window.Close();
+                        return Task.CompletedTask;
+                    }
+                    try
+                    {
+                        // Only a window shown as a dialog takes a result (and closes with it).
+                        window.DialogResult = dialogResult;
+                    }
+                    catch (InvalidOperationException)
+                    {
+                        window.Close();
+                    }
+                    return Task.CompletedTask;
+                };
             }
-            return Task.CompletedTask;
-        };
+            var isOpen = view?.GetType().GetProperty("IsOpen");
+            if (isOpen != null && isOpen.PropertyType == typeof(bool) && isOpen.CanWrite)
+            {
+                return ct =>
+                {
+                    isOpen.SetValue(view, false);
+                    return Task.CompletedTask;
+                };
+            }
+        }
+        return ct => Task.CompletedTask;
     }
 }

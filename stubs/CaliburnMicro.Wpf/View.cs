@@ -4,8 +4,6 @@ namespace Caliburn.Micro;
 
 public static class View
 {
-    public static readonly object DefaultContext = new();
-
     public static readonly DependencyProperty ModelProperty = DependencyProperty.RegisterAttached(
         "Model", typeof(object), typeof(View), new PropertyMetadata(null, OnModelChanged));
 
@@ -92,7 +90,7 @@ public static class Bind
         if (e.NewValue == null || target is not FrameworkElement element)
             return;
         if (e.NewValue is IViewAware viewAware)
-            viewAware.AttachView(element, View.DefaultContext);
+            viewAware.AttachView(element, null);
         ViewModelBinder.BindNamed(e.NewValue, element);
         element.DataContext = e.NewValue;
     }

@@ -77,7 +77,7 @@ public static class ViewLocator
     {
         if (model is UIElement element)
             return element;
-        if (model is IViewAware viewAware && viewAware.GetView(context ?? View.DefaultContext) is FrameworkElement cached && cached is not Window)
+        if (model is IViewAware viewAware && viewAware.GetView(context) is FrameworkElement cached && cached is not Window)
         {
             if (cached.Parent is ContentControl oldParent)
                 oldParent.Content = null;

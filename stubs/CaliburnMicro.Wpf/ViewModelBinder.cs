@@ -18,7 +18,7 @@ public static class ViewModelBinder
         if (view is not FrameworkElement element)
             return;
         if (viewModel is IViewAware viewAware)
-            viewAware.AttachView(view, context ?? View.DefaultContext);
+            viewAware.AttachView(view, context);
         // A window around a user control gets the same model as its content.
         if (element is Window window && View.GetIsGenerated(window) && window.Content is FrameworkElement content)
             BindNamed(viewModel, content);
