@@ -63,7 +63,14 @@ public class SegmentTextBox : WrapPanel
     public SegmentTextBox()
     {
         Focusable = false;
-        // The model reads carets and asks for redraws through these.
+        // The model reads carets and asks for redraws through these; set again once loaded, so
+        // that bindings to the model (OneWayToSource) hand them on.
+        HandOn();
+        Loaded += (_, _) => HandOn();
+    }
+
+    private void HandOn()
+    {
         SetCurrentValue(GetItemCaretIndexFuncProperty, new Func<int, int>(CaretIndexOf));
         SetCurrentValue(GenerateTextActionProperty, new Action(Rebuild));
     }
