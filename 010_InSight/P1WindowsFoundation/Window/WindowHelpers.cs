@@ -4,7 +4,7 @@ using Caliburn.Micro;
 
 namespace P1WindowsFoundation.Window;
 
-/// <summary>A screen with a close button whose caption it holds.</summary>
+/// <summary>A screen that holds the caption of its close button.</summary>
 public class ClosableViewModel : Screen
 {
     public ClosableViewModel(string closeText)
@@ -13,14 +13,6 @@ public class ClosableViewModel : Screen
     }
 
     public string CloseText { get; set; }
-
-    public event Action CloseEvent;
-
-    public virtual void OnClose()
-    {
-        CloseEvent?.Invoke();
-        TryCloseAsync();
-    }
 }
 
 /// <summary>Shows the wait cursor over the whole program until disposed.</summary>
