@@ -66,18 +66,19 @@ Public Class DataEngineTests
         Dim engine As New LocalDataEngine
         ' Fill every worker of the queue with slow queries, and queue one more behind them.
         Dim workers = Math.Max(AppSettingshelpers.ConnectionThrottle, Environment.ProcessorCount)
+        Dim watch = Stopwatch.StartNew()
         Dim slow = Enumerable.Range(0, workers + 1).
             Select(Function(i) engine.ExecuteQueryAsync(New ExecuteListRequest(List("Slow"), Arguments(i.ToString()), Connection(), Nothing, Nothing, Nothing))).ToList()
         Dim queued = slow.Last()
 
         Dim high As New ExecuteListRequest(List("Customers"), Arguments("South"), Connection(), Nothing, Nothing, Nothing) With {.Priority = QueryPriority.High}
-        Dim watch = Stopwatch.StartNew()
         Dim result = engine.GetDataTable(high)
 
         Assert.Equal("Beta plc", CStr(result.Rows(0)("name")))
         Assert.False(queued.IsCompleted, "the high-priority request waited for the queue")
         Task.WaitAll(slow.ToArray())
-        Assert.True(watch.Elapsed > TimeSpan.FromSeconds(2.5), "the queue ran more queries at once than it has workers")
+        ' Two rounds of 1.5 s: the last query had to wait for a worker.
+        Assert.True(watch.Elapsed > TimeSpan.FromSeconds(2.9), "the queue ran more queries at once than it has workers")
     End Sub
 
 End Class

@@ -7,9 +7,7 @@ Public Class NameManagerTests
     Private ReadOnly _workbook As IWorkbook
 
     Public Sub New()
-        Dim application = TestSetup.Application
-        Globals.ApplicationInformation = New ApplicationInfo(New Version(1, 0, 9000, 0), "64-bit", Nothing, String.Empty, application)
-        _workbook = application.Workbooks.Add()
+        _workbook = TestSetup.Application.Workbooks.Add()
     End Sub
 
     <Fact>

@@ -33,6 +33,7 @@ Friend Module TestSetup
         Get
             If _application Is Nothing Then
                 _application = New ExcelDnaCOMProvider.Application(CreateObject("Excel.Application"), True)
+                Globals.ApplicationInformation = New ApplicationInfo(New Version(1, 0, 9000, 0), "64-bit", Nothing, String.Empty, _application)
             End If
             ExcelProviders.Application = _application
             Return _application

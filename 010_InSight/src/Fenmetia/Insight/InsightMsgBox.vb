@@ -67,9 +67,9 @@ Public Class InsightMsgBox
             ' need to split the messages into lines and trim off the whitespace in order to get
             ' this to align correctly
             Dim detailAry As New List(Of String)
-            ' NewLine(1) is the single LF character of CR LF. Splitting on it leaves a CR on each
-            ' piece, and Trim removes it.
-            For Each item In detailText.Split(Environment.NewLine(1))
+            ' Splitting on the line feed leaves a CR on each piece of CR LF text, and Trim removes
+            ' it.
+            For Each item In detailText.Split(ControlChars.Lf)
                 detailAry.Add(item.Trim)
             Next
             .DetailTextbox.Lines = detailAry.ToArray

@@ -186,9 +186,9 @@ Public Class XDIFMsgBox
         frmMsgBox.MessageLabel.Text = errorMessage
 
         Dim detailLines As New List(Of String)
-        ' Environment.NewLine(1) is the line feed. Trim then strips the leftover carriage return,
-        ' so "a" CR LF "b" becomes "a" and "b".
-        For Each s As String In detailMessage.Split(Environment.NewLine(1))
+        ' Split at the line feed. Trim then strips a leftover carriage return, so "a" CR LF "b"
+        ' becomes "a" and "b".
+        For Each s As String In detailMessage.Split(ControlChars.Lf)
             detailLines.Add(s.Trim())
         Next
         frmMsgBox.DetailTextbox.Lines = detailLines.ToArray()
