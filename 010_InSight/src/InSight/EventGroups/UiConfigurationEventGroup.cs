@@ -139,7 +139,9 @@ namespace InSight.EventGroups
             // The comparer reports every pair of lists as different, so any assignment counts as a
             // change. The JSON round trip builds new recipe objects, so the copy shares no
             // instances with the list it was made from.
-            ImportRecipes = new DataEvent<IList<ImportRecipe>>("ImportRecipes", importRecipes);
+            ImportRecipes = new DataEvent<IList<ImportRecipe>>("ImportRecipes", importRecipes,
+                (_, __) => false,
+                value => JsonSerializer.Deserialize<IList<ImportRecipe>>(JsonSerializer.Serialize(value)));
             // Selects the first default copy recipe by name. It falls back to an empty string only
             // if the list is empty.
             SelectedImportRecipe = new DataEvent<string>("SelectedImportRecipe") { Data = importRecipes.FirstOrDefault()?.Name ?? string.Empty };
