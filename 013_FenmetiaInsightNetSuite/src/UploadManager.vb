@@ -1272,6 +1272,8 @@ Public Enum NetSuiteReferenceType
   Name
   InternalId
   ExternalId
+  ''' <summary>Not stated (a mapping that names the record): looked up by name.</summary>
+  None
 End Enum
 
 #End Region

@@ -524,7 +524,7 @@ Public Class BudgetUploadController
                             ValidateCustomSegments(budgetUploads)
 
                             'initialise
-                            Dim budgetUploadManager As New BudgetUploadManager(netSuiteService, NetSuiteConnection.ConnectionString, Nothing)
+                            Dim budgetUploadManager As New BudgetUploadManager(netSuiteService, NetSuiteConnection.GetConnectionString(), Nothing)
 
                             'attach the progress events
                             UploadManagerHelper.SetProgressEvents(budgetUploadManager, progressIndicator, ct)

@@ -135,7 +135,7 @@ Public NotInheritable Class BudgetUploadSettingsController
             ' The form is hidden while the range box is open so the user can pick cells on the
             ' sheet behind it.
             .Opacity = 0
-            Dim objRange As IRange = RangeInputBox(_application, My.Resources.Messages.Select_A_Range, e.Address, True, "Select_Range_Current_Sheet")
+            Dim objRange As IRange = RangeInputBox.RangeInputBox(_application, My.Resources.Messages.Select_A_Range, e.Address, True, "Select_Range_Current_Sheet")
             ' A cancelled box returns Nothing and the old address stays. The new address is
             ' absolute A1 without a sheet or workbook prefix, e.g. "$B$3:$F$3".
             If objRange IsNot Nothing Then e.Address = objRange.Address(True, True, xlReferenceStyle.xlA1, False)

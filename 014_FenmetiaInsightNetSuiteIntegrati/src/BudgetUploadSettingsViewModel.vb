@@ -216,7 +216,7 @@ Return result
 End Get
 End Property
 
-    Public ReadOnly Property IsOneWorld As Boolean
+    Public ReadOnly Property IsOneWorld As Boolean Implements IBudgetUploadSheetSettingsViewModel.IsOneWorld
         Get
             Return RegistryManager.IsOneWorld
         End Get

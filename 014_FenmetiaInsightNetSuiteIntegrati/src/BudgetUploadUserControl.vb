@@ -50,7 +50,7 @@ Public Class BudgetUploadUserControl
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    Private Sub SheetsDataGridView_DataBindingComplete(sender As Object, e As DataGridViewBindingCompleteEventArgs)
+    Private Sub SheetsDataGridView_DataBindingComplete(sender As Object, e As DataGridViewBindingCompleteEventArgs) Handles SheetsDataGridView.DataBindingComplete
 
         ' For each of the rows, check the DataBoundItem and
         ' if not valid, disable the checkbox

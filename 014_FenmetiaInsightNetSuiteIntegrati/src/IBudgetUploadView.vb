@@ -9,4 +9,6 @@ Public Interface IBudgetUploadView
     Event Upload(ByVal sender As Object, ByVal e As EventArgs)
     Event Close(ByVal sender As Object, ByVal e As EventArgs)
 
+    ReadOnly Property ViewModel As IBudgetUploadViewModel
+
 End Interface

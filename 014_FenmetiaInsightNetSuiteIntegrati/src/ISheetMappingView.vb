@@ -26,6 +26,8 @@ Public Interface ISheetMappingView
 
     Event Lookup As LookupEventHandler
 
+    ReadOnly Property ViewModel As ISheetMappingViewModel
+
     Delegate Sub AddMappingEventHandler(sender As Object, e As AddSheetMappingEventArgs)
 
     ''' <summary>

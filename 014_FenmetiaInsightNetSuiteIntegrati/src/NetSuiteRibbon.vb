@@ -11,7 +11,7 @@ Public NotInheritable Class NetSuiteRibbon
     ''' Provider names are uppercased before comparison, so ids here must be upper-case to
     ''' match.
     ''' </summary>
-    Shared SupportedDataProviderIds = {"B4E0B179-FF74-4460-AA57-9AB7D18B7537", "D9264989-6195-4BAD-81E6-75E5CE532ACC"}
+    Shared SupportedDataProviderIds As String() = {"B4E0B179-FF74-4460-AA57-9AB7D18B7537", "D9264989-6195-4BAD-81E6-75E5CE532ACC"}
 
     Public Shared Property RibbonUI As ExcelDna.Integration.CustomUI.IRibbonUI
 

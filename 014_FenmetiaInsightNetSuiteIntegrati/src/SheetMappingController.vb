@@ -58,21 +58,29 @@ Partial Public Class SheetMappingController
         End Get
     End Property
 
+    ' The forms are kept once made: the factory hands out a new form on each call until one is shown.
+    Private _MappingForm As InsightForm(Of SheetMappingUserControl)
+    Private _TablePickerForm As InsightForm(Of TablePickerUserControl)
+    Private _RenameForm As InsightForm(Of RenameUserControl)
+
     Private ReadOnly Property MappingForm As InsightForm(Of SheetMappingUserControl)
         Get
-            Return InsightFormFactory.GetFixedInsightForm(Of SheetMappingUserControl)(String.Format("Journal Mappings - {0}", SheetName))
+            If _MappingForm Is Nothing OrElse _MappingForm.IsDisposed Then _MappingForm = InsightFormFactory.GetFixedInsightForm(Of SheetMappingUserControl)(String.Format("Journal Mappings - {0}", SheetName))
+            Return _MappingForm
         End Get
     End Property
 
     Private ReadOnly Property TablePickerForm As InsightForm(Of TablePickerUserControl)
         Get
-            Return InsightFormFactory.GetFixedInsightForm(Of TablePickerUserControl)("Choose Table")
+            If _TablePickerForm Is Nothing OrElse _TablePickerForm.IsDisposed Then _TablePickerForm = InsightFormFactory.GetFixedInsightForm(Of TablePickerUserControl)("Choose Table")
+            Return _TablePickerForm
         End Get
     End Property
 
     Private ReadOnly Property RenameForm As InsightForm(Of RenameUserControl)
         Get
-            Return InsightFormFactory.GetFixedInsightForm(Of RenameUserControl)("New Journal")
+            If _RenameForm Is Nothing OrElse _RenameForm.IsDisposed Then _RenameForm = InsightFormFactory.GetFixedInsightForm(Of RenameUserControl)("New Journal")
+            Return _RenameForm
         End Get
     End Property
 
@@ -258,6 +266,49 @@ Partial Public Class SheetMappingController
             Dim address As String = target.AsRefEditRange().Address
             MappingViewModel.SelectionAddress = address
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Lookup on a table or pivot table mapping picks its table (and name) from the sheet's
+    ''' tables; on any other mapping it asks for a new name.
+    ''' </summary>
+    Private Sub LookupClicked(sender As Object, e As SheetMappingEventArgs)
+        Dim sheetMapping = e.SheetMapping
+        If sheetMapping Is Nothing Then Return
+        Try
+            Dim tableMapping = TryCast(sheetMapping, TableSheetMapping)
+            Dim result As DialogResult
+            Dim newName As String
+            If tableMapping IsNot Nothing Then
+                Dim selectedTable As String = Nothing
+                Dim picker = DirectCast(TablePickerForm.Controls(0), ITablePickerView)
+                Dim tableChanged As ITablePickerView.SelectedTableChangedEventHandler = Sub(s, args) selectedTable = args.TableName
+                AddHandler picker.SelectedTableChanged, tableChanged
+                Try
+                    If tableMapping.MappingType.MappingKind = MappingKind.PivotTable Then
+                        result = ShowPivotTablePickerForm(sheetMapping.Name, "Choose Pivot Table")
+                    Else
+                        result = ShowTablePickerForm(sheetMapping.Name, "Choose Table")
+                    End If
+                Finally
+                    RemoveHandler picker.SelectedTableChanged, tableChanged
+                End Try
+                If result = DialogResult.OK Then tableMapping.TableName = If(selectedTable, TablePickerViewModel.SelectedTable)
+                newName = TablePickerViewModel.Name
+            Else
+                result = ShowRenameForm(sheetMapping.Name, "Rename")
+                newName = RenameViewModel.Name
+            End If
+            If result <> DialogResult.OK Then Return
+            If newName <> sheetMapping.Name Then
+                Dim args As New SheetMappingRenameEventArgs(newName)
+                MappingView_ValidateMappingName(Me, args)
+                If args.IsValid Then sheetMapping.Name = newName
+            End If
+            MappingView.RefreshView()
+        Catch ex As Exception
+            XDIFMsgBox.ShowEx(ex)
+        End Try
     End Sub
 
     Private Function LoadViewModel() As ISheetMappingViewModel

@@ -23,7 +23,7 @@ Public Class SheetMappingUploadController
         ' all come from it.
         Dim connection As Connection = ConnectionManager.Connections(0)
         Dim _CredentialManager As New NetSuiteCredentialManager(connection)
-        _NetSuiteConnectionString = connection.ConnectionString
+        _NetSuiteConnectionString = connection.GetConnectionString()
         _NetSuiteWebServiceCredentials = _CredentialManager.WebServicesCredentials
         ' Credentials are assigned before this line because the property reads the field; building
         ' the service earlier would pass it no credentials.
@@ -61,15 +61,21 @@ Public Class SheetMappingUploadController
         End Get
     End Property
 
+    ' The forms are kept once made: the factory hands out a new form on each call until one is shown.
+    Private _ProgressForm As InsightForm(Of ProgressUserControl)
+    Private _UploadForm As InsightForm(Of BudgetUploadUserControl)
+
     Private ReadOnly Property ProgressForm As InsightForm(Of ProgressUserControl)
         Get
-            Return InsightFormFactory.GetFixedInsightForm(Of ProgressUserControl)("Post To NetSuite")
+            If _ProgressForm Is Nothing OrElse _ProgressForm.IsDisposed Then _ProgressForm = InsightFormFactory.GetFixedInsightForm(Of ProgressUserControl)("Post To NetSuite")
+            Return _ProgressForm
         End Get
     End Property
 
     Private ReadOnly Property UploadForm As InsightForm(Of BudgetUploadUserControl)
         Get
-            Return InsightFormFactory.GetSizeableInsightForm(Of BudgetUploadUserControl)("Post To NetSuite")
+            If _UploadForm Is Nothing OrElse _UploadForm.IsDisposed Then _UploadForm = InsightFormFactory.GetSizeableInsightForm(Of BudgetUploadUserControl)("Post To NetSuite")
+            Return _UploadForm
         End Get
     End Property
 
@@ -164,7 +170,7 @@ Public Class SheetMappingUploadController
     End Function
 
     Private Sub Close(sender As Object, e As EventArgs)
-
+        CloseForm(UploadForm)
     End Sub
 
     Private Function CreateSummarySheet(startDateTime As Date, webServicesCredentials As NetSuiteWebServiceCredential, budgetUploadResults As UploadResults) As Boolean
@@ -395,7 +401,7 @@ Public Class SheetMappingUploadController
 
                     If Not CreateSummarySheet(startDateTime, NetSuiteWebServiceCredentials, uploadResults) Then
                         Me.Application.ActiveSheet.Activate()
-                        MessageBox.Show("Journal Posting Complete.", AppSettingshelpers.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        MessageBox.Show("Journal Posting Complete.", Configuration.AppSettingshelpers.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     End If
                 End If
                 ' The progress form is closed first because it is owned by the upload form.

@@ -50,6 +50,16 @@ Public Class SheetMappingUserControl
     End Sub
 
     Public Sub RefreshView() Implements ISheetMappingView.RefreshView
+        ' Node texts and the grid follow the mappings' current names and values.
+        RefreshNodeTexts(EntityMappingTreeView1.Nodes)
+        MappingPropertyGrid.Refresh()
+    End Sub
+
+    Private Shared Sub RefreshNodeTexts(nodes As TreeNodeCollection)
+        For Each node As TreeNode In nodes
+            If node.Tag IsNot Nothing AndAlso Not node.IsEditing Then node.Text = node.Tag.ToString()
+            RefreshNodeTexts(node.Nodes)
+        Next
     End Sub
 
     Public Sub ClosingView() Implements ISheetMappingView.ClosingView
@@ -129,6 +139,14 @@ Public Class SheetMappingUserControl
             Case Keys.F2
                 RenameSelectedNode()
         End Select
+    End Sub
+
+    ''' <summary>
+    ''' A double click on a mapping asks the controller to look it up: the table of a table
+    ''' mapping, the name of any other.
+    ''' </summary>
+    Private Sub EntityMappingTreeView1_NodeMouseDoubleClick(sender As Object, e As TreeNodeMouseClickEventArgs) Handles EntityMappingTreeView1.NodeMouseDoubleClick
+        If e.Node.Tag IsNot Nothing Then OnLookup(New SheetMappingEventArgs(CType(e.Node.Tag, SheetMapping)))
     End Sub
 
     Private Sub CloseButton_Click(sender As Object, e As EventArgs) Handles CloseButton.Click
