@@ -27,42 +27,54 @@ Public Class NetSuiteLicenseManagerTests
     Private ReadOnly _errors As New List(Of Exception)
     Private ReadOnly _reported As New ManualResetEvent(False)
 
+    ''' <summary>The NetSuite data provider, loaded once as the add-in loads its providers file.</summary>
+    Shared Sub New()
+        Dim providers = Path.Combine(Path.GetTempPath(), "NetSuiteLicenseManagerTests", Guid.NewGuid().ToString("N") & ".xml")
+        Directory.CreateDirectory(Path.GetDirectoryName(providers))
+        File.WriteAllText(providers,
+            <RootInfo><DataProviders>
+                <DataProvider Name="NetSuite" Type="System.Data.Odbc.OdbcConnection" Assembly="System.Data" ParameterPrefix="?"
+                    LicenseManagerAssembly="Fenmetia.Insight.NetSuiteLicenseManager" LicenseManagerType="Fenmetia.Insight.NetSuiteLicenseManager">
+                    <Parameters>
+                        <Parameter Name="NetSuiteWebServiceUrl"/><Parameter Name="NetSuiteUrl"/><Parameter Name="NetSuiteAccountNo"/><Parameter Name="NetSuiteRoleId"/>
+                        <Parameter Name="NetSuiteConsumerKey"/><Parameter Name="NetSuiteConsumerSecret"/><Parameter Name="NetSuiteTokenId"/><Parameter Name="NetSuiteTokenSecret"/>
+                    </Parameters>
+                </DataProvider>
+            </DataProviders></RootInfo>.ToString())
+        ConfigurationManager.Instance.LoadFile(New ConfigurationFile(providers))
+    End Sub
+
     Public Sub New()
         _server = New NetSuiteServer(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seed.xml"))
         _server.Start()
 
         Dim folder = Path.Combine(Path.GetTempPath(), "NetSuiteLicenseManagerTests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
-        File.WriteAllText(Path.Combine(folder, "Providers.xml"),
-            <RootInfo><DataProviders>
-                <DataProvider Name="NetSuite" Type="System.Data.Odbc.OdbcConnection" Assembly="System.Data" ParameterPrefix="?"
-                    LicenseManagerAssembly="Fenmetia.Insight.NetSuiteLicenseManager" LicenseManagerType="Fenmetia.Insight.NetSuiteLicenseManager">
-                    <Parameters>
-                        <Parameter Name="NetSuiteWebServiceUrl" DefaultValue=<%= _server.BaseUrl %>/>
-                        <Parameter Name="NetSuiteUrl" DefaultValue=<%= _server.BaseUrl %>/>
-                        <Parameter Name="NetSuiteAccountNo" DefaultValue=<%= Account %>/>
-                        <Parameter Name="NetSuiteRoleId" DefaultValue="3"/>
-                        <Parameter Name="NetSuiteConsumerKey" DefaultValue="insight-consumer-key"/>
-                        <Parameter Name="NetSuiteConsumerSecret" DefaultValue="insight-consumer-secret"/>
-                        <Parameter Name="NetSuiteTokenId" DefaultValue="insight-token-id"/>
-                        <Parameter Name="NetSuiteTokenSecret" DefaultValue="insight-token-secret"/>
-                    </Parameters>
-                </DataProvider>
-            </DataProviders></RootInfo>.ToString())
         File.WriteAllText(Path.Combine(folder, "Insight.con"),
             <RootInfo>
-                <Connections><Connection ConnectionNo="1" DataProviderName="NetSuite" Description="NetSuite"/></Connections>
+                <Connections>
+                    <Connection ConnectionNo="1" DataProviderName="NetSuite" Description="NetSuite">
+                        <Parameters>
+                            <Parameter Name="NetSuiteWebServiceUrl" DefaultValue=<%= _server.BaseUrl %>/>
+                            <Parameter Name="NetSuiteUrl" DefaultValue=<%= _server.BaseUrl %>/>
+                            <Parameter Name="NetSuiteAccountNo" DefaultValue=<%= Account %>/>
+                            <Parameter Name="NetSuiteRoleId" DefaultValue="3"/>
+                            <Parameter Name="NetSuiteConsumerKey" DefaultValue="insight-consumer-key"/>
+                            <Parameter Name="NetSuiteConsumerSecret" DefaultValue="insight-consumer-secret"/>
+                            <Parameter Name="NetSuiteTokenId" DefaultValue="insight-token-id"/>
+                            <Parameter Name="NetSuiteTokenSecret" DefaultValue="insight-token-secret"/>
+                        </Parameters>
+                    </Connection>
+                </Connections>
                 <Licenses><License Name="Main" MaxUserCount="2"/></Licenses>
             </RootInfo>.ToString())
-        RegistryManager.SetValue("ProviderFile", Path.Combine(folder, "Providers.xml"))
-        RegistryManager.SetValue("ConfigurationFile", Path.Combine(folder, "Insight.con"))
         HelperFunctions.ConnectionFilePath = Path.Combine(folder, "Insight.con")
 
         ' What the add-in has set up by the time it starts the checker: Excel, its own version, the
         ' configuration, the connection's parameter values and the user's credentials.
         ExcelProviders.Application = New ExcelDnaCOMProvider.Application(CreateObject("Excel.Application"), True)
         Globals.ApplicationInformation = New ApplicationInfo(New Version(1, 2, 3, 4), "64-bit", Nothing, "", Nothing)
-        ConfigurationManager.Reset()
+        Assert.True(HelperFunctions.ReloadConnectionFile())
         ConnectionManager.LoadFromConfigurationManager()
         _connection = ConnectionManager.GetConnection(1)
         _connection.Parameters.DefaultUserValues()

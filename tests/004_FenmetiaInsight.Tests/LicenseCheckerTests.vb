@@ -61,15 +61,21 @@ Public Class LicenseCheckerTests
     Private ReadOnly _errors As New List(Of Exception)
     Private ReadOnly _reported As New ManualResetEvent(False)
 
+    ''' <summary>The data providers, loaded once as the add-in loads its providers file.</summary>
+    Shared Sub New()
+        Dim providers = Path.Combine(Path.GetTempPath(), "LicenseCheckerTests", Guid.NewGuid().ToString("N") & ".xml")
+        Directory.CreateDirectory(Path.GetDirectoryName(providers))
+        File.WriteAllText(providers, ProvidersXml)
+        ConfigurationManager.Instance.LoadFile(New ConfigurationFile(providers))
+    End Sub
+
     Public Sub New()
         Dim folder = Path.Combine(Path.GetTempPath(), "LicenseCheckerTests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
-        File.WriteAllText(Path.Combine(folder, "Providers.xml"), ProvidersXml)
         File.WriteAllText(Path.Combine(folder, "Insight.con"), ConnectionsXml)
-        RegistryManager.SetValue("ProviderFile", Path.Combine(folder, "Providers.xml"))
-        RegistryManager.SetValue("ConfigurationFile", Path.Combine(folder, "Insight.con"))
+        ' The connection file, loaded through the checker's own reload.
         HelperFunctions.ConnectionFilePath = Path.Combine(folder, "Insight.con")
-        ConfigurationManager.Reset()
+        Assert.True(HelperFunctions.ReloadConnectionFile())
         ConnectionManager.LoadFromConfigurationManager()
         ' What the add-in sets at its start.
         Globals.ApplicationInformation = New ApplicationInfo(New Version(1, 2, 3, 4), "64-bit", Nothing, "", Nothing)
