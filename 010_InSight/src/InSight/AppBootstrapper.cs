@@ -60,6 +60,8 @@ namespace InSight
         private ProgramOptions _programOptions;
         private DataEventStorage _settingsStorage;
         private DataEventStorage _cameraSettingsStorage;
+        private ImageLogService _imageLogService;
+        private ImageFileCheckService _imageFileCheckService;
 
         public AppBootstrapper(App app)
         {
@@ -137,6 +139,12 @@ namespace InSight
                     cameraManager = new CameraManager(new AlarmManager(), hwTriggerService, CameraServicesFactory.CreateFocusControlService(),
                         cameraEventGroup, _cameraSettingsStorage, CameraSettingsGroup);
                     captureManager = cameraManager.CaptureManager;
+                    // The image ID / EXIF logs and the no-GPS alarm follow their settings.
+                    _imageLogService = new ImageLogService(cameraManager);
+                    Follow(cameraEventGroup.EnableImageIdLog, on => _imageLogService.EnableImageIdLog = on);
+                    Follow(cameraEventGroup.EnableExifLog, on => _imageLogService.EnableExifLog = on);
+                    _imageFileCheckService = new ImageFileCheckService(cameraManager);
+                    Follow(cameraEventGroup.EnableNoGpsAlarm, on => _imageFileCheckService.EnableNoGpsCheck = on);
                 }
 
                 ICardMonitor cardMonitor = _programOptions.EnableCardSupport ? new CardMonitor(uiConfiguration) : null;
@@ -182,6 +190,18 @@ namespace InSight
         {
             var dot = viewName.LastIndexOf('.');
             return dot < 0 ? "Touch." + viewName : viewName.Substring(0, dot) + ".Touch" + viewName.Substring(dot);
+        }
+
+        /// <summary>Applies a setting now and whenever it changes.</summary>
+        private static void Follow(DataEvent<bool> setting, Action<bool> apply)
+        {
+            apply(setting.Data);
+            setting.Subscribe(new SettingChange(() => apply(setting.Data)));
+        }
+
+        private sealed class SettingChange(Action changed) : IDataEventHandler
+        {
+            public void HandleDataEvent(int clientId, DataEventBase dataEvent) => changed();
         }
 
         /// <summary>Keeps every setting of the group in the storage (so it is saved, restored, imported and exported).</summary>
