@@ -846,7 +846,7 @@ Public Class IndexMaintenance
                 End If
             Next
             If Not matchedTo Then
-                Dim rows As IList = KeyGridView.SelectedRows
+                Dim rows As System.Collections.IList = KeyGridView.SelectedRows
                 KeyBindingSource.Position = KeyGridView.Rows.IndexOf(CType(rows.Item(0), DataGridViewRow))
                 For Each r As DataGridViewRow In rows
                     r.Selected = True

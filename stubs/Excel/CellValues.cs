@@ -69,7 +69,7 @@ namespace Excel
 
         public static object Formula(IXLCell cell)
         {
-            if (cell.HasFormula) return "=" + cell.FormulaA1;
+            if (cell.HasFormula) return "=" + Functions.GetFormula(cell);
             var v = ToObject(cell.Value, true);
             if (v == null) return "";
             if (v is bool b) return b ? "TRUE" : "FALSE";
@@ -80,12 +80,22 @@ namespace Excel
 
         public static void WriteFormula(IXLCell cell, object value) => Write(cell, value);
 
+        /// <summary>
+        /// As Excel does, a formula is calculated when it is entered, also when calculation is
+        /// manual (its dependents are not), so its value can be read at once.
+        /// </summary>
+        private static void CalculateEntered(IXLCell cell)
+        {
+            try { var unused = cell.Value; }
+            catch (Exception) { } // a formula the engine cannot take reads as #NAME? (Read)
+        }
+
         /// <summary>A value written to a cell is taken as if typed in: "=..." is a formula, numbers in text become numbers.</summary>
         public static void Write(IXLCell cell, object value)
         {
             if (value is string s)
             {
-                if (s.Length > 1 && s[0] == '=') { cell.FormulaA1 = s.Substring(1); return; }
+                if (s.Length > 1 && s[0] == '=') { Functions.SetFormula(cell, s.Substring(1)); CalculateEntered(cell); return; }
                 if (s.Length == 0) { cell.Value = Blank.Value; return; }
                 if (s[0] == '\'') { cell.Value = s.Substring(1); return; }
                 if (double.TryParse(s, NumberStyles.Float, CultureInfo.CurrentCulture, out var d)) { cell.Value = d; return; }
