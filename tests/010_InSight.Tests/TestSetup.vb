@@ -25,6 +25,17 @@ Friend Module TestSetup
         "<Parameters><Parameter Name=""Tag"" DefaultValue=""0"" /></Parameters></List>" &
         "</Lists></RootInfo>"
 
+    Private Const FunctionsXml As String = "<RootInfo><Functions>" &
+        "<Function Name=""REGIONBALANCE"" ConnectionNo=""1"">" &
+        "<Query><QueryText>SELECT SUM(balance) FROM customers WHERE region = @Region</QueryText></Query>" &
+        "<Parameters><Parameter Name=""Region"" DefaultValue=""North"" /></Parameters>" &
+        "<DrillDowns><DrillDown Name=""RegionCustomers"" Caption=""Customers"" ConnectionNo=""1"" AutoGenerateColumns=""true"">" &
+        "<DrillDownQuery><QueryText>SELECT name, balance FROM customers WHERE region = @Region ORDER BY name</QueryText></DrillDownQuery>" &
+        "<ResultQuery><QueryText>SELECT name, balance FROM customers WHERE region = @Region ORDER BY name</QueryText></ResultQuery>" &
+        "<Parameters><Parameter Name=""Region"" DefaultValue=""North"" /></Parameters>" &
+        "</DrillDown></DrillDowns></Function>" &
+        "</Functions></RootInfo>"
+
     Private _application As IApplication
     Private _loaded As Boolean
 
@@ -49,6 +60,7 @@ Friend Module TestSetup
         File.WriteAllText(Path.Combine(folder, "Providers.xml"), ProvidersXml)
         File.WriteAllText(Path.Combine(folder, "Insight.con"), ConnectionsXml)
         File.WriteAllText(Path.Combine(configPath, "Lists.list"), ListsXml)
+        File.WriteAllText(Path.Combine(configPath, "Functions.function"), FunctionsXml)
         RegistryManager.SetValue("ProviderFile", Path.Combine(folder, "Providers.xml"))
         RegistryManager.SetValue("ConfigurationFile", Path.Combine(folder, "Insight.con"))
         RegistryManager.SetValue("ConfigPath", configPath)
@@ -58,6 +70,7 @@ Friend Module TestSetup
         ConfigurationManager.Reset()
         ConnectionManager.LoadFromConfigurationManager()
         ListManager.LoadFromConfigurationManager()
+        FunctionManager.LoadFromConfigurationManager()
         ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
         _loaded = True
     End Sub
