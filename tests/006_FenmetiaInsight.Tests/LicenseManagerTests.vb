@@ -50,7 +50,7 @@ Public NotInheritable Class LicenseManagerFixture
     Public Function Connect(Of T)(serviceName As String) As T
         Dim services = CType(Global.System.Configuration.ConfigurationManager.GetSection("system.serviceModel/services"), ServicesSection)
         Dim endpoint = services.Services(serviceName).Endpoints(0)
-        Dim factory As New ChannelFactory(Of T)(New NetTcpBinding(endpoint.BindingConfiguration), New EndpointAddress(endpoint.Address))
+        Dim factory As New ChannelFactory(Of T)(New BasicHttpBinding(), New EndpointAddress(endpoint.Address))
         Return factory.CreateChannel()
     End Function
 
