@@ -96,6 +96,18 @@ public static class ViewModelBinder
         }
         BindingOperations.SetBinding(element, target, binding);
 
+        // Items that are models (not plain values) are shown by their own views.
+        if (element is ItemsControl items && ItemType(propertyType) is { } itemType && !IsSimple(itemType))
+        {
+            if (items.ItemTemplate == null && items.ItemTemplateSelector == null && string.IsNullOrEmpty(items.DisplayMemberPath))
+                items.ItemTemplate = ModelTemplate;
+            if (items is TabControl tabs && tabs.ContentTemplate == null && tabs.ContentTemplateSelector == null)
+            {
+                tabs.ContentTemplate = ModelTemplate;
+                tabs.ItemTemplate = items.ItemTemplate == ModelTemplate ? DisplayNameTemplate : items.ItemTemplate;
+            }
+        }
+
         if (element is Selector selector && !HasBinding(selector, Selector.SelectedItemProperty))
         {
             var last = path.Split('.').Last();
@@ -109,6 +121,31 @@ public static class ViewModelBinder
                 }
             }
         }
+    }
+
+    /// <summary>A template that shows an item through the view located for it.</summary>
+    private static readonly DataTemplate ModelTemplate = CreateTemplate(View.ModelProperty, new Binding());
+
+    /// <summary>A template that shows an item's DisplayName (tab headers).</summary>
+    private static readonly DataTemplate DisplayNameTemplate = CreateTemplate(ContentControl.ContentProperty, new Binding("DisplayName"));
+
+    private static DataTemplate CreateTemplate(DependencyProperty property, Binding binding)
+    {
+        var factory = new FrameworkElementFactory(typeof(ContentControl));
+        factory.SetBinding(property, binding);
+        var template = new DataTemplate { VisualTree = factory };
+        template.Seal();
+        return template;
+    }
+
+    private static Type ItemType(Type collectionType)
+    {
+        if (collectionType == null || collectionType == typeof(string))
+            return null;
+        var enumerable = collectionType.IsGenericType && collectionType.GetGenericTypeDefinition() == typeof(IEnumerable<>)
+            ? collectionType
+            : collectionType.GetInterfaces().FirstOrDefault(i => i.IsGenericType && i.GetGenericTypeDefinition() == typeof(IEnumerable<>));
+        return enumerable?.GetGenericArguments()[0];
     }
 
     private static bool IsSimple(Type type) => type.IsPrimitive || type.IsEnum || type == typeof(string) || type == typeof(decimal)
