@@ -47,7 +47,7 @@ namespace InSight
     internal class AppBootstrapper : BootstrapperBase
     {
         /// <summary>The registration server when the command line names none (this machine).</summary>
-        public const string DefaultRegistrationServer = "http://127.0.0.1:5080/";
+        public const string DefaultRegistrationServer = "http://127.0.0.1:8790/";
 
         private const string CameraSettingsGroup = "CameraSettings";
         private const string SettingsGroup = "Settings";
