@@ -135,7 +135,7 @@ Partial Public Class ArgumentsDialogOptions
 		Me.AboveLeftCells = 0
 		Me.BelowRight = False
 		Me.BelowRightCells = 0
-		Me.DistinctValues = Nothing
+		Me.DistinctValues = False
 	End Sub
 
 	Dim _objectType As XDIFObjectType
