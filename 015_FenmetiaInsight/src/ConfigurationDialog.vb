@@ -95,6 +95,12 @@ Partial Class ConfigurationDialog
 
     Public Sub New()
         InitializeComponent()
+        ' A value outside a box's range (a timeout of -1 for the provider's default, no maximum
+        ' number of records) shows as the nearest value the box takes.
+        For Each box In {Timeout, MaxRecords, ConnectionNo}
+            Dim numeric = box
+            AddHandler numeric.DataBindings("Value").Format, Sub(s, e) e.Value = Math.Min(numeric.Maximum, Math.Max(numeric.Minimum, Convert.ToDecimal(e.Value)))
+        Next
     End Sub
 
     ''' <summary>
@@ -619,7 +625,8 @@ Partial Class ConfigurationDialog
     End Function
 
     Private Sub OKButton_Click(sender As Object, e As EventArgs) Handles OKButton.Click
-        Validate()
+        ' Every box hands its text to the binding, not only the one with the focus.
+        ValidateChildren()
         ConnectionsBindingSource.EndEdit()
         FilePathBindingSource.EndEdit()
         If Not ValidateSettings() Then Return

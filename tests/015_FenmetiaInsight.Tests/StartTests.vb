@@ -1,0 +1,71 @@
+Imports System.Xml.Linq
+Imports ExcelDna.Integration.CustomUI
+
+''' <summary>
+''' The add-in's start as Excel-DNA makes it: AutoOpen, then the ribbon (GetCustomUI and the
+''' callbacks its XML names), then activation from the ribbon.
+''' </summary>
+<Collection("AddIn")>
+Public Class StartTests
+
+    Private Class RibbonControl
+        Implements IRibbonControl
+        Public Property Id As String Implements IRibbonControl.Id
+        Public Property Tag As String Implements IRibbonControl.Tag
+        Public ReadOnly Property Context As Object Implements IRibbonControl.Context
+    End Class
+
+    <Fact>
+    Public Sub AutoOpen_gives_the_add_in_Excel_through_its_providers()
+        Using guard As New DialogGuard()
+            AddIn.StartExcel()
+
+            Assert.Empty(guard.Closed)
+        End Using
+        Assert.Equal("16.0", ExcelProviders.Application.Version)
+        Assert.IsType(Of ExcelDnaProvider.Application)(ExcelProviders.ThreadSafeApplication)
+        Assert.NotNull(ExcelProviders.SpreadsheetGearApplication)
+        Assert.NotNull(Globals.ApplicationInformation)
+    End Sub
+
+    <Fact>
+    Public Sub Ribbon_XML_names_the_product_and_only_callbacks_the_ribbon_has()
+        AddIn.StartExcel()
+        Dim ribbon As New InsightRibbon()
+
+        Dim xml = XElement.Parse(ribbon.GetCustomUI("Microsoft.Excel.Workbook"))
+
+        Assert.Equal(AppSettingshelpers.ProductName, xml.Descendants().First(Function(e) e.Name.LocalName = "tab").Attribute("label").Value)
+        Dim callbacks = xml.DescendantsAndSelf().Attributes().
+            Where(Function(a) {"onAction", "getContent", "getVisible", "getEnabled", "getPressed", "onLoad", "loadImage"}.Contains(a.Name.LocalName)).
+            Select(Function(a) a.Value).Distinct()
+        Dim methods = GetType(InsightRibbon).GetMethods().Select(Function(m) m.Name)
+        Assert.Empty(callbacks.Except(methods))
+    End Sub
+
+    <Fact>
+    Public Sub Before_activation_only_the_activation_group_shows()
+        AddIn.StartExcel()
+        Dim ribbon As New InsightRibbon()
+        Dim control As New RibbonControl With {.Id = "RefreshGroup"}
+
+        Assert.True(ribbon.VisibleBeforeActivated(control))
+        Assert.False(ribbon.VisibleAfterActivated(control))
+        Assert.True(ribbon.ActivateButtonEnabled(control))
+    End Sub
+
+    <Fact>
+    Public Sub Activation_is_refused_without_a_licence()
+        AddIn.StartExcel()
+        AddIn.WriteConfiguration()
+        ExcelProviders.Application.Workbooks.Add()
+
+        Using guard As New DialogGuard(Function(f) f.Name <> "SplashScreen")
+            Call New InsightRibbon().ActivateButton_Action(New RibbonControl With {.Id = "ActivateButton"})
+
+            Assert.False(InsightAddIn.IsActivated)
+            Assert.Contains(guard.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+    End Sub
+
+End Class
