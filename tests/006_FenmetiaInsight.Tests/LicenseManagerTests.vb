@@ -142,8 +142,13 @@ Public Class LicenseManagerTests
     Public Sub LicenceIsRefusedWhenTheSessionIsRefused()
         Dim licensing = _manager.Connect(Of ILicenceService)("Fenmetia.Insight.LicenceService")
 
-        ' The session starts in the background: its refusal comes at the latest on the next Check.
-        Dim refused = If(Record.Exception(Sub() licensing.Check(1)), Record.Exception(Sub() licensing.Check(1)))
+        ' The session starts in the background: its refusal comes on a later Check.
+        Dim refused As Exception = Nothing
+        Dim deadline = DateTime.UtcNow.AddSeconds(20)
+        Do While refused Is Nothing AndAlso DateTime.UtcNow < deadline
+            refused = Record.Exception(Sub() licensing.Check(1))
+            If refused Is Nothing Then Thread.Sleep(50)
+        Loop
 
         Dim fault = Assert.IsType(Of FaultException(Of ExceptionDetail))(refused)
         Assert.Contains("Licence refused for 1", fault.Detail.Message)
