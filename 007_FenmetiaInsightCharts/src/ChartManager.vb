@@ -179,12 +179,13 @@ Friend Class ChartManager
     End Sub
 
     Private Sub HighlightSelectedChart(Optional RestoreState As Boolean = False)
-        Dim selectedChart As Chart = DirectCast(chartsBindingSource.Current, Chart)
-        Dim chartObject As IChartObject =
-            CleanUpHelpers.GetInsightChart(NameManager.GetUniqueId(selectedChart.ChartId))
         Dim state As New ExcelStateManager
 
         Try
+            ' Read inside the Try: while the list is being bound there may be no current chart yet.
+            Dim selectedChart As Chart = DirectCast(chartsBindingSource.Current, Chart)
+            Dim chartObject As IChartObject =
+                CleanUpHelpers.GetInsightChart(NameManager.GetUniqueId(selectedChart.ChartId))
             If chartObject IsNot Nothing Then
                 ' Selects the cell one row down and one column right of the chart's top-left cell,
                 ' which brings the chart into view.

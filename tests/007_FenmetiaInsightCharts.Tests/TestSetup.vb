@@ -38,6 +38,27 @@ Friend Module TestSetup
         timer.Start()
     End Sub
 
+    ''' <summary>
+    ''' Runs answer on the first dialog with this title that opens (an input or message box),
+    ''' once.
+    ''' </summary>
+    Public Sub WhenOpen(title As String, answer As Action(Of Form))
+        Dim timer As New Timer() With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim form = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text = title)
+                                   If form Is Nothing Then Return
+                                   timer.Stop()
+                                   timer.Dispose()
+                                   answer(form)
+                               End Sub
+        timer.Start()
+    End Sub
+
+    ''' <summary>Presses the button of a dialog whose text starts with text (ignoring access keys).</summary>
+    Public Sub Press(dialog As Form, text As String)
+        AllControls(dialog).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "").StartsWith(text, StringComparison.OrdinalIgnoreCase)).PerformClick()
+    End Sub
+
     ''' <summary>The texts of the message boxes shown since the last call.</summary>
     Public Function Messages() As List(Of String)
         Dim shown = New List(Of String)(_messages)
