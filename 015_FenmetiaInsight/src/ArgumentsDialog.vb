@@ -887,7 +887,7 @@ Public Class ArgumentsDialog
 
 #Region " UI Generation "
 
-    Private Sub TableLayoutPanel1_Scroll(sender As System.Object, e As System.Windows.Forms.ScrollEventArgs)
+    Private Sub TableLayoutPanel1_Scroll(sender As System.Object, e As System.Windows.Forms.ScrollEventArgs) Handles TableLayoutPanel1.Scroll
         'prevents controls from hiding the label part of control during scrolling
         TableLayoutPanel1.Invalidate()
 

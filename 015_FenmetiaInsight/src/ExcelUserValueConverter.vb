@@ -111,7 +111,7 @@ Public Class ExcelUserValueConverter
 
             If excelDataType <> Interfaces.Excel.DataType.String Then
                 Dim d As Double = 0
-                If String_ToDouble.TryToDouble(inputValue, d) Then
+                If Configuration.String_ToDouble.TryToDouble(inputValue, d) Then
                     ' The number is re-read and written back with Double.ToString, so the returned
                     ' text is the number's own form rather than the typed one.
                     d = inputValue.ToDouble
