@@ -170,7 +170,8 @@ namespace Fenmetia.Insight.Configuration
             if (result == null) return items;
             foreach (System.Data.DataColumn dataColumn in result.Columns)
             {
-                items.Add(new SelectItem(new DBColumn(dataColumn.ColumnName, null, (IDBTable)null), dataColumn.ColumnName, null));
+                // Columns of a query's result are query columns (headed and filled from the result).
+                items.Add(new SelectItem(new DBColumn(dataColumn.ColumnName, null, (IDBTable)null), dataColumn.ColumnName, null) { Type = QueryItemType.QueryColumn });
             }
             return items;
         }

@@ -211,6 +211,8 @@ namespace Fenmetia.Insight.Configuration
             set { _query = value; }
         }
 
+        /// <summary>The query the object's results come from: its result query where one is
+        /// configured, else its query.</summary>
         public Query ResultQuery
         {
             get
@@ -220,7 +222,7 @@ namespace Fenmetia.Insight.Configuration
                     _resultQuery = new Query(ResultQueryInfo);
                     _resultQuery.SetParent(this);
                 }
-                return _resultQuery;
+                return _resultQuery ?? Query;
             }
             set { _resultQuery = value; }
         }

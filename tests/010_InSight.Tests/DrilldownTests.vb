@@ -1,5 +1,5 @@
 ''' <summary>
-''' A drill-down: the records behind a function's value, written on a sheet below a header row.
+''' A drill-down: the records behind a function's value, written on a sheet with a header row.
 ''' </summary>
 <Collection("Insight")>
 Public Class DrilldownTests
@@ -20,6 +20,7 @@ Public Class DrilldownTests
         Dim written = drilldown.Build()
 
         Assert.Equal("$B$2:$C$4", written.Address(True, True))
+        Assert.Equal({"name", "balance"}, {sheet.Range("B2").Value, sheet.Range("C2").Value})
         Assert.Equal({"Alpha Ltd", "Gamma Inc"}, {sheet.Range("B3").Value, sheet.Range("B4").Value})
         Assert.Equal(310.0, CDbl(sheet.Range("C4").Value))
     End Sub

@@ -19,7 +19,6 @@ Friend Module TestSetup
     Private Const ListsXml As String = "<RootInfo><Lists>" &
         "<List Name=""Customers"" DisplayName=""Customers"" ConnectionNo=""1"">" &
         "<Query><QueryText>SELECT name, balance FROM customers WHERE region = @Region ORDER BY name</QueryText></Query>" &
-        "<ResultQuery><QueryText>SELECT name, balance FROM customers WHERE region = @Region ORDER BY name</QueryText></ResultQuery>" &
         "<Parameters><Parameter Name=""Region"" DefaultValue=""North"" /></Parameters></List>" &
         "<List Name=""Slow"" DisplayName=""Slow"" ConnectionNo=""1"">" &
         "<Query><QueryText>SELECT CAST(@Tag AS varchar) AS tag FROM pg_sleep(1.5)</QueryText></Query>" &
@@ -32,7 +31,6 @@ Friend Module TestSetup
         "<Parameters><Parameter Name=""Region"" DefaultValue=""North"" /></Parameters>" &
         "<DrillDowns><DrillDown Name=""RegionCustomers"" Caption=""Customers"" ConnectionNo=""1"" AutoGenerateColumns=""true"">" &
         "<DrillDownQuery><QueryText>SELECT name, balance FROM customers WHERE region = @Region ORDER BY name</QueryText></DrillDownQuery>" &
-        "<ResultQuery><QueryText>SELECT name, balance FROM customers WHERE region = @Region ORDER BY name</QueryText></ResultQuery>" &
         "<Parameters><Parameter Name=""Region"" DefaultValue=""North"" /></Parameters>" &
         "</DrillDown></DrillDowns></Function>" &
         "</Functions></RootInfo>"
