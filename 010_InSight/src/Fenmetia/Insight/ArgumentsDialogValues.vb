@@ -61,6 +61,16 @@ Public Class ArgumentsDialogValues
         _xdifObject = xdifObject
     End Sub
 
+    ''' <summary>
+    ''' Sets the columns, sort and filter of the dialog's query (from a saved list, or from the
+    ''' object's definition).
+    ''' </summary>
+    Public Sub SetQueryItems(selectItems As SelectItemCollection, sortItems As SortItemCollection, filterItems As FilterItemCollection)
+        _SelectItems = selectItems
+        _SortItems = sortItems
+        Me.FilterItems = filterItems
+    End Sub
+
     Public Sub LoadFromWorkBook(nameManager As NameManager)
         Dim ignorePrefix As Boolean
         Select Case _objectType
