@@ -130,8 +130,10 @@ Public Class BudgetUploadSettingsUserControl
         ButtonClose.Location = New Point(FieldsPanel.Left + 440 - ButtonClose.Width, buttonsTop)
         ButtonSave.Location = New Point(ButtonClose.Left - ButtonSave.Width - 6, buttonsTop)
         ButtonClear.Location = New Point(FieldsPanel.Left + 3, buttonsTop)
-        Size = New Size(FieldsPanel.Left + 452, buttonsTop + ButtonClose.Height + 8)
-        OnResizeHost(New SizeEventArgs(Size))
+        ' The host form takes the size the rows need (the view fills the form).
+        Dim needed As New Size(FieldsPanel.Left + 452, buttonsTop + ButtonClose.Height + 8)
+        Size = needed
+        OnResizeHost(New SizeEventArgs(needed))
     End Sub
 
     Private Sub AddRow(caption As String, getAddress As Func(Of String), setAddress As Action(Of String), getDetail As Func(Of String), setDetail As Action(Of String))

@@ -1,5 +1,6 @@
 Imports System.ComponentModel.DataAnnotations
 Imports System.Threading
+Imports System.Windows.Forms
 Imports Fenmetia.Insight.Interfaces.Excel
 
 ''' <summary>
@@ -36,19 +37,36 @@ Public Class BudgetTests
         names.SaveBudgetUploadSheetSettings(settings)
     End Sub
 
+    ''' <summary>The ribbon's Budget Upload Ranges: the form opened on the active sheet, and its view.</summary>
+    Private Shared Function OpenRanges(host As Host) As BudgetUploadSettingsUserControl
+        Call New BudgetUploadSettingsController(host.Application).ShowForm()
+        Return DirectCast(Application.OpenForms.Cast(Of Form).Last(Function(f) f.Text = "Budget Upload Ranges").Controls(0), BudgetUploadSettingsUserControl)
+    End Function
+
+    ''' <summary>The address box and detail list of the view's row captioned <paramref name="caption"/>.</summary>
+    Private Shared Function Row(view As Control, caption As String) As (Address As TextBox, Detail As ComboBox)
+        Dim panel = view.Controls.OfType(Of TableLayoutPanel).Single()
+        Dim label = panel.Controls.OfType(Of Label).Single(Function(l) l.Text = caption)
+        Dim index = panel.GetRow(label)
+        Return (DirectCast(panel.GetControlFromPosition(1, index), TextBox), DirectCast(panel.GetControlFromPosition(3, index), ComboBox))
+    End Function
+
     <Fact>
-    Public Sub BudgetUploadRanges_AreSavedAsSheetNames_AndReadBack()
+    Public Sub BudgetUploadRanges_EnteredInTheForm_AreSavedAsSheetNames_AndShownAgain()
         Using host As New Host()
             Dim sheet = BudgetSheet(host, "North", {"6000", 10, 10}, {"4000", 20, 20})
 
-            DefineRanges(host, sheet, "$A$2:$A$3")
+            Dim view = OpenRanges(host)
+            Row(view, "Accounts").Address.Text = "$A$2:$A$3" : Row(view, "Accounts").Detail.SelectedItem = "Row Headers"
+            Row(view, "Periods").Address.Text = "$B$1:$C$1" : Row(view, "Periods").Detail.SelectedItem = "Column Headers"
+            view.Controls.OfType(Of Button).Single(Function(b) b.Text = "&Save").PerformClick()
 
+            Assert.True(view.FindForm() Is Nothing OrElse view.FindForm().IsDisposed)
             Assert.Equal("$A$2:$A$3", sheet.Names.Single(Function(n) n.Name.EndsWith("xdifAccountBudgetUpload")).RefersToRange.Address)
-            Dim reloaded As New BudgetUploadSettingsViewModel(host.Application)
-            Call New BudgetImportNameManager(host.Application, sheet).Load(sheet, reloaded)
-            Assert.Equal({"$A$2:$A$3", "Row Headers", "$B$1:$C$1", "Column Headers", "$E$1"},
-                         {reloaded.Accounts, reloaded.AccountDetail, reloaded.Periods, reloaded.PeriodDetail, reloaded.Subsidiaries})
-            Assert.True(reloaded.IsAccountCode)
+            Dim reopened = OpenRanges(host)
+            Assert.Equal({"$A$2:$A$3", "Row Headers", "$B$1:$C$1", "Column Headers"},
+                         {Row(reopened, "Accounts").Address.Text, Row(reopened, "Accounts").Detail.SelectedItem, Row(reopened, "Periods").Address.Text, Row(reopened, "Periods").Detail.SelectedItem})
+            reopened.FindForm().Close()
         End Using
     End Sub
 

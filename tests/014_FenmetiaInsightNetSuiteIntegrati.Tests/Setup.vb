@@ -19,7 +19,9 @@ Public NotInheritable Class Host
     Public ReadOnly Server As NetSuiteServer
 
     Public Sub New()
-        Application = New Global.Fenmetia.Insight.ExcelDnaCOMProvider.Application(CreateObject("Excel.Application"), True)
+        Dim excel = CreateObject("Excel.Application")
+        ExcelDna.Integration.ExcelDnaUtil.Application = excel
+        Application = New Global.Fenmetia.Insight.ExcelDnaCOMProvider.Application(excel, True)
         Global.Fenmetia.Insight.Configuration.ExcelProviders.Application = Application
         Global.Fenmetia.Insight.Configuration.ExcelProviders.SpreadsheetGearApplication = New Global.Fenmetia.Insight.SpreadsheetGearProvider.Application()
         Workbook = Application.Workbooks.Add()
