@@ -25,6 +25,12 @@ Public Class DataEngineTests
     End Sub
 
     <Fact>
+    Public Sub InsightFunction_GivesTheValueOfItsQueryForTheArguments()
+        Assert.Equal(1510.5, CDbl(Execute.ExecuteFunction("REGIONBALANCE", Arguments("North"))))
+        Assert.Equal(0.0, CDbl(Execute.ExecuteFunction("REGIONBALANCE", Arguments("South"))))
+    End Sub
+
+    <Fact>
     Public Sub ListRequest_WithOtherArguments_RunsAgain()
         Dim engine As New LocalDataEngine
         Dim north = engine.GetDataTable(New ExecuteListRequest(List("Customers"), Arguments("North"), Connection(), Nothing, Nothing, Nothing))

@@ -46,6 +46,7 @@ Friend Module TestSetup
                 Globals.ApplicationInformation = New ApplicationInfo(New Version(1, 0, 9000, 0), "64-bit", Nothing, String.Empty, _application)
             End If
             ExcelProviders.Application = _application
+            ExcelProviders.ThreadSafeApplication = _application
             Return _application
         End Get
     End Property
