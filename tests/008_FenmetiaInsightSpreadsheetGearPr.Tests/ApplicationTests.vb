@@ -20,6 +20,21 @@ Public Class ApplicationTests
     End Sub
 
     <Fact>
+    Public Sub A_configured_function_that_cannot_run_gives_NA()
+        ' Without a connection the function's query cannot run; the engine shows "getting data",
+        ' handed on as #N/A. Were the function not registered, the formula would give #NAME?.
+        Dim functions = Fenmetia.Insight.Configuration.FunctionManager.Functions
+        Dim noConnection As New Fenmetia.Insight.Configuration.Function(New Fenmetia.Insight.Configuration.FunctionInfo With {.Name = "NOCONNECTION"})
+        functions.Add(noConnection)
+        Try
+            Assert.Equal(CInt(&H800A0000) + xlError.xlErrNA, _app.Evaluate("=NOCONNECTION(1)"))
+            Assert.Equal(CInt(&H800A0000) + xlError.xlErrNA, _app.Evaluate("=NOCONNECTION(1)+1"))
+        Finally
+            functions.Remove(noConnection)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Ranges_count_rows_and_columns_from_one()
         Dim range = _app.ActiveSheet.Range("B2:D5")
         Assert.Equal(2, range.Column)
