@@ -131,7 +131,7 @@ namespace System.Threading.Tasks.Schedulers
         private sealed class QueuedTaskSchedulerQueue : TaskScheduler
         {
             private readonly QueuedTaskScheduler _pool;
-            private readonly Queue<Task> _tasks = new Queue<Task>();
+            private readonly LinkedList<Task> _tasks = new LinkedList<Task>();
 
             internal QueuedTaskSchedulerQueue(int priority, QueuedTaskScheduler pool)
             {
@@ -144,7 +144,7 @@ namespace System.Threading.Tasks.Schedulers
 
             internal bool TryDequeue(out Task task)
             {
-                if (_tasks.Count > 0) { task = _tasks.Dequeue(); return true; }
+                if (_tasks.Count > 0) { task = _tasks.First.Value; _tasks.RemoveFirst(); return true; }
                 task = null;
                 return false;
             }
@@ -157,12 +157,24 @@ namespace System.Threading.Tasks.Schedulers
 
             protected override void QueueTask(Task task)
             {
-                lock (_pool.SyncRoot) _tasks.Enqueue(task);
+                lock (_pool.SyncRoot) _tasks.AddLast(task);
                 _pool.Notify();
             }
 
+            // A worker waiting for a task still in this queue runs it itself (else all workers
+            // could end up waiting for queued work).
             protected override bool TryExecuteTaskInline(Task task, bool taskWasPreviouslyQueued)
-                => _onWorker && !taskWasPreviouslyQueued && TryExecuteTask(task);
+            {
+                if (!_onWorker) return false;
+                if (taskWasPreviouslyQueued)
+                {
+                    lock (_pool.SyncRoot)
+                    {
+                        if (!_tasks.Remove(task)) return false;
+                    }
+                }
+                return TryExecuteTask(task);
+            }
 
             protected override IEnumerable<Task> GetScheduledTasks()
             {
