@@ -43,7 +43,8 @@ Public NotInheritable Class SheetMappingConverter
     End Function
 
     Private Function ConvertToEntitiesInternal(sheetMappings As IEnumerable(Of SheetMapping)) As IEnumerable(Of Entity)
-        ' Parents are mappings with an empty ParentId, handled in Order. A child must match both
+        ' Parents are mappings with an empty ParentId, handled in Order, and so are the children of
+        ' each (the workbook gives the mappings back in no set order). A child must match both
         ' ParentId and SheetName, so a child on another sheet is never converted. Children is
         ' re-queried per parent, so sheetMappings must be enumerable more than once.
         Dim groups = From psm In sheetMappings
@@ -52,6 +53,7 @@ Public NotInheritable Class SheetMappingConverter
                          .Parent = psm,
                          .Children = From sm In sheetMappings
                                      Where sm.ParentId = psm.Id AndAlso sm.SheetName = psm.SheetName
+                                     Order By sm.Order
                      }
                      Order By g.Parent.Order
         Dim entities As New List(Of Entity)()

@@ -1,4 +1,5 @@
 Imports System.ComponentModel
+Imports System.Windows.Forms
 Imports Fenmetia.Insight.Interfaces.Excel
 
 ''' <summary>
@@ -70,6 +71,25 @@ Public Class JournalTests
             Dim lines = Assert.IsType(Of TableSheetMapping)(mappings.Single(Function(m) m.ParentId = journal.Id))
             Assert.Equal("Lines", lines.TableName)
             Assert.Equal("Debit", lines.ColumnMappings("debit"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub JournalMappingsForm_ShowsTheSheetsMappings_AndClosesSavingThem()
+        Using host As New Host()
+            MapJournal(host)
+            Dim sheet = host.Application.ActiveSheet
+            Dim types As New MappingTypeService(New MappingTypeRepository(), New CustomSegmentRepository(host.Service()))
+
+            Call New SheetMappingController(host.Application, MappingService(host), types, New ExcelTableService(sheet)).ShowForm()
+
+            Dim form = Application.OpenForms.Cast(Of Form).Last(Function(f) f.Text = "Journal Mappings - Journal")
+            Dim tree = form.Controls(0).Controls.Cast(Of Control).SelectMany(Function(c) c.Controls.Cast(Of Control)).OfType(Of TreeView).Single()
+            Assert.Equal("Accruals", tree.Nodes.Cast(Of TreeNode).Single().Text)
+            Assert.Equal("Journal Lines", tree.Nodes(0).Nodes.Cast(Of TreeNode).Single().Text)
+            form.Close()
+            Assert.True(form.IsDisposed)
+            Assert.Equal(2, MappingService(host).GetSheetMappings("Journal").Count())
         End Using
     End Sub
 
