@@ -255,13 +255,13 @@ Public MustInherit Class UploadManager
 
     ' The same args object goes to Connecting and Connected. Cancel in Connecting skips every
     ' remote call. Cancel in Connected still returns False, but only after login and the period
-    ' load have happened.
+    ' load have happened. The session is taken first either way, as the uploads always log out.
     Dim connectEventArgs As New CancelEventArgs
     OnConnecting(connectEventArgs)
 
+    Service.Login()
     If connectEventArgs.Cancel Then Return False
 
-    Service.Login()
     _periodManager = New PeriodManager(Service)
     ' Loaded once per Login. GetPeriod searches only this list, so Login must run before any
     ' period lookup.

@@ -110,10 +110,14 @@ Public Class BudgetTests
             Next
             Dim service = host.Service()
             Call New CustomSegmentManager(service).LoadBudgetCustomSegments()
-            Dim results = New BudgetUploadManager(service, Nothing, Nothing).Upload(uploads)
+            Dim manager As New BudgetUploadManager(service, Nothing, Nothing)
+            Dim reports As New Reports()
+            UploadManagerHelper.SetProgressEvents(manager, reports, CancellationToken.None)
+            Dim results = manager.Upload(uploads)
             UploadSummarySheet.NewBudgetPostingSummarySheet(host.Application, results, host.Credential(), Date.Now).Create()
 
             Assert.Equal(4, uploads.Count)
+            Assert.Contains(reports, Function(r) r.Title = "Processing 'South'")
             Assert.Equal(0, results.TotalErrorCount)
             ' Outside OneWorld the budgets carry no subsidiary, so the seeded (subsidiary) one stays.
             Dim budgets = host.Records("Budget").Where(Function(b) Host.Field(b, "internalId") <> "1").ToList()
@@ -127,5 +131,34 @@ Public Class BudgetTests
             Assert.Contains(host.Server.BaseUrl & "/app/webservices/syncstatus.nl", CStr(summary.Cells(12, 4).Formula))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub BudgetUpload_CancelledWhileConnecting_WritesNothing()
+        Using host As New Host()
+            DefineRanges(host, BudgetSheet(host, "North", {"6000", 10, 11}), "$A$2")
+            Dim values As New BudgetUploadSheetValues(host.Application)
+            values.Load("North", True)
+            Dim manager As New BudgetUploadManager(host.Service(), Nothing, Nothing)
+            Dim reports As New Reports()
+            UploadManagerHelper.SetProgressEvents(manager, reports, New CancellationToken(True))
+
+            Dim results = manager.Upload(Factory.CreateBudgetUploads(values))
+
+            Assert.Equal(0, results.TotalSuccessCount)
+            Assert.Equal(1, host.Records("Budget").Count)
+        End Using
+    End Sub
+
+    ''' <summary>The progress the controllers show, kept as it is reported.</summary>
+    Private NotInheritable Class Reports
+        Inherits List(Of ProgressReport)
+        Implements IProgress(Of ProgressReport)
+
+        Public Sub Report(value As ProgressReport) Implements IProgress(Of ProgressReport).Report
+            SyncLock Me
+                Add(value)
+            End SyncLock
+        End Sub
+    End Class
 
 End Class
