@@ -7,14 +7,22 @@ Namespace Fenmetia.Insight
     ''' </summary>
     Friend Module Form_ShowUsingExcelContext
 
+        ''' <summary>
+        ''' Shows the form modeless, owned by Excel's window. Mono's Windows Forms takes only a form of
+        ''' this process as the owner of a modeless form; there the form shows unowned.
+        ''' </summary>
         <Extension()>
         Friend Sub ShowUsingExcelContext(form As Form, owner As IWin32Window)
             If form.Visible Then
                 form.Activate()
+            ElseIf owner Is Nothing OrElse (IsMono AndAlso Control.FromHandle(owner.Handle) Is Nothing) Then
+                form.Show()
             Else
                 form.Show(owner)
             End If
         End Sub
+
+        Private ReadOnly IsMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
 
         <Extension()>
         Friend Function ShowDialogUsingExcelContext(form As Form) As DialogResult

@@ -25,7 +25,7 @@ Namespace Fenmetia.Insight
             AddHandler _form.FormClosed, AddressOf Form_FormClosed
             AddHandler ExcelProviders.Application.SheetSelectionChange, AddressOf _view.Excel_SheetSelectionChange
 
-            _form.Show(ExcelWindow.GetWin32Window())
+            _form.ShowUsingExcelContext(ExcelWindow.GetWin32Window())
         End Sub
 
         Private Sub View_SaveAndClose(sender As Object, e As SaveSuppressionEventArgs)
@@ -82,7 +82,7 @@ Namespace Fenmetia.Insight
                                              RemoveHandler view.Close, AddressOf View_Close
                                              view.ClosingView()
                                          End Sub
-            _form.Show(ExcelWindow.GetWin32Window())
+            _form.ShowUsingExcelContext(ExcelWindow.GetWin32Window())
         End Sub
 
         Private Sub View_Close(sender As Object, e As EventArgs)
@@ -101,7 +101,7 @@ Namespace Fenmetia.Insight
             Dim view = form.ChildControl
             view.Diagnostics = CacheDiagnostics.Instance
             view.InitialiseView()
-            form.Show(ExcelWindow.GetWin32Window())
+            form.ShowUsingExcelContext(ExcelWindow.GetWin32Window())
             view.UpdateUI(True)
         End Sub
 

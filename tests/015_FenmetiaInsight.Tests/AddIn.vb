@@ -26,6 +26,18 @@ Friend NotInheritable Class AddIn
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' What activation sets up once the licence is accepted: the background UI thread the
+    ''' add-in's modeless panes hand their message boxes back to.
+    ''' </summary>
+    Friend Shared Sub StartBackgroundUI()
+        BackgroundUIAppContext.EnsureBackgroundTask()
+        Dim started = Date.Now
+        While BackgroundUIAppContext.BackgroundUIThread Is Nothing AndAlso Date.Now < started.AddSeconds(10)
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
     Friend Const ProvidersXml As String = "<RootInfo>
   <DataProviders>
     <DataProvider Name=""PostgreSQL"" Description=""PostgreSQL"" Type=""Npgsql.NpgsqlConnection"" Assembly=""Npgsql""
@@ -60,33 +72,42 @@ Friend NotInheritable Class AddIn
 End Class
 
 ''' <summary>
-''' Closes every form that opens while it is alive, from a timer of the test's thread (which also
-''' ticks inside a modal form's message loop), and keeps their titles.
+''' Closes every form that opens while it is alive, from a timer thread (the form's own thread does
+''' the closing, also inside a modal form's message loop), and keeps their titles.
 ''' </summary>
 Friend NotInheritable Class DialogGuard
     Implements IDisposable
 
     Private ReadOnly _known As HashSet(Of Form)
-    Private ReadOnly _timer As New Timer With {.Interval = 200}
+    Private ReadOnly _timer As Threading.Timer
     Private ReadOnly _closing As Func(Of Form, Boolean)
-
-    Friend ReadOnly Property Closed As New List(Of String)
+    Private ReadOnly _closed As New List(Of String)
 
     ''' <param name="closing">Which open forms to close (all by default).</param>
     Friend Sub New(Optional closing As Func(Of Form, Boolean) = Nothing)
         _closing = If(closing, Function(f) True)
         _known = New HashSet(Of Form)(Application.OpenForms.Cast(Of Form)())
-        AddHandler _timer.Tick, AddressOf CloseForms
-        _timer.Start()
+        _timer = New Threading.Timer(AddressOf CloseForms, Nothing, 200, 200)
     End Sub
 
-    Private Sub CloseForms(sender As Object, e As EventArgs)
-        For Each form In Application.OpenForms.Cast(Of Form)().ToList()
-            If Not _known.Contains(form) AndAlso form.Visible AndAlso _closing(form) Then
-                Closed.Add(form.Name & ": " & form.Text)
-                form.Close()
-            End If
-        Next
+    Friend ReadOnly Property Closed As List(Of String)
+        Get
+            SyncLock _closed
+                Return _closed.ToList()
+            End SyncLock
+        End Get
+    End Property
+
+    Private Sub CloseForms(state As Object)
+        SyncLock _closed
+            For Each form In Application.OpenForms.Cast(Of Form)().ToList()
+                If Not _known.Contains(form) AndAlso form.IsHandleCreated AndAlso form.Visible AndAlso _closing(form) Then
+                    _known.Add(form)
+                    _closed.Add(form.Name & ": " & form.Text)
+                    form.BeginInvoke(New Action(AddressOf form.Close))
+                End If
+            Next
+        End SyncLock
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -45,3 +45,36 @@ Public Class CommandTests
     End Sub
 
 End Class
+
+''' <summary>
+''' Define Suppression (the ribbon's DefineSuppressionButton): the ZeroSuppression view, opened
+''' beside the sheet, saves the suppression range as the sheet's name.
+''' </summary>
+<Collection("AddIn")>
+Public Class SuppressionTests
+
+    <Fact>
+    Public Sub Define_suppression_saves_the_range_on_the_sheet()
+        AddIn.StartExcel()
+        AddIn.StartBackgroundUI()
+        Dim sheet As IWorksheet = ExcelProviders.Application.Workbooks.Add().Worksheets(0)
+        sheet.Range("A1").Select()
+
+        Dim form As InsightForm(Of ZeroSuppression)
+        Using guard As New DialogGuard(Function(f) Not TypeOf f Is InsightForm(Of ZeroSuppression))
+            MenuItems.DefineSuppression_Command()
+            form = Application.OpenForms.OfType(Of InsightForm(Of ZeroSuppression))().Single()
+            form.ChildControl.ZeroSuppressionTextBox.Text = "$A$1:$B$3"
+            form.ChildControl.OKButton.PerformClick()
+
+            Assert.Empty(guard.Closed)
+        End Using
+        ' The closed pane handed the message boxes to the background UI thread; the other tests
+        ' show theirs on this one, as the pane does while it is open.
+        XDIFMsgBox.ShowOnThread = Threading.Thread.CurrentThread
+
+        Assert.False(form.Visible)
+        Assert.Equal("$A$1:$B$3", NameManager.GetZeroSuppresion(ExcelProviders.Application).Address(True, True, XlReferenceStyle.xlA1, False, Nothing))
+    End Sub
+
+End Class
