@@ -78,3 +78,51 @@ Public Class SuppressionTests
     End Sub
 
 End Class
+
+''' <summary>
+''' Build Model (the ribbon's BuildModelButton) writes the tables the user picked as a data model.
+''' </summary>
+<Collection("AddIn")>
+Public Class BuildModelTests
+
+    Private Const ProvidersWithModelXml As String = "<RootInfo>
+  <DataProviders>
+    <DataProvider Name=""PostgreSQL"" Description=""PostgreSQL"" Type=""Npgsql.NpgsqlConnection"" Assembly=""Npgsql"" ParameterPrefix=""@"">
+      <Models>
+        <Model Name=""Sales"" DefaultSchema=""public"">
+          <DataTables>
+            <DataTable Name=""customers"" Schema=""public"" TableName=""customers"">
+              <DataColumns>
+                <DataColumn Name=""customer_id"" DataType=""Number"" />
+                <DataColumn Name=""name"" DataType=""String"" />
+              </DataColumns>
+            </DataTable>
+            <DataTable Name=""orders"" Schema=""public"" TableName=""orders"" />
+          </DataTables>
+        </Model>
+      </Models>
+    </DataProvider>
+  </DataProviders>
+</RootInfo>"
+
+    <Fact>
+    Public Sub The_chosen_tables_are_written_as_a_model_the_configuration_reads()
+        AddIn.StartExcel()
+        AddIn.WriteConfiguration()
+        File.WriteAllText(RegistryManager.ProviderFile, ProvidersWithModelXml)
+        ConfigurationManager.Reset()
+        ConnectionManager.LoadFromConfigurationManager()
+        Dim customers = ConnectionManager.Connections.Single().GetDBModel().DBTables("customers")
+        Dim output = Path.Combine(Path.GetDirectoryName(RegistryManager.ConfigurationFile), "Built.xdfx")
+
+        BuildModelController.WriteModel(New BuildModelEventArgs({customers}, output, "Built", False))
+
+        Dim written As New ConfigurationFile(output, False)
+        written.Load()
+        Dim model = written.RootInfo.DBModels.Single()
+        Assert.Equal("Built", model.Name)
+        Assert.Equal("customers", model.DBTableInfos.Single().Name)
+        Assert.Equal({"customer_id", "name"}, model.DBTableInfos.Single().DBColumnInfos.Select(Function(c) c.Name))
+    End Sub
+
+End Class
