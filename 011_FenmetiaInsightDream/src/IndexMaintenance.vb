@@ -330,7 +330,18 @@ Public Class IndexMaintenance
         OneToOneCheckbox.Enabled = AllowChangeOneToOne
     End Sub
 
+    ''' <summary>
+    ''' Mono's BindingSource raises PositionChanged once with no current item while a list is
+    ''' being bound (Position -1 over a non-empty list); .NET raises it once the item is current.
+    ''' </summary>
+    Private Shared Function BindingPending(source As Object) As Boolean
+        Dim bindingSource = DirectCast(source, BindingSource)
+        Return bindingSource.Position < 0 AndAlso bindingSource.Count > 0
+    End Function
+
     Private Sub ConnectionsBindingSource_PositionChanged(sender As Object, e As EventArgs) Handles ConnectionsBindingSource.PositionChanged
+        ' No connection is current: Mono also raises the event so while the form is made.
+        If ConnectionsBindingSource.Position < 0 Then Return
 
         Connection = CType(ConnectionsBindingSource.Current, Connection)
 
@@ -347,6 +358,7 @@ Public Class IndexMaintenance
 
     End Sub
     Private Sub KeysBindingSource_PositionChanged(sender As Object, e As EventArgs) Handles KeyBindingSource.PositionChanged
+        If BindingPending(sender) Then Return
         Dim keyName As New XKey()
         If Not KeyBindingSource.Current Is Nothing Then keyName = CType(KeyBindingSource.Current, XKey)
         KeyGridView.Refresh()
@@ -365,6 +377,7 @@ Public Class IndexMaintenance
     End Sub
 
     Private Sub KeyValuesBindingSource_PositionChanged(sender As Object, e As EventArgs) Handles KeyValuesBindingSource.PositionChanged
+        If BindingPending(sender) Then Return
         RefreshKeyFormulas()
         If _showingResults Then
             RefreshResults()
@@ -375,6 +388,7 @@ Public Class IndexMaintenance
     ''' Saves the row that is now current. RowLeave separately saves the row being left.
     ''' </summary>
     Private Sub KeyFormulaBindingSource_PositionChanged(sender As Object, e As EventArgs) Handles KeyFormulaBindingSource.PositionChanged
+        If BindingPending(sender) Then Return
         SetDeleteUpDownButtonsEnabled(True)
         SaveKeyFormulaData()
     End Sub

@@ -33,7 +33,13 @@ Friend Module TestSetup
                                    If form Is Nothing Then Return
                                    timer.Stop()
                                    timer.Dispose()
-                                   answer(form)
+                                   Try
+                                       answer(form)
+                                   Catch ex As Exception
+                                       ' A failed answer leaves no dialog open: the test sees the failure.
+                                       _messages.Add("Answer failed: " & ex.ToString())
+                                       form.Close()
+                                   End Try
                                End Sub
         timer.Start()
     End Sub
@@ -49,7 +55,13 @@ Friend Module TestSetup
                                    If form Is Nothing Then Return
                                    timer.Stop()
                                    timer.Dispose()
-                                   answer(form)
+                                   Try
+                                       answer(form)
+                                   Catch ex As Exception
+                                       ' A failed answer leaves no dialog open: the test sees the failure.
+                                       _messages.Add("Answer failed: " & ex.ToString())
+                                       form.Close()
+                                   End Try
                                End Sub
         timer.Start()
     End Sub

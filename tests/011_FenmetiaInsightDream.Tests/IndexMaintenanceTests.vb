@@ -1,0 +1,65 @@
+Imports System.Reflection
+
+''' <summary>
+''' Index maintenance: indexes found in the accounting system, instructions that add and remove
+''' nominals from an index item, and the rebuild that applies them to the index links.
+''' </summary>
+<Collection("Dream")>
+Public Class IndexMaintenanceTests
+
+    Public Sub New()
+        TestSetup.LoadConfiguration()
+        Dim app = TestSetup.Application
+        app.Workbooks.Add()
+        TestSetup.Sql("DELETE FROM dream.X_KEYFORMULA; DELETE FROM dream.X_KEY; DELETE FROM dream.D_NOMKEYS; " &
+                      "INSERT INTO dream.D_NOMKEYS VALUES ('01', '5000', 'REGION', 'NORTH')")
+    End Sub
+
+    Private Shared Sub ClickRefresh(form As IndexMaintenance)
+        form.GetType().GetMethod("RefreshLinkLabel_LinkClicked", BindingFlags.Instance Or BindingFlags.NonPublic).
+            Invoke(form, {form.RefreshLinkLabel, New LinkLabelLinkClickedEventArgs(form.RefreshLinkLabel.Links(0))})
+    End Sub
+
+    ''' <summary>Clicks the grid's row whose item fits.</summary>
+    Private Shared Sub SelectItem(grid As DataGridView, predicate As Func(Of Object, Boolean))
+        grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(row) predicate(row.DataBoundItem)).Cells(0)
+    End Sub
+
+    ''' <summary>Adds an instruction to the selected item and types its action and text.</summary>
+    Private Shared Sub AddInstruction(form As IndexMaintenance, action As String, text As String)
+        form.NewInstructionButton.PerformClick()
+        DirectCast(form.KeyFormulaBindingSource.Current, XKeyFormula).FormulaAction = action
+        Dim grid = form.KeyFormulasGridView
+        grid.CurrentCell = grid.Rows(grid.RowCount - 1).Cells(1)
+        grid.BeginEdit(True)
+        grid.EditingControl.Text = text
+        grid.EndEdit()
+    End Sub
+
+    <Fact>
+    Public Sub Instructions_RebuildTheIndexItem_FromTheNominals()
+        Dim keys As New List(Of String)
+        TestSetup.WhenOpen(Of IndexMaintenance)(
+            Sub(form)
+                ClickRefresh(form)
+                keys.AddRange(form.KeyBindingSource.List.Cast(Of XKey)().Select(Function(k) k.KeyName))
+                SelectItem(form.KeyGridView, Function(k) DirectCast(k, XKey).KeyName = "REGION")
+                SelectItem(form.KeyValuesGridView, Function(v) DirectCast(v, DKeyValue).KeyValue = "NORTH")
+                AddInstruction(form, "A", "4*")
+                AddInstruction(form, "R", "4010")
+                TestSetup.WhenOpen(AppSettingshelpers.ProductName, Sub(box) TestSetup.Press(box, "Yes"))
+                form.RebuildButton.PerformClick()
+                form.CloseButton.PerformClick()
+            End Sub)
+
+        MenuItems.IndexMaintenanceButton_Command()
+
+        Assert.Empty(TestSetup.Messages())
+        ' Only the current indexes ('C') of the accounting system are taken in.
+        Assert.Equal({"CLIENTS", "REGION"}, keys)
+        Assert.Equal({"4*", "4010"}, TestSetup.Sql("SELECT COMPARESTRING FROM dream.X_KEYFORMULA WHERE KEYNAME = 'REGION' ORDER BY FORMULANO").Select(Function(r) CStr(r(0))))
+        ' Company 01's nominals starting 4, but 4010; the old link of 5000 is replaced.
+        Assert.Equal({"4000", "4020"}, TestSetup.Sql("SELECT NOMINAL FROM dream.D_NOMKEYS WHERE KEYNAME = 'REGION' AND KEYVALUE = 'NORTH' ORDER BY NOMINAL").Select(Function(r) CStr(r(0))))
+    End Sub
+
+End Class

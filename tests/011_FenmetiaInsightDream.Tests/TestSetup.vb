@@ -1,0 +1,153 @@
+Imports System.IO
+
+''' <summary>
+''' What activation sets up before the Dream jobs run: the Excel provider over the in-process Excel,
+''' the application information, and a configuration on disk (providers file, .con file with one
+''' connection to the accounting tables of the local PostgreSQL database, db/dream.sql) loaded
+''' through the configuration managers. Dialogs opened by a command are answered from a timer, as a
+''' user would answer them; message boxes are closed as they open and their texts kept.
+''' </summary>
+Friend Module TestSetup
+
+    Private Const ProvidersXml As String = "<RootInfo><DataProviders>" &
+        "<DataProvider Name=""PostgreSQL"" Description=""PostgreSQL"" Type=""Npgsql.NpgsqlConnection"" Assembly=""Npgsql"" " &
+        "ConnectionString=""Host=@Server;Database=@Database;Username=@UserName;Password=@Password"" ParameterPrefix=""@"">" &
+        "<Parameters><Parameter Name=""TableOwner"" /><Parameter Name=""CompanyCode"" /></Parameters></DataProvider>" &
+        "</DataProviders></RootInfo>"
+
+    Private Const ConnectionsXml As String = "<RootInfo><Connections>" &
+        "<Connection ConnectionNo=""1"" DataProviderName=""PostgreSQL"" Description=""Accounts"" Server=""127.0.0.1"" Database=""insight"" MaxRecords=""1000"">" &
+        "<Parameters><Parameter Name=""TableOwner"" DefaultValue=""dream"" /><Parameter Name=""CompanyCode"" DefaultValue=""01"" /></Parameters></Connection>" &
+        "</Connections></RootInfo>"
+
+    Private _loaded As Boolean
+
+    Private _application As IApplication
+    Private ReadOnly _messages As New List(Of String)
+    Private _watcher As Timer
+
+    ''' <summary>The Excel the add-in runs in.</summary>
+    Public ReadOnly Property Application As IApplication
+        Get
+            If _application Is Nothing Then
+                _application = New ExcelDnaCOMProvider.Application(CreateObject("Excel.Application"), True)
+                Globals.ApplicationInformation = New ApplicationInfo(New Version(4, 0, 0, 0), "64-bit", Nothing, String.Empty, _application)
+                WatchMessages()
+            End If
+            ExcelProviders.Application = _application
+            Return _application
+        End Get
+    End Property
+
+    ''' <summary>Writes and loads the configuration once, and signs the connection in.</summary>
+    Public Sub LoadConfiguration()
+        If _loaded Then Return
+        Dim folder = Path.Combine(Path.GetTempPath(), "DreamTests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "Providers.xml"), ProvidersXml)
+        File.WriteAllText(Path.Combine(folder, "Insight.con"), ConnectionsXml)
+        RegistryManager.SetValue("ProviderFile", Path.Combine(folder, "Providers.xml"))
+        RegistryManager.SetValue("ConfigurationFile", Path.Combine(folder, "Insight.con"))
+        RegistryManager.SetValue("ConfigPath", folder)
+        RegistryManager.SetValue("InstallPath", folder)
+        RegistryManager.SetValue("MenuFile", Nothing)
+        RegistryManager.SetValue("FeatureFile", Nothing)
+        ConfigurationManager.Reset()
+        ConnectionManager.LoadFromConfigurationManager()
+        ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
+        _loaded = True
+    End Sub
+
+    ''' <summary>Runs SQL on the test connection; a query gives its rows.</summary>
+    Public Function Sql(text As String) As List(Of Object())
+        Dim rows As New List(Of Object())
+        Using connection = ConnectionManager.GetConnection(1).GetDBConnection()
+            connection.Open()
+            Using command = connection.CreateCommand()
+                command.CommandText = text
+                Using reader = command.ExecuteReader()
+                    Do
+                        While reader.Read()
+                            Dim row(reader.FieldCount - 1) As Object
+                            reader.GetValues(row)
+                            rows.Add(row)
+                        End While
+                    Loop While reader.NextResult()
+                End Using
+            End Using
+        End Using
+        Return rows
+    End Function
+
+    ''' <summary>
+    ''' Runs answer on the first form of type T that opens (from the modal loop of the command that
+    ''' opened it), once.
+    ''' </summary>
+    Public Sub WhenOpen(Of T As Form)(answer As Action(Of T))
+        Dim timer As New Timer() With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim form = System.Windows.Forms.Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
+                                   If form Is Nothing Then Return
+                                   timer.Stop()
+                                   timer.Dispose()
+                                   Try
+                                       answer(form)
+                                   Catch ex As Exception
+                                       ' A failed answer leaves no dialog open: the test sees the failure.
+                                       _messages.Add("Answer failed: " & ex.ToString())
+                                       form.Close()
+                                   End Try
+                               End Sub
+        timer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Runs answer on the first dialog with this title that opens (an input or message box),
+    ''' once.
+    ''' </summary>
+    Public Sub WhenOpen(title As String, answer As Action(Of Form))
+        Dim timer As New Timer() With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim form = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text = title)
+                                   If form Is Nothing Then Return
+                                   timer.Stop()
+                                   timer.Dispose()
+                                   Try
+                                       answer(form)
+                                   Catch ex As Exception
+                                       ' A failed answer leaves no dialog open: the test sees the failure.
+                                       _messages.Add("Answer failed: " & ex.ToString())
+                                       form.Close()
+                                   End Try
+                               End Sub
+        timer.Start()
+    End Sub
+
+    ''' <summary>Presses the button of a dialog whose text starts with text (ignoring access keys).</summary>
+    Public Sub Press(dialog As Form, text As String)
+        AllControls(dialog).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "").StartsWith(text, StringComparison.OrdinalIgnoreCase)).PerformClick()
+    End Sub
+
+    ''' <summary>The texts of the message boxes shown since the last call.</summary>
+    Public Function Messages() As List(Of String)
+        Dim shown = New List(Of String)(_messages)
+        _messages.Clear()
+        Return shown
+    End Function
+
+    Private Sub WatchMessages()
+        _watcher = New Timer() With {.Interval = 50}
+        AddHandler _watcher.Tick, Sub()
+                                      For Each box In System.Windows.Forms.Application.OpenForms.OfType(Of XDIFMsgBox)().Where(Function(f) f.Visible).ToList()
+                                          _messages.Add(String.Join(" ", AllControls(box).OfType(Of Label)().Select(Function(l) l.Text)))
+                                          box.Close()
+                                      Next
+                                  End Sub
+        _watcher.Start()
+    End Sub
+
+    Private Function AllControls(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
+End Module
