@@ -10,6 +10,8 @@ public class DataEvent<T> : DataEventBase
 {
     private readonly object _dataLock = new();
     private T _data;
+    private readonly Func<T, T, bool> _isEqual = EqualityComparer<T>.Default.Equals;
+    private readonly Func<T, T> _copy = value => value;
 
     public DataEvent(string name) : this(name, default(T)) { }
 
@@ -24,6 +26,15 @@ public class DataEvent<T> : DataEventBase
         MinValue = minValue;
         MaxValue = maxValue;
         HasRange = true;
+    }
+
+    /// <summary>A value compared by <paramref name="isEqual"/> (a set it calls equal signals no one), kept as <paramref name="copy"/> makes it.</summary>
+    public DataEvent(string name, T defaultValue, Func<T, T, bool> isEqual, Func<T, T> copy) : base(name)
+    {
+        _isEqual = isEqual;
+        _copy = copy;
+        DefaultValue = defaultValue;
+        _data = copy(defaultValue);
     }
 
     public T DefaultValue { get; set; }
@@ -41,10 +52,10 @@ public class DataEvent<T> : DataEventBase
         }
         set
         {
-            T limited = Limit(value);
+            T limited = _copy(Limit(value));
             lock (_dataLock)
             {
-                if (EqualityComparer<T>.Default.Equals(_data, limited))
+                if (_isEqual(_data, limited))
                     return;
                 _data = limited;
             }
