@@ -157,6 +157,7 @@ Public Class BudgetUploadSettingsUserControl
         AddHandler row.AddressTextBox.Validated, Sub(s, e) OnAddressChanged(row)
         AddHandler row.DetailComboBox.SelectedIndexChanged, Sub(s, e) WriteModel(Sub() row.SetDetail(CStr(row.DetailComboBox.SelectedItem)))
         AddHandler pickButton.Click, Sub(s, e) PickAddress(row)
+        AddHandler row.DetailComboBox.Enter, Sub(s, e) _activeRow = Nothing
         _rows.Add(row)
     End Sub
 
@@ -187,10 +188,11 @@ Public Class BudgetUploadSettingsUserControl
     End Sub
 
     ''' <summary>
-    ''' A selection made on the sheet while a row is being edited becomes that row's address.
+    ''' A selection made on the sheet after a row's address was entered (the form then has lost the
+    ''' focus to Excel) becomes that row's address.
     ''' </summary>
     Private Sub ViewModel_SelectionChange(sender As Object, e As SelectionChangeEventArgs)
-        If _activeRow Is Nothing OrElse Not _activeRow.AddressTextBox.Focused Then Return
+        If _activeRow Is Nothing Then Return
         _activeRow.AddressTextBox.Text = e.Address
         OnAddressChanged(_activeRow)
     End Sub

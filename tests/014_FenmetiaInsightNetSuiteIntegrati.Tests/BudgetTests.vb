@@ -57,7 +57,9 @@ Public Class BudgetTests
             Dim sheet = BudgetSheet(host, "North", {"6000", 10, 10}, {"4000", 20, 20})
 
             Dim view = OpenRanges(host)
-            Row(view, "Accounts").Address.Text = "$A$2:$A$3" : Row(view, "Accounts").Detail.SelectedItem = "Row Headers"
+            ' Accounts picked on the sheet (the detail follows the range's shape), periods typed in.
+            Row(view, "Accounts").Address.Focus()
+            sheet.Range("A2:A3").Select()
             Row(view, "Periods").Address.Text = "$B$1:$C$1" : Row(view, "Periods").Detail.SelectedItem = "Column Headers"
             view.Controls.OfType(Of Button).Single(Function(b) b.Text = "&Save").PerformClick()
 
