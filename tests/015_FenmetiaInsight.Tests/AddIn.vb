@@ -45,6 +45,12 @@ Friend NotInheritable Class AddIn
   </DataProviders>
 </RootInfo>"
 
+    Friend Const FeaturesXml As String = "<RootInfo>
+  <Features>
+    <Feature Name=""Visualisation"" Description=""Visualisations"" IsVisible=""true"" />
+  </Features>
+</RootInfo>"
+
     Friend Const ConnectionsXml As String = "<RootInfo>
   <Connections>
     <Connection ConnectionNo=""1"" DataProviderName=""PostgreSQL"" Description=""Sample"" Server=""127.0.0.1"" Database=""insight"" />
@@ -59,13 +65,14 @@ Friend NotInheritable Class AddIn
         Dim folder = Path.Combine(Path.GetTempPath(), "FenmetiaInsightTests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(folder, "Config"))
         File.WriteAllText(Path.Combine(folder, "Providers.xml"), ProvidersXml)
+        File.WriteAllText(Path.Combine(folder, "Features.xml"), FeaturesXml)
         Dim con = Path.Combine(folder, "Insight.con")
         File.WriteAllText(con, connectionsXml)
         RegistryManager.SetValue("ProviderFile", Path.Combine(folder, "Providers.xml"))
         RegistryManager.SetValue("ConfigurationFile", con)
         RegistryManager.SetValue("ConfigPath", Path.Combine(folder, "Config"))
         RegistryManager.SetValue("MenuFile", Nothing)
-        RegistryManager.SetValue("FeatureFile", Nothing)
+        RegistryManager.SetValue("FeatureFile", Path.Combine(folder, "Features.xml"))
         Return con
     End Function
 
@@ -81,11 +88,14 @@ Friend NotInheritable Class DialogGuard
     Private ReadOnly _known As HashSet(Of Form)
     Private ReadOnly _timer As Threading.Timer
     Private ReadOnly _closing As Func(Of Form, Boolean)
+    Private ReadOnly _act As Action(Of Form)
     Private ReadOnly _closed As New List(Of String)
 
     ''' <param name="closing">Which open forms to close (all by default).</param>
-    Friend Sub New(Optional closing As Func(Of Form, Boolean) = Nothing)
+    ''' <param name="act">What the user does on such a form, on its thread (closes it by default).</param>
+    Friend Sub New(Optional closing As Func(Of Form, Boolean) = Nothing, Optional act As Action(Of Form) = Nothing)
         _closing = If(closing, Function(f) True)
+        _act = If(act, Sub(f) f.Close())
         _known = New HashSet(Of Form)(Application.OpenForms.Cast(Of Form)())
         _timer = New Threading.Timer(AddressOf CloseForms, Nothing, 200, 200)
     End Sub
@@ -104,7 +114,8 @@ Friend NotInheritable Class DialogGuard
                 If Not _known.Contains(form) AndAlso form.IsHandleCreated AndAlso form.Visible AndAlso _closing(form) Then
                     _known.Add(form)
                     _closed.Add(form.Name & ": " & form.Text)
-                    form.BeginInvoke(New Action(AddressOf form.Close))
+                    Dim target = form
+                    form.BeginInvoke(New Action(Sub() _act(target)))
                 End If
             Next
         End SyncLock

@@ -11,24 +11,28 @@ Public Class ConfigurationDialogTests
     End Function
 
     <Fact>
-    Public Sub OK_writes_a_new_connection_to_the_configuration_file()
+    Public Sub Configure_saves_a_new_connection_and_the_add_in_takes_it_up()
         AddIn.StartExcel()
         Dim con = AddIn.WriteConfiguration()
+        Dim shownFile As String = Nothing
 
-        Using guard As New DialogGuard(), dialog = ConfigurationDialog.Instance
-            dialog.Show()
-            Assert.Equal(con, dialog.ConnectionFileNameTextBox.Text)
-            dialog.NewButton.PerformClick()
-            dialog.Desc.Text = "Second"
-            dialog.OKButton.PerformClick()
-
-            Assert.Empty(guard.Closed)
+        Using user As New DialogGuard(Function(f) TypeOf f Is ConfigurationDialog,
+                                      Sub(f)
+                                          Dim dialog = DirectCast(f, ConfigurationDialog)
+                                          shownFile = dialog.ConnectionFileNameTextBox.Text
+                                          dialog.NewButton.PerformClick()
+                                          dialog.Desc.Text = "Second"
+                                          dialog.OKButton.PerformClick()
+                                      End Sub)
+            Call New InsightRibbon().ConfigureButton_Action(Nothing)
         End Using
 
+        Assert.Equal(con, shownFile)
         Dim connections = LoadFile(con).Connections
         Assert.Equal({1, 2}, connections.Select(Function(c) c.ConnectionNo))
         Assert.Equal("Second", connections(1).Description)
         Assert.Equal("PostgreSQL", connections(1).DataProviderName)
+        Assert.Equal({1, 2}, ConnectionManager.Connections.Select(Function(c) c.ConnectionNo).OrderBy(Function(n) n))
     End Sub
 
     <Fact>
