@@ -18,11 +18,11 @@ Public Class ChartTests
     End Sub
 
     ''' <summary>Fills the chart dialog as a user would and presses Create.</summary>
-    Private Shared Sub FillAndCreate(dialog As CreateChart)
+    Private Shared Sub FillAndCreate(dialog As CreateChart, Optional costs As String = "$C$1:$C$4")
         dialog.ChartTitleTextBox.Text = "E1"
         dialog.ItemRangeTextBox.Text = "$A$1:$A$4"
         dialog.QuantityRangeTextBox.Text = "$B$1:$B$4"
-        dialog.DataGridView1.Rows.Add("1", "$C$1:$C$4", CStr(RGB(200, 0, 0)), "Cost")
+        dialog.DataGridView1.Rows.Add("1", costs, CStr(RGB(200, 0, 0)), "Cost")
         dialog.SortComboBox.SelectedIndex = 0
         dialog.CreateButton.PerformClick()
     End Sub
@@ -33,7 +33,7 @@ Public Class ChartTests
 
     <Fact>
     Public Sub ChartCommand_BuildsTheCurveFromTheRanges_InAscendingOrder()
-        TestSetup.WhenOpen(Of CreateChart)(AddressOf FillAndCreate)
+        TestSetup.WhenOpen(Of CreateChart)(Sub(dialog) FillAndCreate(dialog))
 
         MenuItems.ChartButton_Command()
 
@@ -46,6 +46,22 @@ Public Class ChartTests
         ' Widths are the quantities scaled to 10000: D 10 of 110 ends at 909.09.
         Dim widths As Array = cost.XValues
         Assert.Equal(909.09, CDbl(widths.GetValue(1)), 2)
+    End Sub
+
+    <Fact>
+    Public Sub ChartCommand_WithRangesOfDifferentSizes_KeepsTheDialogOpen_AndBuildsNothing()
+        Dim stillOpen As Boolean
+        TestSetup.WhenOpen(Of CreateChart)(Sub(dialog)
+                                                FillAndCreate(dialog, "$C$1:$C$3")
+                                                stillOpen = dialog.Visible
+                                                dialog.CancelFormButton.PerformClick()
+                                            End Sub)
+
+        MenuItems.ChartButton_Command()
+
+        Assert.True(stillOpen)
+        Assert.Contains(TestSetup.Messages(), Function(m) m.Contains("Please ensure all ranges are the same size."))
+        Assert.Empty(_sheet.ChartObjects())
     End Sub
 
 End Class
