@@ -12,6 +12,7 @@ CREATE TABLE dream.M_KEYS (KEYNAME varchar(12) PRIMARY KEY, KEYLEDGER char(1), L
 INSERT INTO dream.M_KEYS VALUES
   ('REGION', 'N', NULL, 'A', 'C', 'Sales region'),
   ('CLIENTS', 'C', 'SL', 'A', 'C', 'Client group'),
+  ('COSTCTR', 'N', NULL, 'A', 'C', 'Cost centre'),
   ('OLDKEY', 'N', NULL, 'A', 'O', 'Closed index');
 
 CREATE TABLE dream.M_NOMINAL (COMPANYCODE varchar(4), NOMINAL varchar(12), TITLE varchar(40), PRIMARY KEY (COMPANYCODE, NOMINAL));

@@ -11,7 +11,7 @@ Public Class IndexMaintenanceTests
         TestSetup.LoadConfiguration()
         Dim app = TestSetup.Application
         app.Workbooks.Add()
-        TestSetup.Sql("DELETE FROM dream.X_KEYFORMULA; DELETE FROM dream.X_KEY; DELETE FROM dream.D_NOMKEYS; " &
+        TestSetup.Sql("DELETE FROM dream.X_KEYFORMULA; DELETE FROM dream.X_KEY; DELETE FROM dream.D_NOMKEYS; DELETE FROM dream.D_KEYVALUES WHERE KEYNAME = 'COSTCTR'; " &
                       "INSERT INTO dream.D_NOMKEYS VALUES ('01', '5000', 'REGION', 'NORTH')")
     End Sub
 
@@ -56,10 +56,32 @@ Public Class IndexMaintenanceTests
 
         Assert.Empty(TestSetup.Messages())
         ' Only the current indexes ('C') of the accounting system are taken in.
-        Assert.Equal({"CLIENTS", "REGION"}, keys)
+        Assert.Equal({"CLIENTS", "COSTCTR", "REGION"}, keys)
         Assert.Equal({"4*", "4010"}, TestSetup.Sql("SELECT COMPARESTRING FROM dream.X_KEYFORMULA WHERE KEYNAME = 'REGION' ORDER BY FORMULANO").Select(Function(r) CStr(r(0))))
         ' Company 01's nominals starting 4, but 4010; the old link of 5000 is replaced.
         Assert.Equal({"4000", "4020"}, TestSetup.Sql("SELECT NOMINAL FROM dream.D_NOMKEYS WHERE KEYNAME = 'REGION' AND KEYVALUE = 'NORTH' ORDER BY NOMINAL").Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
+    Public Sub OneToOneIndex_MakesAnItemOfEachMatchedNominal()
+        TestSetup.WhenOpen(Of IndexMaintenance)(
+            Sub(form)
+                ClickRefresh(form)
+                SelectItem(form.KeyGridView, Function(k) DirectCast(k, XKey).KeyName = "COSTCTR")
+                form.OneToOneCheckbox.Checked = True
+                AddInstruction(form, "A", "5*")
+                TestSetup.WhenOpen(AppSettingshelpers.ProductName, Sub(box) TestSetup.Press(box, "Yes"))
+                form.RebuildButton.PerformClick()
+                form.CloseButton.PerformClick()
+            End Sub)
+
+        MenuItems.IndexMaintenanceButton_Command()
+
+        Assert.Empty(TestSetup.Messages())
+        Assert.Equal({"5000|Cost of sales North", "5010|Cost of sales South"},
+                     TestSetup.Sql("SELECT KEYVALUE, TITLE FROM dream.D_KEYVALUES WHERE KEYNAME = 'COSTCTR' ORDER BY KEYVALUE").Select(Function(r) r(0) & "|" & r(1)))
+        Assert.Equal({"5000|5000", "5010|5010"},
+                     TestSetup.Sql("SELECT NOMINAL, KEYVALUE FROM dream.D_NOMKEYS WHERE KEYNAME = 'COSTCTR' ORDER BY NOMINAL").Select(Function(r) r(0) & "|" & r(1)))
     End Sub
 
 End Class
