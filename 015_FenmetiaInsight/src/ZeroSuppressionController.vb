@@ -78,10 +78,7 @@ Namespace Fenmetia.Insight
             Dim view = _form.ChildControl
             view.InitialiseView(_viewModel)
             AddHandler view.Close, AddressOf View_Close
-            AddHandler _form.FormClosed, Sub(s, e)
-                                             RemoveHandler view.Close, AddressOf View_Close
-                                             view.ClosingView()
-                                         End Sub
+            AddHandler _form.FormClosed, Sub(s, e) RemoveHandler view.Close, AddressOf View_Close
             _form.ShowUsingExcelContext(ExcelWindow.GetWin32Window())
         End Sub
 

@@ -126,3 +126,28 @@ Public Class BuildModelTests
     End Sub
 
 End Class
+
+''' <summary>
+''' View Events (the ribbon's ViewErrorsButton) lists the events the add-in logged.
+''' </summary>
+<Collection("AddIn")>
+Public Class EventViewerTests
+
+    <Fact>
+    Public Sub The_logged_events_are_listed()
+        AddIn.StartExcel()
+        InsightAddIn.ExceptionHistoryViewModel.AddEvent(New SmartViewEvent(New InsightException("The query failed.")))
+
+        Call New InsightRibbon().ViewErrorsButton_Action(Nothing)
+        Dim form = Application.OpenForms.OfType(Of InsightForm(Of ExceptionsView))().Single()
+        Try
+            Dim messages = form.ChildControl.ExceptionsDataGridView.Rows.Cast(Of DataGridViewRow)().
+                Select(Function(row) DirectCast(row.DataBoundItem, SmartViewEvent).Message)
+            Assert.Contains("The query failed.", messages)
+        Finally
+            form.ChildControl.CancelButton.PerformClick()
+        End Try
+        Assert.False(form.Visible)
+    End Sub
+
+End Class
