@@ -649,7 +649,7 @@ Namespace Fenmetia.Insight
             ' There is one shared dialog, and it is shown only when hidden, so repeated clicks do
             ' not open it again.
             If Not CountersDialog.Instance.Visible Then
-                CountersDialog.Instance.Show(ExcelProviders.Application.NativeWindow)
+                CountersDialog.Instance.ShowUsingExcelContext(ExcelProviders.Application.NativeWindow)
             End If
         End Sub
 

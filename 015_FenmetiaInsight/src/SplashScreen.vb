@@ -57,7 +57,7 @@ Friend NotInheritable Class SplashScreen
             _instance.ShowDialog()
          Else
             _instance.FormBorderStyle = FormBorderStyle.None
-            _instance.Show(ExcelWindow.GetWin32Window)
+            _instance.ShowUsingExcelContext(ExcelWindow.GetWin32Window)
         End If
         ' Lets the modeless form paint before the caller carries on.
         System.Windows.Forms.Application.DoEvents()

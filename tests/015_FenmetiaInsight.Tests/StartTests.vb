@@ -15,6 +15,28 @@ Public Class StartTests
         Public ReadOnly Property Context As Object Implements IRibbonControl.Context
     End Class
 
+    Private Class StringTraceListener
+        Inherits Diagnostics.TraceListener
+        Private ReadOnly _text As New Text.StringBuilder()
+        Public ReadOnly Property Text As String
+            Get
+                SyncLock _text
+                    Return _text.ToString()
+                End SyncLock
+            End Get
+        End Property
+        Public Overrides Sub Write(message As String)
+            SyncLock _text
+                _text.Append(message)
+            End SyncLock
+        End Sub
+        Public Overrides Sub WriteLine(message As String)
+            SyncLock _text
+                _text.AppendLine(message)
+            End SyncLock
+        End Sub
+    End Class
+
     <Fact>
     Public Sub AutoOpen_gives_the_add_in_Excel_through_its_providers()
         Using guard As New DialogGuard()
@@ -60,12 +82,19 @@ Public Class StartTests
         AddIn.WriteConfiguration()
         ExcelProviders.Application.Workbooks.Add()
 
+        Dim trace As New StringTraceListener()
+        Diagnostics.Trace.Listeners.Add(trace)
         Using guard As New DialogGuard(Function(f) f.Name <> "SplashScreen")
             Call New InsightRibbon().ActivateButton_Action(New RibbonControl With {.Id = "ActivateButton"})
 
             Assert.False(InsightAddIn.IsActivated)
             Assert.Contains(guard.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using
+        Diagnostics.Trace.Listeners.Remove(trace)
+        ' The configuration was read; the licence check stopped it before the connections.
+        Assert.Contains("Loading configuration files", trace.Text)
+        Assert.DoesNotContain("Testing connections", trace.Text)
+        Assert.Contains(ResourceHelper.GetString("Messages\Licensing", "Generic_License_Error"), trace.Text)
     End Sub
 
 End Class
