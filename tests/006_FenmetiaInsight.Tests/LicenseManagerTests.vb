@@ -130,6 +130,16 @@ Public Class LicenseManagerTests
     End Sub
 
     <Fact>
+    Public Sub ConnectionManagerGetsTheCredentialsTypedIntoThePrompt()
+        Dim connection = ConnectionManager.GetConnection(1)
+        Dim asked = Task.Run(Function() ConnectionManager.GetUserName(connection))
+        _manager.Answer(1, "ann", "pw1", ok:=True)
+
+        Assert.Equal("ann", asked.Result)
+        Assert.Equal("pw1", ConnectionManager.GetPassword(connection))
+    End Sub
+
+    <Fact>
     Public Sub CancelledPromptGivesNoCredentialsAndKeepsNone()
         Dim asked = Task.Run(Function() _credentials.GetCredentials(6, True))
         _manager.Answer(6, "joe", "pw", ok:=False)
