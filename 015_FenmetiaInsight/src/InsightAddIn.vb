@@ -747,7 +747,7 @@ Namespace Fenmetia.Insight
     ''' depth above zero, so the starting region itself is never moved.
     ''' </summary>
     Private Shared Sub GetRanges(target As IRange, direction As xlDirection, resultRanges As rangeDictionary, depth As Integer)
-      Dim currentRegion = target.CurrentRegionX()
+      Dim currentRegion = target.CurrentRegionX(XDIFObjectType.List, 0, 0, False)
 
       If Not resultRanges.ContainsKey(currentRegion.Address) Then
         Dim bottomRange As IRange

@@ -40,5 +40,12 @@ Namespace Fenmetia.Insight
 			End If
 		End Function
 
+		''' <summary>
+		''' Sets the application's multithreaded calculation as <see cref="CheckMultiThreadSettings"/> does.
+		''' </summary>
+		Public Sub SetMultiThreading(target As IApplication)
+			CheckMultiThreadSettings(target)
+		End Sub
+
 	End Module
 End Namespace

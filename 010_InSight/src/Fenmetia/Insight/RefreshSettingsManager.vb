@@ -45,5 +45,15 @@ Namespace Fenmetia.Insight
             End Get
         End Property
 
+        ''' <summary>
+        ''' Reads the refresh settings kept in the active workbook's names.
+        ''' </summary>
+        Public Shared Sub LoadSettings()
+            _currentRefreshWorkbookMode = NameManager.GetRefreshWorkbookMode()
+            _currentRefreshWorkbookStaleDataSeconds = TimeUnitHelper.GetTotalSeconds(NameManager.GetRefreshWorkbookStaleDataTime(), NameManager.GetRefreshWorkbookStaleDataTimeUnits())
+            _currentRefreshCellsMode = NameManager.GetRefreshCellsMode()
+            _currentRefreshCellsStaleDataSeconds = TimeUnitHelper.GetTotalSeconds(NameManager.GetRefreshCellsStaleDataTime(), NameManager.GetRefreshCellsStaleDataTimeUnits())
+        End Sub
+
     End Class
 End Namespace
