@@ -16,6 +16,7 @@ namespace InSight
         public App()
         {
             InitializeComponent();
+            IApplicationContext.Current = this;
             var root = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), ProgramName);
             FirstTimeRun = !Directory.Exists(Path.Combine(root, "Config"));
             ConfigFolder = Folder(root, "Config");
@@ -28,6 +29,7 @@ namespace InSight
             FilmCurveFolder = Folder(root, "FilmCurves");
             RegistrationFolder = Folder(root, "Registration");
             CameraLogFolder = Folder(root, "CameraLogs");
+            CurrentProject = Folder(root, "Project");
             _bootstrapper = new AppBootstrapper(this);
         }
 
@@ -49,7 +51,7 @@ namespace InSight
 
         public string RecipeFolder { get; }
 
-        /// <summary>The folder of the open project, set by the start when a project opens.</summary>
+        /// <summary>The folder of the open project (its database ProjectData.insight).</summary>
         public string? CurrentProject { get; set; }
 
         public string GeometricCalibrationsFolder { get; }

@@ -51,6 +51,7 @@ namespace InSight
 
         private const string CameraSettingsGroup = "CameraSettings";
         private const string SettingsGroup = "Settings";
+        private const string CameraGroup = "Camera";
 
         private readonly App _app;
         private readonly WindowManager _windowManager = new WindowManager();
@@ -116,6 +117,7 @@ namespace InSight
                 var adjustmentsEventGroup = new AdjustmentsEventGroup();
                 _settingsStorage = new DataEventStorage(Path.Combine(_app.ConfigFolder, "Settings.json"));
                 RegisterSettings(_settingsStorage, uiConfiguration, SettingsGroup);
+                RegisterSettings(_settingsStorage, cameraEventGroup, CameraGroup);
                 _cameraSettingsStorage = new DataEventStorage(Path.Combine(_app.ConfigFolder, "CameraSettings.json"));
 
                 splash.ProgressText = "Starting processing";

@@ -6,6 +6,9 @@ namespace InSight
 	/// </summary>
 	public interface IApplicationContext
 	{
+		/// <summary>The running program; the App sets itself here when it starts.</summary>
+		static IApplicationContext Current { get; set; }
+
 		ProgramType ProgramId { get; }
 		ProgramOptions.ProgramEdition DefaultEdition { get; }
 

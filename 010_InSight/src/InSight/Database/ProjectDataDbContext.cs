@@ -2,7 +2,6 @@ using System;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.EntityFrameworkCore.Diagnostics;
 using System.Reflection;
-using System.Windows;
 using InSight.Project;
 using P1Infrastructure.Logging;
 
@@ -16,12 +15,11 @@ namespace InSight.Database
         public DbSet<DatabasePathContainer> DatabasePaths { get; set; }
 
         /// <summary>
-        /// A null folder falls back to the current project of the running application. That
-        /// requires Application.Current to implement IApplicationContext, or the cast throws.
+        /// A null folder falls back to the current project of the running application.
         /// </summary>
         public ProjectDataDbContext(string folderPath = null)
         {
-            _folderPath = folderPath ?? ((IApplicationContext)Application.Current).CurrentProject;
+            _folderPath = folderPath ?? IApplicationContext.Current.CurrentProject;
             // Related entities such as MetaData load only when a query includes them explicitly.
             ChangeTracker.LazyLoadingEnabled = false;
         }
@@ -69,6 +67,7 @@ namespace InSight.Database
                 img.Ignore(i => i.AbsoluteRawPath);
                 img.Ignore(i => i.AbsoluteRawPathCompact);
                 img.Ignore(i => i.Status);
+                img.Ignore(i => i.IsNotifying);
 
                 // Images and metadata share the same composite key. Each metadata row is keyed by,
                 // and requires, exactly one image. This relationship is declared again from the

@@ -9,7 +9,7 @@ namespace InSight.Migrations
 {
     /// <summary>
     /// Adds the columns the model maps but no earlier migration creates: the image state on Images
-    /// (visibility, selection, quality, processing outcome) and the GPS week and extra fields on
+    /// (adjustments, visibility, selection, quality, processing outcome) and the GPS week and extra fields on
     /// ImageMetaData. Existing rows get the values a new image starts with.
     /// </summary>
     [DbContext(typeof(ProjectDataDbContext))]
@@ -19,6 +19,7 @@ namespace InSight.Migrations
         /// <inheritdoc />
         protected override void Up(MigrationBuilder migrationBuilder)
         {
+            migrationBuilder.AddColumn<string>(name: "SerializedConvertConfig", table: "Images", type: "TEXT", nullable: true);
             migrationBuilder.AddColumn<bool>(name: "IsHidden", table: "Images", type: "INTEGER", nullable: false, defaultValue: false);
             migrationBuilder.AddColumn<bool>(name: "IsSelected", table: "Images", type: "INTEGER", nullable: false, defaultValue: false);
             migrationBuilder.AddColumn<int>(name: "Quality", table: "Images", type: "INTEGER", nullable: false, defaultValue: 0);
@@ -38,7 +39,7 @@ namespace InSight.Migrations
         /// <inheritdoc />
         protected override void Down(MigrationBuilder migrationBuilder)
         {
-            foreach (var column in new[] { "IsHidden", "IsSelected", "Quality", "IsProcessed", "FailedProcessing", "LastProcessRecipe", "LastProcessFilePath", "LastProcessDateTime", "ErrorMessage" })
+            foreach (var column in new[] { "SerializedConvertConfig", "IsHidden", "IsSelected", "Quality", "IsProcessed", "FailedProcessing", "LastProcessRecipe", "LastProcessFilePath", "LastProcessDateTime", "ErrorMessage" })
                 migrationBuilder.DropColumn(name: column, table: "Images");
             foreach (var column in new[] { "UniqueId", "GpsWeek", "GpsWeekSeconds", "CustomInformation" })
                 migrationBuilder.DropColumn(name: column, table: "ImageMetaData");
