@@ -1671,6 +1671,12 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
   
     private void EditAdjustment()
     {
+        // While the image view is disabled (during processing, or by the Test menu) no image opens.
+        if (DisableImageView)
+        {
+            return;
+        }
+
         Guid processRecipeId = _uiConfigurationEventGroup.SelectedProcessRecipe.Data;  
         EditAdjustment(processRecipeId);
     }

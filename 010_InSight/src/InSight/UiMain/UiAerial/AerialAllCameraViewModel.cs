@@ -104,6 +104,7 @@ namespace InSight.UiMain.UiAerial
             // Tick callbacks feed the progress bar and tick text; they are handled in
             // OnIntervalTick.
             _intervalTrigger.TickEvent += OnIntervalTick;
+            _intervalTrigger.DebugStatus += OnIntervalDebugStatus;
 
             // Subscribe to capture manager image received for logging
             _captureManager.ImageReceived += OnCaptureImageReceived;
