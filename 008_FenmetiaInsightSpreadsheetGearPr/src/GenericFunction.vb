@@ -35,10 +35,10 @@ Partial Public Class GenericFunction
 			Dim c As Connection = ConnectionManager.GetConnection(_function, args)
 
 			' The command timeout is multiplied by 1000 before being passed on, e.g. 30
-			' becomes 30000.
+			' becomes 30000; 0 (none set) waits as long as the query runs, as it does for a command.
 			Dim resultArgument As Argument = _
 				New Argument(Globals.DataEngine.GetValue(New ExecuteFunctionRequest(_function, args, c, QueryPriority.High) With {.ValidationOptions = RequestValidationOptions.None}, _
-				c.CommandTimeout * 1000))
+				If(c.CommandTimeout > 0, c.CommandTimeout * 1000, Threading.Timeout.Infinite)))
 
 			'* Set result value
 			setResultValue(resultArgument, result)
