@@ -185,6 +185,52 @@ Namespace Fenmetia.Insight
         ' fails.
         ConnectionManager.CheckUserCounts(ConfigurationManager.Instance.LicenseInfos(0).MaxUserCount)
 
+        ActivateLicensed(application, preventExcelInteractionDuringShutdown)
+
+      Catch ex As Exception
+        ' The first-chance handler is removed only when activation failed before IsActivated was
+        ' set.
+        If Not IsActivated Then
+          RemoveHandler AppDomain.CurrentDomain.FirstChanceException, AddressOf FirstChanceHandler
+        End If
+
+        If IsActivated Then
+          XDIFMsgBox.ShowEx(ex)
+        Else
+          ' EndpointNotFoundException is the WCF failure when a service endpoint cannot be
+          ' reached. It is reported as a license service problem.
+          If TypeOf ex Is EndpointNotFoundException Then
+            Dim myEx As New InsightException("An Error of type " & ex.GetType.FullName & " was encountered while attempting to communicate with the license service. Please check that the license service is running.")
+            XDIFMsgBox.ShowMsg(AppSettingshelpers.ProductName & " " & ResourceHelper.GetString("Messages\Activation", "Activation_Failed"), myEx)
+          Else
+            XDIFMsgBox.ShowMsg(AppSettingshelpers.ProductName & " " & ResourceHelper.GetString("Messages\Activation", "Activation_Failed"), ex)
+          End If
+        End If
+
+      Finally
+
+        If preventExcelInteractionDuringShutdown Then
+          Thread.Sleep(100)
+        End If
+        SplashScreen.CloseSplash()
+
+        IsActivating = False
+      End Try
+
+      ' These steps are outside the Try, so an exception from them propagates to the caller of
+      ' Activate.
+      If IsActivated Then
+        AfterActivated(application)
+      End If
+
+    End Sub
+
+    ''' <summary>
+    ''' What activation sets up once the licence check has passed: connections tested, menus and
+    ''' functions built, handlers attached, IsActivated set, the data engine started. Activate calls
+    ''' it only after LicenseManager.StartupCheck.
+    ''' </summary>
+    Friend Shared Sub ActivateLicensed(application As IApplication, ByRef preventExcelInteractionDuringShutdown As Boolean)
         SplashScreen.Progress = 85
 
         SplashScreen.Status = ResourceHelper.GetString("Messages\Activation", "Testing_Connections")
@@ -266,47 +312,15 @@ Namespace Fenmetia.Insight
 
         BackgroundUIAppContext.EnsureBackgroundTask()
         RaiseEvent Activated(New EventArgs)
+    End Sub
 
-      Catch ex As Exception
-        ' The first-chance handler is removed only when activation failed before IsActivated was
-        ' set.
-        If Not IsActivated Then
-          RemoveHandler AppDomain.CurrentDomain.FirstChanceException, AddressOf FirstChanceHandler
-        End If
-
-        If IsActivated Then
-          XDIFMsgBox.ShowEx(ex)
-        Else
-          ' EndpointNotFoundException is the WCF failure when a service endpoint cannot be
-          ' reached. It is reported as a license service problem.
-          If TypeOf ex Is EndpointNotFoundException Then
-            Dim myEx As New InsightException("An Error of type " & ex.GetType.FullName & " was encountered while attempting to communicate with the license service. Please check that the license service is running.")
-            XDIFMsgBox.ShowMsg(AppSettingshelpers.ProductName & " " & ResourceHelper.GetString("Messages\Activation", "Activation_Failed"), myEx)
-          Else
-            XDIFMsgBox.ShowMsg(AppSettingshelpers.ProductName & " " & ResourceHelper.GetString("Messages\Activation", "Activation_Failed"), ex)
-          End If
-        End If
-
-      Finally
-
-        If preventExcelInteractionDuringShutdown Then
-          Thread.Sleep(100)
-        End If
-        SplashScreen.CloseSplash()
-
-        IsActivating = False
-      End Try
-
-      ' These steps are outside the Try, so an exception from them propagates to the caller of
-      ' Activate.
-      If IsActivated Then
-        ListAndTableFunctions.CheckForProtectedSheets()
-        CleanUpHelpers.FixDuplicateUniqueIds(application)
-        EnsureLookupButtons.EnsureLookupButtonsX(application)
-        ' Not awaited. Its own handler catches only InsightException.
-        RefreshOnOpenAsync()
-      End If
-
+    ''' <summary>The steps Activate runs once activated, outside its error handling.</summary>
+    Friend Shared Sub AfterActivated(application As IApplication)
+      ListAndTableFunctions.CheckForProtectedSheets()
+      CleanUpHelpers.FixDuplicateUniqueIds(application)
+      EnsureLookupButtons.EnsureLookupButtonsX(application)
+      ' Not awaited. Its own handler catches only InsightException.
+      RefreshOnOpenAsync()
     End Sub
 
     Private Shared Sub RelockCellsPostRefresh()
@@ -456,7 +470,7 @@ Namespace Fenmetia.Insight
     ''' Reloads every manager from the current ConfigurationManager.Instance. It must follow Load or
     ''' Reset.
     ''' </summary>
-    Private Shared Sub ResetManagers()
+    Friend Shared Sub ResetManagers()
       ConnectionManager.LoadFromConfigurationManager()
       FeatureManager.LoadFromConfigurationManager()
       FunctionManager.LoadFromConfigurationManager()

@@ -19,7 +19,12 @@ Friend NotInheritable Class AddIn
                 _excel = DirectCast(CreateObject("Excel.Application"), Excel.ApplicationClass)
                 ExcelDnaUtil.Application = _excel
                 DnaLibrary.CurrentLibrary = New DnaLibrary("Insight")
+                ' What Excel-DNA registers (the add-in's macros Activate runs) and registers later
+                ' (the configured functions) is Excel's to run.
+                AddHandler ExcelIntegration.Registered, Sub(name, macro) _excel.RegisterMacro(name, macro)
                 _excel.RegisterMacro("ExcelCallBackTest", New Action(AddressOf MenuItems.ExcelCallBackTest))
+                _excel.RegisterMacro("Build2003AfterActivateMenu", New Func(Of Object)(AddressOf Menu.Build2003AfterActivateMenu))
+                _excel.RegisterMacro("BuildFunctions", New Action(AddressOf InsightAddIn.BuildFunctions))
                 Call New InsightAddIn().AutoOpen()
             End If
             Return _excel
@@ -57,6 +62,71 @@ Friend NotInheritable Class AddIn
   </Connections>
 </RootInfo>"
 
+    ''' <summary>The configuration shipped with the add-in (015_FenmetiaInsight/config).</summary>
+    Friend Shared ReadOnly Property ShippedConfiguration As String
+        Get
+            Dim folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+            While Not Directory.Exists(Path.Combine(folder.FullName, "015_FenmetiaInsight", "config"))
+                folder = folder.Parent
+            End While
+            Return Path.Combine(folder.FullName, "015_FenmetiaInsight", "config")
+        End Get
+    End Property
+
+    ''' <summary>Points the registry at the shipped configuration, as setup does.</summary>
+    Friend Shared Sub UseShippedConfiguration()
+        Dim folder = ShippedConfiguration
+        RegistryManager.SetValue("ProviderFile", Path.Combine(folder, "Providers.xml"))
+        RegistryManager.SetValue("ConfigurationFile", Path.Combine(folder, "Insight.con"))
+        RegistryManager.SetValue("ConfigPath", Path.Combine(folder, "Config"))
+        RegistryManager.SetValue("MenuFile", Nothing)
+        RegistryManager.SetValue("FeatureFile", Path.Combine(folder, "Features.xml"))
+    End Sub
+
+    ''' <summary>The ribbon Excel loaded (its onLoad got it); counts its invalidations.</summary>
+    Friend Shared ReadOnly Ribbon As New RibbonUI()
+
+    Private Shared _activated As Boolean
+
+    ''' <summary>
+    ''' Starts the add-in behind the licence check, with the shipped configuration: AutoOpen and the
+    ''' ribbon's onLoad as Excel does them, then what InsightAddIn.Activate does before the check
+    ''' (configuration loaded, managers reset) and after it, through ActivateLicensed and
+    ''' AfterActivated as Activate calls them (connections tested, menus and functions built and
+    ''' registered with Excel, handlers attached, IsActivated, ribbon invalidated). Activates once;
+    ''' a later call reloads the shipped configuration if a test pointed the registry elsewhere.
+    ''' </summary>
+    Friend Shared Sub ActivateBehindTheLicenceCheck()
+        SyncLock _lock
+            StartExcel()
+            Dim reload = Not _activated OrElse RegistryManager.ConfigurationFile <> Path.Combine(ShippedConfiguration, "Insight.con")
+            If reload Then
+                UseShippedConfiguration()
+                ConfigurationManager.Load()
+            End If
+            If _activated Then
+                If reload Then InsightAddIn.ResetManagers()
+                InsightAddIn.IsActivated = True
+                Return
+            End If
+            If InsightAddIn.InsightRibbon Is Nothing Then Call New InsightRibbon().Ribbon_Loaded(Ribbon)
+            Dim application = ExcelProviders.Application
+            Dim preventExcelInteractionDuringShutdown As Boolean
+            SplashScreen.ShowSplash(False)
+            Try
+                InsightAddIn.ResetManagers()
+                ' The user signed in to the connection (the License Manager's prompt gives these).
+                ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
+                InsightAddIn.ActivateLicensed(application, preventExcelInteractionDuringShutdown)
+            Finally
+                SplashScreen.CloseSplash()
+            End Try
+            InsightAddIn.AfterActivated(application)
+            _activated = True
+        End SyncLock
+        StartBackgroundUI()
+    End Sub
+
     ''' <summary>
     ''' Writes a providers file and a .con file to a new folder and points the registry at them;
     ''' returns the .con file.
@@ -75,6 +145,23 @@ Friend NotInheritable Class AddIn
         RegistryManager.SetValue("FeatureFile", Path.Combine(folder, "Features.xml"))
         Return con
     End Function
+
+End Class
+
+''' <summary>The ribbon as Excel hands it to the add-in's onLoad; records what the add-in invalidates.</summary>
+Friend NotInheritable Class RibbonUI
+    Implements ExcelDna.Integration.CustomUI.IRibbonUI
+
+    Friend Property Invalidations As Integer
+    Friend ReadOnly Property InvalidatedControls As New List(Of String)
+
+    Public Sub Invalidate() Implements ExcelDna.Integration.CustomUI.IRibbonUI.Invalidate
+        Invalidations += 1
+    End Sub
+
+    Public Sub InvalidateControl(ControlID As String) Implements ExcelDna.Integration.CustomUI.IRibbonUI.InvalidateControl
+        InvalidatedControls.Add(ControlID)
+    End Sub
 
 End Class
 

@@ -1,5 +1,6 @@
 Imports System.Xml.Linq
 Imports ExcelDna.Integration.CustomUI
+Imports Fenmetia.Insight.Interfaces.Excel
 
 ''' <summary>
 ''' The add-in's start as Excel-DNA makes it: AutoOpen, then the ribbon (GetCustomUI and the
@@ -84,17 +85,44 @@ Public Class StartTests
 
         Dim trace As New StringTraceListener()
         Diagnostics.Trace.Listeners.Add(trace)
+        ' Another test may have started the add-in behind the check; this one presses Activate
+        ' on an add-in not yet activated.
+        Dim wasActivated = InsightAddIn.IsActivated
+        InsightAddIn.IsActivated = False
         Using guard As New DialogGuard(Function(f) f.Name <> "SplashScreen")
-            Call New InsightRibbon().ActivateButton_Action(New RibbonControl With {.Id = "ActivateButton"})
+            Try
+                Call New InsightRibbon().ActivateButton_Action(New RibbonControl With {.Id = "ActivateButton"})
 
-            Assert.False(InsightAddIn.IsActivated)
-            Assert.Contains(guard.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+                Assert.False(InsightAddIn.IsActivated)
+                Assert.Contains(guard.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+            Finally
+                InsightAddIn.IsActivated = wasActivated
+            End Try
         End Using
         Diagnostics.Trace.Listeners.Remove(trace)
         ' The configuration was read; the licence check stopped it before the connections.
         Assert.Contains("Loading configuration files", trace.Text)
         Assert.DoesNotContain("Testing connections", trace.Text)
         Assert.Contains(ResourceHelper.GetString("Messages\Licensing", "Generic_License_Error"), trace.Text)
+    End Sub
+
+    <Fact>
+    Public Sub Behind_the_licence_check_the_add_in_is_activated()
+        Using guard As New DialogGuard(Function(f) f.Name <> "SplashScreen")
+            AddIn.ActivateBehindTheLicenceCheck()
+
+            Assert.Empty(guard.Closed)
+        End Using
+
+        Assert.True(InsightAddIn.IsActivated)
+        Assert.True(AddIn.Ribbon.Invalidations > 0)
+        Assert.True(New InsightRibbon().VisibleAfterActivated(New RibbonControl With {.Id = "RefreshGroup"}))
+        ' The configured function is Excel's: a cell's formula (Application.Run here) reaches the database.
+        Assert.Equal(1510.5, CDbl(ExcelProviders.Application.Run("REGIONBALANCE", "North")))
+        ' Excel's events reach the add-in's handlers: a sheet activated refreshes the ribbon's dashboard button.
+        AddIn.Ribbon.InvalidatedControls.Clear()
+        ExcelProviders.Application.ActiveWorkbook.Worksheets.Add().Activate()
+        Assert.Contains("DashboardModeButton", AddIn.Ribbon.InvalidatedControls)
     End Sub
 
 End Class
