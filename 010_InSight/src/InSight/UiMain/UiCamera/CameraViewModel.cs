@@ -95,7 +95,7 @@ namespace InSight.UiMain.UiCamera
             _cameraMenuList.Add(Menu.AddActionMenu("Close", () => { _openCameraViewModel?.OnClose(); }));
 
             var dataEventDispatcher = new DataEventDispatcher(this, Dispatcher.CurrentDispatcher, DispatcherPriority.Normal);
-            _cameraEventGroup.CaptureFolder.Subscribe(dataEventDispatcher, (int) EventId.kAutoAddImagesToProject);
+            _cameraEventGroup.AddCapturedImagesToProject.Subscribe(dataEventDispatcher, (int) EventId.kAutoAddImagesToProject);
 
             // Loaded from the stored setting; the setter then writes the same value back only if
             // it differs from the default of true.
@@ -127,8 +127,6 @@ namespace InSight.UiMain.UiCamera
             switch ((EventId)clientId)
             {
                 case EventId.kAutoAddImagesToProject:
-                    // Handler for the subscription made in the constructor, which is on
-                    // CaptureFolder, yet it reloads AddCapturedImagesToProject.
                     AddImagesToProject = _cameraEventGroup.AddCapturedImagesToProject.Data;
                     break;
             }
