@@ -560,9 +560,9 @@ Namespace Fenmetia.Insight
                         Return LockedFormulaType.Old
                     End If
                 End If
-                ' Counts parameters from index 1 of the whole formula. Three or more mark the
-                ' formula as New.
-                If IEnumerable_HasAtLeast.HasAtLeast(StringHelper.GetParameterValues(formula, 1), 3) Then
+                ' Counts the IF's parameters, read from just after its bracket. Three or more
+                ' mark the formula as New.
+                If IEnumerable_HasAtLeast.HasAtLeast(StringHelper.GetParameterValues(formula, formula.IndexOf("("c) + 1), 3) Then
                     'Both the true and false value parameters are present.
                     Return LockedFormulaType.[New]
                 End If
