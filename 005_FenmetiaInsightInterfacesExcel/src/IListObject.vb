@@ -32,6 +32,7 @@ Public Interface IListObject
     ''' Gets the data rows of the table.
     ''' </summary>
     ReadOnly Property ListRows() As IListRows
+    ReadOnly Property DataBodyRange() As IRange
     ''' <summary>
     ''' Unlist turns the table back into an ordinary range and keeps the cell contents and
     ''' formatting.

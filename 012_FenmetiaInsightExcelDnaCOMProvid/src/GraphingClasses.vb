@@ -326,6 +326,12 @@ Public Class ListObject : Inherits ExcelObject : Implements IListObject
         End Get
     End Property
 
+    Public ReadOnly Property DataBodyRange As IRange Implements IListObject.DataBodyRange
+        Get
+            Return GetChildObject(Of Range)(COMObject.DataBodyRange)
+        End Get
+    End Property
+
     Public Property Name As String Implements IListObject.Name
         Get
             Return COMObject.Name
