@@ -30,7 +30,10 @@ Friend Module TestSetup
     Public ReadOnly Property Application As IApplication
         Get
             If _application Is Nothing Then
-                _application = New ExcelDnaCOMProvider.Application(CreateObject("Excel.Application"), True)
+                Dim excel = DirectCast(CreateObject("Excel.Application"), Excel.ApplicationClass)
+                ' The macro the add-in runs to see that Excel is ready, registered as Excel-DNA does.
+                excel.RegisterMacro("ExcelCallBackTest", New Action(AddressOf Fenmetia.Insight.MenuItems.ExcelCallBackTest))
+                _application = New ExcelDnaCOMProvider.Application(excel, True)
                 Globals.ApplicationInformation = New ApplicationInfo(New Version(4, 0, 0, 0), "64-bit", Nothing, String.Empty, _application)
                 WatchMessages()
             End If
