@@ -639,6 +639,26 @@ Partial Class ConfigurationDialog
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Sends a test email, with the addresses and text given in AutomationTestEmail, through the
+    ''' email server as this dialog sets it (saved or not).
+    ''' </summary>
+    Private Sub TestAutomationButton_Click(sender As Object, e As EventArgs) Handles TestAutomationButton.Click
+        Dim email As New TestEmail With {.Subject = AppSettingshelpers.ProductName}
+        Using dialog As New AutomationTestEmail(email)
+            If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
+        End Using
+        Try
+            Using client As New Net.Mail.SmtpClient(HostNameTextBox.Text.Trim(), CInt(PortNumericUpDown.Value)) With {.EnableSsl = EnableSSLCheckBox.Checked}
+                If SpecifyCredentialsRadioButton.Checked Then client.Credentials = New Net.NetworkCredential(SMTPUserNameTextBox.Text, SMTPPasswordTextBox.Text)
+                client.Send(email.From, email.To.Replace(";"c, ","c), email.Subject, email.Body)
+            End Using
+            XDIFMsgBox.ShowMsg(GetString("Test_Email_Sent"))
+        Catch ex As Exception
+            XDIFMsgBox.ShowEx(ex)
+        End Try
+    End Sub
+
     Private Sub CloseButton_Click(sender As Object, e As EventArgs) Handles CloseButton.Click
         If ConfirmDiscardChanges() Then
             DialogResult = DialogResult.Cancel
