@@ -7,6 +7,7 @@
 ' between commands, when Excel is ready.
 '
 ' Usage: mono InsightHost.exe [-d ADDIN-FOLDER] [-a A.dll;B.dll] [-n LIBRARY-NAME] [SCRIPT]   (under xvfb-run -a)
+'        mono InsightHost.exe -setup [CONFIG-FOLDER [LICENSE-MANAGER-EXE]]   (the registry values, as setup writes them)
 Imports System.Collections.Concurrent
 Imports System.Configuration
 Imports System.Globalization
@@ -38,6 +39,7 @@ Public Module Program
         GetType(Long), GetType(Boolean), GetType(Date), GetType(Decimal), GetType(Object()), GetType(Object(,)), GetType(Double()), GetType(Double(,))}
 
     Public Function Main(args As String()) As Integer
+        If args.Length > 0 AndAlso args(0) = "-setup" Then Return Setup(args.Skip(1).ToArray())
         Dim folder = AppDomain.CurrentDomain.BaseDirectory, script As String = Nothing
         Dim files = ConfigurationManager.AppSettings("AddIns"), name = ConfigurationManager.AppSettings("LibraryName")
         Dim i = 0
@@ -56,7 +58,8 @@ Public Module Program
         ' first add-in's .dll.config (if there) configures the domain the host runs them in.
         Dim config = If(paths.Count > 0, paths(0) & ".config", "")
         If AppDomain.CurrentDomain.IsDefaultAppDomain() AndAlso File.Exists(config) Then
-            Dim setup As New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = config}
+            ' The add-in folder is the domain's base, so the add-ins' dependencies are found there.
+            Dim setup As New AppDomainSetup With {.ApplicationBase = folder, .ConfigurationFile = config}
             Dim hostArgs = {"-d", folder, "-a", String.Join(";", paths), "-n", name}.Concat(If(script Is Nothing, New String() {}, {script}))
             Return AppDomain.CreateDomain(name, Nothing, setup).ExecuteAssembly(Assembly.GetEntryAssembly().Location, hostArgs.ToArray())
         End If
@@ -92,7 +95,34 @@ Public Module Program
         Return 0
     End Function
 
+    ''' <summary>
+    ''' Writes the registry values the add-in reads (HKCU\Software\Fenmetia\Insight; Mono keeps them
+    ''' under ~/.mono/registry): the files of a configuration folder (by default the one shipped
+    ''' beside the host) and the License Manager program (by default the one built in this tree).
+    ''' </summary>
+    Private Function Setup(args As String()) As Integer
+        Dim here = AppDomain.CurrentDomain.BaseDirectory
+        Dim config = Path.GetFullPath(If(args.ElementAtOrDefault(0), Path.Combine(here, "config")))
+        Dim licenseManager = Path.GetFullPath(If(args.ElementAtOrDefault(1),
+            Path.Combine(here, "..", "..", "..", "..", "..", "006_FenmetiaInsight", "src", "bin", "Debug", "net48", "Fenmetia.Insight.LicenseManager.exe")))
+        Dim values As New Dictionary(Of String, String) From {
+            {"ProviderFile", Path.Combine(config, "Providers.xml")},
+            {"ConfigurationFile", Path.Combine(config, "Insight.con")},
+            {"FeatureFile", Path.Combine(config, "Features.xml")},
+            {"ConfigPath", Path.Combine(config, "Config")},
+            {"LicenseServicePath", licenseManager}}
+        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Fenmetia\Insight")
+            For Each value In values
+                key.SetValue(value.Key, value.Value)
+                Console.WriteLine($"{value.Key} = {value.Value}")
+            Next
+        End Using
+        Return 0
+    End Function
+
     Private Sub Start(paths As List(Of String))
+        ' What the add-ins trace shows on the console (Excel-DNA shows it in its log window).
+        Diagnostics.Trace.Listeners.Add(New Diagnostics.ConsoleTraceListener())
         Xl = New Excel.ApplicationClass()
         ExcelDnaUtil.Application = Xl
         AddHandler ExcelIntegration.Registered, Sub(name, macro) Xl.RegisterMacro(name, macro)

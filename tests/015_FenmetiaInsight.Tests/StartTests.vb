@@ -125,4 +125,32 @@ Public Class StartTests
         Assert.Contains("DashboardModeButton", AddIn.Ribbon.InvalidatedControls)
     End Sub
 
+    ''' <summary>Runs the host (the add-ins' Excel) with the given arguments; gives its output.</summary>
+    Private Shared Function RunHost(ParamArray args As String()) As String
+        Dim host = Path.Combine(Directory.GetParent(AddIn.ShippedConfiguration).Parent.FullName, "host", "InsightHost", "bin", "Debug", "net48", "InsightHost.exe")
+        Dim start As New Diagnostics.ProcessStartInfo("mono", String.Join(" ", {host}.Concat(args).Select(Function(a) """" & a & """"))) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Using process = Diagnostics.Process.Start(start)
+            Dim errors = process.StandardError.ReadToEndAsync()
+            Dim output = process.StandardOutput.ReadToEndAsync()
+            If Not process.WaitForExit(120000) Then process.Kill()
+            Return output.Result & errors.Result
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub The_host_loads_the_ribbon_and_activation_refuses_without_a_licence()
+        Dim script = Path.GetTempFileName()
+        File.WriteAllLines(script, {"press ActivateButton", "wait 2000", "forms", "close XDIFMsgBox", "quit"})
+
+        RunHost("-setup")
+        Dim output = RunHost(script)
+
+        Assert.Matches("ready: \d+ add-in\(s\), [1-9]\d* ribbon\(s\)", output)
+        Assert.Contains("Loading configuration files", output)
+        Assert.Contains("XDIFMsgBox: ", output)
+        Assert.Contains(ResourceHelper.GetString("Messages\Licensing", "Generic_License_Error"), output)
+        Assert.DoesNotContain("Testing connections", output)
+    End Sub
+
 End Class
