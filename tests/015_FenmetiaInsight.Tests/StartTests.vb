@@ -71,10 +71,15 @@ Public Class StartTests
         AddIn.StartExcel()
         Dim ribbon As New InsightRibbon()
         Dim control As New RibbonControl With {.Id = "RefreshGroup"}
-
-        Assert.True(ribbon.VisibleBeforeActivated(control))
-        Assert.False(ribbon.VisibleAfterActivated(control))
-        Assert.True(ribbon.ActivateButtonEnabled(control))
+        Dim wasActivated = InsightAddIn.IsActivated
+        InsightAddIn.IsActivated = False
+        Try
+            Assert.True(ribbon.VisibleBeforeActivated(control))
+            Assert.False(ribbon.VisibleAfterActivated(control))
+            Assert.True(ribbon.ActivateButtonEnabled(control))
+        Finally
+            InsightAddIn.IsActivated = wasActivated
+        End Try
     End Sub
 
     <Fact>
@@ -143,7 +148,7 @@ Public Class StartTests
         Dim script = Path.GetTempFileName()
         File.WriteAllLines(script, {"press ActivateButton", "wait 2000", "forms", "close XDIFMsgBox", "quit"})
 
-        RunHost("-setup")
+        AddIn.UseShippedConfiguration()
         Dim output = RunHost(script)
 
         Assert.Matches("ready: \d+ add-in\(s\), [1-9]\d* ribbon\(s\)", output)
