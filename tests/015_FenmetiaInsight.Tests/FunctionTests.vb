@@ -9,24 +9,9 @@ Imports ExcelDna.Integration
 <Collection("AddIn")>
 Public Class FunctionTests
 
-    Private Const FunctionsXml As String = "<RootInfo><Functions>
-  <Function Name=""REGIONBALANCE"" ConnectionNo=""1"">
-    <Query><QueryText>SELECT SUM(balance) FROM customers WHERE region = @Region</QueryText></Query>
-    <Parameters><Parameter Name=""Region"" DefaultValue=""North"" /></Parameters>
-  </Function>
-</Functions></RootInfo>"
-
-    ''' <summary>The configuration with the functions file, loaded as activation loads it, and the data engine it starts.</summary>
+    ''' <summary>The add-in activated (behind the licence check) with the shipped configuration and its functions.</summary>
     Friend Shared Sub LoadFunctions()
-        AddIn.StartExcel()
-        Dim con = AddIn.WriteConfiguration()
-        File.WriteAllText(Path.Combine(Path.GetDirectoryName(con), "Config", "Functions.function"), FunctionsXml)
-        ConfigurationManager.Reset()
-        ConnectionManager.LoadFromConfigurationManager()
-        FunctionManager.LoadFromConfigurationManager()
-        CategoryManager.LoadFromConfigurationManager(AppSettingshelpers.ProductName)
-        ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
-        Globals.DataEngine = New LocalDataEngine()
+        AddIn.ActivateBehindTheLicenceCheck()
     End Sub
 
     <Fact>

@@ -109,7 +109,9 @@ Public Class XDIFMsgBox
         ' Callers on another thread wait here until the open dialog closes. Show resets this
         ' handle before ShowDialog and sets it again afterwards, so cross-thread messages queue
         ' behind the current one.
-        If _dispatcher IsNot Nothing AndAlso Not _dispatcher.CheckAccess Then
+        ' Mono's dispatcher runs no work sent from another thread (its Invoke is not implemented),
+        ' so there the message shows on the caller's thread.
+        If _dispatcher IsNot Nothing AndAlso Not _dispatcher.CheckAccess AndAlso Type.GetType("Mono.Runtime") Is Nothing Then
             If Globals.MsgBoxEventWaitHandle.WaitOne Then
                 If async Then
                     _dispatcher.BeginInvoke(_showImplDelegate, ex, mainMessageCount, async)
