@@ -23,11 +23,6 @@ Namespace Fenmetia.Insight
   Public NotInheritable Class InsightAddIn
     Implements IExcelAddIn
 
-    ''' <summary>
-    ''' Captures the dispatcher of the thread that first touches this class. Configuration-change
-    ''' and developer-mode macros are run through it.
-    ''' </summary>
-    Private Shared ReadOnly _dispatcher As Dispatcher = Dispatcher.CurrentDispatcher
     Private Shared _buildFunctionException As Exception = Nothing
     Private Shared _fileLogTraceListener As FileLogTraceListener = Nothing
 
@@ -401,7 +396,7 @@ Namespace Fenmetia.Insight
     'Refresh the add-in on Developer mode change
     Friend Shared Sub OnDeveloperModeActivated()
       If Reset() Then
-        _dispatcher.Invoke(Sub() RunMacro.Invoke("BuildFunctions"))
+        ExcelAsyncUtil.QueueAsMacro(Sub() RunMacro.Invoke("BuildFunctions"))
       End If
     End Sub
 
@@ -420,12 +415,12 @@ Namespace Fenmetia.Insight
         Dim file As New FileInfo(DirectCast(e, FileSystemEventArgs).FullPath)
         Select Case file.Extension
           Case ".function"
-            _dispatcher.Invoke(Sub() RunMacro.Invoke("BuildFunctions"))
+            ExcelAsyncUtil.QueueAsMacro(Sub() RunMacro.Invoke("BuildFunctions"))
           Case ".visualisation"
-            _dispatcher.Invoke(Sub() RunMacro.Invoke("ResetVisualisations"))
+            ExcelAsyncUtil.QueueAsMacro(Sub() RunMacro.Invoke("ResetVisualisations"))
           Case ".xdfx"
-            _dispatcher.Invoke(Sub() RunMacro.Invoke("BuildFunctions"))
-            _dispatcher.Invoke(Sub() RunMacro.Invoke("ResetVisualisations"))
+            ExcelAsyncUtil.QueueAsMacro(Sub() RunMacro.Invoke("BuildFunctions"))
+            ExcelAsyncUtil.QueueAsMacro(Sub() RunMacro.Invoke("ResetVisualisations"))
         End Select
       End If
 
