@@ -100,7 +100,7 @@ Namespace Fenmetia.Insight
 
             ' Created once and reused. Disabling removes it from Trace.Listeners but keeps the
             ' instance for a later enable. MaxFileSize is in bytes, about 10 MB.
-            _fileLogTraceListener = New FileLogTraceListener With {.BaseFileName = AppSettingshelpers.ProductName, .CustomLocation = logfilePath, .LogFileCreationSchedule = LogFileCreationScheduleOption.Daily, .MaxFileSize = 10000000}
+            _fileLogTraceListener = New FileLogTraceListener With {.BaseFileName = AppSettingshelpers.ProductName, .Location = LogFileLocation.Custom, .CustomLocation = logfilePath, .LogFileCreationSchedule = LogFileCreationScheduleOption.Daily, .MaxFileSize = 10000000}
           End If
 
           Trace.Listeners.Add(_fileLogTraceListener)

@@ -1,0 +1,105 @@
+Imports Fenmetia.Insight.Interfaces.Excel
+
+''' <summary>
+''' The ribbon's smaller jobs on the activated add-in: dashboard mode, the workbook's refresh
+''' options, Excel's threading options, About, and logging to a file.
+''' </summary>
+<Collection("AddIn")>
+Public Class RibbonJobTests
+
+    ''' <summary>Finds a control of a form by name, however deep.</summary>
+    Private Shared Function Find(Of T As Control)(parent As Control, name As String) As T
+        Return DirectCast(parent.Controls.Find(name, True).Single(), T)
+    End Function
+
+    <Fact>
+    Public Sub Dashboard_mode_hides_and_shows_the_gridlines_and_headings_of_the_window()
+        AddIn.ActivateBehindTheLicenceCheck()
+        ExcelProviders.Application.Workbooks.Add()
+        Dim ribbon As New InsightRibbon()
+        Dim window = ExcelProviders.Application.ActiveWindow
+
+        ribbon.DashboardModeButton_Action(Nothing)
+        Assert.True(ribbon.DashboardModeGetPressed_Action(Nothing))
+        Assert.False(window.DisplayGridlines OrElse window.DisplayHeadings)
+
+        ribbon.DashboardModeButton_Action(Nothing)
+        Assert.False(ribbon.DashboardModeGetPressed_Action(Nothing))
+        Assert.True(window.DisplayGridlines AndAlso window.DisplayHeadings)
+    End Sub
+
+    <Fact>
+    Public Sub Refresh_and_threading_options_are_saved_as_chosen()
+        AddIn.ActivateBehindTheLicenceCheck()
+        ExcelProviders.Application.Workbooks.Add()
+        Dim ribbon As New InsightRibbon()
+
+        Using user As New DialogGuard(act:=Sub(f)
+                                               If TypeOf f Is RefreshOptions Then
+                                                   Find(Of CheckBox)(f, "RefreshCheckBox").Checked = True
+                                                   Find(Of Button)(f, "OKButton").PerformClick()
+                                               ElseIf TypeOf f Is ThreadingOptions Then
+                                                   Find(Of CheckBox)(f, "EnableCheckBox").Checked = True
+                                                   Find(Of RadioButton)(f, "ManualThreadingRadioButton").Checked = True
+                                                   Find(Of NumericUpDown)(f, "NumericUpDown1").Value = 3
+                                                   Find(Of Button)(f, "okButton").PerformClick()
+                                               Else
+                                                   f.Close()
+                                               End If
+                                           End Sub)
+            ribbon.RefreshOptionsButton_Action(Nothing)
+            ribbon.ThreadingButton_Action(Nothing)
+
+            Assert.Equal(2, user.Closed.Count)
+        End Using
+        Assert.True(NameManager.GetRefreshOnOpen())
+        Assert.False(NameManager.GetActivateOnOpen())
+        Dim threading = ExcelProviders.Application.MultiThreadedCalculation
+        Assert.True(threading.Enabled)
+        Assert.Equal(3, threading.ThreadCount)
+        Assert.Equal(xlThreadMode.xlThreadModeManual, threading.ThreadMode)
+    End Sub
+
+    <Fact>
+    Public Sub About_names_the_product_and_its_version()
+        AddIn.ActivateBehindTheLicenceCheck()
+        Dim shown As String = Nothing
+        Using user As New DialogGuard(act:=Sub(f)
+                                               shown = Find(Of Label)(f, "LabelProduct").Text & " " & Find(Of Label)(f, "LabelVersion").Text
+                                               f.Close()
+                                           End Sub)
+            Call New InsightRibbon().AboutButton_Action(Nothing)
+        End Using
+
+        Assert.StartsWith(AppSettingshelpers.ProductName & " ", shown)
+        Assert.Contains(Globals.ApplicationInformation.Version.ToString(3), shown)
+    End Sub
+
+    <Fact>
+    Public Sub Logging_writes_the_trace_to_a_log_file_until_it_is_switched_off()
+        AddIn.ActivateBehindTheLicenceCheck()
+        Dim ribbon As New InsightRibbon()
+        Dim logs = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), AppSettingshelpers.ProductName, "Logs")
+        Dim marker = "logged " & Guid.NewGuid().ToString("N")
+
+        ribbon.LoggingCheckBox_Action(Nothing, True)
+        Try
+            Assert.True(ribbon.LoggingCheckBox_Pressed(Nothing))
+            Diagnostics.Trace.WriteLine(marker)
+        Finally
+            ribbon.LoggingCheckBox_Action(Nothing, False)
+        End Try
+        Diagnostics.Trace.WriteLine(marker & " after")
+
+        Dim text = String.Join(vbLf, Directory.GetFiles(logs, "*.log").Select(Function(f) ReadShared(f)))
+        Assert.Contains(marker, text)
+        Assert.DoesNotContain(marker & " after", text)
+    End Sub
+
+    Private Shared Function ReadShared(file As String) As String
+        Using stream As New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), reader As New StreamReader(stream)
+            Return reader.ReadToEnd()
+        End Using
+    End Function
+
+End Class
