@@ -420,11 +420,12 @@ Public NotInheritable Class DataDrilldown
     End Sub
 
     ''' <summary>
-    ''' Writes the drill-down (header, records, footer) from the starting cell and formats it.
+    ''' Writes the drill-down (header, records, footer) on the active sheet (the one the Drill Down
+    ''' command inserted and named), from the starting cell's address, and formats it.
     ''' </summary>
     Private Function InsertDrilldown(startCell As IRange) As IRange
         Dim footerNeeded As Boolean = FooterRequired()
-        DestinationRange = CreateShape(startCell)
+        DestinationRange = CreateShape(Application.ActiveSheet.Range(startCell.Address))
         If Not FillRange(DataTableToInsert, True, footerNeeded) Then
             If footerNeeded OrElse DataTableToInsert.Rows.Count > 0 Then Me.RefreshErrorsoccurred = True
         End If
