@@ -2,7 +2,7 @@ Imports Fenmetia.Insight.Interfaces.Excel
 
 ''' <summary>
 ''' The ribbon's smaller jobs on the activated add-in: dashboard mode, the workbook's refresh
-''' options, Excel's threading options, About, and logging to a file.
+''' options, Excel's threading options, About, logging to a file and literal parameters.
 ''' </summary>
 <Collection("AddIn")>
 Public Class RibbonJobTests
@@ -94,6 +94,24 @@ Public Class RibbonJobTests
         Dim text = String.Join(vbLf, Directory.GetFiles(logs, "*.log").Select(Function(f) ReadShared(f)))
         Assert.Contains(marker, text)
         Assert.DoesNotContain(marker & " after", text)
+    End Sub
+
+    <Fact>
+    Public Sub With_literal_parameters_a_function_query_takes_its_values_as_text()
+        AddIn.ActivateBehindTheLicenceCheck()
+        Dim ribbon As New InsightRibbon()
+        Dim regionBalance = ExcelDna.Integration.ExcelIntegration.Functions("REGIONBALANCE")
+
+        ribbon.LiteralParameterCheckBox_Action(Nothing, True)
+        Try
+            Assert.Equal(PassParametersAs.Literal, ConnectionManager.GetConnection(1).DataProvider.PassParametersAs)
+            Assert.Equal(87.25, CDbl(regionBalance.DynamicInvoke("East")))
+            Dim quoted = regionBalance.DynamicInvoke("O'Neil")
+            Assert.False(ExcelProviders.Application.IsError(quoted), Convert.ToString(quoted))
+        Finally
+            ribbon.LiteralParameterCheckBox_Action(Nothing, False)
+        End Try
+        Assert.NotEqual(PassParametersAs.Literal, ConnectionManager.GetConnection(1).DataProvider.PassParametersAs)
     End Sub
 
     Private Shared Function ReadShared(file As String) As String
