@@ -2,7 +2,8 @@ Imports Fenmetia.Insight.Interfaces.Excel
 
 ''' <summary>
 ''' The ribbon's smaller jobs on the activated add-in: dashboard mode, the workbook's refresh
-''' options, Excel's threading options, About, logging to a file and literal parameters.
+''' options, Excel's threading options, About, diagnostics, logging to a file and literal
+''' parameters.
 ''' </summary>
 <Collection("AddIn")>
 Public Class RibbonJobTests
@@ -112,6 +113,28 @@ Public Class RibbonJobTests
             ribbon.LiteralParameterCheckBox_Action(Nothing, False)
         End Try
         Assert.NotEqual(PassParametersAs.Literal, ConnectionManager.GetConnection(1).DataProvider.PassParametersAs)
+    End Sub
+
+    <Fact>
+    Public Sub Diagnostics_show_the_activated_engine_cache_and_the_query_counters()
+        AddIn.ActivateBehindTheLicenceCheck()
+
+        Call New InsightRibbon().DiagnosticsButton_Action(Nothing)
+        Dim form = Application.OpenForms.OfType(Of InsightForm(Of DiagnosticsExplorer))().Last()
+        Try
+            Dim statistics = form.ChildControl.StatisticsDataGridView.Rows.Cast(Of DataGridViewRow)().Select(Function(row) CStr(row.Cells(0).Value))
+            Assert.Equal({"Data tables", "Data rows", "Size (MB)"}, statistics)
+        Finally
+            form.Close()
+        End Try
+
+        MenuItems.Diagnostics_Command()
+        Dim counters = CountersDialog.Instance()
+        Try
+            Assert.True(counters.Visible)
+        Finally
+            counters.Close()
+        End Try
     End Sub
 
     Private Shared Function ReadShared(file As String) As String
