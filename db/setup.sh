@@ -18,3 +18,4 @@ END $$;
 CREATE DATABASE insight OWNER insight;
 SQL
 PGPASSWORD=insight psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U insight -d insight -f sample.sql
+PGPASSWORD=insight psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U insight -d insight -f dream.sql

@@ -63,6 +63,14 @@ namespace Fenmetia.Insight.Configuration
     /// <summary>Tests and converts the values a user gives for parameters.</summary>
     public static class UserValuesManager
     {
+        /// <summary>The text a value shows in a reference box: a range's address, other values as text, nothing as "".</summary>
+        public static string GetValueString(object value)
+        {
+            var range = value as IRange;
+            if (range != null) return range.get_Address(true, true);
+            return value == null ? string.Empty : Convert.ToString(value);
+        }
+
         private static readonly Dictionary<string, xlError> _errorTexts = new Dictionary<string, xlError>(StringComparer.OrdinalIgnoreCase)
         {
             { "#NULL!", xlError.xlErrNull },

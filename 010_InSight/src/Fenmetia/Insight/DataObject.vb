@@ -2294,7 +2294,7 @@ Public MustInherit Class DataObject
     ''' empty-result message when there is none), plus the header and footer rows, by one
     ''' column per shown column. A Table lays the records across columns instead.
     ''' </summary>
-    Protected Shared Function CreateShape(startingCell As IRange, table As System.Data.DataTable, xdifObject As XDIFObjectBase, objectType As XDIFObjectType, hasHeader As Boolean, autoColumns As Boolean, hasFooter As Boolean) As IRange
+    Public Shared Function CreateShape(startingCell As IRange, table As System.Data.DataTable, xdifObject As XDIFObjectBase, objectType As XDIFObjectType, hasHeader As Boolean, autoColumns As Boolean, hasFooter As Boolean) As IRange
         If startingCell Is Nothing Then Throw New ArgumentNullException("startingCell")
         If table Is Nothing Then Throw New ArgumentNullException("table")
         Dim recordCount As Integer = Math.Max(table.Rows.Count, 1)
