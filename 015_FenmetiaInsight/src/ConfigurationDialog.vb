@@ -653,7 +653,7 @@ Partial Class ConfigurationDialog
                 If SpecifyCredentialsRadioButton.Checked Then client.Credentials = New Net.NetworkCredential(SMTPUserNameTextBox.Text, SMTPPasswordTextBox.Text)
                 client.Send(email.From, email.To.Replace(";"c, ","c), email.Subject, email.Body)
             End Using
-            XDIFMsgBox.ShowMsg(GetString("Test_Email_Sent"))
+            MessageBox.Show(Me, GetString("Test_Email_Sent"), Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
             XDIFMsgBox.ShowEx(ex)
         End Try

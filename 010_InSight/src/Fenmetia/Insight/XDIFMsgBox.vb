@@ -110,8 +110,11 @@ Public Class XDIFMsgBox
         ' handle before ShowDialog and sets it again afterwards, so cross-thread messages queue
         ' behind the current one.
         ' Mono's dispatcher runs no work sent from another thread (its Invoke is not implemented),
-        ' so there the message shows on the caller's thread.
-        If _dispatcher IsNot Nothing AndAlso Not _dispatcher.CheckAccess AndAlso Type.GetType("Mono.Runtime") Is Nothing Then
+        ' so there the message box moves to the caller's thread.
+        If _dispatcher IsNot Nothing AndAlso Not _dispatcher.CheckAccess AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then
+            ShowOnThread = Threading.Thread.CurrentThread
+        End If
+        If _dispatcher IsNot Nothing AndAlso Not _dispatcher.CheckAccess Then
             If Globals.MsgBoxEventWaitHandle.WaitOne Then
                 If async Then
                     _dispatcher.BeginInvoke(_showImplDelegate, ex, mainMessageCount, async)
