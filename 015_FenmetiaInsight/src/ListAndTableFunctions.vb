@@ -279,7 +279,11 @@ Namespace Fenmetia.Insight
                 Return
             End If
 
-            Dim question = String.Format("Remove the {0} '{1}' from the worksheet?", dataObject.ObjectType, dataObject.UserDefinedName)
+            Dim typeText As String
+            Using names As New NameManager(dataObject.UniqueId, ExcelProviders.Application)
+                typeText = names.GetObjectTypeString().ToLower()
+            End Using
+            Dim question = String.Format("Remove the {0} '{1}' from the worksheet?", typeText, dataObject.UserDefinedName)
             If MessageBox.Show(If(owner, ExcelWindow.GetWin32Window()), question, AppSettingshelpers.ProductName,
                                MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
 
@@ -358,9 +362,12 @@ Namespace Fenmetia.Insight
             Try
                 For Each workbook As IWorkbook In ExcelProviders.Application.Workbooks
                     For Each sheet As IWorksheet In workbook.Worksheets
-                        If sheet.ProtectContents AndAlso
-                            NameManager.GetNameManagers(sheet).Any(Function(names) IsPivotType(names.GetObjectType())) Then
-                            sheets.Add(workbook.Name & "!" & sheet.Name)
+                        If sheet.ProtectContents Then
+                            Dim managers = NameManager.GetNameManagers(sheet)
+                            If managers.Any(Function(names) IsPivotType(names.GetObjectType())) Then sheets.Add(workbook.Name & "!" & sheet.Name)
+                            For Each names In managers
+                                names.Dispose()
+                            Next
                         End If
                     Next
                 Next
