@@ -289,7 +289,7 @@ Partial Class ConfigurationDialog
         Dim previous = Cursor
         Try
             Cursor = Cursors.WaitCursor
-            ConnectionManager.TestConnection(New Connection(info))
+            ConnectionManager.TestConnection(New Connection(info), info.UserName, info.DecryptedPassword)
             MessageBox.Show(Me, String.Format("Connection {0} tested successfully.", info.ConnectionNo), Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
             XDIFMsgBox.ShowEx(ex)
@@ -329,6 +329,12 @@ Partial Class ConfigurationDialog
     End Sub
 
     Private Sub ConnectionNo_TextChanged(sender As Object, e As EventArgs) Handles ConnectionNo.TextChanged
+        IsDirty = True
+    End Sub
+
+    ''' <summary>Any other edit is a change Close asks to save.</summary>
+    Private Sub Setting_Changed(sender As Object, e As EventArgs) Handles Desc.TextChanged, Server.TextChanged, Database.TextChanged, UserName.TextChanged, ConnectionPassword.TextChanged, MaxRecords.TextChanged, DataProvider.SelectionChangeCommitted,
+            HostNameTextBox.TextChanged, PortNumericUpDown.TextChanged, EnableSSLCheckBox.CheckedChanged, SpecifyCredentialsRadioButton.CheckedChanged, SMTPUserNameTextBox.TextChanged, SMTPPasswordTextBox.TextChanged, PasswordTextBox.TextChanged
         IsDirty = True
     End Sub
 
@@ -673,6 +679,8 @@ Partial Class ConfigurationDialog
         If Not _isDirty Then Return True
         Select Case MessageBox.Show(Me, GetString("Do_You_Want_To_Save_Changes"), Text, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
             Case DialogResult.Yes
+                ValidateChildren()
+                ConnectionsBindingSource.EndEdit()
                 If Not ValidateSettings() Then Return False
                 SaveConfiguration()
                 Return True

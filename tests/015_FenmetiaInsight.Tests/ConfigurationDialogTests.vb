@@ -77,4 +77,128 @@ Public Class ConfigurationDialogTests
         Assert.Equal(before, File.ReadAllText(con))
     End Sub
 
+    Private Const TwoConnections As String = "<RootInfo><Connections>
+    <Connection ConnectionNo=""1"" DataProviderName=""PostgreSQL"" Description=""One"" Server=""127.0.0.1"" Database=""insight"" />
+    <Connection ConnectionNo=""2"" DataProviderName=""PostgreSQL"" Description=""Two"" Server=""127.0.0.1"" Database=""insight"" />
+  </Connections></RootInfo>"
+
+    ''' <summary>The user's answer to a message box: presses its button with that text.</summary>
+    Private Shared Function Answer(text As String) As Action(Of Form)
+        Return Sub(f) f.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = text).PerformClick()
+    End Function
+
+    Private Shared Function Numbers(dialog As ConfigurationDialog) As IEnumerable(Of Integer)
+        Return dialog.ConnectionsBindingSource.Cast(Of ConnectionInfo)().Select(Function(c) c.ConnectionNo).ToList()
+    End Function
+
+    <Fact>
+    Public Sub New_gives_the_next_free_number_and_selects_it()
+        AddIn.StartExcel()
+        AddIn.WriteConfiguration("<RootInfo />")
+
+        Using dialog = ConfigurationDialog.Instance
+            dialog.Show()
+            dialog.NewButton.PerformClick()
+            dialog.NewButton.PerformClick()
+
+            Assert.Equal({1, 2}, Numbers(dialog))
+            Assert.Equal(2, DirectCast(dialog.ConnectionsBindingSource.Current, ConnectionInfo).ConnectionNo)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A_duplicate_or_out_of_range_number_is_refused_on_Leave_and_a_free_one_taken()
+        AddIn.StartExcel()
+        AddIn.WriteConfiguration(TwoConnections)
+
+        Using guard As New DialogGuard(Function(f) f.Name <> "ConfigurationDialog"), dialog = ConfigurationDialog.Instance
+            dialog.Show()
+            For Each typed In {"2", "0", "5"}
+                dialog.ActiveControl = dialog.ConnectionNo
+                dialog.ConnectionNo.Text = typed
+                dialog.ActiveControl = dialog.Desc
+            Next
+
+            Assert.Equal(2, guard.Closed.Count)
+            Assert.Equal({2, 5}, Numbers(dialog))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Delete_asks_and_removes_only_on_yes()
+        AddIn.StartExcel()
+        AddIn.WriteConfiguration(TwoConnections)
+
+        Using dialog = ConfigurationDialog.Instance
+            dialog.Show()
+            Using New DialogGuard(Function(f) f.Name <> "ConfigurationDialog", Answer("No"))
+                dialog.DeleteButton.PerformClick()
+            End Using
+            Assert.Equal({1, 2}, Numbers(dialog))
+            Using New DialogGuard(Function(f) f.Name <> "ConfigurationDialog", Answer("Yes"))
+                dialog.DeleteButton.PerformClick()
+            End Using
+            Assert.Equal({2}, Numbers(dialog))
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("insight", False)>
+    <InlineData("wrong", True)>
+    Public Sub Test_Connection_reports_success_or_the_failure(password As String, fails As Boolean)
+        AddIn.StartExcel()
+        AddIn.WriteConfiguration($"<RootInfo><Connections>
+    <Connection ConnectionNo=""1"" DataProviderName=""PostgreSQL"" Server=""127.0.0.1"" Database=""insight""
+                AuthenticationType=""Database"" UserName=""insight"" Password=""{Encryption.EncryptString(password)}"" />
+  </Connections></RootInfo>")
+        ConfigurationManager.Load()
+
+        Using guard As New DialogGuard(Function(f) f.Name <> "ConfigurationDialog"), dialog = ConfigurationDialog.Instance
+            dialog.Show()
+            dialog.TestButton.PerformClick()
+
+            Assert.Equal(fails, guard.Closed.Single().StartsWith("XDIFMsgBox"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub The_password_boxes_follow_Password_Protect()
+        AddIn.StartExcel()
+        AddIn.WriteConfiguration()
+
+        Using dialog = ConfigurationDialog.Instance
+            dialog.Show()
+            Assert.False(dialog.PasswordTextBox.Enabled OrElse dialog.ConfirmTextBox.Enabled)
+            dialog.PasswordProtectCheckbox.Checked = True
+            Assert.True(dialog.PasswordTextBox.Enabled AndAlso dialog.ConfirmTextBox.Enabled)
+            dialog.PasswordTextBox.Text = "secret"
+            dialog.ConfirmTextBox.Text = "secret"
+            dialog.PasswordProtectCheckbox.Checked = False
+            Assert.False(dialog.PasswordTextBox.Enabled OrElse dialog.ConfirmTextBox.Enabled)
+            Assert.Equal("", dialog.PasswordTextBox.Text & dialog.ConfirmTextBox.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Close_asks_to_save_a_change_and_saves_on_yes()
+        AddIn.StartExcel()
+        Dim con = AddIn.WriteConfiguration()
+
+        For Each change In {Nothing, "Changed"}
+            Using user As New DialogGuard(act:=Sub(f)
+                                                   Dim dialog = TryCast(f, ConfigurationDialog)
+                                                   If dialog Is Nothing Then
+                                                       Answer("Yes")(f)
+                                                   Else
+                                                       If change IsNot Nothing Then dialog.Desc.Text = change
+                                                       dialog.CloseButton.PerformClick()
+                                                   End If
+                                               End Sub)
+                Call New InsightRibbon().ConfigureButton_Action(Nothing)
+                Assert.Equal(If(change Is Nothing, 1, 2), user.Closed.Count)
+            End Using
+        Next
+        Assert.Equal("Changed", LoadFile(con).Connections.Single().Description)
+    End Sub
+
 End Class
