@@ -442,7 +442,10 @@ Public Class Application
     End Property
 
     Public Function InputBox(prompt As String, Optional [default] As String = "") As Object Implements IApplication.InputBox
-        Return COMObject.InputBox(prompt, System.Reflection.Missing.Value, [default])
+        ' Type 8 asks Excel for a range, which callers take as an IRange; a cancel gives False.
+        Dim result = COMObject.InputBox(prompt, System.Reflection.Missing.Value, [default], System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, 8)
+        If TypeOf result Is Boolean Then Return result
+        Return GetChildObject(Of Range)(result)
     End Function
 
     Public Property Interactive As Boolean Implements IApplication.Interactive

@@ -33,6 +33,8 @@ namespace Excel
             MultiThreadedCalculation = new MultiThreadedCalculation(this);
             WorksheetFunction = new WorksheetFunction(this);
             ErrorCheckingOptions = new ErrorCheckingOptions(this);
+            CommandBars = new CommandBars(this);
+            Dialogs = new Dialogs(this);
         }
 
         public ApplicationClass Application => this;
@@ -42,6 +44,8 @@ namespace Excel
         public MultiThreadedCalculation MultiThreadedCalculation { get; }
         public WorksheetFunction WorksheetFunction { get; }
         public ErrorCheckingOptions ErrorCheckingOptions { get; }
+        public CommandBars CommandBars { get; }
+        public Dialogs Dialogs { get; }
         public Windows Windows => new Windows(this, OpenWorkbooks.Select(b => b.Window).ToList());
 
         public Workbook ActiveWorkbook => Active;
@@ -155,8 +159,24 @@ namespace Excel
             r?.Select();
         }
 
+        /// <summary>
+        /// Excel's input box: a prompt the user answers. Type 8 asks for a range (the reference the
+        /// user types, kept asking while it is not one); otherwise the text typed is returned.
+        /// Cancel gives False.
+        /// </summary>
         public object InputBox(object Prompt, object Title = null, object Default = null, object Left = null, object Top = null,
-            object HelpFile = null, object HelpContextID = null, object Type = null) => false; // no user: as if cancelled
+            object HelpFile = null, object HelpContextID = null, object Type = null)
+        {
+            bool wantsRange = Type != null && !(Type is Missing) && (Convert.ToInt32(Type) & 8) != 0;
+            string title = Title == null || Title is Missing ? "Input" : Convert.ToString(Title);
+            string text = Default == null || Default is Missing ? "" : Convert.ToString(Default);
+            using (var box = new InputBoxForm(Convert.ToString(Prompt), title, text))
+            {
+                if (wantsRange) box.Accept = t => AddressParser.Resolve(this, t, ActiveSheet) != null;
+                if (box.ShowDialog() != System.Windows.Forms.DialogResult.OK) return false;
+                return wantsRange ? (object)AddressParser.Resolve(this, box.Answer, ActiveSheet) : box.Answer;
+            }
+        }
 
         public void OnTime(object EarliestTime, object Procedure, object LatestTime = null, object Schedule = null)
         {

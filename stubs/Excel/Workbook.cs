@@ -101,6 +101,7 @@ namespace Excel
         public Worksheets Sheets => Worksheets;
         public Window Window { get; }
         public Windows Windows => new Windows(_app, new List<Window> { Window });
+        public Connections Connections => new Connections(this);
         public Worksheet ActiveSheet => ActiveSheetCore;
         public bool Saved { get; set; }
         public bool ReadOnly { get; internal set; }
@@ -265,5 +266,31 @@ namespace Excel
         public void Activate() => _book.Activate();
 
         public Window NewWindow() => this; // one window per workbook here
+    }
+
+    /// <summary>
+    /// Stands in for a workbook's data connections. The stand-in's workbooks take no external
+    /// data, so the collection is empty, as Excel's is for a workbook without connections.
+    /// </summary>
+    public class Connections : MarshalByRefObject, System.Collections.IEnumerable
+    {
+        private readonly List<object> _connections = new List<object>();
+        internal Connections(Workbook book) { Parent = book; }
+        public ApplicationClass Application => Parent.Application;
+        public Workbook Parent { get; }
+        public int Count => _connections.Count;
+
+        public object this[object Index]
+        {
+            get
+            {
+                if (Index is string s || !(Index is IConvertible)) throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
+                int i = Convert.ToInt32(Index);
+                if (i < 1 || i > Count) throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
+                return _connections[i - 1];
+            }
+        }
+
+        public System.Collections.IEnumerator GetEnumerator() => _connections.GetEnumerator();
     }
 }
