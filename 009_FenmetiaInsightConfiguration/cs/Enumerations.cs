@@ -8,9 +8,9 @@ namespace Fenmetia.Insight.Configuration
     {
         Undefined = 0, NotSet = Undefined, None = Undefined, Unknown = Undefined,
         Function, UDF = Function, Argument, Variable, Reference, Util,
-        List, xlList = List, DataList, List_DataList = DataList, VerticalList, HorizontalList, xdHorizontal = HorizontalList,
-        KeyList, SortedList, EmptyList, CustomList, DirectList, HeaderColumnList, HeaderRowList, ListEvent,
-        Table, xmacTable = Table, DataTable, List_DataTable = DataTable, DisplayTable, CustomTable, CubeTable, List_PivotCube = CubeTable,
+        List, xlList = List, DataList, List_DataList = DataList, VerticalList, HeaderRowList = VerticalList, xmacTable = VerticalList, HorizontalList, HeaderColumnList = HorizontalList, xdHorizontal = HorizontalList,
+        KeyList, SortedList, EmptyList, CustomList, DirectList, ListEvent,
+        Table, DataTable, List_DataTable = DataTable, DisplayTable, CustomTable, CubeTable, List_PivotCube = CubeTable,
         PivotTable, Pivot = PivotTable, List_Pivot = PivotTable, PivotChild, PivotConnect, PivotFields,
         PivotTableOutput, PivotTableOutputBase, FlattenedPivotTable, TabularPivotTable, TabularPivot = TabularPivotTable,
         CrossTab, FieldChooser, Hierarchy,

@@ -330,7 +330,7 @@ Public Class Application
     End Function
 
     Public Function CreateArgumentCollection(values As IEnumerable(Of Object)) As List(Of IArgument) Implements IApplication.CreateArgumentCollection
-        Return values.Select(Function(value) CType(New Argument(value), IArgument)).ToList()
+        Return values.Select(Function(value) CType(New Argument(If(TypeOf value Is String AndAlso CStr(value).StartsWith("="), ResolveUserValue(value, Nothing), value)), IArgument)).ToList()
     End Function
 
     Public Property CutCopyMode As Object Implements IApplication.CutCopyMode

@@ -1331,7 +1331,7 @@ Public Class ArgumentsDialog
                         .TextAlign = ContentAlignment.MiddleRight
                         ' The height is capped at one line of the label's font, so long names do
                         ' not wrap.
-                        .MaximumSize = New Size(CInt(System.Windows.SystemParameters.VirtualScreenWidth), CInt(Math.Ceiling(.Font.GetHeight(g))))
+                        .MaximumSize = New Size(SystemInformation.VirtualScreen.Width, CInt(Math.Ceiling(.Font.GetHeight(g))))
                         .MinimumSize = New Size(GetDimensionByDPI(120, dpiX), 0)
                         .AutoSize = True
                         .Anchor = AnchorStyles.Right
@@ -1484,7 +1484,7 @@ Public Class ArgumentsDialog
 
                 paramTableHeight = GetExtraGroupBoxHeightByDPI(paramTableHeight)
                 FunctionGroupBox.MinimumSize = New Size(0, paramTableHeight)
-                FunctionGroupBox.MaximumSize = New Size(CInt(System.Windows.SystemParameters.VirtualScreenWidth), paramTableHeight)
+                FunctionGroupBox.MaximumSize = New Size(SystemInformation.VirtualScreen.Width, paramTableHeight)
 
                 ' Scrolling moves by one row height, taken from the last row's button.
                 .VerticalScroll.LargeChange = lookupButtonHeight
