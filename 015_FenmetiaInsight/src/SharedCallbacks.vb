@@ -298,7 +298,7 @@ Public MustInherit Class SharedCallbacks
 
             Dim activeCell As IRange = ExcelProviders.Application.ActiveCell
             Select Case listType
-                Case XDIFObjectType.List_DataList, XDIFObjectType.List_DataTable
+                Case XDIFObjectType.List_DataList, XDIFObjectType.List_DataTable, XDIFObjectType.VerticalList, XDIFObjectType.HorizontalList
                     ListAndTableFunctions.InsertList(
                         New DataList(activeCell, list, listType)
                     )

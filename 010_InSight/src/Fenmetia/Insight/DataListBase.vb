@@ -1189,7 +1189,8 @@ exitwhile:
                                 Dim column = DestinationRange.Columns(i)
                                 If column.ColumnWidth < maxwidth Then column.ColumnWidth = maxwidth
                             Next
-                        Case XDIFObjectType.xmacTable
+                        Case XDIFObjectType.xmacTable, XDIFObjectType.ValidationList
+                            ' A validation list's cells are kept at least as wide as a column list's.
                             For i = 1 To DestinationRange.ColumnCount
                                 Dim column = DestinationRange.Columns(i)
                                 If column.ColumnWidth < maxwidth Then column.ColumnWidth = maxwidth

@@ -220,7 +220,7 @@ Public MustInherit Class DataObject
     Protected Friend Sub RemoveAssociatedListObjects()
         ' SingleOrDefault throws InvalidOperationException if more than one ListObject on the
         ' sheet has this name.
-        Dim existingListObject As IListObject = Worksheet.ListObjects.Where(Function(item) item.Name = UniqueId).SingleOrDefault()
+        Dim existingListObject As IListObject = Worksheet.ListObjects.Where(Function(item) item.Name = Global.Fenmetia.Insight.NameManager.XDIFPrefix & UniqueId).SingleOrDefault()
         If Object.ReferenceEquals(existingListObject, Nothing) = False Then
             existingListObject.Unlist()
         End If

@@ -103,9 +103,9 @@ Namespace Fenmetia.Insight
                 End Select
                 Dim ListObject As Interfaces.Excel.IListObject
                 ListObject = .Add(Interfaces.Excel.xlListObjectSourceType.xlSrcRange, DestinationRange, False, hasHeaders, DestinationRange.Cells(1, -1))
-                ' UpdateTable looks the list object up by this name, so it must stay equal to
-                ' UniqueId.
-                ListObject.Name = UniqueId
+                ' UpdateTable looks the list object up by this name: the UniqueId behind the
+                ' prefix of the object's names, as a table name can't begin with a digit.
+                ListObject.Name = Global.Fenmetia.Insight.NameManager.XDIFPrefix & UniqueId
             End With
             'this style has nothing to do with autoformat so just return success
             Return True
@@ -403,10 +403,10 @@ Namespace Fenmetia.Insight
 
             Dim tableListObject As Interfaces.Excel.IListObject
 
-            ' The list object is found by the name ApplyListObject gave it, UniqueId, on the
+            ' The list object is found by the name ApplyListObject gave it on the
             ' active sheet. SingleOrDefault gives Nothing when none matches and throws if several
             ' do.
-            tableListObject = (From item In ExcelProviders.Application.ActiveSheet.ListObjects Where item.Name = tableId).SingleOrDefault
+            tableListObject = (From item In ExcelProviders.Application.ActiveSheet.ListObjects Where item.Name = Global.Fenmetia.Insight.NameManager.XDIFPrefix & tableId).SingleOrDefault
 
             ' Unlisting turns the table back into a plain range, so the clear and resize below
             ' work on ordinary cells.

@@ -155,8 +155,10 @@ Namespace Fenmetia.Insight
                 ' destination.
                 ClearEmptyCells(currentCells)
 
-                ' Only the part inside UsedRange is checked; cells outside it hold nothing.
-                If IsNew Then ValidateDestination(Application.Intersect(DestinationRange, DestinationRange.Worksheet.UsedRange))
+                ' Only the part inside UsedRange is checked; cells outside it hold nothing, so a
+                ' list wholly outside it (as on an empty sheet) needs no check.
+                Dim usedCells = If(IsNew, Application.Intersect(DestinationRange, DestinationRange.Worksheet.UsedRange), Nothing)
+                If usedCells IsNot Nothing Then ValidateDestination(usedCells)
                 ' The lookup button is shown only on unprotected sheets.
                 If ShowLookupButton And Not DestinationRange.Worksheet.ProtectContents Then
                     Dim activeCell = Application.ActiveCell

@@ -113,7 +113,7 @@ Namespace Fenmetia.Insight
                 If list.BeginGroup Then
                     xml &= String.Format("<menuSeparator id='separator{0}' />", Guid.NewGuid)
                 End If
-                xml &= list.RibbonButtonXML(objectType)
+                xml &= list(objectType)
             Next
 
             ' Retrieve all other xdf objects.
