@@ -55,9 +55,9 @@ Public MustInherit Class DataObject
             IsFillingFormulas = True
 
             Select Case objectType
-                Case XDIFObjectType.Table
+                Case XDIFObjectType.Table, XDIFObjectType.HeaderColumnList
                     CopyFormulasHorizontal(fillRange, excludeRange, firstIndex)
-                Case XDIFObjectType.List, XDIFObjectType.SortedList
+                Case XDIFObjectType.List, XDIFObjectType.SortedList, XDIFObjectType.HeaderRowList
                     CopyFormulasVertical(fillRange, excludeRange, firstIndex, ignoreRows)
                 Case Else
                     Throw New ArgumentException("ObjectType not supported", "objectType")
@@ -1125,12 +1125,12 @@ Public MustInherit Class DataObject
         Dim oldLast As String = ""
         Dim newLast As String = ""
         Select Case ObjectType
-            Case XDIFObjectType.Table
+            Case XDIFObjectType.Table, XDIFObjectType.HeaderColumnList
                 ' The table is transposed.
                 oldLast = ExcelReferenceManager.GetColumnString(target.Column)
                 newLast = ExcelReferenceManager.GetColumnString(lastIndex)
                 rangeRegex = "(\$?" & oldLast & "\$?\d+):(\$?" & oldLast & "\$?\d+)"
-            Case XDIFObjectType.List, XDIFObjectType.SortedList
+            Case XDIFObjectType.List, XDIFObjectType.SortedList, XDIFObjectType.HeaderRowList
                 oldLast = target.Row.ToString
                 newLast = lastIndex.ToString
                 ' Example: with target starting on row 12 and lastIndex 15, "=SUM($B$12:$E$12)" in
@@ -1186,10 +1186,10 @@ Public MustInherit Class DataObject
         Dim targetBodyHeight, targetBodyWidth As Integer
 
         Select Case objectType
-            Case XDIFObjectType.Table
+            Case XDIFObjectType.Table, XDIFObjectType.HeaderColumnList
                 targetBodyHeight = DestinationRange.ColumnCount
                 targetBodyWidth = DestinationRange.RowCount
-            Case XDIFObjectType.List, XDIFObjectType.SortedList
+            Case XDIFObjectType.List, XDIFObjectType.SortedList, XDIFObjectType.HeaderRowList
                 targetBodyHeight = DestinationRange.RowCount
                 targetBodyWidth = DestinationRange.ColumnCount
             Case XDIFObjectType.EmptyList
@@ -1236,7 +1236,7 @@ Public MustInherit Class DataObject
         ' Columns are resized in Overwrite mode whatever updateMode is. growRange and shrinkRange
         ' reject column changes in any other mode. EmptyList never changes width.
         Select Case objectType
-            Case XDIFObjectType.Table, XDIFObjectType.List, XDIFObjectType.SortedList
+            Case XDIFObjectType.Table, XDIFObjectType.List, XDIFObjectType.SortedList, XDIFObjectType.HeaderRowList, XDIFObjectType.HeaderColumnList
                 If columnDiff > 0 Then
                     growRange(target, columnDiff, GrowShrinkMode.DataColumn, UpdateMode.Overwrite)
                 ElseIf columnDiff < 0 Then
@@ -1254,10 +1254,10 @@ Public MustInherit Class DataObject
         If updateMode = UpdateMode.Overwrite OrElse targetBodyHeight = 1 OrElse dontAddRows Then
             ' Adjust destination region for overwrite mode and for single or empty list.
             Select Case objectType
-                Case XDIFObjectType.Table
+                Case XDIFObjectType.Table, XDIFObjectType.HeaderColumnList
                     ' Rows of data on table are columns on the sheet
                     DestinationRegion = DestinationRegion.Worksheet.Range(DestinationRegion.RowFirst, DestinationRegion.RowLast + columnDiff, DestinationRegion.ColumnFirst, DestinationRegion.ColumnLast + heightDiff)
-                Case XDIFObjectType.List
+                Case XDIFObjectType.List, XDIFObjectType.HeaderRowList
                     ' Rows of data on list are rows on the sheet
                     DestinationRegion = DestinationRegion.Worksheet.Range(DestinationRegion.RowFirst, DestinationRegion.RowLast + heightDiff, DestinationRegion.ColumnFirst, DestinationRegion.ColumnLast + columnDiff)
             End Select
@@ -1292,7 +1292,7 @@ Public MustInherit Class DataObject
                 Dim secondstepworksheet As IWorksheet = GetTemporaryWorksheet(target)
 
                 Select Case ObjectType
-                    Case XDIFObjectType.Table
+                    Case XDIFObjectType.Table, XDIFObjectType.HeaderColumnList
 
                         ' Move the data area to the right.
                         Dim firstStepAllFormulasRange As IRange = target.Worksheet.Range(target.Columns(target.ColumnCount + growAmount), target.Columns(target.ColumnCount))
@@ -1360,7 +1360,7 @@ Public MustInherit Class DataObject
                     Case XDIFObjectType.EmptyList
                         target.Worksheet.Range(target.Rows(target.RowCount + growAmount), target.Rows(target.RowCount)).Insert(xlInsertShiftDirection.xlShiftDown, xlInsertFormatOrigin.xlFormatFromLeftOrAbove)
 
-                    Case XDIFObjectType.List, XDIFObjectType.SortedList
+                    Case XDIFObjectType.List, XDIFObjectType.SortedList, XDIFObjectType.HeaderRowList
 
                         ' The last row is moved out of the way into the temp worksheet, the range is
                         ' expanded down by the number requested, and the row is moved back to the bottom
@@ -1382,7 +1382,7 @@ Public MustInherit Class DataObject
                             firstStepBottomFormulasRangeAddress = Application.Intersect(DestinationRange, secondStepBottomRange).Address(True, True, xlReferenceStyle.xlA1)
                         End If
 
-                        If ObjectType = XDIFObjectType.List AndAlso DestinationRange.RowCount = 1 Then
+                        If (ObjectType = XDIFObjectType.List OrElse ObjectType = XDIFObjectType.HeaderRowList) AndAlso DestinationRange.RowCount = 1 Then
                             'this handles how to deal with a one row data body.
                             target.Copy()
                         End If
@@ -1395,7 +1395,7 @@ Public MustInherit Class DataObject
                             If CType(Me, DataTable).InsertColumnHeaders And DestinationRange.RowCount = 2 Then
                                 columnHeadersInsertFlag = True
                             End If
-                        ElseIf ObjectType = XDIFObjectType.List AndAlso (CType(Me, DataList).InsertColumnHeaders And DestinationRange.RowCount = 2) Then
+                        ElseIf (ObjectType = XDIFObjectType.List OrElse ObjectType = XDIFObjectType.HeaderRowList) AndAlso (CType(Me, DataList).InsertColumnHeaders And DestinationRange.RowCount = 2) Then
                             columnHeadersInsertFlag = True
                         End If
 
@@ -1504,7 +1504,7 @@ Public MustInherit Class DataObject
                     ' - Destroy the requested number of cells up from the bottom (or left over) in the target range.
                     ' - Then, finally, paste the saved row (or column) back.
                     Select Case Me.ObjectType
-                        Case XDIFObjectType.Table
+                        Case XDIFObjectType.Table, XDIFObjectType.HeaderColumnList
                             '1. Move the columns needed out of the way.
                             Dim rngFastfillToCut As IRange = target.Columns(target.ColumnCount)
                             moveOutOfTheWayRange = secondStepWorksheet.Range(secondStepWorksheet.Cells(1, 0), secondStepWorksheet.Cells(target.RowCount, 1))
@@ -1514,7 +1514,7 @@ Public MustInherit Class DataObject
 
                             '2. Actually remove the requested number of cells.
                             target.Worksheet.Range(target.Columns(target.ColumnCount - shrinkAmount + 1), target.Columns(target.ColumnCount)).Delete(xlDeleteShiftDirection.xlShiftToLeft)
-                        Case XDIFObjectType.List, XDIFObjectType.SortedList
+                        Case XDIFObjectType.List, XDIFObjectType.SortedList, XDIFObjectType.HeaderRowList
                             '1. Move the rows needed out of the way.
                             Dim rngFastfillToCut As IRange = target.Rows(target.RowCount)
                             ' Example: a 12-row target shrunk by 3 saves row 12's formats in the
@@ -1542,7 +1542,7 @@ Public MustInherit Class DataObject
                 Finally
                     If CorruptedState = False Then
                         ' Paste the saved row (or column) back.
-                        If (Me.ObjectType = XDIFObjectType.List Or Me.ObjectType = XDIFObjectType.SortedList) Then
+                        If (Me.ObjectType = XDIFObjectType.List Or Me.ObjectType = XDIFObjectType.SortedList Or Me.ObjectType = XDIFObjectType.HeaderRowList) Then
                             moveOutOfTheWayRange.Copy()
                             target.Rows(target.RowCount).PasteSpecial(xlPasteType.xlPasteFormats, xlPasteSpecialOperation.xlPasteSpecialOperationNone, False, False)
                             Application.CutCopyMode = False
@@ -1553,7 +1553,7 @@ Public MustInherit Class DataObject
                                     Me.DestinationRange.Cells(target.RowCount, c).Value = Nothing
                                 Next c
                             End If
-                        ElseIf Me.ObjectType = XDIFObjectType.Table Then
+                        ElseIf Me.ObjectType = XDIFObjectType.Table OrElse Me.ObjectType = XDIFObjectType.HeaderColumnList Then
                             moveOutOfTheWayRange.Copy()
                             target.Columns(target.ColumnCount).PasteSpecial(xlPasteType.xlPasteFormats, xlPasteSpecialOperation.xlPasteSpecialOperationNone, False, False)
                             Application.CutCopyMode = False

@@ -16,12 +16,12 @@ Public MustInherit Class DataObjectFactory
 #Region "Methods"
 
     ''' <summary>
-    ''' Two type pairs share a class: List and ListEvent give DataList, Pivot and SpreadProfiler
-    ''' give PivotTable.
+    ''' Several types share a class: List, ListEvent and the header row and header column lists
+    ''' give DataList, Pivot, FlattenedPivotTable and SpreadProfiler give PivotTable.
     ''' </summary>
     Public Shared Function GetDataObject(ByVal uniqueId As String, ByVal objectType As XDIFObjectType, ByVal application As Interfaces.Excel.IApplication) As DataObject
         Select Case objectType
-            Case XDIFObjectType.List, XDIFObjectType.ListEvent
+            Case XDIFObjectType.List, XDIFObjectType.ListEvent, XDIFObjectType.HeaderRowList, XDIFObjectType.HeaderColumnList
                 Return New DataList(uniqueId, application)
             Case XDIFObjectType.Validation
                 Return New DataValidation(uniqueId, application)
@@ -29,7 +29,7 @@ Public MustInherit Class DataObjectFactory
                 Return New DataTable(uniqueId, application)
             Case XDIFObjectType.Visualisation
                 Return New DataVisualisation(uniqueId, application)
-            Case XDIFObjectType.Pivot, XDIFObjectType.SpreadProfiler
+            Case XDIFObjectType.Pivot, XDIFObjectType.FlattenedPivotTable, XDIFObjectType.SpreadProfiler
                 Return New PivotTable(uniqueId, application)
             ' Any other type value, including a newly added one, throws here until a case is
             ' added.

@@ -91,9 +91,11 @@ Friend Module DataTable_AddOrReplaceRowsInOrder
 					' Source with 2 copies and target with 1: the first replaces the original, the
 					' second is inserted as new.
 					If existingCount >= replacementNeeded Then
+						' Out of the lookup first: its key is read from the row's values, which a
+						' row removed from its table no longer has.
+						lookupRows.Remove(originalRow)
 						datatable.Rows.Remove(originalRow)
 						nonEmptyRowsList.RemoveAt(newIndex)
-						lookupRows.Remove(originalRow)
 					Else
 						isNewInsert = True
 					End If

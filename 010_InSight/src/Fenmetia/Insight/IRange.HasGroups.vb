@@ -7,7 +7,7 @@ Namespace Fenmetia.Insight
 	Partial Public Module IRange_HasGroups
 		<Extension()> Friend Function HasGroups(target As IRange, objectType As XDIFObjectType) As Boolean
 			Select Case objectType
-				Case XDIFObjectType.Column
+				Case XDIFObjectType.Column, XDIFObjectType.HeaderColumnList
 					For Each c As IRange In target.Columns(0)
 						' Outline level 1 means ungrouped, so any higher level means the column
 						' lies in a group.
@@ -15,13 +15,13 @@ Namespace Fenmetia.Insight
 							Return True
 						End If
 					Next
-				Case XDIFObjectType.Row
+				Case XDIFObjectType.Row, XDIFObjectType.HeaderRowList
 					For Each r As IRange In target.Rows(0)
 						If CInt(r.EntireRow.OutlineLevel) > 1 Then
 							Return True
 						End If
 					Next
-				' Only Column and Row are handled.
+				' Only columns and rows (and the lists laid out along them) are handled.
 				Case Else
 					Throw New NotSupportedException("ObjectType " & objectType.ToString & " not supported.")
 			End Select

@@ -405,8 +405,12 @@ Partial Public Class NameManager
         Return name.Name.Substring((name.Name.IndexOf(XDIFPrefix) + 4), 18)
     End Function
 
+    ''' <summary>
+    ''' The names of an object's values are indexed ("xdif&lt;id&gt;_UserValue00") and, on a sheet,
+    ''' carry the sheet's name before them ("Sheet1!xdif...").
+    ''' </summary>
     Public Shared Function NameIsResolvedUserValue(ByVal name As IName, ByVal uniqueId As String) As Boolean
-        Return (name.Name Like ResolvedUserValueName(uniqueId))
+        Return (name.Name Like "*" & ResolvedUserValueName(uniqueId) & "#*")
     End Function
 
     Public Shared Function NameIsUserValue(ByVal name As IName) As Boolean
@@ -417,7 +421,7 @@ Partial Public Class NameManager
 
     Public Shared Function NameIsUserValue(ByVal name As IName, ByVal uniqueId As String) As Boolean
         ' String part names share the user value pattern, so they are excluded explicitly.
-        Return ((name.Name Like UserValueName(uniqueId)) AndAlso Not (name.Name Like "*" & _stringPartSuffix))
+        Return ((name.Name Like "*" & UserValueName(uniqueId) & "#*") AndAlso Not (name.Name Like "*" & _stringPartSuffix))
     End Function
 
     Public Shared Function NameIsParameterName(ByVal name As IName) As Boolean
@@ -427,7 +431,7 @@ Partial Public Class NameManager
     End Function
 
     Public Shared Function NameIsParameterName(ByVal name As IName, ByVal uniqueId As String) As Boolean
-        Return (name.Name Like ParameterNameName(uniqueId))
+        Return (name.Name Like "*" & ParameterNameName(uniqueId) & "#*")
     End Function
 
     Public Shared Function GetUserValueNames(ByVal worksheet As IWorksheet) As IList(Of IName)
@@ -454,9 +458,10 @@ Partial Public Class NameManager
     Public Shared Function GetUserValueNames(ByVal worksheet As IWorksheet, ByVal uniqueId As String) As IList(Of IName)
         Dim names = worksheet.Names
         Dim result = GetUserValueNames(names, uniqueId)
-        ' The names collection is disposed once the result is built. The cast throws if the
-        ' collection is not an IExcelEnumerable.
-        CType(names, IExcelEnumerable(Of IName)).Dispose()
+        ' The names collection is disposed once the result is built, keeping the names it
+        ' returns (and any other name taken from it) alive. The cast throws if the collection is
+        ' not an IExcelEnumerable.
+        CType(names, IExcelEnumerable(Of IName)).Dispose(True)
         Return result
     End Function
 

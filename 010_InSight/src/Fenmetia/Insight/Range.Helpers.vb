@@ -1820,7 +1820,7 @@ Namespace Fenmetia.Insight
 
             ' tmp is built with untyped columns and then given dataTable's types, so dataTable's
             ' column count must not exceed tmp's.
-            Dim tmp As Data.DataTable = CreateDataTableFromRange(range, hadHeaders, objectType = XDIFObjectType.List, setDataTypes:=False)
+            Dim tmp As Data.DataTable = CreateDataTableFromRange(range, hadHeaders, (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList), setDataTypes:=False)
 
             'Make the columns in the merged table match the format of the underlying columnds.
             For i As Int32 = 0 To dataTable.Columns.Count - 1
@@ -1832,10 +1832,10 @@ Namespace Fenmetia.Insight
             If rangeDataColumnCount = dataTable.Columns.Count Then
                 ' Non-list-item rows are tracked only when the range has as many data columns as
                 ' dataTable.
-                FillDataTableFromRange(tmp, range, showColumnHeaders, objectType = XDIFObjectType.List, nonListItemRowIndexes)
+                FillDataTableFromRange(tmp, range, showColumnHeaders, (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList), nonListItemRowIndexes)
             Else
                 'If we have invalid data it will modify the data column count
-                FillDataTableFromRange(tmp, range, showColumnHeaders, objectType = XDIFObjectType.List)
+                FillDataTableFromRange(tmp, range, showColumnHeaders, (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList))
             End If
 
             'Remove column names, they could be different and anyway the way merge works this would mess things up.
@@ -1843,8 +1843,9 @@ Namespace Fenmetia.Insight
 
             If columnHeaders IsNot Nothing Then
                 For i = 0 To tmp.Columns.Count - 1
-                    ' columnHeaders must have an entry for every column.
-                    tmp.Columns(i).ColumnName = columnHeaders(i)
+                    ' columnHeaders must have an entry for every column; a column whose select
+                    ' item has no alias takes the name the query gave it.
+                    tmp.Columns(i).ColumnName = If(columnHeaders(i), If(i < dataTable.Columns.Count, dataTable.Columns(i).ColumnName, tmp.Columns(i).ColumnName))
                 Next i
             End If
 
@@ -1864,7 +1865,7 @@ Namespace Fenmetia.Insight
             ' Overlap checks run only for tables spread over several areas, and only when rows are
             ' added or removed. Declining the warning returns Nothing and skips the empty-row
             ' step.
-            If (deletedRowIndexes.Any OrElse newRowIndexes.Any) AndAlso objectType = XDIFObjectType.Table AndAlso region.Areas.Count > 1 Then
+            If (deletedRowIndexes.Any OrElse newRowIndexes.Any) AndAlso (objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList) AndAlso region.Areas.Count > 1 Then
                 'Check for overlaps
                 If Not ValidateIndexes(region, tmp, deletedRowIndexes, newRowIndexes) Then
                     iTmp = Nothing
@@ -1994,12 +1995,12 @@ Namespace Fenmetia.Insight
                 Next
                 ' Tables shift rows up. Lists, laid out across columns, shift left.
                 Dim tempDeleteRange = GetDeleteRanges(region,
-                                     If(objectType = XDIFObjectType.Table, XlDeleteShiftDirection.xlShiftUp,
+                                     If((objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList), XlDeleteShiftDirection.xlShiftUp,
                                         XlDeleteShiftDirection.xlShiftToLeft),
                                      deleteRows)
 
 
-                DeleteRanges(region, range, If(objectType = XDIFObjectType.Table, XlDeleteShiftDirection.xlShiftUp, XlDeleteShiftDirection.xlShiftToLeft), tempDeleteRange, updateGroups)
+                DeleteRanges(region, range, If((objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList), XlDeleteShiftDirection.xlShiftUp, XlDeleteShiftDirection.xlShiftToLeft), tempDeleteRange, updateGroups)
 
 
             End If
@@ -2011,12 +2012,12 @@ Namespace Fenmetia.Insight
                     destinationFromAddress.Add(d + If(showColumnHeaders, 2, 1))
                 Next
                 Dim insertRanges = GetInsertRanges(region,
-                                                   If(objectType = XDIFObjectType.Table, XlInsertShiftDirection.xlShiftDown,
+                                                   If((objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList), XlInsertShiftDirection.xlShiftDown,
                                                       XlInsertShiftDirection.xlShiftToRight),
                                                    destinationFromAddress, updateGroups)
 
                 RangeHelpers.InsertRanges(region,
-                             If(objectType = XDIFObjectType.Table, XlInsertShiftDirection.xlShiftDown, XlInsertShiftDirection.xlShiftToRight),
+                             If((objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList), XlInsertShiftDirection.xlShiftDown, XlInsertShiftDirection.xlShiftToRight),
                              insertRanges, updateGroups)
 
                 'Get target and source for AutoFill to avoid listobject validation bugs.
@@ -2039,7 +2040,7 @@ Namespace Fenmetia.Insight
 
             ' emptyRowIndexes become the rows left alone, which only the vertical path, used for
             ' tables, honours.
-            Return InsertDataTableIntoRange(range, dataTable, showColumnHeaders, objectType = XDIFObjectType.List, emptyRowIndexes)
+            Return InsertDataTableIntoRange(range, dataTable, showColumnHeaders, (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList), emptyRowIndexes)
 
 
         End Function
@@ -2051,7 +2052,7 @@ Namespace Fenmetia.Insight
         Friend Shared Function GetAutoFillDestinations(region As IRange, objectType As XDIFObjectType, insertIndexes As IEnumerable(Of Integer), excludeRange As IRange) As IList(Of IRange)
             Dim autoFillRanges As New List(Of IRange)
 
-            If objectType = XDIFObjectType.List Then
+            If (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList) Then
                 If excludeRange.RowFirst > region.RowFirst Then
                     Dim topRange = region.Worksheet.Range(region.RowFirst, excludeRange.RowFirst - 1, region.ColumnFirst, region.ColumnLast)
                     autoFillRanges.AddRange(GetColumns(topRange, insertIndexes, True))
@@ -2075,7 +2076,7 @@ Namespace Fenmetia.Insight
             End If
 
             'remove the autoFillRanges that overlap with the region.
-            If objectType = XDIFObjectType.List Then
+            If (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList) Then
                 ' A destination touching the region's first or last column is moved one column
                 ' inward. Offset moves the range; it does not shorten it.
                 For i As Int32 = 0 To autoFillRanges.Count - 1
@@ -2113,7 +2114,7 @@ Namespace Fenmetia.Insight
 
             'If we're inserting into empty rows it can (and has on occasion done) job from X rows up (from the first filled with a formula row).
             'So best to fill from the most appropriate row.
-            If objectType = XDIFObjectType.List Then
+            If (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList) Then
                 Dim startColumn = region.ColumnFirst
                 For Each range As IRange In destinationRanges
                     If range.ColumnFirst = startColumn OrElse emptyRowIndexes.Contains(startColumn + range.ColumnFirst) Then

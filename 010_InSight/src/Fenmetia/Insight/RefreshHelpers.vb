@@ -453,12 +453,12 @@ Namespace Fenmetia.Insight
                      Dim objType As Configuration.XDIFObjectType = nm.GetObjectType()
                      Dim applyDefaultTableStyle As Boolean = False
                      Select Case objType
-                        Case Configuration.XDIFObjectType.DataValidation
+                        Case Configuration.XDIFObjectType.DataValidation, Configuration.XDIFObjectType.ValidationList
                            view = New DataValidation(uniqueId, application, True)
                            ' Data validation returns here. It skips the query, triggers,
                            ' definition save and disposal that follow.
                            Return view.DestinationRange
-                        Case Configuration.XDIFObjectType.DataList, Configuration.XDIFObjectType.DataRow
+                        Case Configuration.XDIFObjectType.DataList, Configuration.XDIFObjectType.DataRow, Configuration.XDIFObjectType.HeaderRowList, Configuration.XDIFObjectType.HeaderColumnList
                            Dim listView As DataList = New DataList(uniqueId, application, True)
                            view = listView
                            listView.InsertColumnHeaders = nm.GetShowColumnHeaders()
@@ -468,7 +468,7 @@ Namespace Fenmetia.Insight
                            If wkb.ProtectWindows Or wkb.ProtectStructure Then
                               Throw New InsightException(String.Format(ResourceHelper.GetString("Messages\ListsAndTables", "Unprotect_To_Refresh"), objName))
                            End If
-                        Case Configuration.XDIFObjectType.DataTable
+                        Case Configuration.XDIFObjectType.DataTable, Configuration.XDIFObjectType.Table
                            Dim tableView As DataTable = New DataTable(uniqueId, application)
                            view = tableView
                            tableView.InsertColumnHeaders = nm.GetShowColumnHeaders()
@@ -488,7 +488,7 @@ Namespace Fenmetia.Insight
                            ' third 1500. The count resets only when IsRefreshing is set to False.
                            CType(view, DataVisualisation).UpdateDelay = VisualisationUpdateDelay - (_numVisualisationsWaiting * 100)
 
-                        Case Configuration.XDIFObjectType.Pivot, Configuration.XDIFObjectType.PivotConnect
+                        Case Configuration.XDIFObjectType.Pivot, Configuration.XDIFObjectType.PivotConnect, Configuration.XDIFObjectType.FlattenedPivotTable
                            view = New Fenmetia.Insight.PivotTable(uniqueId, application)
 
                         Case Else
@@ -501,7 +501,7 @@ Namespace Fenmetia.Insight
 
                      Dim unresolvedValues As Boolean
 
-                     If objType = Configuration.XDIFObjectType.DataTable Then
+                     If objType = Configuration.XDIFObjectType.DataTable OrElse objType = Configuration.XDIFObjectType.Table Then
                         ' A column hash of -1 marks unresolved user values. They are loaded here
                         ' and saved back to the sheet after the query runs.
                         If nm.GetColumnHashCode() = -1 Then
@@ -532,7 +532,7 @@ Namespace Fenmetia.Insight
                      Dim filterState As AutoFilterInfo = Nothing
 
                      Select Case objType
-                        Case Configuration.XDIFObjectType.DataList, Configuration.XDIFObjectType.DataRow
+                        Case Configuration.XDIFObjectType.DataList, Configuration.XDIFObjectType.DataRow, Configuration.XDIFObjectType.HeaderRowList, Configuration.XDIFObjectType.HeaderColumnList
                            Dim listView As DataList = CType(view, DataList)
                            listView.AutoFilter = listView.HasFiltering()
                            ' The sheet's autofilter is captured before the list clears it, and it
@@ -541,10 +541,10 @@ Namespace Fenmetia.Insight
                            listView.ClearOrRemoveFilteringIfRequired()
                            listView.DefaultSortAndSelectItems()
                            CType(listView, DataListBase).ExecuteQuery(listView.SelectedItems, listView.SortItems, listView.FilterItems)
-                        Case Configuration.XDIFObjectType.DataValidation
+                        Case Configuration.XDIFObjectType.DataValidation, Configuration.XDIFObjectType.ValidationList
                            Dim datval = CType(view, DataValidation)
                            CType(datval, DataListBase).ExecuteQuery(datval.SelectedItems, datval.SortItems, Nothing)
-                        Case Configuration.XDIFObjectType.Pivot, Configuration.XDIFObjectType.PivotConnect
+                        Case Configuration.XDIFObjectType.Pivot, Configuration.XDIFObjectType.PivotConnect, Configuration.XDIFObjectType.FlattenedPivotTable
                            Dim pivotdata = CType(view, Fenmetia.Insight.PivotTable)
                            CType(pivotdata, DataListBase).ExecuteQuery(pivotdata.SelectedItems, pivotdata.SortItems, pivotdata.FilterItems)
                         Case Configuration.XDIFObjectType.Visualisation
@@ -553,7 +553,7 @@ Namespace Fenmetia.Insight
                            view.ExecuteQuery()
                      End Select
 
-                     If objType = Configuration.XDIFObjectType.DataTable AndAlso unresolvedValues Then
+                     If unresolvedValues Then
                         view.SaveUserValues(view.DestinationRange.Worksheet)
                      End If
                      Trace.WriteLine(String.Format("Building {0} '{1}'", objType.ToString, objName), "System")
