@@ -158,14 +158,14 @@ namespace Fenmetia.Insight.Configuration
                     case XDIFObjectType.VerticalList:
                         return GetRibbonButtonXML(DisplayName, "VerticalListDynamicMenuButton_Action", Name,
                                                   "FieldsMenu", DisplayName, this[false]);
-                    case XDIFObjectType.FieldChooser:
+                    case XDIFObjectType.ValidationList:
                         return GetRibbonButtonXML(DisplayName, "ValidationListDynamicMenuButton_Action", Name,
                                                   "FieldChooser", DisplayName, this[false]);
                     case XDIFObjectType.PivotTable:
                         return GetRibbonButtonXML(DisplayName, "PivotTableDynamicMenuButton_Action", Name,
                                                   "TableSummarizeWithPivot", DisplayName, this[false]);
-                    case XDIFObjectType.TabularPivot:
-                        return GetRibbonButtonXML(DisplayName, "TabularPivotTableDynamicMenuButton_Action", Name,
+                    case XDIFObjectType.FlattenedPivotTable:
+                        return GetRibbonButtonXML(DisplayName, "FlattenedPivotTableDynamicMenuButton_Action", Name,
                                                   "PivotSwitchRowColumn", DisplayName, this[false]);
                 }
                 return null;

@@ -399,8 +399,7 @@ Namespace Fenmetia.Insight
         End Function
 
         Private Shared Function IsPivotType(objectType As XDIFObjectType) As Boolean
-            Return objectType = XDIFObjectType.PivotTable OrElse objectType = XDIFObjectType.CubeTable OrElse
-                   objectType = XDIFObjectType.FlattenedPivotTable OrElse objectType = XDIFObjectType.TabularPivotTable
+            Return objectType = XDIFObjectType.PivotTable OrElse objectType = XDIFObjectType.FlattenedPivotTable
         End Function
 
         ''' <summary>

@@ -182,7 +182,7 @@ Public MustInherit Class SharedCallbacks
                     String.Format(ResourceHelper.GetString("Messages\ListsAndTables", "Cannot_Insert_Into_Automation_Sheet"), ResourceHelper.GetString("InsightStrings", "Lists"))
                     )
                 hasException = True
-            ElseIf Object_In.[In](listType, New Object() {XDIFObjectType.List_Pivot, XDIFObjectType.List_PivotCube}) Then
+            ElseIf Object_In.[In](listType, New Object() {XDIFObjectType.PivotTable, XDIFObjectType.FlattenedPivotTable}) Then
                 'Check if the sheet is protected, pivot tables cannot be inserted in a protected sheet.
                 If ExcelProviders.Application.ActiveSheet.ProtectContents Then
                     'The active sheet is protected.
@@ -217,7 +217,7 @@ Public MustInherit Class SharedCallbacks
                         Select Case listType
                             Case XDIFObjectType.List_Validation
                                 ListAndTableFunctions.InsertValidationList(insertObject.Name)
-                            Case XDIFObjectType.List_Pivot, XDIFObjectType.List_PivotCube
+                            Case XDIFObjectType.PivotTable, XDIFObjectType.FlattenedPivotTable
                                 ListAndTableFunctions.InsertPivotTable(
                                     New PivotTable(
                                         activeCell,
@@ -281,7 +281,7 @@ Public MustInherit Class SharedCallbacks
             End If
 
 
-            If Object_In.[In](listType, New Object() {XDIFObjectType.List_Pivot, XDIFObjectType.List_PivotCube}) Then
+            If Object_In.[In](listType, New Object() {XDIFObjectType.PivotTable, XDIFObjectType.FlattenedPivotTable}) Then
                 If ExcelProviders.Application.ActiveSheet.ProtectContents Then
                     Throw New Configuration.InsightException(
                         ResourceHelper.GetString("Messages\ListsAndTables", "Cannot_Insert_Pivot_Into_Protected_Sheet")
@@ -304,7 +304,7 @@ Public MustInherit Class SharedCallbacks
                     )
                 Case XDIFObjectType.List_Validation
                     ListAndTableFunctions.InsertValidationList(listName)
-                Case XDIFObjectType.List_Pivot, XDIFObjectType.List_PivotCube
+                Case XDIFObjectType.PivotTable, XDIFObjectType.FlattenedPivotTable
                     ListAndTableFunctions.InsertPivotTable(
                         New PivotTable(
                             activeCell,

@@ -1,6 +1,6 @@
 ' Stands in for ADODB (Microsoft ActiveX Data Objects): an in-memory recordset over rows of
 ' fields, with the members the Insight parts call (a fabricated, disconnected recordset that is
-' filled row by row and handed to a pivot cache).
+' filled row by row and handed to a pivot cache, which reads it from the first row to EOF).
 
 ''' <summary>
 ''' Rows of values over a set of fields. Fields are appended before Open; after Open, AddNew adds
@@ -77,6 +77,30 @@ Public Class Recordset
         Next
         _rows.Add(row)
         Position = _rows.Count - 1
+    End Sub
+
+    ''' <summary>True when the current position is after the last row (or there are none).</summary>
+    Public ReadOnly Property EOF As Boolean
+        Get
+            Return Position >= _rows.Count OrElse _rows.Count = 0
+        End Get
+    End Property
+
+    ''' <summary>True when the current position is before the first row (or there are none).</summary>
+    Public ReadOnly Property BOF As Boolean
+        Get
+            Return Position < 0 OrElse _rows.Count = 0
+        End Get
+    End Property
+
+    Public Sub MoveFirst()
+        If Not _isOpen Then Throw New InvalidOperationException("The recordset is not open.")
+        Position = 0
+    End Sub
+
+    Public Sub MoveNext()
+        If EOF Then Throw New InvalidOperationException("Either BOF or EOF is True.")
+        Position += 1
     End Sub
 
 End Class

@@ -389,6 +389,7 @@ namespace Excel
         public object Clear()
         {
             Sheet.CheckWritable();
+            PivotTable.RemoveCleared(Sheet, Areas_);
             foreach (var r in XlRanges()) r.Clear(XLClearOptions.All);
             Changed();
             return true;
@@ -397,6 +398,7 @@ namespace Excel
         public object ClearContents()
         {
             Sheet.CheckWritable();
+            PivotTable.RemoveCleared(Sheet, Areas_);
             foreach (var r in XlRanges()) r.Clear(XLClearOptions.Contents);
             Changed();
             return true;

@@ -69,7 +69,7 @@ namespace Excel
         public System.Collections.IEnumerator GetEnumerator() => _app.OpenWorkbooks.ToList().GetEnumerator();
     }
 
-    public class Workbook : MarshalByRefObject
+    public partial class Workbook : MarshalByRefObject
     {
         private readonly ApplicationClass _app;
         internal readonly XLWorkbook Book;
@@ -269,13 +269,17 @@ namespace Excel
     }
 
     /// <summary>
-    /// Stands in for a workbook's data connections. The stand-in's workbooks take no external
-    /// data, so the collection is empty, as Excel's is for a workbook without connections.
+    /// Stands in for a workbook's data connections: those of its external pivot caches (the
+    /// stand-in's workbooks take no other external data).
     /// </summary>
     public class Connections : MarshalByRefObject, System.Collections.IEnumerable
     {
         private readonly List<object> _connections = new List<object>();
-        internal Connections(Workbook book) { Parent = book; }
+        internal Connections(Workbook book)
+        {
+            Parent = book;
+            _connections.AddRange(book.PivotCacheList.Select(c => c.WorkbookConnection).Where(c => c != null));
+        }
         public ApplicationClass Application => Parent.Application;
         public Workbook Parent { get; }
         public int Count => _connections.Count;

@@ -759,7 +759,7 @@ Partial Public Class NameManager
         ' registry throw.
         Select Case GetObjectType()
 
-            Case XDIFObjectType.List, XDIFObjectType.Filter, XDIFObjectType.Popup, XDIFObjectType.Pivot, XDIFObjectType.PivotChild, XDIFObjectType.HeaderRowList, XDIFObjectType.HeaderColumnList, XDIFObjectType.ValidationList
+            Case XDIFObjectType.List, XDIFObjectType.Filter, XDIFObjectType.Popup, XDIFObjectType.Pivot, XDIFObjectType.FlattenedPivotTable, XDIFObjectType.PivotChild, XDIFObjectType.HeaderRowList, XDIFObjectType.HeaderColumnList, XDIFObjectType.ValidationList
                 Return ListManager.GetList(value)
 
             Case XDIFObjectType.Table

@@ -1,0 +1,117 @@
+Imports ExcelDna.Integration
+Imports ExcelDna.Integration.CustomUI
+Imports Fenmetia.Insight.Interfaces.Excel
+
+''' <summary>
+''' The ribbon's PivotTable and Flattened PivotTable menus on the activated add-in with the shipped
+''' configuration: a list's button is pressed as Excel presses it, the arguments dialog's OK runs
+''' the list's query against the local database, and the pivot table is made in the Excel stand-in
+''' from a pivot cache holding the query's records.
+''' </summary>
+<Collection("AddIn")>
+Public Class PivotTableTests
+
+    Private Class RibbonControl
+        Implements IRibbonControl
+        Public Property Id As String Implements IRibbonControl.Id
+        Public Property Tag As String Implements IRibbonControl.Tag
+        Public ReadOnly Property Context As Object Implements IRibbonControl.Context
+    End Class
+
+    Private ReadOnly _sheet As IWorksheet
+
+    Public Sub New()
+        AddIn.ActivateBehindTheLicenceCheck()
+        _sheet = ExcelProviders.Application.Workbooks.Add().Worksheets(0)
+        _sheet.Range("B2").Select()
+    End Sub
+
+    ''' <summary>Opens the dynamic menu and presses its button for the list named (onAction with its id and tag).</summary>
+    Private Shared Sub Press(menu As String, tag As String)
+        Dim ribbon As New InsightRibbon()
+        Dim content = XElement.Parse(CStr(CallByName(ribbon, menu & "_Content", CallType.Method, New RibbonControl With {.Id = menu})))
+        Dim button = content.Descendants().Single(Function(b) CStr(b.Attribute("tag")) = tag)
+        CallByName(ribbon, CStr(button.Attribute("onAction")), CallType.Method, New RibbonControl With {.Id = CStr(button.Attribute("id")), .Tag = tag})
+    End Sub
+
+    ''' <summary>Presses the list's button, types the region into the arguments dialog, presses OK and waits for what it queues.</summary>
+    Private Shared Sub Insert(menu As String, tag As String)
+        Using guard As New DialogGuard(Function(f) Not TypeOf f Is ArgumentsDialog)
+            Press(menu, tag)
+            Dim dialog = Application.OpenForms.OfType(Of ArgumentsDialog)().Single()
+            Dim box = dialog.Controls.Find("valueTextbox00", True).Single()
+            box.Focus()
+            box.Text = "North"
+            ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Return)
+            dialog.ButtonOK.PerformClick()
+            Assert.True(dialog.QueryTask.ContinueWith(Sub(t) Return).Wait(20000))
+            Dim deadline = Date.Now.AddSeconds(20)
+            Do
+                Application.DoEvents()
+                If ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex) > 0 Then Exit Do
+                Threading.Thread.Sleep(50)
+            Loop While Date.Now < deadline
+            Assert.Empty(guard.Closed)
+        End Using
+    End Sub
+
+    Private Function Values(address As String) As Object()
+        Return DirectCast(_sheet.Range(address).Value, Object(,)).Cast(Of Object)().ToArray()
+    End Function
+
+    <Fact>
+    Public Sub A_pivot_table_lays_out_the_lists_records_at_the_active_cell()
+        Insert("PivotTableDynamicMenu", "Customers")
+
+        Assert.Equal(1, _sheet.PivotTables().Count)
+        Assert.Equal({"name", "balance", "Alpha Ltd", 1200.5, "Gamma Inc", 310.0}, Values("B2:C4"))
+        Assert.IsType(Of PivotTable)(RangeHelpers.GetDataObject(_sheet.Range("B3")))
+    End Sub
+
+    <Fact>
+    Public Sub A_flattened_pivot_table_holds_the_records_for_the_fields_the_user_lays_out_in_tabular_form()
+        Insert("FlattenedPivotTableDynamicMenu", "Customers")
+
+        Dim pivot = _sheet.PivotTables()(0)
+        Assert.Equal(2, pivot.PivotCache().RecordSet.RecordCount)
+        Assert.Null(_sheet.Range("B2").Value)
+        ' Tabular form heads the field's column with its name (compact form would say Row Labels).
+        pivot.PivotFields()("name").Orientation = XlPivotFieldOrientation.xlRowField
+        Assert.Equal({"name", "Alpha Ltd", "Gamma Inc"}, Values("B2:B4"))
+    End Sub
+
+    ''' <summary>
+    ''' Excel cannot make a pivot table on a protected sheet: both pivot menus say so before asking
+    ''' for anything, and nothing is inserted.
+    ''' </summary>
+    <Theory>
+    <InlineData("PivotTableDynamicMenu")>
+    <InlineData("FlattenedPivotTableDynamicMenu")>
+    Public Sub A_pivot_table_is_refused_on_a_protected_sheet(menu As String)
+        _sheet.Protect()
+        Dim messages As New List(Of String)
+        Using guard As New DialogGuard(Nothing, Sub(f)
+                                                   messages.Add(String.Join(" ", {"MessageLabel", "DetailTextbox"}.SelectMany(Function(n) f.Controls.Find(n, True)).Select(Function(c) c.Text)))
+                                                   f.Close()
+                                               End Sub)
+            Press(menu, "Customers")
+            Assert.DoesNotContain(guard.Closed, Function(title) title.StartsWith("ArgumentsDialog"))
+        End Using
+
+        Assert.Contains(messages, Function(m) m.Contains("Cannot Insert Pivot Into Protected Sheet"))
+        Assert.Equal(0, _sheet.PivotTables().Count)
+    End Sub
+
+    <Fact>
+    Public Sub A_pivot_table_on_a_sheet_protected_since_is_not_edited()
+        Insert("PivotTableDynamicMenu", "Customers")
+        Dim pivot = DirectCast(RangeHelpers.GetDataObject(_sheet.Range("B3")), PivotTable)
+        _sheet.Protect()
+
+        Dim ex = Assert.Throws(Of InsightException)(Sub() ListAndTableFunctions.UpdatePivotTable(pivot, Nothing))
+
+        Assert.Equal("Cannot Edit Pivot On Protected Sheet", ex.Message)
+        Assert.Empty(Application.OpenForms.OfType(Of ArgumentsDialog)())
+    End Sub
+
+End Class
