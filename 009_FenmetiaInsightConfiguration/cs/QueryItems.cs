@@ -251,7 +251,7 @@ namespace Fenmetia.Insight.Configuration
         /// <summary>A pivot table needs at least one aggregated (data) column.</summary>
         public void ValidateAggregates(XDIFObjectType objectType)
         {
-            if ((objectType == XDIFObjectType.PivotTable || objectType == XDIFObjectType.TabularPivotTable) && Count > 0 && !this.Any(item => item.IsAggregate()))
+            if ((objectType == XDIFObjectType.PivotTable || objectType == XDIFObjectType.FlattenedPivotTable) && Count > 0 && !this.Any(item => item.IsAggregate()))
             {
                 throw new InsightException("A pivot table needs at least one column with an aggregate.");
             }

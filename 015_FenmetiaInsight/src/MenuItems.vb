@@ -92,7 +92,7 @@ Namespace Fenmetia.Insight
         End Sub
 
         Public Shared Sub InsertTabularPivotTable_Command()
-            SharedCallbacks.InsertList(XDIFObjectType.TabularPivotTable)
+            SharedCallbacks.InsertList(XDIFObjectType.FlattenedPivotTable)
         End Sub
 
         <ExcelDna.Integration.ExcelFunction(IsHidden:=True, IsMacroType:=True)> _
