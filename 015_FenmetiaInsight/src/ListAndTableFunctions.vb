@@ -270,6 +270,8 @@ Namespace Fenmetia.Insight
 
         ''' <summary>
         ''' Removes the object under the active cell (its cells and its names) once the user agrees.
+        ''' The question is owned by the form asking (the object manager), else by no window: a
+        ''' window handle that is no form (Excel's) is refused as owner where WinForms has no Win32.
         ''' </summary>
         Friend Shared Sub DeleteActiveObject(Optional owner As IWin32Window = Nothing)
             Dim activeCell As IRange = ExcelProviders.Application.ActiveCell
@@ -284,7 +286,7 @@ Namespace Fenmetia.Insight
                 typeText = names.GetObjectTypeString().ToLower()
             End Using
             Dim question = String.Format("Remove the {0} '{1}' from the worksheet?", typeText, dataObject.UserDefinedName)
-            If MessageBox.Show(If(owner, ExcelWindow.GetWin32Window()), question, AppSettingshelpers.ProductName,
+            If MessageBox.Show(owner, question, AppSettingshelpers.ProductName,
                                MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
 
             Using dataObject

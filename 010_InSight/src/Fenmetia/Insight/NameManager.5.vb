@@ -948,7 +948,8 @@ Partial Public Class NameManager
 
         For Each uvName As IName In GetParameterNameNames(Worksheet, UniqueId)
 
-            result.Add(uvName.Value)
+            ' A name's value is its formula (="Region"); the parameter's name is what it gives.
+            result.Add(Convert.ToString(Worksheet.Evaluate(uvName.Value)))
 
         Next
 

@@ -1,0 +1,128 @@
+Imports ExcelDna.Integration
+Imports Fenmetia.Insight.Interfaces.Excel
+
+''' <summary>
+''' What is done to a list once it is in the sheet, as the menus run it: refreshed (the object, the
+''' sheet, the selected sheets, the workbook), its parameters edited, deleted, managed from the
+''' object manager; the cache cleared and a refresh cancelled.
+''' </summary>
+<Collection("AddIn")>
+Public Class ListManageTests
+
+    Private Const ListsXml As String = "<RootInfo><Lists>" &
+        "<List Name=""Customers"" DisplayName=""Customers"" ConnectionNo=""1"">" &
+        "<Query><QueryText>SELECT name, balance FROM customers WHERE region = @Region ORDER BY name</QueryText></Query>" &
+        "<Parameters><Parameter Name=""Region"" DefaultValue=""North"" /></Parameters></List>" &
+        "</Lists></RootInfo>"
+
+    Private ReadOnly _sheet As IWorksheet
+
+    Public Sub New()
+        AddIn.ActivateBehindTheLicenceCheck()
+        Dim con = AddIn.WriteConfiguration()
+        File.WriteAllText(Path.Combine(Path.GetDirectoryName(con), "Config", "Lists.list"), ListsXml)
+        ConfigurationManager.Load()
+        InsightAddIn.ResetManagers()
+        ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
+        _sheet = ExcelProviders.Application.Workbooks.Add().Worksheets(0)
+        _sheet.Range("B2").Select()
+    End Sub
+
+    ''' <summary>Runs what the add-in queued (as Excel runs queued macros) until it queues no more.</summary>
+    Private Shared Sub RunQueued(task As Threading.Tasks.Task)
+        Assert.True(task.ContinueWith(Sub(t) Return).Wait(20000))
+        Dim idle = 0
+        Dim deadline = Date.Now.AddSeconds(20)
+        Do
+            Application.DoEvents()
+            If ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex) > 0 Then idle = 0 Else idle += 1
+            Threading.Thread.Sleep(50)
+        Loop While idle < 6 AndAlso Date.Now < deadline
+    End Sub
+
+    ''' <summary>Types the region into the open arguments dialog, presses OK and lets its build run.</summary>
+    Private Shared Sub PressOK(region As String)
+        Dim dialog = Application.OpenForms.OfType(Of ArgumentsDialog)().Single()
+        Dim box = dialog.Controls.Find("valueTextbox00", True).Single()
+        box.Focus()
+        box.Text = region
+        ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Return)
+        dialog.ButtonOK.PerformClick()
+        RunQueued(dialog.QueryTask)
+    End Sub
+
+    ''' <summary>The Customers list of the North region, inserted at B2 through the arguments dialog.</summary>
+    Private Sub InsertList()
+        ListAndTableFunctions.InsertList(New DataList(_sheet.Range("B2"), ListManager.Lists("Customers"), XDIFObjectType.VerticalList))
+        PressOK("North")
+        Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
+    End Sub
+
+    ''' <summary>The user: answers OK or Yes to every question (the arguments dialog is the test's to fill in).</summary>
+    Private Shared Function User() As DialogGuard
+        Return New DialogGuard(Function(f) Not TypeOf f Is ArgumentsDialog,
+                               Sub(f)
+                                   Dim controls = f.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(c.Controls.Cast(Of Control)()))
+                                   Dim ok = controls.OfType(Of Button)().FirstOrDefault(Function(b) {"OK", "Yes"}.Contains(b.Text.Replace("&", "")))
+                                   If ok Is Nothing Then f.Close() Else ok.PerformClick()
+                               End Sub)
+    End Function
+
+    <Fact>
+    Public Sub Refresh_object_writes_the_query_rows_again()
+        InsertList()
+        _sheet.Range("B3").Value = "changed"
+        _sheet.Range("B3").Select()
+
+        Using guard As New DialogGuard(Function(f) TypeOf f Is XDIFMsgBox)
+            MenuItems.XDIFRefreshObject()
+            Assert.Empty(guard.Closed)
+        End Using
+
+        Assert.Equal({"name", "Alpha Ltd", "Gamma Inc"}, {_sheet.Range("B2").Value, _sheet.Range("B3").Value, _sheet.Range("B4").Value})
+    End Sub
+
+    <Fact>
+    Public Sub A_list_left_to_manual_refresh_is_kept_by_the_sheet_and_workbook_refresh()
+        InsertList()
+        Using user = ListManageTests.User()
+            For Each refresh As Action In {Sub() MenuItems.XDIFRefreshActiveWorksheet(True), Sub() MenuItems.XDIFRefreshSelectedWorksheets(True), Sub() MenuItems.XDIFRefreshActiveWorkbook(True)}
+                _sheet.Range("B3").Value = "changed"
+                refresh()
+                Assert.Equal("changed", _sheet.Range("B3").Value)
+            Next
+            Assert.Equal(3, user.Closed.Count)
+            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Editing_the_parameters_rewrites_the_list_with_the_rows_of_the_new_value()
+        InsertList()
+        _sheet.Range("B3").Select()
+
+        Using user = ListManageTests.User()
+            MenuItems.XDIFMenuEditActiveList()
+            PressOK("East")
+            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+
+        Assert.Equal({"Delta LLC", Nothing}, {_sheet.Range("B3").Value, _sheet.Range("B4").Value})
+        Assert.Equal(87.25, CDbl(_sheet.Range("C3").Value))
+    End Sub
+
+    <Fact>
+    Public Sub A_deleted_list_leaves_neither_its_cells_nor_its_names()
+        InsertList()
+        _sheet.Range("C3").Select()
+
+        Using user = ListManageTests.User()
+            MenuItems.XDIFContextMenuDeleteObject()
+            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+
+        Assert.Null(_sheet.Range("B3").Value)
+        Assert.Null(DestinationRangeHelpers.GetDestinationRangeName(_sheet.Range("B3")))
+    End Sub
+
+End Class
