@@ -1438,7 +1438,7 @@ Namespace Fenmetia.Insight
                         lConfirm = MessageBoxCheckBox.Show(lPrompt, "Include locked formulas", MessageBoxCheckBoxType.YesNo,
                                                            ExcelWindow.GetWin32Window, True, RefreshHelpers.RefreshLockedCells)
                     End If
-                    If lConfirm = DialogResult.OK AndAlso lRange IsNot Nothing Then
+                    If (lConfirm = DialogResult.OK OrElse lConfirm = DialogResult.Yes) AndAlso lRange IsNot Nothing Then
                         PreRefresh()
                         PleaseWait.Show()
                         ' The checkbox choice is kept in RefreshLockedCells, which is also the
@@ -1514,7 +1514,8 @@ Namespace Fenmetia.Insight
                 lConfirm = MessageBoxCheckBox.Show(lPrompt, "Include locked formulas", MessageBoxCheckBoxType.YesNo,
                                                    ExcelWindow.GetWin32Window, True, RefreshHelpers.RefreshLockedCells)
             End If
-            If lConfirm = DialogResult.OK Then
+            ' The question is asked Yes/No; no question is an OK.
+            If lConfirm = DialogResult.OK OrElse lConfirm = DialogResult.Yes Then
                 ' Every worksheet of the workbook is refreshed, not only the selected ones, and
                 ' the checkbox state becomes the locked-cells setting.
                 RefreshWorksheets(workbook.Worksheets, MessageBoxCheckBox.CheckBoxChecked)
@@ -1542,7 +1543,8 @@ Namespace Fenmetia.Insight
                 lConfirm = MessageBoxCheckBox.Show(lPrompt, "Include locked formulas", MessageBoxCheckBoxType.YesNo,
                                                    ExcelWindow.GetWin32Window, True, RefreshHelpers.RefreshLockedCells)
             End If
-            If lConfirm = DialogResult.OK Then
+            ' The question is asked Yes/No; no question is an OK.
+            If lConfirm = DialogResult.OK OrElse lConfirm = DialogResult.Yes Then
                 RefreshWorksheets(worksheets, MessageBoxCheckBox.CheckBoxChecked)
             End If
         End Sub

@@ -83,15 +83,28 @@ Public Class ListManageTests
     End Sub
 
     <Fact>
-    Public Sub A_list_left_to_manual_refresh_is_kept_by_the_sheet_and_workbook_refresh()
+    Public Sub The_sheet_the_selected_sheets_and_the_workbook_refresh_their_automatic_lists_once_confirmed()
         InsertList()
         Using user = ListManageTests.User()
+            ' Left to manual refresh (a list's default), the list keeps what was typed into it.
+            _sheet.Range("B3").Value = "changed"
+            MenuItems.XDIFRefreshActiveWorksheet(True)
+            Assert.Equal("changed", _sheet.Range("B3").Value)
+
+            ' The list's options set to Automatic, as the options dialog rebuilds it.
+            Dim list = RangeHelpers.GetDataObject(_sheet.Range("B3"))
+            Dim values As New ArgumentsDialogValues(list.ObjectType, list.XDIFObject)
+            Using names As New NameManager(list.UniqueId, ExcelProviders.Application)
+                values.LoadFromWorkBook(names)
+            End Using
+            values.Options.RefreshMode = RefreshUpdateMode.Automatic
+            ListAndTableFunctions.UpdateObject(list, values)
+
             For Each refresh As Action In {Sub() MenuItems.XDIFRefreshActiveWorksheet(True), Sub() MenuItems.XDIFRefreshSelectedWorksheets(True), Sub() MenuItems.XDIFRefreshActiveWorkbook(True)}
                 _sheet.Range("B3").Value = "changed"
                 refresh()
-                Assert.Equal("changed", _sheet.Range("B3").Value)
+                Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
             Next
-            Assert.Equal(3, user.Closed.Count)
             Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using
     End Sub
