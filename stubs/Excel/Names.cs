@@ -73,6 +73,8 @@ namespace Excel
                 else if (!(refersTo is string)) formula = Convert.ToString(refersTo, System.Globalization.CultureInfo.InvariantCulture);
                 else formula = "\"" + formula.Replace("\"", "\"\"") + "\"";
             }
+            // Excel keeps a name that refers to nothing ("="); ClosedXML needs a formula, so the empty text stands in.
+            if (formula.Trim().Length == 0) formula = "\"\"";
             var names = scope == null ? _book.Book.DefinedNames : scope.Sheet.DefinedNames;
             if (names.TryGetValue(name, out var existing)) existing.SetRefersTo(formula);
             else existing = names.Add(name, formula);

@@ -81,6 +81,32 @@ Public Class PivotTableTests
     End Sub
 
     ''' <summary>
+    ''' A pivot table groups by its columns without an aggregate, each item collapsed to one row,
+    ''' and totals its aggregated column per item and overall (the columns and their aggregates as
+    ''' the query editor gives them).
+    ''' </summary>
+    <Fact>
+    Public Sub A_pivot_table_totals_its_aggregated_column_for_each_item_of_its_grouped_column()
+        Dim list = ListManager.Lists("Customers")
+        Dim result As New System.Data.DataTable()
+        result.Columns.Add("name")
+        result.Columns.Add("balance", GetType(Decimal))
+        Dim items = SelectItem.GetSelectItemsFromExecutionResult(result)
+        items(1).Group = "Sum"
+        Dim settings As New ArgumentsDialogValues(XDIFObjectType.PivotTable, list) With {.UserValues = {"North"}}
+        settings.SetQueryItems(items, New SortItemCollection(), New FilterItemCollection())
+
+        ' As the options editor does it, with Excel held in manual mode.
+        Using state As New ExcelStateManager
+            state.SetToManual()
+            ListAndTableFunctions.UpdateObject(New PivotTable(_sheet.Range("B2"), list, XDIFObjectType.PivotTable), settings)
+            state.RestoreFromManual()
+        End Using
+
+        Assert.Equal({"name", "balance", "Sum of balance", "Alpha Ltd", Nothing, 1200.5, "Gamma Inc", Nothing, 310.0, "Grand Total", Nothing, 1510.5}, Values("B2:D5"))
+    End Sub
+
+    ''' <summary>
     ''' Excel cannot make a pivot table on a protected sheet: both pivot menus say so before asking
     ''' for anything, and nothing is inserted.
     ''' </summary>

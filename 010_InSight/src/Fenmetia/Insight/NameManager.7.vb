@@ -200,7 +200,7 @@ Partial Public Class NameManager
 #Region "Select Item Get values"
     Private ReadOnly Property SelectItemAggregateName(index As Integer) As String
         Get
-            Return SelectItemAggregateName & index.ToString("00")
+            Return Me.SelectItemAggregateName & index.ToString("00")
         End Get
     End Property
 
@@ -212,7 +212,7 @@ Partial Public Class NameManager
 
     Private ReadOnly Property SelectItemFormulaName(index As Integer) As String
         Get
-            Return SelectItemFormulaName & index.ToString("00")
+            Return Me.SelectItemFormulaName & index.ToString("00")
         End Get
     End Property
 
@@ -224,7 +224,7 @@ Partial Public Class NameManager
 
     Private ReadOnly Property SelectItemTypeName(index As Integer) As String
         Get
-            Return SelectItemTypeName & index.ToString("00")
+            Return Me.SelectItemTypeName & index.ToString("00")
         End Get
     End Property
 
@@ -240,7 +240,7 @@ Partial Public Class NameManager
     ''' </summary>
     Private ReadOnly Property SelectItemRangeName(index As Integer) As String
         Get
-            Return SelectItemRangeName & index.ToString("00")
+            Return Me.SelectItemRangeName & index.ToString("00")
         End Get
     End Property
 
@@ -252,7 +252,7 @@ Partial Public Class NameManager
 
     Private ReadOnly Property SelectItemColumnName(index As Integer) As String
         Get
-            Return SelectItemColumnName & index.ToString("00")
+            Return Me.SelectItemColumnName & index.ToString("00")
         End Get
     End Property
 
@@ -264,7 +264,7 @@ Partial Public Class NameManager
 
     Private ReadOnly Property SelectItemAlias(index As Integer) As String
         Get
-            Return SelectItemAlias & index.ToString("00")
+            Return Me.SelectItemAlias & index.ToString("00")
         End Get
     End Property
 
@@ -276,7 +276,7 @@ Partial Public Class NameManager
 
     Private ReadOnly Property SelectItemVisibleName(index As Integer) As String
         Get
-            Return SelectItemVisibleName & index.ToString("00")
+            Return Me.SelectItemVisibleName & index.ToString("00")
         End Get
     End Property
 
@@ -294,7 +294,7 @@ Partial Public Class NameManager
 
     Private ReadOnly Property SelectItemGroupName(index As Integer) As String
         Get
-            Return SelectItemGroupName & index.ToString("00")
+            Return Me.SelectItemGroupName & index.ToString("00")
         End Get
     End Property
 
@@ -306,7 +306,7 @@ Partial Public Class NameManager
 
     Private ReadOnly Property SelectItemPathName(index As Integer) As String
         Get
-            Return SelectItemPathName & index.ToString("00")
+            Return Me.SelectItemPathName & index.ToString("00")
         End Get
     End Property
 
@@ -318,7 +318,7 @@ Partial Public Class NameManager
 
     Private ReadOnly Property SelectItemFormatStringName(index As Integer) As String
         Get
-            Return SelectItemFormatStringName & index.ToString("00")
+            Return Me.SelectItemFormatStringName & index.ToString("00")
         End Get
     End Property
 

@@ -110,7 +110,7 @@ Namespace Fenmetia.Insight
         ''' </summary>
         Private ReadOnly Property [SortItemColumnName](index As Integer) As String
             Get
-                Return SortItemColumnName & index.ToString("00")
+                Return Me.SortItemColumnName & index.ToString("00")
             End Get
         End Property
         Private ReadOnly Property SortItemColumnName As String
@@ -120,7 +120,7 @@ Namespace Fenmetia.Insight
         End Property
         Private ReadOnly Property [SortItemAlias](index As Integer) As String
             Get
-                Return SortItemAlias & index.ToString("00")
+                Return Me.SortItemAlias & index.ToString("00")
             End Get
         End Property
         Private ReadOnly Property SortItemAlias As String
@@ -135,7 +135,7 @@ Namespace Fenmetia.Insight
         End Property
         Private ReadOnly Property SortItemPathName(index As Integer) As String
             Get
-                Return SortItemPathName & index.ToString("00")
+                Return Me.SortItemPathName & index.ToString("00")
             End Get
         End Property
         Private ReadOnly Property SortItemOrderByName As String
@@ -145,7 +145,7 @@ Namespace Fenmetia.Insight
         End Property
         Private ReadOnly Property SortItemOrderByName(index As Integer) As String
             Get
-                Return SortItemOrderByName & index.ToString("00")
+                Return Me.SortItemOrderByName & index.ToString("00")
             End Get
         End Property
         Public Sub SaveSortItems(SortItems As IEnumerable(Of SortItem))
