@@ -1388,6 +1388,7 @@ Namespace Fenmetia.Insight
         ''' </summary>
         <ExcelDna.Integration.ExcelFunction(IsHidden:=True, IsMacroType:=True)> _
         Public Shared Function XDIFRefreshObject() As Object
+            Dim lHasSemaphore As Boolean
             Try
                 Using comApplication As New ExcelDnaCOMProvider.Application(ExcelDnaUtil.Application, False)
                     Dim lSelection = ThreadUtil.Invoke(Function() comApplication.Selection)
@@ -1397,8 +1398,9 @@ Namespace Fenmetia.Insight
                     PreRefresh()
                     PleaseWait.Show()
                     ' The semaphore is held for the whole RefreshRange call and released in
-                    ' Finally.
-                    ExcelHandlers.semaphore.WaitOne()
+                    ' Finally (when it was taken: a refresh refused before, e.g. while a cancel is
+                    ' pending, has none to give back).
+                    lHasSemaphore = ExcelHandlers.semaphore.WaitOne()
                     RefreshHelpers.RefreshRange(lRange, False, True)
                 End Using
             Catch ex As AccessViolationException
@@ -1414,7 +1416,7 @@ Namespace Fenmetia.Insight
 
             Finally
                 PleaseWait.Hide()
-                ExcelHandlers.semaphore.Release()
+                If lHasSemaphore Then ExcelHandlers.semaphore.Release()
             End Try
 
             Return Nothing

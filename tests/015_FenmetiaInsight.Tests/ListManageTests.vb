@@ -138,4 +138,40 @@ Public Class ListManageTests
         Assert.Null(DestinationRangeHelpers.GetDestinationRangeName(_sheet.Range("B3")))
     End Sub
 
+    <Fact>
+    Public Sub A_cancelled_refresh_refreshes_nothing_until_the_engine_is_idle_again()
+        InsertList()
+        _sheet.Range("B3").Value = "changed"
+        _sheet.Range("B3").Select()
+
+        Using user = ListManageTests.User()
+            MenuItems.XDIFMenuCancelRefresh()
+            Assert.True(Globals.DataEngine.IsCancellationRequested)
+            MenuItems.XDIFRefreshObject()
+
+            Assert.Contains(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+        Assert.Equal("changed", _sheet.Range("B3").Value)
+
+        Dim deadline = Date.Now.AddSeconds(10)
+        While Globals.DataEngine.IsCancellationRequested AndAlso Date.Now < deadline
+            Threading.Thread.Sleep(100)
+        End While
+        MenuItems.XDIFRefreshObject()
+        Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
+    End Sub
+
+    <Fact>
+    Public Sub Clearing_the_cache_drops_the_query_results_the_engine_holds()
+        InsertList()
+        Assert.NotEqual(0, Globals.DataEngine.GetQueryCacheStatistics()("Completed Queries"))
+
+        Using user = ListManageTests.User()
+            MenuItems.XDIFMenuClearCache()
+            Assert.Single(user.Closed)
+        End Using
+
+        Assert.Equal(0, Globals.DataEngine.GetQueryCacheStatistics()("Completed Queries"))
+    End Sub
+
 End Class
