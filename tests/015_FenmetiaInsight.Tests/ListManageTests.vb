@@ -174,4 +174,60 @@ Public Class ListManageTests
         Assert.Equal(0, Globals.DataEngine.GetQueryCacheStatistics()("Completed Queries"))
     End Sub
 
+    <Fact>
+    Public Sub Reset_rebuilds_the_list_from_its_query()
+        InsertList()
+        _sheet.Range("B3").Value = "changed"
+        _sheet.Range("B3").Select()
+
+        Using user = ListManageTests.User()
+            MenuItems.XDIFResetObject()
+            Assert.Empty(user.Closed)
+        End Using
+
+        Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
+    End Sub
+
+    <Fact>
+    Public Sub The_query_editor_rebuilds_the_list_on_OK_and_leaves_it_on_Cancel()
+        InsertList()
+        _sheet.Range("B3").Value = "changed"
+        _sheet.Range("B3").Select()
+
+        Using user As New DialogGuard(act:=Sub(f) f.Close())
+            MenuItems.XDIFMenuEditColumnsActiveList()
+            Assert.Contains(user.Closed, Function(title) title.StartsWith(": Query Editor"))
+        End Using
+        Assert.Equal("changed", _sheet.Range("B3").Value)
+
+        Using user = ListManageTests.User()
+            MenuItems.XDIFMenuEditColumnsActiveList()
+            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+        Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
+    End Sub
+
+    <Fact>
+    Public Sub The_object_manager_lists_the_sheet_s_list_and_deletes_it()
+        InsertList()
+        Call New InsightRibbon().ListAndTableManagerButton_Action(Nothing)
+        Dim manager = ObjectManager.Instance
+        Try
+            Dim deadline = Date.Now.AddSeconds(10)
+            Do
+                Application.DoEvents()
+            Loop Until manager.NameInfoCollectionBindingSource.Count > 0 OrElse Date.Now > deadline
+            Assert.Equal("Customers 1", CType(manager.NameInfoCollectionBindingSource(0), NameInfo).UserDefinedName)
+
+            Using user = ListManageTests.User()
+                manager.DeleteButton.PerformClick()
+                Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+            End Using
+            Assert.Equal(0, manager.NameInfoCollectionBindingSource.Count)
+            Assert.Null(_sheet.Range("B3").Value)
+        Finally
+            manager.Close()
+        End Try
+    End Sub
+
 End Class
