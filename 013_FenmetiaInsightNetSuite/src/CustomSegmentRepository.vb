@@ -22,9 +22,9 @@ Public Class CustomSegmentRepository
     End Property
 
     Public Function Get_ByName(name As String, customFieldType As CustomFieldType) As CustomFieldInfo
-        ' Matches on ScriptId, not Name, and both the script id and the field type must agree;
-        ' returns Nothing when no field matches.
-        Return GetAll().FirstOrDefault(Function(cs) cs.ScriptId = name AndAlso cs.CustomFieldType = customFieldType)
+        ' A journal mapping names a field by its script id, a budget upload by the segment's name
+        ' (its label); the field type must agree too. Returns Nothing when no field matches.
+        Return GetAll().FirstOrDefault(Function(cs) (cs.ScriptId = name OrElse cs.Name = name) AndAlso cs.CustomFieldType = customFieldType)
     End Function
 
     Public Function GetAll() As IEnumerable(Of CustomFieldInfo)
@@ -51,6 +51,11 @@ Public Class CustomSegmentRepository
                         Dim columnField = CType(r, WebServices.TransactionColumnCustomField)
                         Return New CustomFieldInfo(columnField)
                     End Function)
+
+                LogText("Searching for possible Budget custom records")
+                LoadCustomSegments(
+                    WebServices.GetCustomizationType.otherCustomField,
+                    Function(r) New CustomFieldInfo(CType(r, WebServices.OtherCustomField)))
             Finally
                 ' Logout sits in Finally so the session is closed even when Login or any
                 ' lookup throws.

@@ -259,6 +259,9 @@ Public MustInherit Class UploadManager
     Dim connectEventArgs As New CancelEventArgs
     OnConnecting(connectEventArgs)
 
+    ' The custom fields are loaded before the session is taken: loading signs in on its own, and
+    ' the service allows one session at a time.
+    If Not connectEventArgs.Cancel Then CustomSegmentRepository.GetAll()
     Service.Login()
     If connectEventArgs.Cancel Then Return False
 

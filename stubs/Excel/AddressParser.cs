@@ -81,7 +81,7 @@ namespace Excel
             if (area.HasValue) return new Range(sheet, new[] { area.Value });
             // A defined name: the sheet's own names first, then the workbook's.
             var name = sheet.Names.Find(text) ?? (bang < 0 ? sheet.Book.Names.Find(text) : null);
-            if (name == null) return null;
+            if (name == null) return Constants.ResolveStructured(sheet.Book, text);
             return name.RefersToRangeOrNull();
         }
 

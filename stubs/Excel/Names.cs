@@ -70,6 +70,7 @@ namespace Excel
             {
                 formula = Convert.ToString(refersTo);
                 if (formula.StartsWith("=")) formula = formula.Substring(1);
+                else if (refersTo is Array values) formula = Constants.FormatArray(values);
                 else if (!(refersTo is string)) formula = Convert.ToString(refersTo, System.Globalization.CultureInfo.InvariantCulture);
                 else formula = "\"" + formula.Replace("\"", "\"\"") + "\"";
             }

@@ -188,6 +188,9 @@ namespace Excel
             text = text.Trim();
             var asRange = AddressParser.Resolve(Application, text.TrimStart('='), this);
             if (asRange != null) return asRange;
+            // An array constant, or a name that refers to one, gives its values.
+            var array = Constants.ParseArray(text) ?? Constants.ParseArray((Names.Find(text.TrimStart('=')) ?? Book.Names.Find(text.TrimStart('=')))?.RefersTo);
+            if (array != null) return array;
             try
             {
                 return CellValues.ToObject(Sheet.Evaluate(text.TrimStart('='), null), false);

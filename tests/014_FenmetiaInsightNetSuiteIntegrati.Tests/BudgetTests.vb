@@ -23,7 +23,7 @@ Public Class BudgetTests
     End Function
 
     ''' <summary>What BudgetUploadSettingsController does from ShowForm to Save.</summary>
-    Private Shared Sub DefineRanges(host As Host, sheet As IWorksheet, accounts As String, Optional classes As String = "")
+    Private Shared Sub DefineRanges(host As Host, sheet As IWorksheet, accounts As String, Optional classes As String = "", Optional region As String = "")
         sheet.Activate()
         Dim names As New BudgetImportNameManager(host.Application, sheet)
         Dim settings As New BudgetUploadSettingsViewModelStrict(host.Application)
@@ -32,6 +32,7 @@ Public Class BudgetTests
             .Accounts = accounts : .AccountDetail = "Row Headers" : .IsAccountCode = True
             .Periods = "$B$1:$C$1" : .PeriodDetail = "Column Headers"
             .Subsidiaries = "$E$1" : .BudgetCategory = "$E$2" : .Classes = classes
+            If region <> "" Then .CustomSegments = {New BudgetUploadFieldDefinition With {.Name = "Region", .Value = region}}
         End With
         Validator.ValidateObject(settings, New ValidationContext(settings), True)
         names.SaveBudgetUploadSheetSettings(settings)
@@ -104,6 +105,10 @@ Public Class BudgetTests
                 sheet.Selected = True
             Next
             names.Save(upload)
+            ' The choice is kept in the workbook (an array name) and offered again.
+            Dim again As New BudgetUploadViewModel()
+            names.Load(again)
+            Assert.Equal({"North", "South"}, again.Sheets.Where(Function(s) s.Selected).Select(Function(s) s.Name).OrderBy(Function(n) n))
             Dim uploads As New List(Of BudgetUpload)
             For Each sheet In upload.Sheets.Where(Function(s) s.Selected)
                 Dim values As New BudgetUploadSheetValues(host.Application)
@@ -131,6 +136,25 @@ Public Class BudgetTests
             Assert.Equal("Budget Upload Summary", summary.Name)
             Assert.Equal({"North", "South"}, {CStr(summary.Cells(14, 2).Value), CStr(summary.Cells(15, 2).Value)}.OrderBy(Function(n) n))
             Assert.Contains(host.Server.BaseUrl & "/app/webservices/syncstatus.nl", CStr(summary.Cells(12, 4).Formula))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BudgetUpload_WithACustomSegment_PostsTheSegmentsValue()
+        Using host As New Host()
+            Dim sheet = BudgetSheet(host, "North", {"6000", 10, 11})
+            sheet.Range("F1").Value = "South"
+            DefineRanges(host, sheet, "$A$2", region:="$F$1")
+            Dim values As New BudgetUploadSheetValues(host.Application)
+            values.Load("North", True)
+
+            Dim results = New BudgetUploadManager(host.Service(), Nothing, Nothing).Upload(Factory.CreateBudgetUploads(values))
+
+            Assert.Equal(0, results.TotalErrorCount)
+            ' The budget's Region (custom segment field 1) is the seeded value South (custom record 2).
+            Dim budget = host.Records("Budget").Single(Function(b) Host.Field(b, "internalId") <> "1")
+            Dim region = budget.Descendants().Single(Function(e) e.Parent.Name.LocalName = "customFieldList")
+            Assert.Equal({"1", "2"}, {region.Attribute("internalId").Value, Host.RefId(region, "value")})
         End Using
     End Sub
 

@@ -93,10 +93,12 @@ Public Class JournalTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub PostToNetSuite_PostsTheMappedJournal_AndWritesTheSummary()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub PostToNetSuite_PostsTheMappedJournal_AndWritesTheSummary(linesOverCells As Boolean)
         Using host As New Host()
-            MapJournal(host, linesOverCells:=True)
+            MapJournal(host, linesOverCells)
 
             ' SheetMappingUploadController: the mappings of the chosen sheet, converted and posted.
             Dim journals = New SheetMappingConverter(host.Application).ConvertToEntities(Of JournalHeader)(MappingService(host).GetBySheetName("Journal"))

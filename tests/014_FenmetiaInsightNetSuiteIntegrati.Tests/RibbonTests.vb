@@ -1,6 +1,12 @@
+Imports System.Collections.Concurrent
+Imports System.IO
+Imports ExcelDna.Integration.CustomUI
+Imports Fenmetia.Insight.Configuration
+
 ''' <summary>
 ''' The ribbon the host loads with the add-in: its XML (GetCustomUI) names callbacks that
-''' NetSuiteRibbon holds, and the control the custom segment load invalidates.
+''' NetSuiteRibbon holds, and the control the custom segment load invalidates; and its own steps
+''' when the add-in has tested its connections and is activated.
 ''' </summary>
 Public Class RibbonTests
 
@@ -13,6 +19,86 @@ Public Class RibbonTests
             Assert.Contains("BudgetUploadSettings_Action", callbacks)
             Assert.All(callbacks, Sub(name) Assert.NotNull(GetType(NetSuiteRibbon).GetMethod(name)))
             Assert.Contains(ui.Descendants(), Function(e) e.Attribute("id")?.Value = "BudgetUploadSettings")
+        End Using
+    End Sub
+
+    ''' <summary>The ribbon as Office hands it to onLoad; keeps what the add-in invalidates.</summary>
+    Private NotInheritable Class RibbonUI
+        Implements IRibbonUI
+        Public ReadOnly Invalidated As New ConcurrentQueue(Of String)
+        Public Sub Invalidate() Implements IRibbonUI.Invalidate
+            Invalidated.Enqueue("")
+        End Sub
+        Public Sub InvalidateControl(ControlID As String) Implements IRibbonUI.InvalidateControl
+            Invalidated.Enqueue(ControlID)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A NetSuite connection as the add-in loads it from its providers and .con files (account and
+    ''' role given, no URLs, no token yet), with the user's credentials.
+    ''' </summary>
+    Private Shared Function NetSuiteConnection() As Connection
+        Dim folder = Path.Combine(Path.GetTempPath(), "NetSuiteRibbonTests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim providers = Path.Combine(folder, "Providers.xml"), con = Path.Combine(folder, "Insight.con")
+        File.WriteAllText(providers,
+            <RootInfo><DataProviders>
+                <DataProvider Name="B4E0B179-FF74-4460-AA57-9AB7D18B7537" Description="NetSuite" Type="System.Data.Odbc.OdbcConnection" Assembly="System.Data" ParameterPrefix="?">
+                    <Parameters><Parameter Name="NetSuiteAccountNo"/><Parameter Name="NetSuiteRoleId"/></Parameters>
+                </DataProvider>
+            </DataProviders></RootInfo>.ToString())
+        File.WriteAllText(con,
+            <RootInfo>
+                <Connections>
+                    <Connection ConnectionNo="1" DataProviderName="B4E0B179-FF74-4460-AA57-9AB7D18B7537" Description="NetSuite">
+                        <Parameters>
+                            <Parameter Name="NetSuiteAccountNo" DefaultValue="TSTDRV1234"/>
+                            <Parameter Name="NetSuiteRoleId" DefaultValue="3"/>
+                        </Parameters>
+                    </Connection>
+                </Connections>
+                <Licenses><License Name="Insight" MaxUserCount="5"/></Licenses>
+            </RootInfo>.ToString())
+        RegistryManager.SetValue("ConfigurationFile", con)
+        ConfigurationManager.Instance.LoadFile(New ConfigurationFile(providers))
+        HelperFunctions.ConnectionFilePath = con
+        Assert.True(HelperFunctions.ReloadConnectionFile())
+        ConnectionManager.LoadFromConfigurationManager()
+        Dim connection = ConnectionManager.GetConnection(1)
+        connection.Parameters.DefaultUserValues()
+        ConnectionManager.SetCredentials(connection, "jane.smith@example.com", Encryption.EncryptString("Passw0rd!"), True)
+        Return connection
+    End Function
+
+    <Fact>
+    Public Sub ConnectionsTested_TakesTheDataCentreUrls_IssuesAndKeepsAToken_AndActivationLoadsTheCustomSegments()
+        Using host As New Host(Host.ConfiguredPort)
+            Dim connection = NetSuiteConnection()
+            Dim ui As New RibbonUI()
+            Call New NetSuiteRibbon().Ribbon_Loaded(ui)
+
+            ' Connections tested: the account's data centre (asked at the configured web service) and a new token.
+            NetSuiteRibbon.Insight_AddIn_ConnectionsTested(EventArgs.Empty)
+
+            Assert.Equal({host.Server.BaseUrl, host.Server.BaseUrl}, {connection.Parameters("NetSuiteUrl").UserValue.Value, connection.Parameters("NetSuiteWebServiceUrl").UserValue.Value})
+            Dim token = CStr(connection.Parameters("NetSuiteTokenId").UserValue.Value)
+            Assert.False(String.IsNullOrEmpty(token))
+            Assert.Null(New NetSuiteWebService(New NetSuiteCredentialManager(connection).WebServicesCredentials).GetTokenInfo().Error)
+            ' Tested again: the token kept in the user's settings is checked and stays.
+            NetSuiteRibbon.Insight_AddIn_ConnectionsTested(EventArgs.Empty)
+            Assert.Equal(token, CStr(connection.Parameters("NetSuiteTokenId").UserValue.Value))
+
+            ' Activated: the budget custom segments load in the background, then the ranges button is asked again.
+            NetSuiteRibbon.InsightAddIn_Activated(EventArgs.Empty)
+            Dim started = Date.Now
+            While Not ui.Invalidated.Contains("BudgetUploadSettings") AndAlso Date.Now < started.AddSeconds(30)
+                Threading.Thread.Sleep(50)
+            End While
+            Dim region As CustomSegmentInfo = Nothing
+            Assert.True(CustomSegmentManager.TryGetCustomSegment("Region", region))
+            Assert.Equal({"North", "South"}, region.CustomRecordValues.Keys.OrderBy(Function(k) k))
+            Assert.True(New NetSuiteRibbon().EnableMappingControl(Nothing))
         End Using
     End Sub
 

@@ -18,7 +18,8 @@ Public NotInheritable Class Host
     Public ReadOnly Workbook As IWorkbook
     Public ReadOnly Server As NetSuiteServer
 
-    Public Sub New()
+    ''' <summary>Starts the stand-in on <paramref name="port"/> (a free one by default).</summary>
+    Public Sub New(Optional port As Integer = 0)
         Dim excel = CreateObject("Excel.Application")
         ExcelDna.Integration.ExcelDnaUtil.Application = excel
         Application = New Global.Fenmetia.Insight.ExcelDnaCOMProvider.Application(excel, True)
@@ -26,8 +27,19 @@ Public NotInheritable Class Host
         Global.Fenmetia.Insight.Configuration.ExcelProviders.SpreadsheetGearApplication = New Global.Fenmetia.Insight.SpreadsheetGearProvider.Application()
         Workbook = Application.Workbooks.Add()
         Server = New NetSuiteServer(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seed.xml"))
-        Server.Start()
+        Server.Start(port)
     End Sub
+
+    ''' <summary>
+    ''' The port of the web service the calls made before sign-in go to (013's setting
+    ''' Insight_NetSuite_Netsuite_WebServices_NetSuiteService, in this project's App.config).
+    ''' </summary>
+    Public Shared ReadOnly Property ConfiguredPort As Integer
+        Get
+            Dim section = DirectCast(Global.System.Configuration.ConfigurationManager.GetSection("applicationSettings/Fenmetia.Insight.NetSuite.My.MySettings"), Global.System.Configuration.ClientSettingsSection)
+            Return New Uri(section.Settings.Get("Insight_NetSuite_Netsuite_WebServices_NetSuiteService").Value.ValueXml.InnerText).Port
+        End Get
+    End Property
 
     Public Function Credential() As NetSuiteWebServiceCredential
         Return New NetSuiteWebServiceCredential(Server.BaseUrl, Server.BaseUrl, "jane.smith@example.com", "Passw0rd!", "TSTDRV1234", "3",
