@@ -129,4 +129,17 @@ Public Class ListInsertTests
         Assert.Empty(_sheet.ListObjects.Cast(Of IListObject)())
     End Sub
 
+    <Fact>
+    Public Sub No_list_is_inserted_into_the_automation_sheet()
+        Dim automation = _sheet.Parent.Worksheets(AutomationSheetHelper.CreateAutomationSheet())
+        automation.Activate()
+        automation.Range("B2").Select()
+
+        Assert.Equal(1, Insert("VerticalListDynamicMenu", "Customers").Count)
+        Assert.Equal(1, Insert("ValidationListDynamicMenu", "Regions").Count)
+
+        Assert.Null(automation.Range("B2").Value)
+        Assert.Null(DestinationRangeHelpers.GetDestinationRangeName(automation.Range("B2")))
+    End Sub
+
 End Class
