@@ -436,19 +436,20 @@ namespace Fenmetia.Insight.Configuration
         }
 
         /// <summary>
-        /// Sets attributes of the children of the matching elements: controlStrings maps
-        /// "childId.attribute" to the value.
+        /// Sets attributes of the children of the matching elements: controlStrings maps a
+        /// child's id to its attributes' names and values.
         /// </summary>
-        public void ReplaceChildAttributes(string elementName, string idAttributeName, string childIdAttributeName, string idAttributeValue, IDictionary<string, string> controlStrings)
+        public void ReplaceChildAttributes(string elementName, string idAttributeName, string childIdAttributeName, string idAttributeValue, IDictionary<string, IDictionary<string, string>> controlStrings)
         {
             foreach (var element in Elements(elementName, idAttributeName, idAttributeValue))
             {
-                foreach (var child in element.ChildNodes.OfType<XmlElement>())
+                foreach (var child in element.GetElementsByTagName("*").OfType<XmlElement>())
                 {
-                    var childId = child.GetAttribute(childIdAttributeName);
-                    foreach (var entry in controlStrings.Where(e => e.Key.StartsWith(childId + ".", StringComparison.Ordinal)))
+                    IDictionary<string, string> attributes;
+                    if (!controlStrings.TryGetValue(child.GetAttribute(childIdAttributeName), out attributes)) continue;
+                    foreach (var entry in attributes)
                     {
-                        child.SetAttribute(entry.Key.Substring(childId.Length + 1), entry.Value);
+                        child.SetAttribute(entry.Key, entry.Value);
                     }
                 }
             }
