@@ -126,7 +126,12 @@ namespace Fenmetia.Insight.Configuration
             }
             else if (all)
             {
-                _parameters = new ParameterCollection(this);
+                // A runtime object copied (a clone) has no parameter infos: its parameters are
+                // copied instead.
+                var source = info as XDIFObjectBase;
+                _parameters = source != null && source._parameters != null
+                    ? new ParameterCollection(this, source._parameters.Cast<IParameter>())
+                    : new ParameterCollection(this);
             }
             if (info.Query != null) QueryInfo = info.Query;
             if (info.ResultQuery != null) ResultQueryInfo = info.ResultQuery;

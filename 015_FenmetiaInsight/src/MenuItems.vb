@@ -978,8 +978,9 @@ Namespace Fenmetia.Insight
         End Function
 
         ''' <summary>
-        ''' Turns each user value that mentions a registered function into a formula with exactly
-        ''' one leading "=", then waits on it through SleepWhileNA. When no value changes, the same
+        ''' Turns each user value taken from a cell's formula into a formula with exactly one
+        ''' leading "="; one that mentions a registered function is waited on through
+        ''' SleepWhileNA. When no value changes, the same
         ''' userValues object is returned rather than a copy.
         ''' </summary>
         Private Shared Function FixUserValueEmbeddedFunctions(application As ExcelInterfaces.IApplication, userValues As IEnumerable(Of String)) As IEnumerable(Of String)
@@ -997,6 +998,11 @@ Namespace Fenmetia.Insight
                     Dim lNewValue = "=" & lValue.TrimStart("="c)
                     SleepWhileNA.SleepWhileNA(application, lNewValue)
                     lvaluesList(lIndex) = lNewValue
+                    lValuesChanged = True
+                ElseIf Not String.IsNullOrEmpty(lValue) AndAlso Not lValue.StartsWith("=") Then
+                    ' Any other value is formula text as well (a quoted text, a number, a
+                    ' reference), kept as a formula as an object's saved values are.
+                    lvaluesList(lIndex) = "=" & lValue
                     lValuesChanged = True
                 End If
             Next

@@ -230,4 +230,64 @@ Public Class ListManageTests
         End Try
     End Sub
 
+    Private Const FunctionsXml As String = "<RootInfo><Functions>" &
+        "<Function Name=""REGIONBALANCE"" ConnectionNo=""1"">" &
+        "<Query><QueryText>SELECT SUM(balance) FROM customers WHERE region = @Region</QueryText></Query>" &
+        "<Parameters><Parameter Name=""Region"" DefaultValue=""North"" /></Parameters>" &
+        "<DrillDowns><DrillDown Name=""RegionCustomers"" Caption=""Customers"" Visible=""True"" ConnectionNo=""1"">" &
+        "<DrillDownQuery><QueryText>SELECT name, balance FROM customers WHERE region = @Region ORDER BY name</QueryText></DrillDownQuery>" &
+        "<Parameters><Parameter Name=""Region"" DefaultValue=""North"" /></Parameters>" &
+        "<Columns><Column DataField=""name"" HeaderText=""name"" CompareType=""Key"" /><Column DataField=""balance"" HeaderText=""balance"" CompareType=""CompareValue"" /></Columns>" &
+        "</DrillDown></DrillDowns></Function></Functions></RootInfo>"
+
+    ''' <summary>
+    ''' REGIONBALANCE of North in A1 and of East in A2 of the sheet, the function configured with a
+    ''' drill-down to the region's customers; the right-click entry on the cells that runs the macro.
+    ''' </summary>
+    Private Function RightClickEntry(excel As Excel.ApplicationClass, cells As String, macro As String, run As Func(Of Integer)) As Excel.CommandBarControl
+        Dim con = AddIn.WriteConfiguration(File.ReadAllText(Path.Combine(AddIn.ShippedConfiguration, "Insight.con")))
+        File.WriteAllText(Path.Combine(Path.GetDirectoryName(con), "Config", "Regions.function"), FunctionsXml)
+        ConfigurationManager.Reset()
+        InsightAddIn.ResetManagers()
+        _sheet.Range("A1").Formula = "=REGIONBALANCE(""North"")"
+        _sheet.Range("A2").Formula = "=REGIONBALANCE(""East"")"
+        excel.RegisterMacro(macro, run)
+        _sheet.Range(cells).Select()
+        excel.RightClick(excel.ActiveSheet.Range(cells))
+        Dim all As Func(Of Excel.CommandBarControls, IEnumerable(Of Excel.CommandBarControl)) = Nothing
+        all = Function(controls) controls.Cast(Of Excel.CommandBarControl)().SelectMany(Function(c) If(c.Controls Is Nothing, {c}, {c}.Concat(all(c.Controls))))
+        Return all(excel.CommandBars("Cell").Controls).First(Function(c) c.OnAction = macro)
+    End Function
+
+    <Fact>
+    Public Sub A_drill_down_writes_the_customers_of_the_cell_s_region_on_a_sheet_of_its_own()
+        Dim entry = RightClickEntry(AddIn.StartExcel(), "A1", "XDIFDrilldown", AddressOf MenuItems.XDIFDrilldown)
+        Dim book = _sheet.Parent
+
+        Using guard As New DialogGuard()
+            entry.Execute()
+            RunQueued(Threading.Tasks.Task.Delay(500))
+            Assert.Empty(guard.Closed)
+        End Using
+
+        Dim drilled = book.Worksheets.Cast(Of IWorksheet)().Single(Function(s) s.Name <> _sheet.Name)
+        Assert.Equal({"Alpha Ltd", "Gamma Inc"}, {drilled.Range("A2").Value, drilled.Range("A3").Value})
+    End Sub
+
+    <Fact>
+    Public Sub A_compare_writes_the_customers_of_both_cells_regions_on_one_sheet()
+        Dim entry = RightClickEntry(AddIn.StartExcel(), "A1:A2", "XDIFCompare", AddressOf MenuItems.XDIFCompare)
+        Dim book = _sheet.Parent
+
+        Using guard As New DialogGuard()
+            entry.Execute()
+            Assert.Empty(guard.Closed)
+        End Using
+
+        Dim compared = book.Worksheets.Cast(Of IWorksheet)().Single(Function(s) s.Name <> _sheet.Name)
+        Dim names = Enumerable.Range(1, 6).Select(Function(row) Convert.ToString(compared.Range("A" & row).Value)).ToList()
+        Assert.Contains("Alpha Ltd", names)
+        Assert.Contains("Delta LLC", names)
+    End Sub
+
 End Class
