@@ -558,7 +558,7 @@ Partial Friend Class ObjectManager
         ' show the form again.
         Select Case dataObj.ObjectType
 
-            Case XDIFObjectType.List, XDIFObjectType.KeyList
+            Case XDIFObjectType.List, XDIFObjectType.KeyList, XDIFObjectType.HeaderRowList, XDIFObjectType.HeaderColumnList
                 ListAndTableFunctions.UpdateList(CType(dataObj, DataList), ExcelProviders.Application, action)
 
             Case XDIFObjectType.Table
@@ -1439,7 +1439,7 @@ Partial Friend Class ObjectManager
             ' Tooltips are given only to invalid list and table types.
             Select Case .ObjectType
                 Case XDIFObjectType.KeyList, XDIFObjectType.List, XDIFObjectType.
-                    ValidationList
+                    ValidationList, XDIFObjectType.HeaderRowList, XDIFObjectType.HeaderColumnList
                     e.ToolTipText = String.Format(ResourceHelper.GetString("Messages\ListsAndTables", "Disabled_Object"), "list")
                 Case XDIFObjectType.Table, XDIFObjectType.PivotTable, XDIFObjectType.CubeTable
                     e.ToolTipText = String.Format(ResourceHelper.GetString("Messages\ListsAndTables", "Disabled_Object"), "table")

@@ -207,16 +207,22 @@ Public Class ListManageTests
         Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
     End Sub
 
+    ''' <summary>The object manager as the ribbon opens it, once it has listed the sheet's objects.</summary>
+    Private Shared Function OpenObjectManager() As ObjectManager
+        Call New InsightRibbon().ListAndTableManagerButton_Action(Nothing)
+        Dim manager = ObjectManager.Instance
+        Dim deadline = Date.Now.AddSeconds(10)
+        Do
+            Application.DoEvents()
+        Loop Until manager.NameInfoCollectionBindingSource.Count > 0 OrElse Date.Now > deadline
+        Return manager
+    End Function
+
     <Fact>
     Public Sub The_object_manager_lists_the_sheet_s_list_and_deletes_it()
         InsertList()
-        Call New InsightRibbon().ListAndTableManagerButton_Action(Nothing)
-        Dim manager = ObjectManager.Instance
+        Dim manager = OpenObjectManager()
         Try
-            Dim deadline = Date.Now.AddSeconds(10)
-            Do
-                Application.DoEvents()
-            Loop Until manager.NameInfoCollectionBindingSource.Count > 0 OrElse Date.Now > deadline
             Assert.Equal("Customers 1", CType(manager.NameInfoCollectionBindingSource(0), NameInfo).UserDefinedName)
 
             Using user = ListManageTests.User()
@@ -225,6 +231,22 @@ Public Class ListManageTests
             End Using
             Assert.Equal(0, manager.NameInfoCollectionBindingSource.Count)
             Assert.Null(_sheet.Range("B3").Value)
+        Finally
+            manager.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub The_object_manager_edits_the_parameters_of_the_list()
+        InsertList()
+        Dim manager = OpenObjectManager()
+        Try
+            Using user = ListManageTests.User()
+                manager.EditList.PerformClick()
+                PressOK("East")
+                Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+            End Using
+            Assert.Equal("Delta LLC", _sheet.Range("B3").Value)
         Finally
             manager.Close()
         End Try
