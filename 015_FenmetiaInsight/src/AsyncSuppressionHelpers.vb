@@ -52,7 +52,7 @@ Namespace Fenmetia.Insight
                                    Return Not QueryExecuter.QueriesExecuting AndAlso Not Globals.DataEngine.IsBusy AndAlso Not RefreshHelpers.IsRefreshing AndAlso Not RefreshTracker.IsWorkbookRefreshing
                                End Function,
                                Function()
-                                   Return dispatcher.Invoke(Function()
+                                   Return dispatcher.InvokeAndWait(Function()
                                                                 Using application As New ExcelDnaCOMProvider.Application(ExcelDnaUtil.Application)
                                                                     Return Not SuppressionHelpers.rangeContainsNA(address, application)
                                                                 End Using

@@ -114,7 +114,7 @@ Namespace Fenmetia.Insight
 					Try
 						' Waits until no referencing object's precedents hold #N/A. The update is
 						' queued as a macro only if the wait completes normally.
-						ThreadUtil.WaitFor(Function() uiDispatcher.Invoke(Of Boolean)(Function()
+						ThreadUtil.WaitFor(Function() uiDispatcher.InvokeAndWait(Of Boolean)(Function()
 							Dim out As Boolean
 
 							Using CApp As New ExcelDnaCOMProvider.Application(ExcelDna.Integration.ExcelDnaUtil.Application)

@@ -169,8 +169,7 @@ Namespace Fenmetia.Insight
 
         _traceManager.TraceInformation("Loading configuration files...")
 
-        ResetManagers()
-        AddHandler ConfigurationManager.FileChanged, AddressOf ConfigurationManager_FileChanged
+        LoadManagers()
 
         _traceManager.TraceInformation("Finished after " & DateTime.Now.Subtract(startTime).TotalSeconds.ToString("0.00") & " seconds")
 
@@ -332,7 +331,7 @@ Namespace Fenmetia.Insight
         ' Waits until no query is executing and the relock cells no longer hold #N/A. The #N/A
         ' check runs through the dispatcher captured above, on the thread that called this method;
         ' the relock itself is then queued as an Excel macro.
-        ThreadUtil.WaitFor(Function() QueryExecuter.QueriesExecuting = False, Function() uiDispatcher.Invoke(Function() Not (RefreshHelpers.RelockCellsContainNA()))) _
+        ThreadUtil.WaitFor(Function() QueryExecuter.QueriesExecuting = False, Function() uiDispatcher.InvokeAndWait(Function() Not (RefreshHelpers.RelockCellsContainNA()))) _
       .ContinueWith(Sub()
                       ExcelAsyncUtil.QueueAsMacro(
                     Sub()
@@ -460,6 +459,15 @@ Namespace Fenmetia.Insight
 
       Return True
     End Function
+
+    ''' <summary>
+    ''' Activate's step before the licence check that loads the managers from the configuration and
+    ''' hands later changes of its files (watched in developer mode) to the add-in's reset.
+    ''' </summary>
+    Friend Shared Sub LoadManagers()
+      ResetManagers()
+      AddHandler ConfigurationManager.FileChanged, AddressOf ConfigurationManager_FileChanged
+    End Sub
 
     ''' <summary>
     ''' Reloads every manager from the current ConfigurationManager.Instance. It must follow Load or
@@ -875,7 +883,7 @@ Namespace Fenmetia.Insight
       Else
         ' Invoke blocks until the main thread has shown the box. _mainThread is the thread that
         ' initialised this class.
-        Dispatcher.FromThread(_mainThread).Invoke(Sub() CriticalErrorMessageBox.ShowEx(ex))
+        Dispatcher.FromThread(_mainThread).InvokeAndWait(Sub() CriticalErrorMessageBox.ShowEx(ex))
       End If
     End Sub
 

@@ -43,6 +43,24 @@ Friend NotInheritable Class AddIn
         End While
     End Sub
 
+    ''' <summary>
+    ''' Excel's message loop on the test thread, while a job waits on it: the thread's dispatcher
+    ''' queue (the work the add-in's background waits send back to the thread that started them),
+    ''' the queued macros and the forms' messages, until done gives True or 30 seconds pass.
+    ''' </summary>
+    Friend Shared Function RunMessageLoopUntil(done As Func(Of Boolean)) As Boolean
+        Dim until = Date.Now.AddSeconds(30)
+        While Not done() AndAlso Date.Now < until
+            Dim frame As New System.Windows.Threading.DispatcherFrame()
+            System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Background, New Action(Sub() frame.Continue = False))
+            System.Windows.Threading.Dispatcher.PushFrame(frame)
+            ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex)
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        End While
+        Return done()
+    End Function
+
     Friend Const ProvidersXml As String = "<RootInfo>
   <DataProviders>
     <DataProvider Name=""PostgreSQL"" Description=""PostgreSQL"" Type=""Npgsql.NpgsqlConnection"" Assembly=""Npgsql""
@@ -91,7 +109,8 @@ Friend NotInheritable Class AddIn
     ''' <summary>
     ''' Starts the add-in behind the licence check, with the shipped configuration: AutoOpen and the
     ''' ribbon's onLoad as Excel does them, then what InsightAddIn.Activate does before the check
-    ''' (configuration loaded, managers reset) and after it, through ActivateLicensed and
+    ''' (configuration loaded, managers loaded and its file changes handed to the add-in's reset,
+    ''' through LoadManagers) and after it, through ActivateLicensed and
     ''' AfterActivated as Activate calls them (connections tested, menus and functions built and
     ''' registered with Excel, handlers attached, IsActivated, ribbon invalidated). Activates once;
     ''' a later call reloads the shipped configuration if a test pointed the registry elsewhere.
@@ -114,7 +133,7 @@ Friend NotInheritable Class AddIn
             Dim preventExcelInteractionDuringShutdown As Boolean
             SplashScreen.ShowSplash(False)
             Try
-                InsightAddIn.ResetManagers()
+                InsightAddIn.LoadManagers()
                 ' The user signed in to the connection (the License Manager's prompt gives these).
                 ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
                 InsightAddIn.ActivateLicensed(application, preventExcelInteractionDuringShutdown)

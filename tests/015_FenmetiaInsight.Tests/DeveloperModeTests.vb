@@ -29,20 +29,10 @@ Public Class DeveloperModeTests
                 Assert.True(ribbon.DeveloperModeCheckBox_Pressed(Nothing))
                 Assert.Equal(2.0, CDbl(ExcelIntegration.Functions("REGIONCOUNT").DynamicInvoke("North")))
 
-                ' Activation (before the licence check) hands these changes to the add-in's reset.
-                Dim changed As String = Nothing
-                Dim handler As ConfigurationManager.FileChangedEventHandler = Sub(sender, e) changed = DirectCast(e, FileSystemEventArgs).FullPath
-                AddHandler ConfigurationManager.FileChanged, handler
-                Try
-                    File.WriteAllText(functionFile, FunctionsXml("REGIONCUSTOMERS"))
-                    Dim until = Date.Now.AddSeconds(10)
-                    While changed Is Nothing AndAlso Date.Now < until
-                        Threading.Thread.Sleep(50)
-                    End While
-                Finally
-                    RemoveHandler ConfigurationManager.FileChanged, handler
-                End Try
-                Assert.Equal(functionFile, changed)
+                ' A changed function file reloads the configuration and builds the functions again.
+                File.WriteAllText(functionFile, FunctionsXml("REGIONCUSTOMERS"))
+                Assert.True(AddIn.RunMessageLoopUntil(Function() ExcelIntegration.Functions.ContainsKey("REGIONCUSTOMERS")))
+                Assert.Equal(2.0, CDbl(ExcelIntegration.Functions("REGIONCUSTOMERS").DynamicInvoke("North")))
             Finally
                 ribbon.DeveloperModeCheckBox_Action(Nothing, False)
             End Try

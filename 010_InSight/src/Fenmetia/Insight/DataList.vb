@@ -746,8 +746,8 @@ Namespace Fenmetia.Insight
                             ' started the update. Because of OnlyOnRanToCompletion, a faulted or
                             ' cancelled wait skips suppression without any error.
                             ThreadUtil.WaitFor(Function() Not QueryExecuter.QueriesExecuting,
-                                               Function() uiDispatcher.Invoke(Of Boolean)(Function() Not SuppressionHelpers.rangeContainsNA(suppressRange))) _
-                                .ContinueWith(Sub(completed) uiDispatcher.Invoke(Sub() SuppressionHelpers.SuppressRange(suppressRange)),
+                                               Function() uiDispatcher.InvokeAndWait(Of Boolean)(Function() Not SuppressionHelpers.rangeContainsNA(suppressRange))) _
+                                .ContinueWith(Sub(completed) uiDispatcher.InvokeAndWait(Sub() SuppressionHelpers.SuppressRange(suppressRange)),
                                               TaskContinuationOptions.OnlyOnRanToCompletion)
                         End If
                     Else
