@@ -10,6 +10,23 @@ Public Class LazyCache(Of TKey, TValue)
     Private ReadOnly _lock As ReaderWriterLockSlim = New ReaderWriterLockSlim()
     Private ReadOnly _dictionary As Dictionary(Of TKey, LazyCacheItem(Of TValue)) = New Dictionary(Of TKey, LazyCacheItem(Of TValue))()
 
+    Private _hits As Integer
+    Private _misses As Integer
+
+    ''' <summary>Lookups GetOrAdd answered from a fresh entry (for the diagnostics counters).</summary>
+    Public ReadOnly Property Hits As Integer
+        Get
+            Return _hits
+        End Get
+    End Property
+
+    ''' <summary>Lookups GetOrAdd found no fresh entry for.</summary>
+    Public ReadOnly Property Misses As Integer
+        Get
+            Return _misses
+        End Get
+    End Property
+
     Public ReadOnly Property Count As Integer
         Get
             _lock.EnterReadLock()
@@ -98,6 +115,7 @@ Public Class LazyCache(Of TKey, TValue)
             _lock.ExitReadLock()
         End Try
 
+        If cachedHit Then Interlocked.Increment(_hits) Else Interlocked.Increment(_misses)
         If Not cachedHit Then
             _lock.EnterWriteLock()
             Try

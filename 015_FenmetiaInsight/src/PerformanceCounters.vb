@@ -46,27 +46,48 @@ Namespace Fenmetia.Insight
     End Class
 
     ''' <summary>
-    ''' Cache counters shown by CountersDialog.
+    ''' Cache counters shown by CountersDialog: the data engine's result cache (function results),
+    ''' as its statistics give them, once activated.
     ''' </summary>
     Friend NotInheritable Class CachePerformance
 
         Private Sub New()
         End Sub
 
-        Friend Shared ReadOnly Property TotalCacheHits As Integer
-        Friend Shared ReadOnly Property TotalCacheMisses As Integer
+        Private Shared Function ResultCacheStatistic(name As String) As Integer
+            If Globals.DataEngine Is Nothing Then Return 0
+            Dim value As Integer
+            Globals.DataEngine.GetResultCacheStatistics().TryGetValue(name, value)
+            Return value
+        End Function
 
-        ''' <summary>The data tables the data engine holds (CacheDiagnostics), once activated.</summary>
-        Friend Shared ReadOnly Property TotalCacheEntries As Integer
+        ''' <summary>Function calls answered from the result cache.</summary>
+        Friend Shared ReadOnly Property TotalCacheHits As Integer
             Get
-                Return If(CacheDiagnostics.Instance Is Nothing, 0, CacheDiagnostics.Instance.DataTableCount)
+                Return ResultCacheStatistic("Hits")
             End Get
         End Property
 
-        ''' <summary>The rows of those tables.</summary>
+        ''' <summary>Function calls the result cache could not answer.</summary>
+        Friend Shared ReadOnly Property TotalCacheMisses As Integer
+            Get
+                Return ResultCacheStatistic("Misses")
+            End Get
+        End Property
+
+        ''' <summary>The function results the cache holds.</summary>
+        Friend Shared ReadOnly Property TotalCacheEntries As Integer
+            Get
+                Return ResultCacheStatistic("Item Count")
+            End Get
+        End Property
+
+        ''' <summary>The rows of the query tables the engine holds.</summary>
         Friend Shared ReadOnly Property TotalCacheNodes As Integer
             Get
-                Return If(CacheDiagnostics.Instance Is Nothing, 0, CacheDiagnostics.Instance.DataRows)
+                Dim value As Integer
+                If Globals.DataEngine IsNot Nothing Then Globals.DataEngine.GetQueryCacheStatistics().TryGetValue("Total Rows Returned from Queries", value)
+                Return value
             End Get
         End Property
 

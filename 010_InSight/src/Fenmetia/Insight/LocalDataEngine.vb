@@ -509,7 +509,9 @@ Namespace Fenmetia.Insight
 
             ' return results
             Return New Dictionary(Of String, Integer) From {
-                {"Item Count", itemCount}
+                {"Item Count", itemCount},
+                {"Hits", Me._connectionCaches.Values.Sum(Function(caches) caches.ResultCache.Hits)},
+                {"Misses", Me._connectionCaches.Values.Sum(Function(caches) caches.ResultCache.Misses)}
             }
 
         End Function
