@@ -460,10 +460,63 @@ namespace Excel
             {
                 if (a.FullRows) Xl.Rows(a.R1, a.R2).Delete();
                 else if (a.FullColumns) Xl.Columns(a.C1, a.C2).Delete();
-                else Xl.Range(a.R1, a.C1, a.R2, a.C2).Delete(Shift != null && Convert.ToInt32(Shift) == -4159 ? XLShiftDeletedCells.ShiftCellsLeft : XLShiftDeletedCells.ShiftCellsUp);
+                else if (Shift != null && Convert.ToInt32(Shift) == -4159)
+                    Sideways(a, -a.ColumnCount, () => Xl.Range(a.R1, a.C1, a.R2, a.C2).Delete(XLShiftDeletedCells.ShiftCellsLeft));
+                else Xl.Range(a.R1, a.C1, a.R2, a.C2).Delete(XLShiftDeletedCells.ShiftCellsUp);
             }
             Changed();
             return true;
+        }
+
+        private static readonly System.Text.RegularExpressions.Regex NameReference = new System.Text.RegularExpressions.Regex(
+            @"^(?:(?<sheet>'(?:[^']|'')+'|[^!'=]+)!)?\$?(?<c1>[A-Z]{1,3})\$?(?<r1>\d+)(?::\$?(?<c2>[A-Z]{1,3})\$?(?<r2>\d+))?$");
+
+        /// <summary>
+        /// Moves cells sideways (shift: columns inserted before the area, or deleted from it when
+        /// negative). ClosedXML cannot move defined names when cells move sideways (it gives them an
+        /// empty formula), so the names are taken out meanwhile and put back, a range of this sheet
+        /// on the moved rows moved or resized as Excel moves it.
+        /// </summary>
+        private void Sideways(Area area, int shift, Action move)
+        {
+            var all = new[] { Sheet.Book.Book.DefinedNames }.Concat(Sheet.Book.SheetList.Select(s => s.Sheet.DefinedNames))
+                .SelectMany(names => names.ToList().Select(n => new { names, n.Name, n.RefersTo, n.Comment, n.Visible, Local = names != Sheet.Book.Book.DefinedNames && names == Xl.DefinedNames })).ToList();
+            foreach (var n in all) n.names.Delete(n.Name);
+            move();
+            foreach (var n in all)
+            {
+                var added = n.names.Add(n.Name, Moved(n.RefersTo, n.Local, area, shift));
+                added.Comment = n.Comment;
+                added.Visible = n.Visible;
+            }
+        }
+
+        private string Moved(string refersTo, bool local, Area area, int shift)
+        {
+            var m = NameReference.Match(refersTo ?? "");
+            if (!m.Success) return refersTo;
+            var sheet = m.Groups["sheet"].Success ? m.Groups["sheet"].Value.Trim('\'').Replace("''", "'") : null;
+            if (sheet == null ? !local : !string.Equals(sheet, Sheet.Name, StringComparison.OrdinalIgnoreCase)) return refersTo;
+            int c1 = XLHelper.GetColumnNumberFromLetter(m.Groups["c1"].Value), r1 = int.Parse(m.Groups["r1"].Value);
+            int c2 = m.Groups["c2"].Success ? XLHelper.GetColumnNumberFromLetter(m.Groups["c2"].Value) : c1;
+            int r2 = m.Groups["r2"].Success ? int.Parse(m.Groups["r2"].Value) : r1;
+            // Only a range whose rows all move with the cells moves.
+            if (r1 < area.R1 || r2 > area.R2) return refersTo;
+            if (shift > 0)
+            {
+                if (c1 >= area.C1) c1 += shift;
+                if (c2 >= area.C1) c2 += shift;
+            }
+            else
+            {
+                int n = -shift, d1 = area.C1, d2 = area.C1 + n - 1;
+                if (c1 >= d1 && c2 <= d2) return "#REF!";
+                c1 = c1 > d2 ? c1 - n : Math.Min(c1, d1);
+                c2 = c2 > d2 ? c2 - n : c2 >= d1 ? d1 - 1 : c2;
+            }
+            var prefix = m.Groups["sheet"].Success ? m.Groups["sheet"].Value + "!" : "";
+            var first = "$" + XLHelper.GetColumnLetterFromNumber(c1) + "$" + r1;
+            return prefix + first + (m.Groups["c2"].Success ? ":$" + XLHelper.GetColumnLetterFromNumber(c2) + "$" + r2 : "");
         }
 
         public object Insert(object Shift = null, object CopyOrigin = null)
@@ -472,7 +525,7 @@ namespace Excel
             var a = First;
             if (a.FullRows) Xl.Row(a.R1).InsertRowsAbove(a.RowCount);
             else if (a.FullColumns) Xl.Column(a.C1).InsertColumnsBefore(a.ColumnCount);
-            else if (Shift != null && Convert.ToInt32(Shift) == -4161) Xl.Range(a.R1, a.C1, a.R2, a.C2).InsertColumnsBefore(a.ColumnCount);
+            else if (Shift != null && Convert.ToInt32(Shift) == -4161) Sideways(a, a.ColumnCount, () => Xl.Range(a.R1, a.C1, a.R2, a.C2).InsertColumnsBefore(a.ColumnCount));
             else Xl.Range(a.R1, a.C1, a.R2, a.C2).InsertRowsAbove(a.RowCount);
             Changed();
             return true;

@@ -125,6 +125,26 @@ Public Class ListManageTests
     End Sub
 
     <Fact>
+    Public Sub A_horizontal_list_refreshes_and_takes_the_columns_of_a_new_parameter_value()
+        ListAndTableFunctions.InsertList(New DataList(_sheet.Range("B2"), ListManager.Lists("Customers"), XDIFObjectType.HorizontalList))
+        PressOK("North")
+        Assert.Equal({"name", "Alpha Ltd", "Gamma Inc"}, {_sheet.Range("B2").Value, _sheet.Range("C2").Value, _sheet.Range("D2").Value})
+        _sheet.Range("C2").Value = "changed"
+        _sheet.Range("C2").Select()
+
+        Using user = ListManageTests.User()
+            MenuItems.XDIFRefreshObject()
+            Assert.Equal("Alpha Ltd", _sheet.Range("C2").Value)
+
+            MenuItems.XDIFMenuEditActiveList()
+            PressOK("East")
+            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+        Assert.Equal({"Delta LLC", Nothing}, {_sheet.Range("C2").Value, _sheet.Range("D2").Value})
+        Assert.Equal(87.25, CDbl(_sheet.Range("C3").Value))
+    End Sub
+
+    <Fact>
     Public Sub A_deleted_list_leaves_neither_its_cells_nor_its_names()
         InsertList()
         _sheet.Range("C3").Select()
