@@ -71,6 +71,9 @@ Public Class DispatcherJobTests
             Assert.Equal("=REGIONBALANCE(""North"")", sheet.Range("A1").Formula)
 
             Assert.True(AddIn.RunMessageLoopUntil(Function() CStr(sheet.Range("A1").Formula).Contains(".LOCKED(")))
+            ' The messages the lock and the relock queued are answered before the user leaves.
+            While ExcelDna.Integration.ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex) > 0
+            End While
             Assert.DoesNotContain(guard.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using
     End Sub
