@@ -1113,6 +1113,8 @@ Namespace Fenmetia.Insight
                     Throw New InsightException(String.Format("The visualisation '{0}' is not configured.", visualisationName))
                 End If
                 Dim dataVisualisation As New DataVisualisation(ExcelProviders.Application.ActiveCell, visualisation)
+                ' The control's macros find the object by its unique id, through the names saved here.
+                dataVisualisation.SaveDefinition()
                 dataVisualisation.Build()
             Catch ex As Exception
                 XDIFMsgBox.ShowEx(New InsightException(String.Format("Unable to insert visualisation '{0}'.", visualisationName), ex))

@@ -136,6 +136,11 @@ Public Module Program
             End Try
         Next
 
+        ' The macros of the visualisation add-in (Insight.Visualisation, which draws the visualisations
+        ' on the sheet and is not to be had here): VisualisationMacros stands in for them.
+        Dim visualisationMacros = Type.GetType("Fenmetia.Insight.VisualisationMacros, Fenmetia.Insight")
+        If visualisationMacros IsNot Nothing Then types.Add(visualisationMacros)
+
         ' Public shared methods of public types, taking and giving what Excel can pass, are the
         ' add-ins' macros and functions, unless they ask for explicit registration.
         Dim delegates As New List(Of [Delegate]), attributes As New List(Of Object), arguments As New List(Of List(Of Object))

@@ -25,6 +25,10 @@ Friend NotInheritable Class AddIn
                 _excel.RegisterMacro("ExcelCallBackTest", New Action(AddressOf MenuItems.ExcelCallBackTest))
                 _excel.RegisterMacro("Build2003AfterActivateMenu", New Func(Of Object)(AddressOf Menu.Build2003AfterActivateMenu))
                 _excel.RegisterMacro("BuildFunctions", New Action(AddressOf InsightAddIn.BuildFunctions))
+                ' The visualisation add-in's macros, as the host stands them in (VisualisationMacros).
+                For Each m In GetType(VisualisationMacros).GetMethods(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static)
+                    _excel.RegisterMacro(m.Name, [Delegate].CreateDelegate(GetType(Action(Of String)), m))
+                Next
                 Call New InsightAddIn().AutoOpen()
             End If
             Return _excel
