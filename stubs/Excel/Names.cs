@@ -25,8 +25,8 @@ namespace Excel
             var sheets = _sheet == null ? _book.SheetList : new List<Worksheet> { _sheet };
             var list = sheets.SelectMany(s => s.Sheet.DefinedNames.Select(d => new NameClass(this, d, s))).ToList();
             if (_sheet == null) list.AddRange(_book.Book.DefinedNames.Select(d => new NameClass(this, d, null)));
-            // Excel lists names in alphabetical order.
-            return list.OrderBy(n => n.Name, StringComparer.OrdinalIgnoreCase);
+            // Excel lists names in alphabetical order, as text sorts (an underscore before the letters).
+            return list.OrderBy(n => n.Name, StringComparer.CurrentCultureIgnoreCase);
         }
 
         public int Count => All().Count();

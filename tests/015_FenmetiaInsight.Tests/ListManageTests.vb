@@ -43,9 +43,11 @@ Public Class ListManageTests
     ''' <summary>Types the region into the open arguments dialog, presses OK and lets its build run.</summary>
     Private Shared Sub PressOK(region As String)
         Dim dialog = Application.OpenForms.OfType(Of ArgumentsDialog)().Single()
-        Dim box = dialog.Controls.Find("valueTextbox00", True).Single()
-        box.Focus()
-        box.Text = region
+        If region IsNot Nothing Then
+            Dim box = dialog.Controls.Find("valueTextbox00", True).Single()
+            box.Focus()
+            box.Text = region
+        End If
         ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Return)
         dialog.ButtonOK.PerformClick()
         RunQueued(dialog.QueryTask)
@@ -142,6 +144,30 @@ Public Class ListManageTests
         End Using
         Assert.Equal({"Delta LLC", Nothing}, {_sheet.Range("C2").Value, _sheet.Range("D2").Value})
         Assert.Equal(87.25, CDbl(_sheet.Range("C3").Value))
+    End Sub
+
+    <Fact>
+    Public Sub A_table_and_a_pop_up_list_of_the_shipped_configuration_refresh()
+        AddIn.ActivateBehindTheLicenceCheck()
+        ListAndTableFunctions.InsertTable(New DataTable(_sheet.Range("B2"), TableManager.Tables("CustomerBalances")), True)
+        PressOK("North")
+        Assert.Equal("Alpha Ltd", _sheet.Range("C3").Value)
+        _sheet.Range("F2").Select()
+        ListAndTableFunctions.InsertValidationList("Regions")
+        If Application.OpenForms.OfType(Of ArgumentsDialog)().Any() Then PressOK(Nothing)
+        Assert.True(RangeHelpers.IsValidationList(_sheet.Range("F2")))
+
+        Using guard As New DialogGuard(Function(f) TypeOf f Is XDIFMsgBox)
+            _sheet.Range("C3").Value = "changed"
+            _sheet.Range("C3").Select()
+            MenuItems.XDIFRefreshObject()
+            Assert.Equal("Alpha Ltd", _sheet.Range("C3").Value)
+
+            _sheet.Range("F2").Select()
+            MenuItems.XDIFRefreshObject()
+            Assert.Empty(guard.Closed)
+        End Using
+        Assert.True(RangeHelpers.IsValidationList(_sheet.Range("F2")))
     End Sub
 
     <Fact>
