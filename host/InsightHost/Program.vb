@@ -138,7 +138,7 @@ Public Module Program
 
         ' The macros of the visualisation add-in (Insight.Visualisation, which draws the visualisations
         ' on the sheet and is not to be had here): VisualisationMacros stands in for them.
-        Dim visualisationMacros = Type.GetType("Fenmetia.Insight.VisualisationMacros, Fenmetia.Insight")
+        Dim visualisationMacros = Type.GetType("Fenmetia.Insight.VisualisationMacros, Insight.Visualisation")
         If visualisationMacros IsNot Nothing Then types.Add(visualisationMacros)
 
         ' Public shared methods of public types, taking and giving what Excel can pass, are the

@@ -4,6 +4,8 @@ Imports Fenmetia.Insight.Interfaces.Excel
 Namespace Fenmetia.Insight
 
     ''' <summary>
+    ''' Stand-in for the visualisation add-in (Insight.Visualisation, a separate COM add-in that
+    ''' draws the visualisations and is not to be had here).
     ''' The workbook macros a visualisation runs by name (Application.Run / OnTime): they place,
     ''' refresh, select and remove the visualisation's control at its destination cell. The gauge
     ''' renderer (VisualisationControl, on Dundas Gauges) cannot be had, so the control is a plain
