@@ -16,11 +16,13 @@ Public Class ListManageTests
         "</Lists></RootInfo>"
 
     Private ReadOnly _sheet As IWorksheet
+    Private ReadOnly _listsFile As String
 
     Public Sub New()
         AddIn.ActivateBehindTheLicenceCheck()
         Dim con = AddIn.WriteConfiguration()
-        File.WriteAllText(Path.Combine(Path.GetDirectoryName(con), "Config", "Lists.list"), ListsXml)
+        _listsFile = Path.Combine(Path.GetDirectoryName(con), "Config", "Lists.list")
+        File.WriteAllText(_listsFile, ListsXml)
         ConfigurationManager.Load()
         InsightAddIn.ResetManagers()
         ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
@@ -168,6 +170,32 @@ Public Class ListManageTests
             Assert.Empty(guard.Closed)
         End Using
         Assert.True(RangeHelpers.IsValidationList(_sheet.Range("F2")))
+    End Sub
+
+    <Fact>
+    Public Sub A_refresh_to_no_rows_keeps_the_header_and_a_failing_one_is_reported_and_changes_nothing()
+        InsertList()
+        _sheet.Range("B3").Select()
+        Using user = ListManageTests.User()
+            MenuItems.XDIFMenuEditActiveList()
+            PressOK("West")
+            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+        Assert.Equal({"name", Nothing, Nothing}, {_sheet.Range("B2").Value, _sheet.Range("B3").Value, _sheet.Range("B4").Value})
+        Assert.NotNull(DestinationRangeHelpers.GetDestinationRangeName(_sheet.Range("B2")))
+
+        ' The list's query broken in the configuration.
+        File.WriteAllText(_listsFile, ListsXml.Replace("FROM customers", "FROM no_such_table"))
+        ConfigurationManager.Load()
+        InsightAddIn.ResetManagers()
+        ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
+        _sheet.Range("B2").Value = "changed"
+        _sheet.Range("B2").Select()
+        Using guard As New DialogGuard(Function(f) TypeOf f Is XDIFMsgBox)
+            MenuItems.XDIFRefreshObject()
+            Assert.Contains(guard.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+        Assert.Equal("changed", _sheet.Range("B2").Value)
     End Sub
 
     <Fact>
