@@ -51,7 +51,8 @@ Public Class PivotTableTests
                 If ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex) > 0 Then Exit Do
                 Threading.Thread.Sleep(50)
             Loop While Date.Now < deadline
-            Assert.Empty(guard.Closed)
+            ' No error is shown (other tests' queued messages may close here).
+            Assert.DoesNotContain(guard.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using
     End Sub
 
