@@ -15,7 +15,7 @@ Public Class BudgetTests
     ''' Periods across (column headers), the sheet's accounts down (row headers), and one cell each
     ''' for the subsidiary and the category.
     ''' </summary>
-    Private Shared Function BudgetSheet(host As Host, name As String, ParamArray accounts As Object()()) As IWorksheet
+    Friend Shared Function BudgetSheet(host As Host, name As String, ParamArray accounts As Object()()) As IWorksheet
         Dim rows As New List(Of Object()) From {New Object() {Nothing, "Jan 2024", "Feb 2024", Nothing, "Parent Company"}}
         rows.AddRange(accounts)
         rows(1) = rows(1).Concat({Nothing, "Standard"}).ToArray()
@@ -23,7 +23,7 @@ Public Class BudgetTests
     End Function
 
     ''' <summary>What BudgetUploadSettingsController does from ShowForm to Save.</summary>
-    Private Shared Sub DefineRanges(host As Host, sheet As IWorksheet, accounts As String, Optional classes As String = "", Optional region As String = "")
+    Friend Shared Sub DefineRanges(host As Host, sheet As IWorksheet, accounts As String, Optional classes As String = "", Optional region As String = "")
         sheet.Activate()
         Dim names As New BudgetImportNameManager(host.Application, sheet)
         Dim settings As New BudgetUploadSettingsViewModelStrict(host.Application)

@@ -1,5 +1,6 @@
 Imports System.Collections.Concurrent
 Imports System.IO
+Imports System.Windows.Forms
 Imports ExcelDna.Integration.CustomUI
 Imports Fenmetia.Insight.Configuration
 
@@ -99,6 +100,70 @@ Public Class RibbonTests
             Assert.True(CustomSegmentManager.TryGetCustomSegment("Region", region))
             Assert.Equal({"North", "South"}, region.CustomRecordValues.Keys.OrderBy(Function(k) k))
             Assert.True(New NetSuiteRibbon().EnableMappingControl(Nothing))
+        End Using
+    End Sub
+
+    ''' <summary>The ribbon's control as Office hands it to a callback: its id and tag from the XML.</summary>
+    Private NotInheritable Class RibbonControl
+        Implements IRibbonControl
+        Public Property Id As String Implements IRibbonControl.Id
+        Public Property Tag As String Implements IRibbonControl.Tag
+        Public ReadOnly Property Context As Object Implements IRibbonControl.Context
+    End Class
+
+    ''' <summary>Presses a control as the host does: refused while its getEnabled says no, else its onAction.</summary>
+    Private Shared Sub Press(ribbon As NetSuiteRibbon, id As String)
+        Dim element = XDocument.Parse(ribbon.GetCustomUI("Microsoft.Excel.Workbook")).Descendants().Single(Function(e) e.Attribute("id")?.Value = id)
+        Dim control As New RibbonControl With {.Id = id, .Tag = element.Attribute("tag")?.Value}
+        Assert.True(CBool(GetType(NetSuiteRibbon).GetMethod(element.Attribute("getEnabled").Value).Invoke(ribbon, {control})), $"{id} is disabled")
+        GetType(NetSuiteRibbon).GetMethod(element.Attribute("onAction").Value).Invoke(ribbon, {control})
+    End Sub
+
+    ''' <summary>The texts a form shows (its title first).</summary>
+    Private Shared Function Texts(control As Control) As IEnumerable(Of String)
+        Return {control.Text}.Concat(control.Controls.Cast(Of Control).SelectMany(AddressOf Texts)).Where(Function(t) Not String.IsNullOrWhiteSpace(t))
+    End Function
+
+    <Fact(Skip:="Needs 015's ProgressViewModel to have the Value its view binds (ProgressUserControl binds ProgressBar.Value to Value; the view model raises Value but names the property Index).")>
+    Public Sub BudgetUpload_PressedOnTheRibbon_UploadsTheChosenSheet_AndWritesTheSummary()
+        Using host As New Host(Host.ConfiguredPort)
+            Call NetSuiteConnection()
+            Dim ribbon As New NetSuiteRibbon()
+            ribbon.Ribbon_Loaded(New RibbonUI())
+            NetSuiteRibbon.Insight_AddIn_ConnectionsTested(EventArgs.Empty)
+            NetSuiteRibbon.InsightAddIn_Activated(EventArgs.Empty)
+            BudgetTests.DefineRanges(host, BudgetTests.BudgetSheet(host, "North", {"6000", 10, 11}), "$A$2")
+
+            ' The user: ticks the sheet and presses Upload, confirms the account; any other form is noted and closed.
+            Dim others As New List(Of String), seen As New HashSet(Of Form)
+            Dim started = Date.Now
+            Using user As New Timer With {.Interval = 100}
+                AddHandler user.Tick,
+                    Sub()
+                        For Each form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso Not seen.Contains(f)).ToList()
+                            seen.Add(form)
+                            If form.Controls.Find("SheetsDataGridView", True).Any() Then
+                                Dim grid = DirectCast(form.Controls.Find("SheetsDataGridView", True).Single(), DataGridView)
+                                grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("SheetName").Value) = "North").Cells("Selected").Value = True
+                                ' Clicked from the form's message loop, not inside this tick (a timer does not tick inside its own tick).
+                                form.BeginInvoke(New Action(AddressOf DirectCast(form.Controls.Find("ButtonUpload", True).Single(), Button).PerformClick))
+                            ElseIf form.Text = "Budget Upload Confirmation" Then
+                                form.BeginInvoke(New Action(AddressOf form.Controls.OfType(Of Button).Single(Function(b) b.Text = "OK").PerformClick))
+                            ElseIf Not TypeOf form.Controls(0) Is Global.Fenmetia.Insight.ProgressUserControl Then
+                                others.Add(String.Join(" | ", Texts(form)))
+                                form.Close()
+                            End If
+                        Next
+                        If Date.Now > started.AddSeconds(60) Then Application.OpenForms.Cast(Of Form).ToList().ForEach(Sub(f) f.Close())
+                    End Sub
+                user.Start()
+                Press(ribbon, "BudgetUpload")
+            End Using
+
+            Assert.True(others.Count = 0, String.Join(vbLf, others))
+            Dim budget = host.Records("Budget").Single(Function(b) Host.Field(b, "internalId") <> "1")
+            Assert.Equal({"2", "10", "11"}, {Host.RefId(budget, "account"), Host.Field(budget, "periodAmount1"), Host.Field(budget, "periodAmount2")})
+            Assert.Equal("Budget Upload Summary", host.Application.ActiveSheet.Name)
         End Using
     End Sub
 

@@ -22,9 +22,12 @@ Public NotInheritable Class Host
     Public Sub New(Optional port As Integer = 0)
         Dim excel = CreateObject("Excel.Application")
         ExcelDna.Integration.ExcelDnaUtil.Application = excel
+        ' The add-in's macro the ribbon's commands run to see that Excel is ready (Excel-DNA registers it).
+        excel.RegisterMacro("ExcelCallBackTest", New Action(AddressOf Global.Fenmetia.Insight.MenuItems.ExcelCallBackTest))
         Application = New Global.Fenmetia.Insight.ExcelDnaCOMProvider.Application(excel, True)
         Global.Fenmetia.Insight.Configuration.ExcelProviders.Application = Application
         Global.Fenmetia.Insight.Configuration.ExcelProviders.SpreadsheetGearApplication = New Global.Fenmetia.Insight.SpreadsheetGearProvider.Application()
+        Global.Fenmetia.Insight.Globals.ApplicationInformation = New Global.Fenmetia.Insight.ApplicationInfo(New Version(1, 0, 0, 0), "64-bit", Nothing, "", Nothing)
         Workbook = Application.Workbooks.Add()
         Server = New NetSuiteServer(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seed.xml"))
         Server.Start(port)
