@@ -96,6 +96,8 @@ namespace Excel
         public void Refresh()
         {
             Read();
+            // A pivot table went with its sheet when the sheet was deleted.
+            foreach (var table in Tables.Where(t => !_book.SheetList.Contains(t.Parent)).ToList()) table.Removed();
             foreach (var table in Tables.ToList()) table.Update();
         }
 
