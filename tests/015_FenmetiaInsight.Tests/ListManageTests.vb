@@ -94,16 +94,20 @@ Public Class ListManageTests
             _sheet.Range("B3").Value = "changed"
             MenuItems.XDIFRefreshActiveWorksheet(True)
             Assert.Equal("changed", _sheet.Range("B3").Value)
+        End Using
 
-            ' The list's options set to Automatic, as the options dialog rebuilds it.
-            Dim list = RangeHelpers.GetDataObject(_sheet.Range("B3"))
-            Dim values As New ArgumentsDialogValues(list.ObjectType, list.XDIFObject)
-            Using names As New NameManager(list.UniqueId, ExcelProviders.Application)
-                values.LoadFromWorkBook(names)
-            End Using
-            values.Options.RefreshMode = RefreshUpdateMode.Automatic
-            ListAndTableFunctions.UpdateObject(list, values)
+        ' The list's options set to Automatic refresh in the options dialog.
+        _sheet.Range("B3").Select()
+        Using options As New DialogGuard(act:=Sub(f)
+                                                   Dim grid = f.Controls.OfType(Of PropertyGrid)().Single()
+                                                   CType(grid.SelectedObject, ArgumentsDialogOptions).RefreshMode = RefreshUpdateMode.Automatic
+                                                   f.Controls.Cast(Of Control)().SelectMany(Function(c) c.Controls.OfType(Of Button)()).Single(Function(b) b.Text = "OK").PerformClick()
+                                               End Sub)
+            MenuItems.XDIFMenuEditOptionsActiveList()
+            Assert.Equal({": HeaderRowList Options"}, options.Closed)
+        End Using
 
+        Using user = ListManageTests.User()
             For Each refresh As Action In {Sub() MenuItems.XDIFRefreshActiveWorksheet(True), Sub() MenuItems.XDIFRefreshSelectedWorksheets(True), Sub() MenuItems.XDIFRefreshActiveWorkbook(True)}
                 _sheet.Range("B3").Value = "changed"
                 refresh()
