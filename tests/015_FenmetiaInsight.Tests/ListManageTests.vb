@@ -87,7 +87,7 @@ Public Class ListManageTests
     End Sub
 
     <Fact>
-    Public Sub The_sheet_the_selected_sheets_and_the_workbook_refresh_their_automatic_lists_once_confirmed()
+    Public Sub The_selected_sheets_the_workbook_and_the_selected_cells_refresh_an_automatic_list_once_confirmed()
         InsertList()
         Using user = ListManageTests.User()
             ' Left to manual refresh (a list's default), the list keeps what was typed into it.
@@ -108,9 +108,12 @@ Public Class ListManageTests
         End Using
 
         Using user = ListManageTests.User()
-            For Each refresh As Action In {Sub() MenuItems.XDIFRefreshActiveWorksheet(True), Sub() MenuItems.XDIFRefreshSelectedWorksheets(True), Sub() MenuItems.XDIFRefreshActiveWorkbook(True)}
+            ' The ribbon's buttons (their macros run as Excel runs queued macros).
+            Dim ribbon As New InsightRibbon()
+            For Each press As Action In {Sub() ribbon.RefreshWorksheetButton_Action(Nothing), Sub() ribbon.RefreshWorkbookButton_Action(Nothing), Sub() ribbon.RefreshRangeButton_Action(Nothing)}
                 _sheet.Range("B3").Value = "changed"
-                refresh()
+                press()
+                RunQueued(Threading.Tasks.Task.FromResult(0))
                 Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
             Next
             Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
@@ -223,7 +226,7 @@ Public Class ListManageTests
         _sheet.Range("B3").Select()
 
         Using user = ListManageTests.User()
-            MenuItems.XDIFMenuCancelRefresh()
+            Call New InsightRibbon().CancelRefreshButton_Action(Nothing)
             Assert.True(Globals.DataEngine.IsCancellationRequested)
             MenuItems.XDIFRefreshObject()
 
@@ -245,7 +248,7 @@ Public Class ListManageTests
         Assert.NotEqual(0, Globals.DataEngine.GetQueryCacheStatistics()("Completed Queries"))
 
         Using user = ListManageTests.User()
-            MenuItems.XDIFMenuClearCache()
+            Call New InsightRibbon().ClearCacheButton_Action(Nothing)
             Assert.Single(user.Closed)
         End Using
 
