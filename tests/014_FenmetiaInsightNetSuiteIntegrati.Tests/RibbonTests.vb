@@ -89,6 +89,14 @@ Public Class RibbonTests
             ' Tested again: the token kept in the user's settings is checked and stays.
             NetSuiteRibbon.Insight_AddIn_ConnectionsTested(EventArgs.Empty)
             Assert.Equal(token, CStr(connection.Parameters("NetSuiteTokenId").UserValue.Value))
+            ' A kept token NetSuite no longer takes (its secret wrong) is replaced by a new one.
+            Dim settings As New UserSettingsService(RegistryManager.ConfigurationFile)
+            settings.Load()
+            settings.AddConnectionSetting(1, "NetSuiteTokenSecret", "revoked", EncryptionAlgorithm.Rijndael)
+            settings.Save()
+            NetSuiteRibbon.Insight_AddIn_ConnectionsTested(EventArgs.Empty)
+            Assert.NotEqual(token, CStr(connection.Parameters("NetSuiteTokenId").UserValue.Value))
+            Assert.Null(New NetSuiteWebService(New NetSuiteCredentialManager(connection).WebServicesCredentials).GetTokenInfo().Error)
 
             ' Activated: the budget custom segments load in the background, then the ranges button is asked again.
             NetSuiteRibbon.InsightAddIn_Activated(EventArgs.Empty)
