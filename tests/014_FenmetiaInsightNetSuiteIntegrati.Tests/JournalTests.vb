@@ -75,13 +75,11 @@ Public Class JournalTests
     End Sub
 
     <Fact>
-    Public Sub JournalMappingsForm_ShowsTheSheetsMappings_AndClosesSavingThem()
-        Using host As New Host()
+    Public Sub JournalMappings_PressedOnTheRibbon_ShowsTheSheetsMappings_AndClosesSavingThem()
+        Using host As New Host(Host.ConfiguredPort)
             MapJournal(host)
-            Dim sheet = host.Application.ActiveSheet
-            Dim types As New MappingTypeService(New MappingTypeRepository(), New CustomSegmentRepository(host.Service()))
 
-            Call New SheetMappingController(host.Application, MappingService(host), types, New ExcelTableService(sheet)).ShowForm()
+            RibbonHost.Press(RibbonHost.Start(), "JournalMappings")
 
             Dim form = Application.OpenForms.Cast(Of Form).Last(Function(f) f.Text = "Journal Mappings - Journal")
             Dim tree = form.Controls(0).Controls.Cast(Of Control).SelectMany(Function(c) c.Controls.Cast(Of Control)).OfType(Of TreeView).Single()

@@ -23,60 +23,11 @@ Public Class RibbonTests
         End Using
     End Sub
 
-    ''' <summary>The ribbon as Office hands it to onLoad; keeps what the add-in invalidates.</summary>
-    Private NotInheritable Class RibbonUI
-        Implements IRibbonUI
-        Public ReadOnly Invalidated As New ConcurrentQueue(Of String)
-        Public Sub Invalidate() Implements IRibbonUI.Invalidate
-            Invalidated.Enqueue("")
-        End Sub
-        Public Sub InvalidateControl(ControlID As String) Implements IRibbonUI.InvalidateControl
-            Invalidated.Enqueue(ControlID)
-        End Sub
-    End Class
-
-    ''' <summary>
-    ''' A NetSuite connection as the add-in loads it from its providers and .con files (account and
-    ''' role given, no URLs, no token yet), with the user's credentials.
-    ''' </summary>
-    Private Shared Function NetSuiteConnection() As Connection
-        Dim folder = Path.Combine(Path.GetTempPath(), "NetSuiteRibbonTests", Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Dim providers = Path.Combine(folder, "Providers.xml"), con = Path.Combine(folder, "Insight.con")
-        File.WriteAllText(providers,
-            <RootInfo><DataProviders>
-                <DataProvider Name="B4E0B179-FF74-4460-AA57-9AB7D18B7537" Description="NetSuite" Type="System.Data.Odbc.OdbcConnection" Assembly="System.Data" ParameterPrefix="?">
-                    <Parameters><Parameter Name="NetSuiteAccountNo"/><Parameter Name="NetSuiteRoleId"/></Parameters>
-                </DataProvider>
-            </DataProviders></RootInfo>.ToString())
-        File.WriteAllText(con,
-            <RootInfo>
-                <Connections>
-                    <Connection ConnectionNo="1" DataProviderName="B4E0B179-FF74-4460-AA57-9AB7D18B7537" Description="NetSuite">
-                        <Parameters>
-                            <Parameter Name="NetSuiteAccountNo" DefaultValue="TSTDRV1234"/>
-                            <Parameter Name="NetSuiteRoleId" DefaultValue="3"/>
-                        </Parameters>
-                    </Connection>
-                </Connections>
-                <Licenses><License Name="Insight" MaxUserCount="5"/></Licenses>
-            </RootInfo>.ToString())
-        RegistryManager.SetValue("ConfigurationFile", con)
-        ConfigurationManager.Instance.LoadFile(New ConfigurationFile(providers))
-        HelperFunctions.ConnectionFilePath = con
-        Assert.True(HelperFunctions.ReloadConnectionFile())
-        ConnectionManager.LoadFromConfigurationManager()
-        Dim connection = ConnectionManager.GetConnection(1)
-        connection.Parameters.DefaultUserValues()
-        ConnectionManager.SetCredentials(connection, "jane.smith@example.com", Encryption.EncryptString("Passw0rd!"), True)
-        Return connection
-    End Function
-
     <Fact>
     Public Sub ConnectionsTested_TakesTheDataCentreUrls_IssuesAndKeepsAToken_AndActivationLoadsTheCustomSegments()
         Using host As New Host(Host.ConfiguredPort)
-            Dim connection = NetSuiteConnection()
-            Dim ui As New RibbonUI()
+            Dim connection = RibbonHost.NetSuiteConnection()
+            Dim ui As New RibbonHost.RibbonUI()
             Call New NetSuiteRibbon().Ribbon_Loaded(ui)
 
             ' Connections tested: the account's data centre (asked at the configured web service) and a new token.
@@ -111,22 +62,6 @@ Public Class RibbonTests
         End Using
     End Sub
 
-    ''' <summary>The ribbon's control as Office hands it to a callback: its id and tag from the XML.</summary>
-    Private NotInheritable Class RibbonControl
-        Implements IRibbonControl
-        Public Property Id As String Implements IRibbonControl.Id
-        Public Property Tag As String Implements IRibbonControl.Tag
-        Public ReadOnly Property Context As Object Implements IRibbonControl.Context
-    End Class
-
-    ''' <summary>Presses a control as the host does: refused while its getEnabled says no, else its onAction.</summary>
-    Private Shared Sub Press(ribbon As NetSuiteRibbon, id As String)
-        Dim element = XDocument.Parse(ribbon.GetCustomUI("Microsoft.Excel.Workbook")).Descendants().Single(Function(e) e.Attribute("id")?.Value = id)
-        Dim control As New RibbonControl With {.Id = id, .Tag = element.Attribute("tag")?.Value}
-        Assert.True(CBool(GetType(NetSuiteRibbon).GetMethod(element.Attribute("getEnabled").Value).Invoke(ribbon, {control})), $"{id} is disabled")
-        GetType(NetSuiteRibbon).GetMethod(element.Attribute("onAction").Value).Invoke(ribbon, {control})
-    End Sub
-
     ''' <summary>The texts a form shows (its title first).</summary>
     Private Shared Function Texts(control As Control) As IEnumerable(Of String)
         Return {control.Text}.Concat(control.Controls.Cast(Of Control).SelectMany(AddressOf Texts)).Where(Function(t) Not String.IsNullOrWhiteSpace(t))
@@ -135,11 +70,7 @@ Public Class RibbonTests
     <Fact(Skip:="Needs 015's ProgressViewModel to have the Value its view binds (ProgressUserControl binds ProgressBar.Value to Value; the view model raises Value but names the property Index).")>
     Public Sub BudgetUpload_PressedOnTheRibbon_UploadsTheChosenSheet_AndWritesTheSummary()
         Using host As New Host(Host.ConfiguredPort)
-            Call NetSuiteConnection()
-            Dim ribbon As New NetSuiteRibbon()
-            ribbon.Ribbon_Loaded(New RibbonUI())
-            NetSuiteRibbon.Insight_AddIn_ConnectionsTested(EventArgs.Empty)
-            NetSuiteRibbon.InsightAddIn_Activated(EventArgs.Empty)
+            Dim ribbon = RibbonHost.Start()
             BudgetTests.DefineRanges(host, BudgetTests.BudgetSheet(host, "North", {"6000", 10, 11}), "$A$2")
 
             ' The user: ticks the sheet and presses Upload, confirms the account; any other form is noted and closed.
@@ -165,7 +96,7 @@ Public Class RibbonTests
                         If Date.Now > started.AddSeconds(60) Then Application.OpenForms.Cast(Of Form).ToList().ForEach(Sub(f) f.Close())
                     End Sub
                 user.Start()
-                Press(ribbon, "BudgetUpload")
+                RibbonHost.Press(ribbon, "BudgetUpload")
             End Using
 
             Assert.True(others.Count = 0, String.Join(vbLf, others))
