@@ -122,9 +122,30 @@ namespace Excel
             foreach (var r in new object[] { Arg2, Arg3, Arg4, Arg5, Arg6 }.OfType<Range>())
             {
                 if (r.Worksheet != result.Worksheet) throw Errors.Com();
-                result = new Range(result.Worksheet, result.Areas_.Concat(r.Areas_));
+                result = new Range(result.Worksheet, Joined(result.Areas_.Concat(r.Areas_)));
             }
             return result;
+        }
+
+        /// <summary>
+        /// The areas of a union, as Excel gives them: two areas side by side or one above the other
+        /// that make a rectangle are one area.
+        /// </summary>
+        private static List<Area> Joined(IEnumerable<Area> areas)
+        {
+            var list = areas.ToList();
+            for (int i = 0; i < list.Count; i++)
+                for (int j = i + 1; j < list.Count; j++)
+                {
+                    Area a = list[i], b = list[j];
+                    bool rows = a.C1 == b.C1 && a.C2 == b.C2 && b.R1 <= a.R2 + 1 && a.R1 <= b.R2 + 1;
+                    bool columns = a.R1 == b.R1 && a.R2 == b.R2 && b.C1 <= a.C2 + 1 && a.C1 <= b.C2 + 1;
+                    if (!rows && !columns) continue;
+                    list[i] = new Area(Math.Min(a.R1, b.R1), Math.Min(a.C1, b.C1), Math.Max(a.R2, b.R2), Math.Max(a.C2, b.C2));
+                    list.RemoveAt(j);
+                    j = i;
+                }
+            return list;
         }
 
         public object Evaluate(object Name)

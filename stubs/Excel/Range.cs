@@ -36,6 +36,45 @@ namespace Excel
             Sheet = sheet;
             Areas_ = areas.ToArray();
             Mode = mode;
+            sheet?.Track(this);
+        }
+
+        /// <summary>
+        /// Follows its cells when cells are deleted or inserted (shift: rows or columns deleted,
+        /// when negative, or inserted at block), as Excel's ranges do: a range across the whole
+        /// moved block moves, or grows or shrinks where the block cuts it.
+        /// </summary>
+        internal void Follow(Area block, bool rows, int shift)
+        {
+            for (int i = 0; i < Areas_.Length; i++)
+            {
+                var moved = Moved(Areas_[i], block, rows, shift);
+                if (moved.HasValue) Areas_[i] = moved.Value;
+            }
+        }
+
+        /// <summary>Where an area goes when cells move (Nothing: it stays, or is deleted whole).</summary>
+        internal static Area? Moved(Area a, Area block, bool rows, int shift)
+        {
+            // Rows move (up or down) within the block's columns; columns within its rows.
+            int lo = rows ? a.R1 : a.C1, hi = rows ? a.R2 : a.C2;
+            int crossLo = rows ? a.C1 : a.R1, crossHi = rows ? a.C2 : a.R2;
+            int blockLo = rows ? block.R1 : block.C1, blockCrossLo = rows ? block.C1 : block.R1, blockCrossHi = rows ? block.C2 : block.R2;
+            if (crossLo < blockCrossLo || crossHi > blockCrossHi) return null;
+            if (shift > 0)
+            {
+                if (hi < blockLo) return null;
+                if (lo >= blockLo) lo += shift;
+                hi += shift;
+            }
+            else
+            {
+                int n = -shift, d2 = blockLo + n - 1;
+                if (hi < blockLo || lo >= blockLo && hi <= d2) return null;
+                lo = lo > d2 ? lo - n : Math.Min(lo, blockLo);
+                hi = hi > d2 ? hi - n : blockLo - 1;
+            }
+            return rows ? new Area(lo, a.C1, hi, a.C2) : new Area(a.R1, lo, a.R2, hi);
         }
 
         private Area First => Areas_[0];
@@ -456,13 +495,15 @@ namespace Excel
         public object Delete(object Shift = null)
         {
             Sheet.CheckWritable();
-            foreach (var a in Areas_.OrderByDescending(x => x.R1))
+            foreach (var a in Areas_.ToList().OrderByDescending(x => x.R1))
             {
+                bool left = !a.FullRows && (a.FullColumns || Shift != null && Convert.ToInt32(Shift) == -4159);
                 if (a.FullRows) Xl.Rows(a.R1, a.R2).Delete();
                 else if (a.FullColumns) Xl.Columns(a.C1, a.C2).Delete();
-                else if (Shift != null && Convert.ToInt32(Shift) == -4159)
+                else if (left)
                     Sideways(a, -a.ColumnCount, () => Xl.Range(a.R1, a.C1, a.R2, a.C2).Delete(XLShiftDeletedCells.ShiftCellsLeft));
                 else Xl.Range(a.R1, a.C1, a.R2, a.C2).Delete(XLShiftDeletedCells.ShiftCellsUp);
+                Sheet.Moved(a, !left, left ? -a.ColumnCount : -a.RowCount);
             }
             Changed();
             return true;
@@ -498,35 +539,26 @@ namespace Excel
             var sheet = m.Groups["sheet"].Success ? m.Groups["sheet"].Value.Trim('\'').Replace("''", "'") : null;
             if (sheet == null ? !local : !string.Equals(sheet, Sheet.Name, StringComparison.OrdinalIgnoreCase)) return refersTo;
             int c1 = XLHelper.GetColumnNumberFromLetter(m.Groups["c1"].Value), r1 = int.Parse(m.Groups["r1"].Value);
-            int c2 = m.Groups["c2"].Success ? XLHelper.GetColumnNumberFromLetter(m.Groups["c2"].Value) : c1;
-            int r2 = m.Groups["r2"].Success ? int.Parse(m.Groups["r2"].Value) : r1;
-            // Only a range whose rows all move with the cells moves.
-            if (r1 < area.R1 || r2 > area.R2) return refersTo;
-            if (shift > 0)
-            {
-                if (c1 >= area.C1) c1 += shift;
-                if (c2 >= area.C1) c2 += shift;
-            }
-            else
-            {
-                int n = -shift, d1 = area.C1, d2 = area.C1 + n - 1;
-                if (c1 >= d1 && c2 <= d2) return "#REF!";
-                c1 = c1 > d2 ? c1 - n : Math.Min(c1, d1);
-                c2 = c2 > d2 ? c2 - n : c2 >= d1 ? d1 - 1 : c2;
-            }
+            var named = new Area(r1, c1, m.Groups["r2"].Success ? int.Parse(m.Groups["r2"].Value) : r1,
+                m.Groups["c2"].Success ? XLHelper.GetColumnNumberFromLetter(m.Groups["c2"].Value) : c1);
+            var moved = Moved(named, area, false, shift);
+            if (moved == null) return shift < 0 && named.R1 >= area.R1 && named.R2 <= area.R2 && named.C1 >= area.C1 && named.C2 < area.C1 - shift ? "#REF!" : refersTo;
+            var to = moved.Value;
             var prefix = m.Groups["sheet"].Success ? m.Groups["sheet"].Value + "!" : "";
-            var first = "$" + XLHelper.GetColumnLetterFromNumber(c1) + "$" + r1;
-            return prefix + first + (m.Groups["c2"].Success ? ":$" + XLHelper.GetColumnLetterFromNumber(c2) + "$" + r2 : "");
+            var first = "$" + XLHelper.GetColumnLetterFromNumber(to.C1) + "$" + to.R1;
+            return prefix + first + (m.Groups["c2"].Success ? ":$" + XLHelper.GetColumnLetterFromNumber(to.C2) + "$" + to.R2 : "");
         }
 
         public object Insert(object Shift = null, object CopyOrigin = null)
         {
             Sheet.CheckWritable();
             var a = First;
+            bool right = !a.FullRows && (a.FullColumns || Shift != null && Convert.ToInt32(Shift) == -4161);
             if (a.FullRows) Xl.Row(a.R1).InsertRowsAbove(a.RowCount);
             else if (a.FullColumns) Xl.Column(a.C1).InsertColumnsBefore(a.ColumnCount);
-            else if (Shift != null && Convert.ToInt32(Shift) == -4161) Sideways(a, a.ColumnCount, () => Xl.Range(a.R1, a.C1, a.R2, a.C2).InsertColumnsBefore(a.ColumnCount));
+            else if (right) Sideways(a, a.ColumnCount, () => Xl.Range(a.R1, a.C1, a.R2, a.C2).InsertColumnsBefore(a.ColumnCount));
             else Xl.Range(a.R1, a.C1, a.R2, a.C2).InsertRowsAbove(a.RowCount);
+            Sheet.Moved(a, !right, right ? a.ColumnCount : a.RowCount);
             Changed();
             return true;
         }
@@ -880,5 +912,28 @@ namespace Excel
         public int Count => _range.Areas_.Length;
         public Range this[object Index] => new Range(_range.Sheet, new[] { _range.Areas_[Convert.ToInt32(Index) - 1] });
         public IEnumerator GetEnumerator() => _range.Areas_.Select(a => new Range(_range.Sheet, new[] { a })).GetEnumerator();
+    }
+
+    public partial class Worksheet
+    {
+        private readonly List<WeakReference<Range>> _ranges = new List<WeakReference<Range>>();
+
+        /// <summary>Keeps the range to move with its cells (see Range.Follow).</summary>
+        internal void Track(Range range)
+        {
+            lock (_ranges)
+            {
+                if (_ranges.Count > 4096 && (_ranges.Count & 1023) == 0) _ranges.RemoveAll(r => !r.TryGetTarget(out _));
+                _ranges.Add(new WeakReference<Range>(range));
+            }
+        }
+
+        /// <summary>Moves the sheet's ranges after cells were deleted or inserted.</summary>
+        internal void Moved(Area block, bool rows, int shift)
+        {
+            List<Range> live;
+            lock (_ranges) live = _ranges.Select(r => r.TryGetTarget(out var range) ? range : null).Where(r => r != null).ToList();
+            foreach (var range in live) range.Follow(block, rows, shift);
+        }
     }
 }

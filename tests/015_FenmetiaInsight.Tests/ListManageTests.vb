@@ -180,6 +180,22 @@ Public Class ListManageTests
     End Sub
 
     <Fact>
+    Public Sub Editing_a_table_s_parameters_rewrites_it_with_the_records_of_the_new_value()
+        AddIn.ActivateBehindTheLicenceCheck()
+        ListAndTableFunctions.InsertTable(New DataTable(_sheet.Range("B2"), TableManager.Tables("CustomerBalances")), True)
+        PressOK("North")
+        _sheet.Range("C3").Select()
+
+        Using user = ListManageTests.User()
+            MenuItems.XDIFMenuEditActiveTable()
+            PressOK("East")
+            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+
+        Assert.Equal({"Delta LLC", Nothing}, {_sheet.Range("C3").Value, _sheet.Range("D3").Value})
+    End Sub
+
+    <Fact>
     Public Sub A_refresh_to_no_rows_keeps_the_header_and_a_failing_one_is_reported_and_changes_nothing()
         InsertList()
         _sheet.Range("B3").Select()
