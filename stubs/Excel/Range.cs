@@ -698,6 +698,11 @@ namespace Excel
         public Range Dependents => throw Errors.Com("No cells were found.");
         public Range Precedents => throw Errors.Com("No cells were found.");
 
+        // Tracer arrows follow Dependents and Precedents: none are drawn, so none can be followed.
+        public object ShowDependents(object Remove = null) => true;
+        public object ShowPrecedents(object Remove = null) => true;
+        public Range NavigateArrow(object TowardPrecedent = null, object ArrowNumber = null, object LinkNumber = null) => throw Errors.Com();
+
         // ---- selection ----
 
         public object Select()

@@ -133,6 +133,12 @@ Public Class ListManageTests
 
         Assert.Equal({"Delta LLC", Nothing}, {_sheet.Range("B3").Value, _sheet.Range("B4").Value})
         Assert.Equal(87.25, CDbl(_sheet.Range("C3").Value))
+
+        Using user = ListManageTests.User()
+            MenuItems.XDIFMenuEditActiveList()
+            PressOK("North")
+        End Using
+        Assert.Equal({"Alpha Ltd", "Gamma Inc", Nothing}, {_sheet.Range("B3").Value, _sheet.Range("B4").Value, _sheet.Range("B5").Value})
     End Sub
 
     <Fact>
@@ -193,6 +199,13 @@ Public Class ListManageTests
         End Using
 
         Assert.Equal({"Delta LLC", Nothing}, {_sheet.Range("C3").Value, _sheet.Range("D3").Value})
+
+        Using user = ListManageTests.User()
+            MenuItems.XDIFMenuEditActiveTable()
+            PressOK("North")
+            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+        Assert.Equal({"Alpha Ltd", "Gamma Inc", Nothing}, {_sheet.Range("C3").Value, _sheet.Range("D3").Value, _sheet.Range("E3").Value})
     End Sub
 
     <Fact>

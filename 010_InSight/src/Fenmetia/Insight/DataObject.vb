@@ -1314,9 +1314,9 @@ Public MustInherit Class DataObject
 
                         Dim columnHeadersInsertFlagTable As Boolean
 
-                        ' CType throws InvalidCastException unless this object is a DataList, so
-                        ' the Table case here only works on a DataList.
-                        If CType(Me, DataList).InsertColumnHeaders AndAlso DestinationRange.ColumnCount = 2 Then
+                        ' A table or a list laid out across (a header column list) has its
+                        ' records in columns.
+                        If If(TryCast(Me, DataList)?.InsertColumnHeaders, CType(Me, DataTable).InsertColumnHeaders) AndAlso DestinationRange.ColumnCount = 2 Then
                             columnHeadersInsertFlagTable = True
                         End If
 
