@@ -362,6 +362,37 @@ Public Class ListManageTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub The_object_manager_migrates_a_list_whose_source_is_renamed_to_its_upgrade_target()
+        InsertList()
+        ' The list is configured under a new name now, with the upgrade from the old one.
+        File.WriteAllText(_listsFile, ListsXml.Replace("Name=""Customers"" DisplayName=""Customers""", "Name=""Clients"" DisplayName=""Clients""").
+                          Replace("</Lists>", "</Lists><WorkbookUpgrade Name=""Renamed"" Enabled=""true""><ConversionMaps>" &
+                                  "<Mapping Enabled=""true"" From=""Customers"" To=""Clients"" Type=""TypeToName"" /></ConversionMaps>" &
+                                  "<Messages><Message Name=""MigrateObjects"">Move the lists to their new names?</Message></Messages>" &
+                                  "<SupportedDataProviders><SupportedDataProvider>PostgreSQL</SupportedDataProvider></SupportedDataProviders></WorkbookUpgrade>"))
+        ConfigurationManager.Load()
+        InsightAddIn.ResetManagers()
+        ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
+        _sheet.Range("B3").Value = "changed"
+        _sheet.Range("B3").Select()
+
+        Dim manager = OpenObjectManager()
+        Try
+            Assert.False(CType(manager.NameInfoCollectionBindingSource(0), NameInfo).IsValid)
+            Using user = ListManageTests.User()
+                manager.MigrateButton.PerformClick()
+                Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+            End Using
+        Finally
+            manager.Close()
+        End Try
+
+        Dim list = RangeHelpers.GetDataObject(_sheet.Range("B3"))
+        Assert.Equal("Clients", list.XDIFObject.Name)
+        Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
+    End Sub
+
     Private Const FunctionsXml As String = "<RootInfo><Functions>" &
         "<Function Name=""REGIONBALANCE"" ConnectionNo=""1"">" &
         "<Query><QueryText>SELECT SUM(balance) FROM customers WHERE region = @Region</QueryText></Query>" &

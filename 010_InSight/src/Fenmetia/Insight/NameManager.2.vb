@@ -220,7 +220,8 @@ Partial Public Class NameManager
         If objectNameName Is Nothing Then
             retval = UniqueId
         Else
-            retval = objectNameName.Value
+            ' The name's value is its formula (="Customers"); the object's name is what it gives.
+            retval = Convert.ToString(Application.Evaluate(objectNameName.Value))
         End If
         Return retval
     End Function

@@ -195,7 +195,7 @@ Partial Public Class NameManager
     End Function
 
     Public Function GetObjectName() As String
-        Return GetObjectIName(UniqueId, Application).Value
+        Return Convert.ToString(Application.Evaluate(GetObjectIName(UniqueId, Application).Value))
 
     End Function
 
@@ -203,7 +203,7 @@ Partial Public Class NameManager
 
         Dim manager As New NameManager(uniqueId, application)
 
-        Return manager.GetObjectIName.Value
+        Return Convert.ToString(application.Evaluate(manager.GetObjectIName.Value))
 
     End Function
 
