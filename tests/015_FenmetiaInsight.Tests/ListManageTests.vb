@@ -393,6 +393,30 @@ Public Class ListManageTests
         Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
     End Sub
 
+    <Fact>
+    Public Sub Activation_names_the_sheets_where_a_pivot_table_is_protected_from_its_refresh()
+        ListAndTableFunctions.InsertPivotTable(New PivotTable(_sheet.Range("B2"), ListManager.Lists("Customers"), XDIFObjectType.PivotTable), XDIFObjectType.PivotTable)
+        PressOK("North")
+        Dim messages As New List(Of String)
+        Using guard As New DialogGuard(Nothing, Sub(f)
+                                                   messages.Add(String.Join(" ", {"MessageLabel", "DetailTextbox"}.SelectMany(Function(n) f.Controls.Find(n, True)).Select(Function(c) c.Text)))
+                                                   f.Close()
+                                               End Sub)
+            ListAndTableFunctions.CheckForProtectedSheets()
+            Assert.Empty(messages)
+
+            _sheet.Protect()
+            ListAndTableFunctions.CheckForProtectedSheets()
+            Dim deadline = Date.Now.AddSeconds(5)
+            While messages.Count = 0 AndAlso Date.Now < deadline
+                Application.DoEvents()
+                Threading.Thread.Sleep(50)
+            End While
+        End Using
+
+        Assert.Contains(messages, Function(m) m.Contains("Cannot Edit Pivot On Protected Sheet") AndAlso m.Contains(_sheet.Parent.Name & "!" & _sheet.Name))
+    End Sub
+
     Private Const FunctionsXml As String = "<RootInfo><Functions>" &
         "<Function Name=""REGIONBALANCE"" ConnectionNo=""1"">" &
         "<Query><QueryText>SELECT SUM(balance) FROM customers WHERE region = @Region</QueryText></Query>" &
