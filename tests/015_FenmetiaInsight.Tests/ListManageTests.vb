@@ -2,9 +2,10 @@ Imports ExcelDna.Integration
 Imports Fenmetia.Insight.Interfaces.Excel
 
 ''' <summary>
-''' What is done to a list once it is in the sheet, as the menus run it: refreshed (the object, the
-''' sheet, the selected sheets, the workbook), its parameters edited, deleted, managed from the
-''' object manager; the cache cleared and a refresh cancelled.
+''' What is done to a list or table once it is in the sheet, as the ribbon and menus run it:
+''' refreshed (the object, the selected sheets, the workbook, the selected cells), its parameters,
+''' columns and options edited, reset, deleted, managed and migrated from the object manager; a
+''' refresh cancelled and the cache cleared; a function cell drilled into and two compared.
 ''' </summary>
 <Collection("AddIn")>
 Public Class ListManageTests
