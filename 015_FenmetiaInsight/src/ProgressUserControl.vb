@@ -46,7 +46,7 @@ Public NotInheritable Class ProgressUserControl
         DataBindControl(LabelMessage, "Text", _viewModel, "ProgressMessage")
         DataBindControl(LabelMessage2, "Text", _viewModel, "ProgressMessage2")
         DataBindControl(LabelTitle, "Text", _viewModel, "Title")
-        DataBindControl(ProgressBar1, "Value", _viewModel, "Value")
+        DataBindControl(ProgressBar1, "Value", _viewModel, "Index")
         DataBindControl(ButtonCancel, "Enabled", _viewModel, "Uploading")
 
     End Sub

@@ -17,9 +17,6 @@ Public Class ProgressViewModel
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements IProgressViewModel.PropertyChanged
 
-    ''' <summary>
-    ''' Change is raised under the name "Value", not "Index".
-    ''' </summary>
     Public Property Index As Integer Implements IProgressViewModel.Index
         Set(ByVal value As Integer)
             If _value <> value Then
@@ -30,7 +27,7 @@ Public Class ProgressViewModel
                     Throw New ArgumentException("Value cannot be more than total.")
                 End If
                 _value = value
-                OnPropertyChanged("Value")
+                OnPropertyChanged("Index")
             End If
         End Set
         Get

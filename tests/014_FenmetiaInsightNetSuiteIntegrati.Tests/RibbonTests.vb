@@ -67,7 +67,7 @@ Public Class RibbonTests
         Return {control.Text}.Concat(control.Controls.Cast(Of Control).SelectMany(AddressOf Texts)).Where(Function(t) Not String.IsNullOrWhiteSpace(t))
     End Function
 
-    <Fact(Skip:="Needs 015's ProgressViewModel to have the Value its view binds (ProgressUserControl binds ProgressBar.Value to Value; the view model raises Value but names the property Index).")>
+    <Fact>
     Public Sub BudgetUpload_PressedOnTheRibbon_UploadsTheChosenSheet_AndWritesTheSummary()
         Using host As New Host(Host.ConfiguredPort)
             Dim ribbon = RibbonHost.Start()
