@@ -519,7 +519,7 @@ Public Class Range
     End Property
 
     Public Function NavigateArrow(Optional towardPrecedent As Boolean = False, Optional ArrowNumber As Integer = Nothing, Optional LinkNumber As Integer = Nothing) As IRange Implements IRange.NavigateArrow
-        Return GetChildObject(Of Range)(COMObject.NavigateArrow(MissingHelper.Resolve(towardPrecedent), MissingHelper.Resolve(ArrowNumber), MissingHelper.Resolve(LinkNumber)))
+        Return GetChildObject(Of Range)(COMObject.NavigateArrow(MissingHelper.Resolve(towardPrecedent), MissingHelper.Resolve(ArrowNumber, 0), MissingHelper.Resolve(LinkNumber, 0)))
     End Function
 
     Public Property NumberFormat() As String Implements IRange.NumberFormat

@@ -19,8 +19,8 @@ namespace Excel
         /// <summary>Sets the cell's formula (A1 text without "="), rewritten where ClosedXML needs it.</summary>
         public static void SetFormula(IXLCell cell, string formula)
         {
-            var calculated = Rewrite(formula);
-            cell.FormulaA1 = calculated;
+            cell.FormulaA1 = Rewrite(formula);
+            var calculated = cell.FormulaA1; // ClosedXML writes some references its own way ("Sheet1!C3:C3" as "Sheet1!C3")
             var written = Written.GetOrCreateValue(cell.Worksheet);
             var key = cell.Address.ToString();
             if (calculated == formula) written.Remove(key);

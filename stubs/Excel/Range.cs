@@ -25,7 +25,7 @@ namespace Excel
 
     public enum RangeMode { Cells, Rows, Columns }
 
-    public class Range : MarshalByRefObject, IEnumerable
+    public partial class Range : MarshalByRefObject, IEnumerable
     {
         internal readonly Worksheet Sheet;
         internal readonly Area[] Areas_;
@@ -469,8 +469,8 @@ namespace Excel
         public object Cut(object Destination = null)
         {
             if (Destination == null) { Application.Clipboard = this; return true; }
-            Copy(Destination);
-            Clear();
+            // The references to the cut cells follow them (Arrows.cs).
+            FormulaReferences.Cut(this, (Range)Destination, () => { Copy(Destination); Clear(); });
             return true;
         }
 
@@ -495,6 +495,13 @@ namespace Excel
         public object Delete(object Shift = null)
         {
             Sheet.CheckWritable();
+            FormulaReferences.Keep(Sheet.Book, Sheet, () => DeleteAreas(Shift));
+            Changed();
+            return true;
+        }
+
+        private void DeleteAreas(object Shift)
+        {
             foreach (var a in Areas_.ToList().OrderByDescending(x => x.R1))
             {
                 bool left = !a.FullRows && (a.FullColumns || Shift != null && Convert.ToInt32(Shift) == -4159);
@@ -505,8 +512,6 @@ namespace Excel
                 else Xl.Range(a.R1, a.C1, a.R2, a.C2).Delete(XLShiftDeletedCells.ShiftCellsUp);
                 Sheet.Moved(a, !left, left ? -a.ColumnCount : -a.RowCount);
             }
-            Changed();
-            return true;
         }
 
         private static readonly System.Text.RegularExpressions.Regex NameReference = new System.Text.RegularExpressions.Regex(
@@ -554,10 +559,13 @@ namespace Excel
             Sheet.CheckWritable();
             var a = First;
             bool right = !a.FullRows && (a.FullColumns || Shift != null && Convert.ToInt32(Shift) == -4161);
-            if (a.FullRows) Xl.Row(a.R1).InsertRowsAbove(a.RowCount);
-            else if (a.FullColumns) Xl.Column(a.C1).InsertColumnsBefore(a.ColumnCount);
-            else if (right) Sideways(a, a.ColumnCount, () => Xl.Range(a.R1, a.C1, a.R2, a.C2).InsertColumnsBefore(a.ColumnCount));
-            else Xl.Range(a.R1, a.C1, a.R2, a.C2).InsertRowsAbove(a.RowCount);
+            FormulaReferences.Keep(Sheet.Book, Sheet, () =>
+            {
+                if (a.FullRows) Xl.Row(a.R1).InsertRowsAbove(a.RowCount);
+                else if (a.FullColumns) Xl.Column(a.C1).InsertColumnsBefore(a.ColumnCount);
+                else if (right) Sideways(a, a.ColumnCount, () => Xl.Range(a.R1, a.C1, a.R2, a.C2).InsertColumnsBefore(a.ColumnCount));
+                else Xl.Range(a.R1, a.C1, a.R2, a.C2).InsertRowsAbove(a.RowCount);
+            });
             Sheet.Moved(a, !right, right ? a.ColumnCount : a.RowCount);
             Changed();
             return true;
@@ -695,13 +703,7 @@ namespace Excel
             return new Range(Sheet, areas);
         }
 
-        public Range Dependents => throw Errors.Com("No cells were found.");
-        public Range Precedents => throw Errors.Com("No cells were found.");
-
-        // Tracer arrows follow Dependents and Precedents: none are drawn, so none can be followed.
-        public object ShowDependents(object Remove = null) => true;
-        public object ShowPrecedents(object Remove = null) => true;
-        public Range NavigateArrow(object TowardPrecedent = null, object ArrowNumber = null, object LinkNumber = null) => throw Errors.Com();
+        // Dependents and the tracer arrows: Arrows.cs.
 
         // ---- selection ----
 

@@ -86,7 +86,7 @@ namespace Excel
         public string Name
         {
             get => Sheet.Name;
-            set { Sheet.Name = value; Book.Saved = false; }
+            set { FormulaReferences.Keep(Book, null, () => Sheet.Name = value); Book.Saved = false; }
         }
         public int Index => Book.SheetList.IndexOf(this) + 1;
         public string CodeName { get; } // set when made, in order of creation, as Excel names them

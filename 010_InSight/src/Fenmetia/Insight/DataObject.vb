@@ -1149,8 +1149,8 @@ Public MustInherit Class DataObject
             If Not ExcelStateManager.HasUserCancelled([start]) Then
                 For Each dep As IRange In cell.AllDependentsX()
                     ' Dependents inside target are skipped, so references within the block itself
-                    ' are left unchanged.
-                    If Regex.IsMatch(dep.FormulaString(), rangeRegex) AndAlso Me.Application.Intersect(dep, target) Is Nothing Then
+                    ' are left unchanged. Those on other sheets are outside it (Intersect fails across sheets).
+                    If Regex.IsMatch(dep.FormulaString(), rangeRegex) AndAlso (dep.Worksheet.Name <> target.Worksheet.Name OrElse Me.Application.Intersect(dep, target) Is Nothing) Then
                         For Each rngMatch As Match In Regex.Matches(dep.FormulaString(), rangeRegex)
                             dep.Formula = dep.FormulaString().Replace(rngMatch.Groups(0).Value, rngMatch.Groups(1).Value & ":" & rngMatch.Groups(2).Value.Replace(oldLast, newLast))
                         Next
@@ -1436,7 +1436,8 @@ Public MustInherit Class DataObject
                             End If
                             Dim dependantOrigin As IRange = IRange_CurrentRegion.CurrentRegionX(DestinationRange.Worksheet.Range(firstStepBottomRangeAddress), ObjectType, AboveLeftCells, BelowRightCells, tempBool, _
                                                     New xlDirection() {xlDirection.xlToLeft, xlDirection.xlToRight}, True)
-                            Me.fixDependants(dependantOrigin, target.Worksheet.Range(firstStepBottomSecondRangeAddress).Row - 1)
+                            ' Below the header (tempBool) is the one row the dependent formulas refer to.
+                            Me.fixDependants(If(tempBool, dependantOrigin.Offset(1, 0), dependantOrigin), target.Worksheet.Range(firstStepBottomSecondRangeAddress).Row - 1)
                         End If
                 End Select
 
