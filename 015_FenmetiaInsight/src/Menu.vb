@@ -103,15 +103,15 @@ Public Class Menu
         Select Case objectType
             Case XDIFObjectType.Datadump
                 menuName = ListMenuName
-            Case XDIFObjectType.Hierarchy
+            Case XDIFObjectType.Hierarchy, XDIFObjectType.ValidationList
                 menuName = ListMenuName
-            Case XDIFObjectType.List
+            Case XDIFObjectType.List, XDIFObjectType.HeaderRowList, XDIFObjectType.HeaderColumnList
                 menuName = ListMenuName
-            Case XDIFObjectType.CrossTab
+            Case XDIFObjectType.CrossTab, XDIFObjectType.Table
                 menuName = TableMenuName
-            Case XDIFObjectType.CustomList
+            Case XDIFObjectType.CustomList, XDIFObjectType.PivotTable
                 menuName = TableMenuName
-            Case XDIFObjectType.CustomTable
+            Case XDIFObjectType.CustomTable, XDIFObjectType.FlattenedPivotTable
                 menuName = TableMenuName
         End Select
 
@@ -169,13 +169,13 @@ Public Class Menu
                         Select Case objectType
                             Case XDIFObjectType.DataValidation
                                 ' Do nothing.
-                            Case XDIFObjectType.List, XDIFObjectType.Datadump
+                            Case XDIFObjectType.List, XDIFObjectType.Datadump, XDIFObjectType.HeaderRowList, XDIFObjectType.HeaderColumnList
                                 AddListSubmenuItems(app, sourceObject, menuName)
-                            Case XDIFObjectType.Hierarchy
+                            Case XDIFObjectType.Hierarchy, XDIFObjectType.ValidationList
                                 AddValidationSubmenuItems(app, sourceObject, menuName)
-                            Case XDIFObjectType.CrossTab
+                            Case XDIFObjectType.CrossTab, XDIFObjectType.Table
                                 AddTableSubmenuItems(app, menuName)
-                            Case XDIFObjectType.CustomTable, XDIFObjectType.CustomList
+                            Case XDIFObjectType.CustomTable, XDIFObjectType.CustomList, XDIFObjectType.PivotTable, XDIFObjectType.FlattenedPivotTable
                                 AddPivotTableSubmenuItems(app, sourceObject, menuName)
                             Case Else
                                 Throw New System.NotSupportedException("Object Type '" & objectType.ToString() & "' is not supported.")
@@ -222,10 +222,10 @@ Public Class Menu
         AddSubMenu(app, TableCommandBarName, menuName)
         AddSubMenu(app, PivotTableCommandBarName, menuName)
         Select Case objectType
-            Case XDIFObjectType.List, XDIFObjectType.Datadump, XDIFObjectType.Hierarchy
+            Case XDIFObjectType.List, XDIFObjectType.Datadump, XDIFObjectType.Hierarchy, XDIFObjectType.HeaderRowList, XDIFObjectType.HeaderColumnList, XDIFObjectType.ValidationList
                 ' "list" or "table" fills any {0} in InvalidObjectMenuItem.
                 AddInvalidObjectSubMenuItems(app, "list", menuName)
-            Case XDIFObjectType.CrossTab, XDIFObjectType.CustomTable, XDIFObjectType.CustomList
+            Case XDIFObjectType.CrossTab, XDIFObjectType.CustomTable, XDIFObjectType.CustomList, XDIFObjectType.Table, XDIFObjectType.PivotTable, XDIFObjectType.FlattenedPivotTable
                 AddInvalidObjectSubMenuItems(app, "table", menuName)
             Case Else
                 Throw New System.NotSupportedException("Object Type '" & objectType.ToString() & "' is not supported.")

@@ -88,6 +88,27 @@ Public Class ListManageTests
     End Sub
 
     <Fact>
+    Public Sub The_right_click_menu_of_a_list_refreshes_it()
+        InsertList()
+        Dim excel = AddIn.StartExcel()
+        excel.RegisterMacro("XDIFRefreshObject", New Func(Of Object)(AddressOf MenuItems.XDIFRefreshObject))
+        _sheet.Range("B3").Value = "changed"
+        _sheet.Range("B3").Select()
+        Dim all As Func(Of Excel.CommandBarControls, IEnumerable(Of Excel.CommandBarControl)) = Nothing
+        all = Function(controls) controls.Cast(Of Excel.CommandBarControl)().SelectMany(Function(c) If(c.Controls Is Nothing, {c}, {c}.Concat(all(c.Controls))))
+
+        Using guard As New DialogGuard(Function(f) TypeOf f Is XDIFMsgBox)
+            excel.RightClick(excel.ActiveSheet.Range("B3"))
+            Dim refresh = all(excel.CommandBars("Cell").Controls).FirstOrDefault(Function(c) c.OnAction = "XDIFRefreshObject")
+            Assert.Empty(guard.Closed)
+            refresh.Execute()
+            Assert.Empty(guard.Closed)
+        End Using
+
+        Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
+    End Sub
+
+    <Fact>
     Public Sub The_selected_sheets_the_workbook_and_the_selected_cells_refresh_an_automatic_list_once_confirmed()
         InsertList()
         Using user = ListManageTests.User()
