@@ -340,7 +340,9 @@ Public Class ListManageTests
     End Sub
 
     ''' <summary>The object manager as the ribbon opens it, once it has listed the sheet's objects.</summary>
-    Private Shared Function OpenObjectManager() As ObjectManager
+    Private Function OpenObjectManager() As ObjectManager
+        _sheet.Activate()
+        _sheet.Range("B3").Select()
         Call New InsightRibbon().ListAndTableManagerButton_Action(Nothing)
         Dim manager = ObjectManager.Instance
         Dim deadline = Date.Now.AddSeconds(10)
@@ -355,7 +357,7 @@ Public Class ListManageTests
         InsertList()
         Dim manager = OpenObjectManager()
         Try
-            Assert.Equal("Customers 1", CType(manager.NameInfoCollectionBindingSource(0), NameInfo).UserDefinedName)
+            Assert.Equal(RangeHelpers.GetDataObject(_sheet.Range("B3")).UniqueId, CType(manager.NameInfoCollectionBindingSource.Cast(Of Object)().Single(), NameInfo).UniqueId)
 
             Using user = ListManageTests.User()
                 manager.DeleteButton.PerformClick()
