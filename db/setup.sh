@@ -11,7 +11,7 @@ fi
 pg_ctlcluster "$ver" "$name" start 2>/dev/null || true
 for i in $(seq 1 30); do pg_isready -q -h 127.0.0.1 && break; sleep 1; done
 su postgres -c "psql -q -v ON_ERROR_STOP=1" <<'SQL'
-DROP DATABASE IF EXISTS insight;
+DROP DATABASE IF EXISTS insight WITH (FORCE);
 DO $$ BEGIN
   IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'insight') THEN CREATE ROLE insight LOGIN PASSWORD 'insight'; END IF;
 END $$;
