@@ -1,6 +1,13 @@
 Imports ExcelDna.Integration
 Imports Fenmetia.Insight.Interfaces.Excel
 
+Friend Class RibbonControl
+    Implements ExcelDna.Integration.CustomUI.IRibbonControl
+    Public Property Id As String Implements ExcelDna.Integration.CustomUI.IRibbonControl.Id
+    Public Property Tag As String Implements ExcelDna.Integration.CustomUI.IRibbonControl.Tag
+    Public ReadOnly Property Context As Object Implements ExcelDna.Integration.CustomUI.IRibbonControl.Context
+End Class
+
 ''' <summary>
 ''' Excel and Excel-DNA's part, as the host plays it: the in-process Excel that ExcelDnaUtil hands
 ''' over, with the add-in's macros registered by name; the configuration files an installation has,
@@ -154,6 +161,42 @@ Friend NotInheritable Class AddIn
     ''' Writes a providers file and a .con file to a new folder and points the registry at them;
     ''' returns the .con file.
     ''' </summary>
+    ''' <summary>
+    ''' Opens the ribbon's dynamic menu and presses its button for the object named, as Excel does:
+    ''' the button's onAction called with its id and tag.
+    ''' </summary>
+    Friend Shared Sub PressMenuButton(menu As String, tag As String)
+        Dim ribbon As New InsightRibbon()
+        Dim content = XElement.Parse(CStr(CallByName(ribbon, menu & "_Content", CallType.Method, New RibbonControl With {.Id = menu})))
+        Dim button = content.Descendants().Single(Function(b) CStr(b.Attribute("tag")) = tag)
+        CallByName(ribbon, CStr(button.Attribute("onAction")), CallType.Method, New RibbonControl With {.Id = CStr(button.Attribute("id")), .Tag = tag})
+    End Sub
+
+    ''' <summary>Waits for the task, then runs what the add-in queues until it has been idle a while.</summary>
+    Friend Shared Sub RunQueued(task As Threading.Tasks.Task)
+        Assert.True(task.ContinueWith(Sub(t) Return).Wait(20000))
+        Dim idle = 0
+        Dim deadline = Date.Now.AddSeconds(20)
+        Do
+            Application.DoEvents()
+            If ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex) > 0 Then idle = 0 Else idle += 1
+            Threading.Thread.Sleep(50)
+        Loop While idle < 6 AndAlso Date.Now < deadline
+    End Sub
+
+    ''' <summary>Types the parameter value into the open arguments dialog, presses OK and lets its build run.</summary>
+    Friend Shared Sub PressOK(Optional value As String = Nothing)
+        Dim dialog = Application.OpenForms.OfType(Of ArgumentsDialog)().Single()
+        If value IsNot Nothing Then
+            Dim box = dialog.Controls.Find("valueTextbox00", True).Single()
+            box.Focus()
+            box.Text = value
+        End If
+        ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Return)
+        dialog.ButtonOK.PerformClick()
+        RunQueued(dialog.QueryTask)
+    End Sub
+
     Friend Shared Function WriteConfiguration(Optional connectionsXml As String = ConnectionsXml) As String
         Dim folder = Path.Combine(Path.GetTempPath(), "FenmetiaInsightTests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(folder, "Config"))

@@ -34,34 +34,11 @@ Public Class ListAndTableTests
         _sheet.Range("B2").Select()
     End Sub
 
-    ''' <summary>
-    ''' Types the parameter value into the open arguments dialog, presses OK and waits for what it
-    ''' queues to run.
-    ''' </summary>
-    Private Shared Sub PressOK(Optional value As String = Nothing)
-        Dim dialog = Application.OpenForms.OfType(Of ArgumentsDialog)().Single()
-        If value IsNot Nothing Then
-            Dim box = dialog.Controls.Find("valueTextbox00", True).Single()
-            box.Focus()
-            box.Text = value
-        End If
-        ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Return)
-        dialog.ButtonOK.PerformClick()
-        Assert.True(dialog.QueryTask.ContinueWith(Sub(t) Return).Wait(20000))
-        Dim deadline = Date.Now.AddSeconds(20)
-        Do
-            Application.DoEvents()
-            If ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex) > 0 Then Return
-            Threading.Thread.Sleep(50)
-        Loop While Date.Now < deadline
-        Throw New TimeoutException("The arguments dialog queued nothing.")
-    End Sub
-
     <Fact>
     Public Sub A_vertical_list_writes_the_rows_of_its_query_under_a_header_row()
         Using guard As New DialogGuard(Function(f) Not TypeOf f Is ArgumentsDialog)
             ListAndTableFunctions.InsertList(New DataList(_sheet.Range("B2"), ListManager.Lists("Customers"), XDIFObjectType.VerticalList))
-            PressOK("North")
+            AddIn.PressOK("North")
 
             Assert.Empty(guard.Closed)
         End Using
@@ -76,7 +53,7 @@ Public Class ListAndTableTests
     Public Sub A_query_that_fails_is_reported_and_nothing_is_written()
         Using guard As New DialogGuard(Function(f) TypeOf f Is XDIFMsgBox)
             ListAndTableFunctions.InsertList(New DataList(_sheet.Range("B2"), ListManager.Lists("Broken"), XDIFObjectType.VerticalList))
-            PressOK()
+            AddIn.PressOK()
 
             Assert.Contains(guard.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using

@@ -11,13 +11,6 @@ Imports Fenmetia.Insight.Interfaces.Excel
 <Collection("AddIn")>
 Public Class ListInsertTests
 
-    Private Class RibbonControl
-        Implements IRibbonControl
-        Public Property Id As String Implements IRibbonControl.Id
-        Public Property Tag As String Implements IRibbonControl.Tag
-        Public ReadOnly Property Context As Object Implements IRibbonControl.Context
-    End Class
-
     Private ReadOnly _sheet As IWorksheet
 
     Public Sub New()
@@ -27,47 +20,13 @@ Public Class ListInsertTests
     End Sub
 
     ''' <summary>
-    ''' Opens the dynamic menu and presses its button for the object named, as Excel does: the
-    ''' button's onAction called with its id and tag.
-    ''' </summary>
-    Private Shared Sub Press(menu As String, tag As String)
-        Dim ribbon As New InsightRibbon()
-        Dim content = XElement.Parse(CStr(CallByName(ribbon, menu & "_Content", CallType.Method, New RibbonControl With {.Id = menu})))
-        Dim button = content.Descendants().Single(Function(b) CStr(b.Attribute("tag")) = tag)
-        CallByName(ribbon, CStr(button.Attribute("onAction")), CallType.Method, New RibbonControl With {.Id = CStr(button.Attribute("id")), .Tag = tag})
-    End Sub
-
-    ''' <summary>
-    ''' Types the parameter value into the open arguments dialog, presses OK and waits for what it
-    ''' queues to run.
-    ''' </summary>
-    Private Shared Sub PressOK(value As String)
-        Dim dialog = Application.OpenForms.OfType(Of ArgumentsDialog)().Single()
-        If value IsNot Nothing Then
-            Dim box = dialog.Controls.Find("valueTextbox00", True).Single()
-            box.Focus()
-            box.Text = value
-        End If
-        ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Return)
-        dialog.ButtonOK.PerformClick()
-        Assert.True(dialog.QueryTask.ContinueWith(Sub(t) Return).Wait(20000))
-        Dim deadline = Date.Now.AddSeconds(20)
-        Do
-            Application.DoEvents()
-            If ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex) > 0 Then Return
-            Threading.Thread.Sleep(50)
-        Loop While Date.Now < deadline
-        Throw New TimeoutException("The arguments dialog queued nothing.")
-    End Sub
-
-    ''' <summary>
     ''' Presses the menu's button, and OK in the arguments dialog if one opens; returns the
     ''' messages shown meanwhile.
     ''' </summary>
     Private Shared Function Insert(menu As String, tag As String, Optional value As String = Nothing) As List(Of String)
         Using guard As New DialogGuard(Function(f) Not TypeOf f Is ArgumentsDialog)
-            Press(menu, tag)
-            If Application.OpenForms.OfType(Of ArgumentsDialog)().Any() Then PressOK(value)
+            AddIn.PressMenuButton(menu, tag)
+            If Application.OpenForms.OfType(Of ArgumentsDialog)().Any() Then AddIn.PressOK(value)
             Return guard.Closed
         End Using
     End Function

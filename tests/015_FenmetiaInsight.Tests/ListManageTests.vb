@@ -31,35 +31,10 @@ Public Class ListManageTests
         _sheet.Range("B2").Select()
     End Sub
 
-    ''' <summary>Runs what the add-in queued (as Excel runs queued macros) until it queues no more.</summary>
-    Private Shared Sub RunQueued(task As Threading.Tasks.Task)
-        Assert.True(task.ContinueWith(Sub(t) Return).Wait(20000))
-        Dim idle = 0
-        Dim deadline = Date.Now.AddSeconds(20)
-        Do
-            Application.DoEvents()
-            If ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex) > 0 Then idle = 0 Else idle += 1
-            Threading.Thread.Sleep(50)
-        Loop While idle < 6 AndAlso Date.Now < deadline
-    End Sub
-
-    ''' <summary>Types the region into the open arguments dialog, presses OK and lets its build run.</summary>
-    Private Shared Sub PressOK(region As String)
-        Dim dialog = Application.OpenForms.OfType(Of ArgumentsDialog)().Single()
-        If region IsNot Nothing Then
-            Dim box = dialog.Controls.Find("valueTextbox00", True).Single()
-            box.Focus()
-            box.Text = region
-        End If
-        ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Return)
-        dialog.ButtonOK.PerformClick()
-        RunQueued(dialog.QueryTask)
-    End Sub
-
     ''' <summary>The Customers list of the North region, inserted at B2 through the arguments dialog.</summary>
     Private Sub InsertList()
         ListAndTableFunctions.InsertList(New DataList(_sheet.Range("B2"), ListManager.Lists("Customers"), XDIFObjectType.VerticalList))
-        PressOK("North")
+        AddIn.PressOK("North")
         Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
     End Sub
 
@@ -135,7 +110,7 @@ Public Class ListManageTests
             For Each press As Action In {Sub() ribbon.RefreshWorksheetButton_Action(Nothing), Sub() ribbon.RefreshWorkbookButton_Action(Nothing), Sub() ribbon.RefreshRangeButton_Action(Nothing)}
                 _sheet.Range("B3").Value = "changed"
                 press()
-                RunQueued(Threading.Tasks.Task.FromResult(0))
+                AddIn.RunQueued(Threading.Tasks.Task.FromResult(0))
                 Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
             Next
             Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
@@ -149,7 +124,7 @@ Public Class ListManageTests
 
         Using user = ListManageTests.User()
             MenuItems.XDIFMenuEditActiveList()
-            PressOK("East")
+            AddIn.PressOK("East")
             Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using
 
@@ -158,7 +133,7 @@ Public Class ListManageTests
 
         Using user = ListManageTests.User()
             MenuItems.XDIFMenuEditActiveList()
-            PressOK("North")
+            AddIn.PressOK("North")
         End Using
         Assert.Equal({"Alpha Ltd", "Gamma Inc", Nothing}, {_sheet.Range("B3").Value, _sheet.Range("B4").Value, _sheet.Range("B5").Value})
     End Sub
@@ -166,7 +141,7 @@ Public Class ListManageTests
     <Fact>
     Public Sub A_horizontal_list_refreshes_and_takes_the_columns_of_a_new_parameter_value()
         ListAndTableFunctions.InsertList(New DataList(_sheet.Range("B2"), ListManager.Lists("Customers"), XDIFObjectType.HorizontalList))
-        PressOK("North")
+        AddIn.PressOK("North")
         Assert.Equal({"name", "Alpha Ltd", "Gamma Inc"}, {_sheet.Range("B2").Value, _sheet.Range("C2").Value, _sheet.Range("D2").Value})
         _sheet.Range("C2").Value = "changed"
         _sheet.Range("C2").Select()
@@ -176,7 +151,7 @@ Public Class ListManageTests
             Assert.Equal("Alpha Ltd", _sheet.Range("C2").Value)
 
             MenuItems.XDIFMenuEditActiveList()
-            PressOK("East")
+            AddIn.PressOK("East")
             Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using
         Assert.Equal({"Delta LLC", Nothing}, {_sheet.Range("C2").Value, _sheet.Range("D2").Value})
@@ -187,11 +162,11 @@ Public Class ListManageTests
     Public Sub A_table_and_a_pop_up_list_of_the_shipped_configuration_refresh()
         AddIn.ActivateBehindTheLicenceCheck()
         ListAndTableFunctions.InsertTable(New DataTable(_sheet.Range("B2"), TableManager.Tables("CustomerBalances")), True)
-        PressOK("North")
+        AddIn.PressOK("North")
         Assert.Equal("Alpha Ltd", _sheet.Range("C3").Value)
         _sheet.Range("F2").Select()
         ListAndTableFunctions.InsertValidationList("Regions")
-        If Application.OpenForms.OfType(Of ArgumentsDialog)().Any() Then PressOK(Nothing)
+        If Application.OpenForms.OfType(Of ArgumentsDialog)().Any() Then AddIn.PressOK(Nothing)
         Assert.True(RangeHelpers.IsValidationList(_sheet.Range("F2")))
 
         Using guard As New DialogGuard(Function(f) TypeOf f Is XDIFMsgBox)
@@ -211,12 +186,12 @@ Public Class ListManageTests
     Public Sub Editing_a_table_s_parameters_rewrites_it_with_the_records_of_the_new_value()
         AddIn.ActivateBehindTheLicenceCheck()
         ListAndTableFunctions.InsertTable(New DataTable(_sheet.Range("B2"), TableManager.Tables("CustomerBalances")), True)
-        PressOK("North")
+        AddIn.PressOK("North")
         _sheet.Range("C3").Select()
 
         Using user = ListManageTests.User()
             MenuItems.XDIFMenuEditActiveTable()
-            PressOK("East")
+            AddIn.PressOK("East")
             Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using
 
@@ -224,7 +199,7 @@ Public Class ListManageTests
 
         Using user = ListManageTests.User()
             MenuItems.XDIFMenuEditActiveTable()
-            PressOK("North")
+            AddIn.PressOK("North")
             Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using
         Assert.Equal({"Alpha Ltd", "Gamma Inc", Nothing}, {_sheet.Range("C3").Value, _sheet.Range("D3").Value, _sheet.Range("E3").Value})
@@ -236,7 +211,7 @@ Public Class ListManageTests
         _sheet.Range("B3").Select()
         Using user = ListManageTests.User()
             MenuItems.XDIFMenuEditActiveList()
-            PressOK("West")
+            AddIn.PressOK("West")
             Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using
         Assert.Equal({"name", Nothing, Nothing}, {_sheet.Range("B2").Value, _sheet.Range("B3").Value, _sheet.Range("B4").Value})
@@ -377,7 +352,7 @@ Public Class ListManageTests
         Try
             Using user = ListManageTests.User()
                 manager.EditList.PerformClick()
-                PressOK("East")
+                AddIn.PressOK("East")
                 Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
             End Using
             Assert.Equal("Delta LLC", _sheet.Range("B3").Value)
@@ -420,7 +395,7 @@ Public Class ListManageTests
     <Fact>
     Public Sub Activation_names_the_sheets_where_a_pivot_table_is_protected_from_its_refresh()
         ListAndTableFunctions.InsertPivotTable(New PivotTable(_sheet.Range("B2"), ListManager.Lists("Customers"), XDIFObjectType.PivotTable), XDIFObjectType.PivotTable)
-        PressOK("North")
+        AddIn.PressOK("North")
         Dim messages As New List(Of String)
         Using guard As New DialogGuard(Nothing, Sub(f)
                                                    messages.Add(String.Join(" ", {"MessageLabel", "DetailTextbox"}.SelectMany(Function(n) f.Controls.Find(n, True)).Select(Function(c) c.Text)))
@@ -477,7 +452,7 @@ Public Class ListManageTests
 
         Using guard As New DialogGuard()
             entry.Execute()
-            RunQueued(Threading.Tasks.Task.Delay(500))
+            AddIn.RunQueued(Threading.Tasks.Task.Delay(500))
             Assert.Empty(guard.Closed)
         End Using
 

@@ -11,13 +11,6 @@ Imports Fenmetia.Insight.Interfaces.Excel
 <Collection("AddIn")>
 Public Class PivotTableTests
 
-    Private Class RibbonControl
-        Implements IRibbonControl
-        Public Property Id As String Implements IRibbonControl.Id
-        Public Property Tag As String Implements IRibbonControl.Tag
-        Public ReadOnly Property Context As Object Implements IRibbonControl.Context
-    End Class
-
     Private ReadOnly _sheet As IWorksheet
 
     Public Sub New()
@@ -26,18 +19,10 @@ Public Class PivotTableTests
         _sheet.Range("B2").Select()
     End Sub
 
-    ''' <summary>Opens the dynamic menu and presses its button for the list named (onAction with its id and tag).</summary>
-    Private Shared Sub Press(menu As String, tag As String)
-        Dim ribbon As New InsightRibbon()
-        Dim content = XElement.Parse(CStr(CallByName(ribbon, menu & "_Content", CallType.Method, New RibbonControl With {.Id = menu})))
-        Dim button = content.Descendants().Single(Function(b) CStr(b.Attribute("tag")) = tag)
-        CallByName(ribbon, CStr(button.Attribute("onAction")), CallType.Method, New RibbonControl With {.Id = CStr(button.Attribute("id")), .Tag = tag})
-    End Sub
-
     ''' <summary>Presses the list's button, types the region into the arguments dialog, presses OK and waits for what it queues.</summary>
     Private Shared Sub Insert(menu As String, tag As String)
         Using guard As New DialogGuard(Function(f) Not TypeOf f Is ArgumentsDialog)
-            Press(menu, tag)
+            AddIn.PressMenuButton(menu, tag)
             Dim dialog = Application.OpenForms.OfType(Of ArgumentsDialog)().Single()
             Dim box = dialog.Controls.Find("valueTextbox00", True).Single()
             box.Focus()
@@ -121,7 +106,7 @@ Public Class PivotTableTests
                                                    messages.Add(String.Join(" ", {"MessageLabel", "DetailTextbox"}.SelectMany(Function(n) f.Controls.Find(n, True)).Select(Function(c) c.Text)))
                                                    f.Close()
                                                End Sub)
-            Press(menu, "Customers")
+            AddIn.PressMenuButton(menu, "Customers")
             Assert.DoesNotContain(guard.Closed, Function(title) title.StartsWith("ArgumentsDialog"))
         End Using
 

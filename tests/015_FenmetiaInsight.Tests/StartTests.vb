@@ -9,13 +9,6 @@ Imports Fenmetia.Insight.Interfaces.Excel
 <Collection("AddIn")>
 Public Class StartTests
 
-    Private Class RibbonControl
-        Implements IRibbonControl
-        Public Property Id As String Implements IRibbonControl.Id
-        Public Property Tag As String Implements IRibbonControl.Tag
-        Public ReadOnly Property Context As Object Implements IRibbonControl.Context
-    End Class
-
     Private Class StringTraceListener
         Inherits Diagnostics.TraceListener
         Private ReadOnly _text As New Text.StringBuilder()
