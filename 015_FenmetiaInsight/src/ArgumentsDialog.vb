@@ -132,6 +132,10 @@ Public Class ArgumentsDialog
             Else
                 UserValuesManager.ResizeUserValuesCollection(settingsAndValues.UserValues, dialog.VisibleParameters, 0)
             End If
+            ' A new object's boxes start at the parameters' default values.
+            For i = 0 To dialog.VisibleParameters.Count - 1
+                If String.IsNullOrEmpty(settingsAndValues.UserValues(i)) Then settingsAndValues.UserValues(i) = dialog.VisibleParameters(i).DefaultValue
+            Next
         End If
 
         ' Set after the user values are sized. The setter records the column header option and
