@@ -338,6 +338,7 @@ Public Class ListManageTests
                 manager.DeleteButton.PerformClick()
                 Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
             End Using
+            AddIn.RunMessageLoopUntil(Function() manager.NameInfoCollectionBindingSource.Count = 0 AndAlso _sheet.Range("B3").Value Is Nothing)
             Assert.Equal(0, manager.NameInfoCollectionBindingSource.Count)
             Assert.Null(_sheet.Range("B3").Value)
         Finally
@@ -386,6 +387,7 @@ Public Class ListManageTests
         Finally
             manager.Close()
         End Try
+        AddIn.RunMessageLoopUntil(Function() "Alpha Ltd".Equals(_sheet.Range("B3").Value))
 
         Dim list = RangeHelpers.GetDataObject(_sheet.Range("B3"))
         Assert.Equal("Clients", list.XDIFObject.Name)
