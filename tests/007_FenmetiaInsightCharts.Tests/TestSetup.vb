@@ -1,9 +1,10 @@
 ''' <summary>
 ''' What activation sets up before the chart jobs run: the Excel provider over the in-process Excel
 ''' and the application information. Dialogs opened by a command are answered from a timer, as a
-''' user would answer them; message boxes are closed as they open and their texts kept.
+''' user would answer them; message boxes are closed as they open and their texts kept. (011's
+''' tests compile this file too.)
 ''' </summary>
-Friend Module TestSetup
+Partial Friend Module TestSetup
 
     Private _application As IApplication
     Private ReadOnly _messages As New List(Of String)
@@ -30,21 +31,7 @@ Friend Module TestSetup
     ''' opened it), once.
     ''' </summary>
     Public Sub WhenOpen(Of T As Form)(answer As Action(Of T))
-        Dim timer As New Timer() With {.Interval = 50}
-        AddHandler timer.Tick, Sub()
-                                   Dim form = System.Windows.Forms.Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
-                                   If form Is Nothing Then Return
-                                   timer.Stop()
-                                   timer.Dispose()
-                                   Try
-                                       answer(form)
-                                   Catch ex As Exception
-                                       ' A failed answer leaves no dialog open: the test sees the failure.
-                                       _messages.Add("Answer failed: " & ex.ToString())
-                                       form.Close()
-                                   End Try
-                               End Sub
-        timer.Start()
+        WhenFound(Function() System.Windows.Forms.Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible), Sub(f) answer(DirectCast(f, T)))
     End Sub
 
     ''' <summary>
@@ -52,9 +39,13 @@ Friend Module TestSetup
     ''' once.
     ''' </summary>
     Public Sub WhenOpen(title As String, answer As Action(Of Form))
+        WhenFound(Function() System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text = title), answer)
+    End Sub
+
+    Private Sub WhenFound(find As Func(Of Form), answer As Action(Of Form))
         Dim timer As New Timer() With {.Interval = 50}
         AddHandler timer.Tick, Sub()
-                                   Dim form = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text = title)
+                                   Dim form = find()
                                    If form Is Nothing Then Return
                                    timer.Stop()
                                    timer.Dispose()
