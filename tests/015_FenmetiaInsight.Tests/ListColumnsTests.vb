@@ -22,14 +22,7 @@ Public Class ListColumnsTests
         Dim shown = dialog.Controls.Find("valueTextbox00", True).Single().Text
         ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Return)
         dialog.ButtonOK.PerformClick()
-        Assert.True(dialog.QueryTask.ContinueWith(Sub(t) Return).Wait(20000))
-        Dim idle = 0
-        Dim deadline = Date.Now.AddSeconds(20)
-        Do
-            Application.DoEvents()
-            If ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex) > 0 Then idle = 0 Else idle += 1
-            Threading.Thread.Sleep(50)
-        Loop While idle < 6 AndAlso Date.Now < deadline
+        AddIn.RunQueued(dialog.QueryTask)
         Return shown
     End Function
 

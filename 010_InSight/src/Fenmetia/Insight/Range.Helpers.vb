@@ -1820,7 +1820,7 @@ Namespace Fenmetia.Insight
 
             ' tmp is built with untyped columns and then given dataTable's types, so dataTable's
             ' column count must not exceed tmp's.
-            Dim tmp As Data.DataTable = CreateDataTableFromRange(range, hadHeaders, (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList), setDataTypes:=False)
+            Dim tmp As Data.DataTable = CreateDataTableFromRange(range, hadHeaders, IsLaidOutAcross(objectType), setDataTypes:=False)
 
             'Make the columns in the merged table match the format of the underlying columnds.
             For i As Int32 = 0 To dataTable.Columns.Count - 1
@@ -1832,10 +1832,10 @@ Namespace Fenmetia.Insight
             If rangeDataColumnCount = dataTable.Columns.Count Then
                 ' Non-list-item rows are tracked only when the range has as many data columns as
                 ' dataTable.
-                FillDataTableFromRange(tmp, range, showColumnHeaders, (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList), nonListItemRowIndexes)
+                FillDataTableFromRange(tmp, range, showColumnHeaders, IsLaidOutAcross(objectType), nonListItemRowIndexes)
             Else
                 'If we have invalid data it will modify the data column count
-                FillDataTableFromRange(tmp, range, showColumnHeaders, (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList))
+                FillDataTableFromRange(tmp, range, showColumnHeaders, IsLaidOutAcross(objectType))
             End If
 
             'Remove column names, they could be different and anyway the way merge works this would mess things up.
@@ -1865,7 +1865,7 @@ Namespace Fenmetia.Insight
             ' Overlap checks run only for tables spread over several areas, and only when rows are
             ' added or removed. Declining the warning returns Nothing and skips the empty-row
             ' step.
-            If (deletedRowIndexes.Any OrElse newRowIndexes.Any) AndAlso (objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList) AndAlso region.Areas.Count > 1 Then
+            If (deletedRowIndexes.Any OrElse newRowIndexes.Any) AndAlso IsLaidOutDown(objectType) AndAlso region.Areas.Count > 1 Then
                 'Check for overlaps
                 If Not ValidateIndexes(region, tmp, deletedRowIndexes, newRowIndexes) Then
                     iTmp = Nothing
@@ -1995,12 +1995,12 @@ Namespace Fenmetia.Insight
                 Next
                 ' Tables shift rows up. Lists, laid out across columns, shift left.
                 Dim tempDeleteRange = GetDeleteRanges(region,
-                                     If((objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList), XlDeleteShiftDirection.xlShiftUp,
+                                     If(IsLaidOutDown(objectType), XlDeleteShiftDirection.xlShiftUp,
                                         XlDeleteShiftDirection.xlShiftToLeft),
                                      deleteRows)
 
 
-                DeleteRanges(region, range, If((objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList), XlDeleteShiftDirection.xlShiftUp, XlDeleteShiftDirection.xlShiftToLeft), tempDeleteRange, updateGroups)
+                DeleteRanges(region, range, If(IsLaidOutDown(objectType), XlDeleteShiftDirection.xlShiftUp, XlDeleteShiftDirection.xlShiftToLeft), tempDeleteRange, updateGroups)
 
 
             End If
@@ -2012,12 +2012,12 @@ Namespace Fenmetia.Insight
                     destinationFromAddress.Add(d + If(showColumnHeaders, 2, 1))
                 Next
                 Dim insertRanges = GetInsertRanges(region,
-                                                   If((objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList), XlInsertShiftDirection.xlShiftDown,
+                                                   If(IsLaidOutDown(objectType), XlInsertShiftDirection.xlShiftDown,
                                                       XlInsertShiftDirection.xlShiftToRight),
                                                    destinationFromAddress, updateGroups)
 
                 RangeHelpers.InsertRanges(region,
-                             If((objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList), XlInsertShiftDirection.xlShiftDown, XlInsertShiftDirection.xlShiftToRight),
+                             If(IsLaidOutDown(objectType), XlInsertShiftDirection.xlShiftDown, XlInsertShiftDirection.xlShiftToRight),
                              insertRanges, updateGroups)
 
                 'Get target and source for AutoFill to avoid listobject validation bugs.
@@ -2040,9 +2040,19 @@ Namespace Fenmetia.Insight
 
             ' emptyRowIndexes become the rows left alone, which only the vertical path, used for
             ' tables, honours.
-            Return InsertDataTableIntoRange(range, dataTable, showColumnHeaders, (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList), emptyRowIndexes)
+            Return InsertDataTableIntoRange(range, dataTable, showColumnHeaders, IsLaidOutAcross(objectType), emptyRowIndexes)
 
 
+        End Function
+
+        ''' <summary>A list, or a list laid out across (a header column list): its records run across the sheet.</summary>
+        Private Shared Function IsLaidOutAcross(objectType As XDIFObjectType) As Boolean
+            Return objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList
+        End Function
+
+        ''' <summary>A table, or a list laid out down (a header row list): its records run down the sheet.</summary>
+        Private Shared Function IsLaidOutDown(objectType As XDIFObjectType) As Boolean
+            Return objectType = XDIFObjectType.Table OrElse objectType = XDIFObjectType.HeaderRowList
         End Function
 
         ''' <summary>
@@ -2052,7 +2062,7 @@ Namespace Fenmetia.Insight
         Friend Shared Function GetAutoFillDestinations(region As IRange, objectType As XDIFObjectType, insertIndexes As IEnumerable(Of Integer), excludeRange As IRange) As IList(Of IRange)
             Dim autoFillRanges As New List(Of IRange)
 
-            If (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList) Then
+            If IsLaidOutAcross(objectType) Then
                 If excludeRange.RowFirst > region.RowFirst Then
                     Dim topRange = region.Worksheet.Range(region.RowFirst, excludeRange.RowFirst - 1, region.ColumnFirst, region.ColumnLast)
                     autoFillRanges.AddRange(GetColumns(topRange, insertIndexes, True))
@@ -2076,7 +2086,7 @@ Namespace Fenmetia.Insight
             End If
 
             'remove the autoFillRanges that overlap with the region.
-            If (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList) Then
+            If IsLaidOutAcross(objectType) Then
                 ' A destination touching the region's first or last column is moved one column
                 ' inward. Offset moves the range; it does not shorten it.
                 For i As Int32 = 0 To autoFillRanges.Count - 1
@@ -2114,7 +2124,7 @@ Namespace Fenmetia.Insight
 
             'If we're inserting into empty rows it can (and has on occasion done) job from X rows up (from the first filled with a formula row).
             'So best to fill from the most appropriate row.
-            If (objectType = XDIFObjectType.List OrElse objectType = XDIFObjectType.HeaderColumnList) Then
+            If IsLaidOutAcross(objectType) Then
                 Dim startColumn = region.ColumnFirst
                 For Each range As IRange In destinationRanges
                     If range.ColumnFirst = startColumn OrElse emptyRowIndexes.Contains(startColumn + range.ColumnFirst) Then
