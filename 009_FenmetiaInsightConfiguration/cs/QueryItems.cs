@@ -51,10 +51,10 @@ namespace Fenmetia.Insight.Configuration
             set { _alias = value; }
         }
 
-        /// <summary>The path as stored with a list in the workbook (PathStr).</summary>
+        /// <summary>The path as text, as stored with a list in the workbook: each table as Schema.TableName|Alias, separated by ';' (see PathItem).</summary>
         public string TablePathStr
         {
-            get { return PathStr; }
+            get { return string.Join(";", Path.Select(t => new PathItem(t.Schema, t.TableName, t.Alias).ToString())); }
         }
 
         /// <summary>The alias of the column's own table (the last of the path).</summary>
@@ -67,10 +67,10 @@ namespace Fenmetia.Insight.Configuration
             }
         }
 
-        /// <summary>The path as text: each table as Schema.TableName|Alias, separated by ';' (see PathItem).</summary>
+        /// <summary>The column with its table path (TablePathStr/column name): the same column reached the same way.</summary>
         public string PathStr
         {
-            get { return string.Join(";", Path.Select(t => new PathItem(t.Schema, t.TableName, t.Alias).ToString())); }
+            get { return TablePathStr + "/" + (Column == null ? null : Column.Name); }
         }
 
         public bool IsValid { get; set; }

@@ -52,11 +52,11 @@ Public Class ListInsertTests
     End Sub
 
     <Fact>
-    Public Sub A_list_as_a_pop_up_puts_its_first_value_in_the_selected_cell_of_an_empty_sheet()
+    Public Sub A_list_as_a_pop_up_puts_its_header_and_first_value_in_an_empty_sheet()
         Assert.Empty(Insert("ValidationListDynamicMenu", "Regions"))
 
-        Assert.Equal("East", _sheet.Range("B2").Value)
-        Assert.True(RangeHelpers.IsValidationList(_sheet.Range("B2")))
+        Assert.Equal({"region", "East"}, Values("B2:B3"))
+        Assert.True(RangeHelpers.IsValidationList(_sheet.Range("B3")))
     End Sub
 
     <Fact>

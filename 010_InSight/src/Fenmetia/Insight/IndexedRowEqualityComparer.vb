@@ -35,12 +35,12 @@ Namespace Fenmetia.Insight
 
         Public Overloads Function GetHashCode(row As DataRow) As Integer Implements IEqualityComparer(Of DataRow).GetHashCode
             If row Is Nothing Then Return 0
-            Dim hash As Integer = 17
+            Dim hash As Long = 17
             For Each index In _indexes
                 Dim value = ValueAt(row, index)
-                hash = hash * 31 + If(value Is Nothing, 0, value.GetHashCode())
+                hash = (hash * 31 + If(value Is Nothing, 0, value.GetHashCode())) Mod Integer.MaxValue
             Next
-            Return hash
+            Return CInt(hash)
         End Function
 
         Private Shared Function ValueAt(row As DataRow, index As Integer) As Object

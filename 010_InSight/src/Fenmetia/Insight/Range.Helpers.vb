@@ -1832,10 +1832,10 @@ Namespace Fenmetia.Insight
             If rangeDataColumnCount = dataTable.Columns.Count Then
                 ' Non-list-item rows are tracked only when the range has as many data columns as
                 ' dataTable.
-                FillDataTableFromRange(tmp, range, showColumnHeaders, IsLaidOutAcross(objectType), nonListItemRowIndexes)
+                FillDataTableFromRange(tmp, range, hadHeaders, IsLaidOutAcross(objectType), nonListItemRowIndexes)
             Else
                 'If we have invalid data it will modify the data column count
-                FillDataTableFromRange(tmp, range, showColumnHeaders, IsLaidOutAcross(objectType))
+                FillDataTableFromRange(tmp, range, hadHeaders, IsLaidOutAcross(objectType))
             End If
 
             'Remove column names, they could be different and anyway the way merge works this would mess things up.
