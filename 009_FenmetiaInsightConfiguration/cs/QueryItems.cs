@@ -248,12 +248,18 @@ namespace Fenmetia.Insight.Configuration
             return this.Where(item => item.Visible && !item.IsSkipped && !item.IsAggregate()).ToList();
         }
 
-        /// <summary>A pivot table needs at least one aggregated (data) column.</summary>
+        /// <summary>
+        /// A pivot table makes its data fields' aggregates itself, from each column's client
+        /// aggregate (Group): a column aggregated only in the database gives it no function. A pivot
+        /// table without aggregates lays out its columns as row fields.
+        /// </summary>
         public void ValidateAggregates(XDIFObjectType objectType)
         {
-            if ((objectType == XDIFObjectType.PivotTable || objectType == XDIFObjectType.FlattenedPivotTable) && Count > 0 && !this.Any(item => item.IsAggregate()))
+            ColumnAggregate aggregate;
+            if ((objectType == XDIFObjectType.PivotTable || objectType == XDIFObjectType.FlattenedPivotTable)
+                && this.Any(item => item.Visible && item.IsAggregate() && !(Enum.TryParse(item.Group, true, out aggregate) && aggregate != ColumnAggregate.NoSelectedAggregate)))
             {
-                throw new InsightException("A pivot table needs at least one column with an aggregate.");
+                throw new InsightException("A pivot table aggregates a column only with Sum, Count, Avg, Min or Max.");
             }
         }
 

@@ -45,12 +45,16 @@ Public Class PivotTableTests
         Return DirectCast(_sheet.Range(address).Value, Object(,)).Cast(Of Object)().ToArray()
     End Function
 
+    ''' <summary>
+    ''' The list's columns (from the data model) are its row fields; with no aggregate it groups by
+    ''' them, each item of the first collapsed to one row (a new column does not show its detail).
+    ''' </summary>
     <Fact>
-    Public Sub A_pivot_table_lays_out_the_lists_records_at_the_active_cell()
+    Public Sub A_pivot_table_groups_the_lists_records_by_its_columns_at_the_active_cell()
         Insert("PivotTableDynamicMenu", "Customers")
 
         Assert.Equal(1, _sheet.PivotTables().Count)
-        Assert.Equal({"name", "balance", "Alpha Ltd", 1200.5, "Gamma Inc", 310.0}, Values("B2:C4"))
+        Assert.Equal({"name", "balance", "Alpha Ltd", Nothing, "Gamma Inc", Nothing}, Values("B2:C4"))
         Assert.IsType(Of PivotTable)(RangeHelpers.GetDataObject(_sheet.Range("B3")))
     End Sub
 

@@ -1832,11 +1832,15 @@ Namespace Fenmetia.Insight
             If rangeDataColumnCount = dataTable.Columns.Count Then
                 ' Non-list-item rows are tracked only when the range has as many data columns as
                 ' dataTable.
-                FillDataTableFromRange(tmp, range, hadHeaders, IsLaidOutAcross(objectType), nonListItemRowIndexes)
+                FillDataTableFromRange(tmp, range, hadHeaders OrElse showColumnHeaders, IsLaidOutAcross(objectType), nonListItemRowIndexes)
             Else
                 'If we have invalid data it will modify the data column count
-                FillDataTableFromRange(tmp, range, hadHeaders, IsLaidOutAcross(objectType))
+                FillDataTableFromRange(tmp, range, hadHeaders OrElse showColumnHeaders, IsLaidOutAcross(objectType))
             End If
+            ' The range is read in the new layout, as the indexes the merge gives are used: a
+            ' header row that goes away is read as an empty row (which the merge deletes), and a
+            ' new header row takes the place of the first old row (which the merge inserts again).
+            If hadHeaders AndAlso Not showColumnHeaders Then tmp.Rows.InsertAt(tmp.NewRow(), 0)
 
             'Remove column names, they could be different and anyway the way merge works this would mess things up.
             tmp.Columns.Cast(Of DataColumn).ForEach(Sub(dc As DataColumn) dc.ColumnName = System.Guid.NewGuid.ToString)
