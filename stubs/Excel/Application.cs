@@ -355,5 +355,17 @@ namespace Excel
     {
         /// <summary>Excel's general "application-defined or object-defined error".</summary>
         public static COMException Com(string message = "Exception from HRESULT: 0x800A03EC") => new COMException(message, unchecked((int)0x800A03EC));
+
+        /// <summary>A collection asked for an item it does not hold.</summary>
+        public static COMException SubscriptOutOfRange() => new COMException("Subscript out of range", unchecked((int)0x8002000B));
+
+        /// <summary>A collection's item by its number (1-based), or by a name that isNamed accepts.</summary>
+        public static T Item<T>(IList<T> items, object index, Func<T, string, bool> isNamed) where T : class
+        {
+            var item = index is string name
+                ? items.FirstOrDefault(i => isNamed(i, name))
+                : Convert.ToInt32(index) >= 1 && Convert.ToInt32(index) <= items.Count ? items[Convert.ToInt32(index) - 1] : null;
+            return item ?? throw SubscriptOutOfRange();
+        }
     }
 }

@@ -20,11 +20,8 @@ namespace Excel
         {
             get
             {
-                var tables = _sheet.Sheet.Tables.ToList();
-                IXLTable table = Index is string s
-                    ? tables.FirstOrDefault(t => string.Equals(t.Name, s, StringComparison.OrdinalIgnoreCase))
-                    : Convert.ToInt32(Index) >= 1 && Convert.ToInt32(Index) <= tables.Count ? tables[Convert.ToInt32(Index) - 1] : null;
-                return table == null ? throw new COMException("Subscript out of range", unchecked((int)0x8002000B)) : new ListObject(_sheet, table);
+                var table = Errors.Item(_sheet.Sheet.Tables.ToList(), Index, (t, s) => string.Equals(t.Name, s, StringComparison.OrdinalIgnoreCase));
+                return new ListObject(_sheet, table);
             }
         }
 
@@ -83,11 +80,8 @@ namespace Excel
         {
             get
             {
-                var fields = _list.Table.Fields.ToList();
-                IXLTableField field = Index is string s
-                    ? fields.FirstOrDefault(f => string.Equals(f.Name, s, StringComparison.OrdinalIgnoreCase))
-                    : Convert.ToInt32(Index) >= 1 && Convert.ToInt32(Index) <= fields.Count ? fields[Convert.ToInt32(Index) - 1] : null;
-                return field == null ? throw new COMException("Subscript out of range", unchecked((int)0x8002000B)) : new ListColumn(_list, field);
+                var field = Errors.Item(_list.Table.Fields.ToList(), Index, (f, s) => string.Equals(f.Name, s, StringComparison.OrdinalIgnoreCase));
+                return new ListColumn(_list, field);
             }
         }
 

@@ -41,7 +41,7 @@ namespace Excel
             get
             {
                 int i = Convert.ToInt32(Index);
-                if (i < 1 || i > Count) throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
+                if (i < 1 || i > Count) throw Errors.SubscriptOutOfRange();
                 return _book.PivotCacheList[i - 1];
             }
         }
@@ -203,11 +203,7 @@ namespace Excel
         {
             get
             {
-                var tables = _sheet.PivotTableList;
-                var table = Index is string s
-                    ? tables.FirstOrDefault(t => string.Equals(t.Name, s, StringComparison.OrdinalIgnoreCase))
-                    : Convert.ToInt32(Index) >= 1 && Convert.ToInt32(Index) <= tables.Count ? tables[Convert.ToInt32(Index) - 1] : null;
-                return table ?? throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
+                return Errors.Item(_sheet.PivotTableList, Index, (t, s) => string.Equals(t.Name, s, StringComparison.OrdinalIgnoreCase));
             }
         }
 
@@ -503,7 +499,7 @@ namespace Excel
         public ApplicationClass Application => _table.Application;
         public object Parent => _table;
         public int Count => 0;
-        public PivotField this[object Index] => throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
+        public PivotField this[object Index] => throw Errors.SubscriptOutOfRange();
         public IEnumerator GetEnumerator() => Enumerable.Empty<PivotField>().GetEnumerator();
     }
 

@@ -23,15 +23,8 @@ namespace Excel
         {
           get
           {
-            if (Index is string s)
-            {
-                var b = _app.OpenWorkbooks.FirstOrDefault(w => string.Equals(w.Name, s, StringComparison.OrdinalIgnoreCase)
-                    || string.Equals(Path.GetFileNameWithoutExtension(w.Name), s, StringComparison.OrdinalIgnoreCase));
-                return b ?? throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
-            }
-            int i = Convert.ToInt32(Index);
-            if (i < 1 || i > Count) throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
-            return _app.OpenWorkbooks[i - 1];
+            return Errors.Item(_app.OpenWorkbooks, Index, (w, s) => string.Equals(w.Name, s, StringComparison.OrdinalIgnoreCase)
+                || string.Equals(Path.GetFileNameWithoutExtension(w.Name), s, StringComparison.OrdinalIgnoreCase));
           }
         }
 
@@ -220,12 +213,7 @@ namespace Excel
         {
           get
           {
-            if (Index is string s)
-                return _windows.FirstOrDefault(w => string.Equals(w.Caption, s, StringComparison.OrdinalIgnoreCase))
-                       ?? throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
-            int i = Convert.ToInt32(Index);
-            if (i < 1 || i > Count) throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
-            return _windows[i - 1];
+            return Errors.Item(_windows, Index, (w, s) => string.Equals(w.Caption, s, StringComparison.OrdinalIgnoreCase));
           }
         }
 
@@ -288,9 +276,9 @@ namespace Excel
         {
             get
             {
-                if (Index is string s || !(Index is IConvertible)) throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
+                if (Index is string s || !(Index is IConvertible)) throw Errors.SubscriptOutOfRange();
                 int i = Convert.ToInt32(Index);
-                if (i < 1 || i > Count) throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
+                if (i < 1 || i > Count) throw Errors.SubscriptOutOfRange();
                 return _connections[i - 1];
             }
         }

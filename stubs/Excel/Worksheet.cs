@@ -24,12 +24,7 @@ namespace Excel
             get
             {
                 if (Index is string[] names) return new Worksheets(_book, names.Select(n => (Worksheet)this[n]).ToList());
-                if (Index is string s)
-                    return List.FirstOrDefault(w => string.Equals(w.Name, s, StringComparison.OrdinalIgnoreCase))
-                           ?? throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
-                int i = Convert.ToInt32(Index);
-                if (i < 1 || i > Count) throw new COMException("Subscript out of range", unchecked((int)0x8002000B));
-                return List[i - 1];
+                return Errors.Item(List, Index, (w, s) => string.Equals(w.Name, s, StringComparison.OrdinalIgnoreCase));
             }
         }
 
