@@ -212,6 +212,17 @@ Friend NotInheritable Class AddIn
         Return con
     End Function
 
+    ''' <summary>
+    ''' The shipped connection with one configuration file of the test's own (its name and XML),
+    ''' loaded, and the add-in's managers reset to it.
+    ''' </summary>
+    Friend Shared Sub UseConfigurationFile(name As String, xml As String)
+        Dim con = WriteConfiguration(File.ReadAllText(Path.Combine(ShippedConfiguration, "Insight.con")))
+        File.WriteAllText(Path.Combine(Path.GetDirectoryName(con), "Config", name), xml)
+        ConfigurationManager.Load()
+        InsightAddIn.ResetManagers()
+    End Sub
+
 End Class
 
 ''' <summary>The ribbon as Excel hands it to the add-in's onLoad; records what the add-in invalidates.</summary>

@@ -32,10 +32,7 @@ Public Class DrillDownTests
     <Fact>
     Public Sub Delete_drill_downs_removes_the_drill_down_sheets_only()
         AddIn.ActivateBehindTheLicenceCheck()
-        Dim con = AddIn.WriteConfiguration(File.ReadAllText(Path.Combine(AddIn.ShippedConfiguration, "Insight.con")))
-        File.WriteAllText(Path.Combine(Path.GetDirectoryName(con), "Config", "Regions.function"), FunctionsXml)
-        ConfigurationManager.Reset()
-        InsightAddIn.ResetManagers()
+        AddIn.UseConfigurationFile("Regions.function", FunctionsXml)
         Dim book = ExcelProviders.Application.Workbooks.Add()
         Dim report As IWorksheet = book.Worksheets(0)
         report.Range("A1").Formula = "=REGIONBALANCE(""North"")"

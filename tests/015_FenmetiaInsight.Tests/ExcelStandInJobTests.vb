@@ -111,10 +111,7 @@ Public Class ExcelStandInJobTests
     Public Sub A_right_click_offers_drill_down_enabled_on_a_function_cell_only()
         Dim excel = AddIn.StartExcel()
         AddIn.ActivateBehindTheLicenceCheck()
-        Dim con = AddIn.WriteConfiguration(File.ReadAllText(Path.Combine(AddIn.ShippedConfiguration, "Insight.con")))
-        File.WriteAllText(Path.Combine(Path.GetDirectoryName(con), "Config", "Regions.function"), FunctionsXml)
-        ConfigurationManager.Reset()
-        InsightAddIn.ResetManagers()
+        AddIn.UseConfigurationFile("Regions.function", FunctionsXml)
         Dim sheet As IWorksheet = ExcelProviders.Application.Workbooks.Add().Worksheets(0)
         sheet.Range("A1").Formula = "=REGIONBALANCE(""North"")"
         ' The drill-down entries of the "Cell" bar, each as whether it is enabled.

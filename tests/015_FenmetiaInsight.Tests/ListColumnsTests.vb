@@ -1,4 +1,3 @@
-Imports ExcelDna.Integration
 Imports Fenmetia.Insight.Interfaces.Excel
 
 ''' <summary>
@@ -16,16 +15,6 @@ Public Class ListColumnsTests
         _sheet.Range("B2").Select()
     End Sub
 
-    ''' <summary>Presses OK in the open arguments dialog, as the user left it, and runs what it queues.</summary>
-    Private Shared Function PressOK() As String
-        Dim dialog = Application.OpenForms.OfType(Of ArgumentsDialog)().Single()
-        Dim shown = dialog.Controls.Find("valueTextbox00", True).Single().Text
-        ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Return)
-        dialog.ButtonOK.PerformClick()
-        AddIn.RunQueued(dialog.QueryTask)
-        Return shown
-    End Function
-
     Private Function Column(cell As String) As Object()
         Return Enumerable.Range(2, 3).Select(Function(row) _sheet.Range(cell & row).Value).ToArray()
     End Function
@@ -34,14 +23,15 @@ Public Class ListColumnsTests
     Public Sub A_new_list_s_parameter_box_starts_at_the_configured_default_value()
         ListAndTableFunctions.InsertList(New DataList(_sheet.Range("B2"), ListManager.Lists("Customers"), XDIFObjectType.VerticalList))
 
-        Assert.Equal("""North""", PressOK())
+        Assert.Equal("""North""", Application.OpenForms.OfType(Of ArgumentsDialog)().Single().Controls.Find("valueTextbox00", True).Single().Text)
+        AddIn.PressOK()
         Assert.Equal({"name", "Alpha Ltd", "Gamma Inc"}, Column("B"))
     End Sub
 
     <Fact>
     Public Sub The_options_of_a_list_in_the_sheet_rebuild_it_without_its_header_row()
         ListAndTableFunctions.InsertList(New DataList(_sheet.Range("B2"), ListManager.Lists("Customers"), XDIFObjectType.VerticalList))
-        PressOK()
+        AddIn.PressOK()
         _sheet.Range("B3").Select()
 
         ' The right-click menu's Options: column headers switched off, OK.

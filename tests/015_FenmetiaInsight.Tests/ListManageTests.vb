@@ -38,6 +38,14 @@ Public Class ListManageTests
         Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
     End Sub
 
+    ''' <summary>What the user does, answering every box but the arguments dialog; no error box shows.</summary>
+    Private Shared Sub AsTheUserWithNoErrorBox(userAction As Action)
+        Using user = ListManageTests.User()
+            userAction()
+            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
+        End Using
+    End Sub
+
     ''' <summary>The user: answers OK or Yes to every question (the arguments dialog is the test's to fill in).</summary>
     Private Shared Function User() As DialogGuard
         Return New DialogGuard(Function(f) Not TypeOf f Is ArgumentsDialog,
@@ -104,7 +112,7 @@ Public Class ListManageTests
             Assert.Equal({": HeaderRowList Options"}, options.Closed)
         End Using
 
-        Using user = ListManageTests.User()
+        AsTheUserWithNoErrorBox(Sub()
             ' The ribbon's buttons (their macros run as Excel runs queued macros).
             Dim ribbon As New InsightRibbon()
             For Each press As Action In {Sub() ribbon.RefreshWorksheetButton_Action(Nothing), Sub() ribbon.RefreshWorkbookButton_Action(Nothing), Sub() ribbon.RefreshRangeButton_Action(Nothing)}
@@ -113,8 +121,7 @@ Public Class ListManageTests
                 AddIn.RunQueued(Threading.Tasks.Task.FromResult(0))
                 Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
             Next
-            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
-        End Using
+        End Sub)
     End Sub
 
     <Fact>
@@ -122,11 +129,10 @@ Public Class ListManageTests
         InsertList()
         _sheet.Range("B3").Select()
 
-        Using user = ListManageTests.User()
+        AsTheUserWithNoErrorBox(Sub()
             MenuItems.XDIFMenuEditActiveList()
             AddIn.PressOK("East")
-            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
-        End Using
+        End Sub)
 
         Assert.Equal({"Delta LLC", Nothing}, {_sheet.Range("B3").Value, _sheet.Range("B4").Value})
         Assert.Equal(87.25, CDbl(_sheet.Range("C3").Value))
@@ -189,19 +195,17 @@ Public Class ListManageTests
         AddIn.PressOK("North")
         _sheet.Range("C3").Select()
 
-        Using user = ListManageTests.User()
+        AsTheUserWithNoErrorBox(Sub()
             MenuItems.XDIFMenuEditActiveTable()
             AddIn.PressOK("East")
-            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
-        End Using
+        End Sub)
 
         Assert.Equal({"Delta LLC", Nothing}, {_sheet.Range("C3").Value, _sheet.Range("D3").Value})
 
-        Using user = ListManageTests.User()
+        AsTheUserWithNoErrorBox(Sub()
             MenuItems.XDIFMenuEditActiveTable()
             AddIn.PressOK("North")
-            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
-        End Using
+        End Sub)
         Assert.Equal({"Alpha Ltd", "Gamma Inc", Nothing}, {_sheet.Range("C3").Value, _sheet.Range("D3").Value, _sheet.Range("E3").Value})
     End Sub
 
@@ -209,11 +213,10 @@ Public Class ListManageTests
     Public Sub A_refresh_to_no_rows_keeps_the_header_and_a_failing_one_is_reported_and_changes_nothing()
         InsertList()
         _sheet.Range("B3").Select()
-        Using user = ListManageTests.User()
+        AsTheUserWithNoErrorBox(Sub()
             MenuItems.XDIFMenuEditActiveList()
             AddIn.PressOK("West")
-            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
-        End Using
+        End Sub)
         Assert.Equal({"name", Nothing, Nothing}, {_sheet.Range("B2").Value, _sheet.Range("B3").Value, _sheet.Range("B4").Value})
         Assert.NotNull(DestinationRangeHelpers.GetDestinationRangeName(_sheet.Range("B2")))
 
@@ -236,10 +239,7 @@ Public Class ListManageTests
         InsertList()
         _sheet.Range("C3").Select()
 
-        Using user = ListManageTests.User()
-            MenuItems.XDIFContextMenuDeleteObject()
-            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
-        End Using
+        AsTheUserWithNoErrorBox(Sub() MenuItems.XDIFContextMenuDeleteObject())
 
         Assert.Null(_sheet.Range("B3").Value)
         Assert.Null(DestinationRangeHelpers.GetDestinationRangeName(_sheet.Range("B3")))
@@ -307,10 +307,7 @@ Public Class ListManageTests
         End Using
         Assert.Equal("changed", _sheet.Range("B3").Value)
 
-        Using user = ListManageTests.User()
-            MenuItems.XDIFMenuEditColumnsActiveList()
-            Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
-        End Using
+        AsTheUserWithNoErrorBox(Sub() MenuItems.XDIFMenuEditColumnsActiveList())
         Assert.Equal("Alpha Ltd", _sheet.Range("B3").Value)
     End Sub
 
@@ -334,10 +331,7 @@ Public Class ListManageTests
         Try
             Assert.Equal(RangeHelpers.GetDataObject(_sheet.Range("B3")).UniqueId, CType(manager.NameInfoCollectionBindingSource.Cast(Of Object)().Single(), NameInfo).UniqueId)
 
-            Using user = ListManageTests.User()
-                manager.DeleteButton.PerformClick()
-                Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
-            End Using
+            AsTheUserWithNoErrorBox(Sub() manager.DeleteButton.PerformClick())
             AddIn.RunMessageLoopUntil(Function() manager.NameInfoCollectionBindingSource.Count = 0 AndAlso _sheet.Range("B3").Value Is Nothing)
             Assert.Equal(0, manager.NameInfoCollectionBindingSource.Count)
             Assert.Null(_sheet.Range("B3").Value)
@@ -351,11 +345,10 @@ Public Class ListManageTests
         InsertList()
         Dim manager = OpenObjectManager()
         Try
-            Using user = ListManageTests.User()
+            AsTheUserWithNoErrorBox(Sub()
                 manager.EditList.PerformClick()
                 AddIn.PressOK("East")
-                Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
-            End Using
+            End Sub)
             Assert.Equal("Delta LLC", _sheet.Range("B3").Value)
         Finally
             manager.Close()
@@ -380,10 +373,7 @@ Public Class ListManageTests
         Dim manager = OpenObjectManager()
         Try
             Assert.False(CType(manager.NameInfoCollectionBindingSource(0), NameInfo).IsValid)
-            Using user = ListManageTests.User()
-                manager.MigrateButton.PerformClick()
-                Assert.DoesNotContain(user.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
-            End Using
+            AsTheUserWithNoErrorBox(Sub() manager.MigrateButton.PerformClick())
         Finally
             manager.Close()
         End Try
@@ -433,10 +423,7 @@ Public Class ListManageTests
     ''' drill-down to the region's customers; the right-click entry on the cells that runs the macro.
     ''' </summary>
     Private Function RightClickEntry(excel As Excel.ApplicationClass, cells As String, macro As String, run As Func(Of Integer)) As Excel.CommandBarControl
-        Dim con = AddIn.WriteConfiguration(File.ReadAllText(Path.Combine(AddIn.ShippedConfiguration, "Insight.con")))
-        File.WriteAllText(Path.Combine(Path.GetDirectoryName(con), "Config", "Regions.function"), FunctionsXml)
-        ConfigurationManager.Reset()
-        InsightAddIn.ResetManagers()
+        AddIn.UseConfigurationFile("Regions.function", FunctionsXml)
         _sheet.Range("A1").Formula = "=REGIONBALANCE(""North"")"
         _sheet.Range("A2").Formula = "=REGIONBALANCE(""East"")"
         excel.RegisterMacro(macro, run)

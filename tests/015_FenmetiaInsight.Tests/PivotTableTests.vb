@@ -1,4 +1,3 @@
-Imports ExcelDna.Integration
 Imports ExcelDna.Integration.CustomUI
 Imports Fenmetia.Insight.Interfaces.Excel
 
@@ -19,23 +18,11 @@ Public Class PivotTableTests
         _sheet.Range("B2").Select()
     End Sub
 
-    ''' <summary>Presses the list's button, types the region into the arguments dialog, presses OK and waits for what it queues.</summary>
+    ''' <summary>Presses the list's button, types the region into the arguments dialog and presses OK.</summary>
     Private Shared Sub Insert(menu As String, tag As String)
         Using guard As New DialogGuard(Function(f) Not TypeOf f Is ArgumentsDialog)
             AddIn.PressMenuButton(menu, tag)
-            Dim dialog = Application.OpenForms.OfType(Of ArgumentsDialog)().Single()
-            Dim box = dialog.Controls.Find("valueTextbox00", True).Single()
-            box.Focus()
-            box.Text = "North"
-            ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Return)
-            dialog.ButtonOK.PerformClick()
-            Assert.True(dialog.QueryTask.ContinueWith(Sub(t) Return).Wait(20000))
-            Dim deadline = Date.Now.AddSeconds(20)
-            Do
-                Application.DoEvents()
-                If ExcelAsyncUtil.RunQueuedMacros(Sub(ex) Throw ex) > 0 Then Exit Do
-                Threading.Thread.Sleep(50)
-            Loop While Date.Now < deadline
+            AddIn.PressOK("North")
             ' No error is shown (other tests' queued messages may close here).
             Assert.DoesNotContain(guard.Closed, Function(title) title.StartsWith("XDIFMsgBox"))
         End Using

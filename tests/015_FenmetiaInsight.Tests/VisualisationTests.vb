@@ -17,10 +17,7 @@ Public Class VisualisationTests
     <Fact>
     Public Sub An_inserted_visualisation_is_drawn_at_the_active_cell()
         AddIn.ActivateBehindTheLicenceCheck()
-        Dim con = AddIn.WriteConfiguration(File.ReadAllText(Path.Combine(AddIn.ShippedConfiguration, "Insight.con")))
-        File.WriteAllText(Path.Combine(Path.GetDirectoryName(con), "Config", "Gauges.visualisation"), VisualisationXml)
-        ConfigurationManager.Load()
-        InsightAddIn.ResetManagers()
+        AddIn.UseConfigurationFile("Gauges.visualisation", VisualisationXml)
         Dim sheet As IWorksheet = ExcelProviders.Application.Workbooks.Add().Worksheets(0)
         sheet.Range("C3").Select()
 
