@@ -1,6 +1,7 @@
 // Stand-in for Caliburn.Micro's WPF platform part: the Message.Attach attached property
 // ("[Event E] = [Action M($eventArgs, $source, ...)]; ..." or just "M"), the action it invokes on the
-// element's DataContext, and ActionExecutionContext.
+// element's DataContext with its parameters (special values, literals, or the values of elements
+// named in them), and ActionExecutionContext.
 using System.ComponentModel;
 using System.Reflection;
 using System.Text.RegularExpressions;
@@ -203,21 +204,33 @@ public static class Message
 
     private static object Evaluate(string parameter, ActionExecutionContext context)
     {
-        switch (parameter.TrimStart('$').ToLowerInvariant())
+        switch (MessageParameter.Kind(parameter))
         {
-            case "eventargs": return context.EventArgs;
-            case "source": return context.Source;
-            case "executioncontext": return context;
-            case "datacontext": return context.Source.DataContext;
-            case "view": return context.View;
-            case "this": return context.Source;
+            case MessageParameterKind.Special:
+                switch (parameter.ToLowerInvariant())
+                {
+                    case "$eventargs": return context.EventArgs;
+                    case "$executioncontext": return context;
+                    case "$datacontext": return context.Source.DataContext;
+                    case "$view": return context.View;
+                    default: return context.Source; // $source, $this
+                }
+            case MessageParameterKind.Literal:
+                return MessageParameter.LiteralText(parameter);
         }
-        if (parameter.StartsWith("'", StringComparison.Ordinal) && parameter.EndsWith("'", StringComparison.Ordinal) && parameter.Length >= 2)
-            return parameter.Substring(1, parameter.Length - 2);
-        // A name: an element of the view, else its value as written.
-        if (context.View is FrameworkElement view && view.FindName(parameter) is FrameworkElement named)
-            return named.GetType().GetProperty("Text")?.GetValue(named) ?? named.DataContext;
-        return parameter;
+        // A name: the value of the element so named (null, the parameter type's default, where there is none).
+        var named = context.Source.FindName(parameter) ?? (context.View as FrameworkElement)?.FindName(parameter);
+        return named switch
+        {
+            TextBox box => box.Text,
+            TextBlock block => block.Text,
+            PasswordBox password => password.Password,
+            ToggleButton toggle => toggle.IsChecked,
+            Selector selector => selector.SelectedItem,
+            RangeBase range => range.Value,
+            FrameworkElement element => element.DataContext,
+            _ => null,
+        };
     }
 
     private static object Coerce(object value, Type type)
@@ -229,4 +242,31 @@ public static class Message
             return converter.ConvertFrom(null, System.Globalization.CultureInfo.InvariantCulture, value);
         return value;
     }
+}
+
+internal enum MessageParameterKind { Special, Literal, Element }
+
+/// <summary>
+/// What a parameter of an action names: a special value ($eventArgs, $dataContext, $source, $view,
+/// $executionContext, $this), a literal (text in single quotes, or a number), else the value of the
+/// element of the view so named. Needs no WPF.
+/// </summary>
+internal static class MessageParameter
+{
+    private static readonly string[] Specials = ["$eventargs", "$datacontext", "$source", "$view", "$executioncontext", "$this"];
+
+    public static bool IsSpecial(string parameter) => Specials.Contains(parameter.ToLowerInvariant());
+
+    public static MessageParameterKind Kind(string parameter)
+    {
+        if (IsSpecial(parameter))
+            return MessageParameterKind.Special;
+        if (parameter.Length >= 2 && parameter.StartsWith('\'') && parameter.EndsWith('\'')
+            || double.TryParse(parameter, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out _))
+            return MessageParameterKind.Literal;
+        return MessageParameterKind.Element;
+    }
+
+    /// <summary>A literal's text, without its quotes; the parameter's type converter reads a number from it.</summary>
+    public static string LiteralText(string parameter) => parameter.StartsWith('\'') ? parameter.Substring(1, parameter.Length - 2) : parameter;
 }

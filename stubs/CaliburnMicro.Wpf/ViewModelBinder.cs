@@ -38,15 +38,17 @@ public static class ViewModelBinder
                 .FirstOrDefault(m => m.Name == name && !m.IsSpecialName);
             if (method != null)
             {
+                // Each parameter is an element of the view named like it, or the special value of its name.
                 if (Message.GetAttach(named) == null)
-                    Message.AttachDefault(named, method.Name + "(" + string.Join(",", method.GetParameters().Select(p => p.Name)) + ")");
+                    Message.AttachDefault(named, method.Name + "(" + string.Join(",", method.GetParameters()
+                        .Select(p => MessageParameter.IsSpecial("$" + p.Name) ? "$" + p.Name : p.Name)) + ")");
                 continue;
             }
             var path = name.Replace('_', '.');
             var property = FindProperty(modelType, path, out var propertyType);
             if (property == null)
                 continue;
-            ApplyPropertyConvention(named, path, propertyType, modelType);
+            ApplyPropertyConvention(named, path, property, propertyType, modelType);
         }
     }
 
@@ -67,7 +69,11 @@ public static class ViewModelBinder
         return info;
     }
 
-    private static void ApplyPropertyConvention(FrameworkElement element, string path, Type propertyType, Type modelType)
+    /// <summary>The target's own mode (two-way for text, check state, value and selection) where the
+    /// property has a public setter, else one-way: a two-way binding to it fails when the view loads.</summary>
+    private static BindingMode Mode(PropertyInfo property) => property.GetSetMethod() != null ? BindingMode.Default : BindingMode.OneWay;
+
+    private static void ApplyPropertyConvention(FrameworkElement element, string path, PropertyInfo property, Type propertyType, Type modelType)
     {
         DependencyProperty target = element switch
         {
@@ -84,7 +90,7 @@ public static class ViewModelBinder
         };
         if (target == null || HasBinding(element, target))
             return;
-        var binding = new Binding(path);
+        var binding = new Binding(path) { Mode = Mode(property) };
         if (target == TextBox.TextProperty)
             binding.UpdateSourceTrigger = UpdateSourceTrigger.PropertyChanged;
         if (target == View.ModelProperty && !typeof(UIElement).IsAssignableFrom(propertyType) && IsSimple(propertyType))
@@ -114,9 +120,9 @@ public static class ViewModelBinder
             var prefix = path.Contains('.') ? path.Substring(0, path.LastIndexOf('.') + 1) : "";
             foreach (var candidate in new[] { "Active" + Singular(last), "Selected" + Singular(last), "Current" + Singular(last) })
             {
-                if (FindProperty(modelType, prefix + candidate, out _) != null)
+                if (FindProperty(modelType, prefix + candidate, out _) is { } selected)
                 {
-                    BindingOperations.SetBinding(selector, Selector.SelectedItemProperty, new Binding(prefix + candidate) { Mode = BindingMode.TwoWay });
+                    BindingOperations.SetBinding(selector, Selector.SelectedItemProperty, new Binding(prefix + candidate) { Mode = Mode(selected) });
                     break;
                 }
             }
