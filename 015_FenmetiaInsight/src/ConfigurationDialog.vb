@@ -230,8 +230,13 @@ Partial Class ConfigurationDialog
         End If
     End Sub
 
-    ''' <summary>One check box per feature of the configuration file; checked is visible.</summary>
+    ''' <summary>
+    ''' One check box per feature of the feature file, as the configuration file sets it where it
+    ''' names it (FeatureManager.MergeFeatures); checked is visible.
+    ''' </summary>
     Private Sub LoadFeatures()
+        Dim defaults = ConfigurationManager.GetConfigurationFile(RegistryManager.FeatureFile, True)?.RootInfo.Features
+        _features = New NamedConfigurationNodeCollection(Of FeatureInfo)(If(FeatureManager.MergeFeatures(defaults, _features), _features.ToArray()))
         FeaturesFlowLayoutPanel.Controls.Clear()
         For Each feature In _features
             Dim box As New CheckBox With {.Text = If(String.IsNullOrEmpty(feature.Description), feature.Name, feature.Description), .Checked = feature.IsVisible, .Tag = feature, .AutoSize = True}
@@ -286,6 +291,10 @@ Partial Class ConfigurationDialog
         Dim info = TryCast(ConnectionsBindingSource.Current, ConnectionInfo)
         If info Is Nothing Then Return
         ConnectionsBindingSource.EndEdit()
+        ' The connection finds its data provider among the configuration's, which nothing has
+        ' loaded before activation: the ones this dialog lists stand in for those missing.
+        Dim providers = ConfigurationManager.Instance.DataProviderInfos
+        providers.AddRange(DataProvider.Items.Cast(Of DataProviderInfo)().Where(Function(p) Not providers.Contains(p.Name)))
         Dim previous = Cursor
         Try
             Cursor = Cursors.WaitCursor
@@ -590,13 +599,15 @@ Partial Class ConfigurationDialog
             End If
         End If
 
+        ' The features are saved without their descriptions (the feature file has those).
+        Dim features = FeatureManager.CloneWithNoDescriptions(_features)
         If PasswordProtectCheckbox.Checked Then
             Dim password = PasswordTextBox.Text
             _root.Password = New PasswordInfo With {.DecryptedPassword = password}
             _root.EncryptedConnections = Encrypt(_connections, password)
             _root.EncryptedLicenses = Encrypt(_licenses, password)
             _root.EncryptedFilePaths = Encrypt(_filePaths, password)
-            _root.EncryptedFeatures = Encrypt(_features, password)
+            _root.EncryptedFeatures = Encrypt(features, password)
             _root.EncryptedSMTPSettings = If(smtp Is Nothing, Nothing, Encrypt({smtp}, password))
             _root.Connections = Nothing
             _root.Licenses = Nothing
@@ -613,7 +624,7 @@ Partial Class ConfigurationDialog
             _root.Connections = _connections.ToArray()
             _root.Licenses = _licenses.ToArray()
             _root.FilePaths = _filePaths.ToArray()
-            _root.Features = _features.ToArray()
+            _root.Features = features.ToArray()
             _root.SMTPSettings = smtp
         End If
 

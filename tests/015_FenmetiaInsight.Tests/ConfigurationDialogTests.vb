@@ -142,22 +142,28 @@ Public Class ConfigurationDialogTests
         End Using
     End Sub
 
-    <Theory>
-    <InlineData("insight", False)>
-    <InlineData("wrong", True)>
-    Public Sub Test_Connection_reports_success_or_the_failure(password As String, fails As Boolean)
+    <Fact>
+    Public Sub Test_Connection_before_activation_tests_the_connection_as_shown()
         AddIn.StartExcel()
-        AddIn.WriteConfiguration($"<RootInfo><Connections>
-    <Connection ConnectionNo=""1"" DataProviderName=""PostgreSQL"" Server=""127.0.0.1"" Database=""insight""
-                AuthenticationType=""Database"" UserName=""insight"" Password=""{Encryption.EncryptString(password)}"" />
-  </Connections></RootInfo>")
-        ConfigurationManager.Load()
+        AddIn.WriteConfiguration(File.ReadAllText(Path.Combine(AddIn.ShippedConfiguration, "Insight.con")))
+        ' As before activation: nothing of the configuration is loaded.
+        ConfigurationManager.Instance.Clear()
+        Dim messages As New List(Of String)
 
-        Using guard As New DialogGuard(Function(f) f.Name <> "ConfigurationDialog"), dialog = ConfigurationDialog.Instance
+        Using guard As New DialogGuard(Function(f) f.Name <> "ConfigurationDialog",
+                                       Sub(f)
+                                           messages.Add(String.Join(" ", f.Controls.Find("MessageLabel", True).Select(Function(c) c.Text)))
+                                           f.Close()
+                                       End Sub), dialog = ConfigurationDialog.Instance
             dialog.Show()
             dialog.TestButton.PerformClick()
+            dialog.ActiveControl = dialog.Database
+            dialog.Database.Text = "nosuchdb"
+            dialog.ActiveControl = dialog.TestButton
+            dialog.TestButton.PerformClick()
 
-            Assert.Equal(fails, guard.Closed.Single().StartsWith("XDIFMsgBox"))
+            Assert.False(guard.Closed(0).StartsWith("XDIFMsgBox"))
+            Assert.Contains("""nosuchdb"" does not exist", messages(1))
         End Using
     End Sub
 
@@ -199,6 +205,29 @@ Public Class ConfigurationDialogTests
             End Using
         Next
         Assert.Equal("Changed", LoadFile(con).Connections.Single().Description)
+    End Sub
+
+    <Fact>
+    Public Sub Features_tab_merges_the_feature_file_and_OK_saves_the_choice_for_the_next_activation()
+        AddIn.ActivateBehindTheLicenceCheck()
+        Assert.True(Integration.CheckVisibility("Visualisation"))
+        Dim con = AddIn.WriteConfiguration(File.ReadAllText(Path.Combine(AddIn.ShippedConfiguration, "Insight.con")))
+
+        Using user As New DialogGuard(Function(f) TypeOf f Is ConfigurationDialog,
+                                      Sub(f)
+                                          Dim dialog = DirectCast(f, ConfigurationDialog)
+                                          dialog.FeaturesFlowLayoutPanel.Controls.OfType(Of CheckBox)().Single(Function(b) b.Text = "Visualisations").Checked = False
+                                          dialog.OKButton.PerformClick()
+                                      End Sub)
+            Call New InsightRibbon().ConfigureButton_Action(Nothing)
+        End Using
+        ' The next activation's loading.
+        ConfigurationManager.Load()
+        InsightAddIn.ResetManagers()
+
+        Dim feature = LoadFile(con).Features.Single()
+        Assert.Equal({"Visualisation", "False", Nothing}, {feature.Name, feature.IsVisible.ToString(), feature.Description})
+        Assert.False(Integration.CheckVisibility("Visualisation"))
     End Sub
 
 End Class

@@ -1,23 +1,16 @@
 Imports Fenmetia.Insight.Interfaces.Excel
 
 ''' <summary>
-''' Insert Visualisation (the ribbon's gallery): the configured visualisation is placed at the
+''' Insert Visualisation (the ribbon's gallery): the shipped visualisation is placed at the
 ''' active cell as an object of the sheet, and the visualisation add-in's macro draws its control
 ''' there (here the stand-in VisualisationMacros, a shape captioned with the description).
 ''' </summary>
 <Collection("AddIn")>
 Public Class VisualisationTests
 
-    Private Const VisualisationXml As String = "<RootInfo><Visualisations>" &
-        "<Visualisation Name=""Balance"" Description=""Balance gauge"" ConnectionNo=""1"" Visible=""true"">" &
-        "<Query><QueryText>SELECT SUM(balance) FROM customers</QueryText></Query>" &
-        "<ControlDefinition Name=""Gauge""><GaugeContainer /></ControlDefinition></Visualisation>" &
-        "</Visualisations></RootInfo>"
-
     <Fact>
     Public Sub An_inserted_visualisation_is_drawn_at_the_active_cell()
         AddIn.ActivateBehindTheLicenceCheck()
-        AddIn.UseConfigurationFile("Gauges.visualisation", VisualisationXml)
         Dim sheet As IWorksheet = ExcelProviders.Application.Workbooks.Add().Worksheets(0)
         sheet.Range("C3").Select()
 
