@@ -237,8 +237,17 @@ namespace Excel
             if (bang >= 0) name = name.Substring(bang + 1);
             if (!_macros.TryGetValue(name, out var macro))
                 throw new COMException($"Cannot run the macro '{name}'. The macro may not be available in this workbook or all macros may be disabled.", unchecked((int)0x800A03EC));
-            var given = new[] { Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9, Arg10, Arg11, Arg12, Arg13, Arg14, Arg15,
-                Arg16, Arg17, Arg18, Arg19, Arg20, Arg21, Arg22, Arg23, Arg24, Arg25, Arg26, Arg27, Arg28, Arg29, Arg30 };
+            return Call(macro, new[] { Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9, Arg10, Arg11, Arg12, Arg13, Arg14, Arg15,
+                Arg16, Arg17, Arg18, Arg19, Arg20, Arg21, Arg22, Arg23, Arg24, Arg25, Arg26, Arg27, Arg28, Arg29, Arg30 });
+        }
+
+        /// <summary>A registered macro that gives a value: a worksheet function, which a cell's formula calls by name (Functions.cs).</summary>
+        internal Delegate WorksheetFunctionNamed(string name) =>
+            _macros.TryGetValue(name, out var macro) && macro.Method.ReturnType != typeof(void) ? macro : null;
+
+        /// <summary>Calls a registered macro or function with the arguments given, left-out ones as their defaults.</summary>
+        internal object Call(Delegate macro, object[] given)
+        {
             var ps = macro.Method.GetParameters();
             var args = new object[ps.Length];
             for (int i = 0; i < ps.Length; i++)

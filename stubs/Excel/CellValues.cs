@@ -5,6 +5,7 @@ using System;
 using System.Globalization;
 using System.Runtime.InteropServices;
 using ClosedXML.Excel;
+using ExcelDna.Integration;
 
 namespace Excel
 {
@@ -29,6 +30,25 @@ namespace Excel
 
         public static object ErrorCode(XLError e) => ErrorBase + ErrorNumber(e);
 
+        /// <summary>An error value's formula literal (#N/A ...), or Nothing if the value is no error.</summary>
+        public static string ErrorLiteral(object value) =>
+            value is int code && TryError(code, out var e) ? ((XLCellValue)e).ToString(CultureInfo.InvariantCulture) : null;
+
+        /// <summary>An error as Excel-DNA hands it to a function: ExcelError, numbered as Excel's C API numbers them.</summary>
+        public static object ToExcelDna(object value) => value is int code && TryError(code, out var e) ? (object)(ExcelError)(ErrorNumber(e) - 2000) : value;
+
+        /// <summary>What Excel-DNA gives back for a function's result: its error as the cell's, a date as its serial number.</summary>
+        public static object FromExcelDna(object value)
+        {
+            switch (value)
+            {
+                case ExcelError e: return ErrorBase + 2000 + (int)e;
+                case DateTime d: return d.ToOADate();
+                case IConvertible c when c.GetTypeCode() >= TypeCode.SByte && c.GetTypeCode() <= TypeCode.Decimal: return c.ToDouble(CultureInfo.InvariantCulture);
+                default: return value;
+            }
+        }
+
         private static bool TryError(int code, out XLError error)
         {
             foreach (XLError e in Enum.GetValues(typeof(XLError)))
@@ -37,12 +57,18 @@ namespace Excel
             return false;
         }
 
-        public static object Read(IXLCell cell, bool manual, bool value2)
+        public static object Read(Worksheet sheet, IXLCell cell, bool value2)
         {
+            if (cell.HasFormula)
+            {
+                // A formula that calls an add-in's worksheet function is worked out with it (Functions.cs).
+                var functions = new AddInFunctions(sheet, cell);
+                if (functions.Calls(cell.FormulaA1)) return functions.Evaluate(cell.FormulaA1);
+            }
             XLCellValue v;
             try
             {
-                v = manual && cell.HasFormula ? cell.CachedValue : cell.Value;
+                v = sheet.Application.IsCalculationManual && cell.HasFormula ? cell.CachedValue : cell.Value;
             }
             catch (Exception)
             {

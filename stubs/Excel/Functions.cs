@@ -3,8 +3,12 @@
 // written. RANK(number, ref, [order]) is the position the number would take in ref sorted
 // descending (order 0 or omitted) or ascending: 1 + the count of greater (or smaller) numbers,
 // #N/A when the number is not in ref.
+// The worksheet functions the add-ins register (through Excel-DNA, whose part the host plays) are
+// called where a formula names them: each call is worked out first and its result put into the
+// formula in its place (StandIns.FunctionCalls, shared with the SpreadsheetGear stand-in).
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Runtime.CompilerServices;
 using System.Text;
 using ClosedXML.Excel;
@@ -97,5 +101,37 @@ namespace Excel
             next = text.Length;
             return false;
         }
+    }
+
+    /// <summary>
+    /// A cell's formula (or formula text on a sheet) with the add-ins' worksheet functions: the
+    /// registered macros that give a value. As Excel-DNA does, a function gets an error as
+    /// ExcelError, and its ExcelError, or the add-in's answer when it throws, shows as the error.
+    /// </summary>
+    internal sealed class AddInFunctions : StandIns.FunctionCalls
+    {
+        private readonly ApplicationClass _app;
+
+        internal AddInFunctions(Worksheet sheet, IXLCell cell) : base(sheet.Sheet, cell?.Address.ToString()) { _app = sheet.Application; }
+
+        protected override bool IsFunction(string name) => _app.WorksheetFunctionNamed(name) != null;
+
+        protected override object Call(string name, List<object> arguments)
+        {
+            try
+            {
+                return CellValues.FromExcelDna(_app.Call(_app.WorksheetFunctionNamed(name), arguments.Select(CellValues.ToExcelDna).ToArray()));
+            }
+            catch (Exception ex) when (!(ex is OutOfMemoryException))
+            {
+                return CellValues.FromExcelDna(ExcelDna.Integration.ExcelIntegration.HandleUnhandledException(ex));
+            }
+        }
+
+        protected override object FromEngine(XLCellValue value) => CellValues.ToObject(value, false);
+
+        protected override string ErrorLiteral(object value) => CellValues.ErrorLiteral(value);
+
+        protected override object NameError => CellValues.ErrorCode(XLError.NameNotRecognized);
     }
 }

@@ -347,13 +347,13 @@ namespace Excel
 
         public object Value
         {
-            get => Grid(c => CellValues.Read(c, Manual, false));
+            get => Grid(c => CellValues.Read(Sheet, c, false));
             set => Write(value, CellValues.Write);
         }
 
         public object Value2
         {
-            get => Grid(c => CellValues.Read(c, Manual, true));
+            get => Grid(c => CellValues.Read(Sheet, c, true));
             set => Write(value, CellValues.Write);
         }
 
@@ -388,7 +388,7 @@ namespace Excel
             get
             {
                 var c = Xl.Cell(Row, Column);
-                if (Manual && c.HasFormula) return CellValues.Read(c, true, false)?.ToString() ?? "";
+                if (c.HasFormula && (Manual || new AddInFunctions(Sheet, c).Calls(c.FormulaA1))) return CellValues.Read(Sheet, c, false)?.ToString() ?? "";
                 return c.GetFormattedString(CultureInfo.CurrentCulture);
             }
         }
@@ -484,7 +484,7 @@ namespace Excel
                 {
                     var from = source.Sheet.Sheet.Cell(a.R1 + r, a.C1 + c);
                     var to = Xl.Cell(Row + r, Column + c);
-                    if (kind == -4163) CellValues.Write(to, CellValues.Read(from, Manual, true)); // xlPasteValues
+                    if (kind == -4163) CellValues.Write(to, CellValues.Read(source.Sheet, from, true)); // xlPasteValues
                     else if (kind == -4122) to.Style = from.Style; // xlPasteFormats
                     else to.CopyFrom(from);
                 }
