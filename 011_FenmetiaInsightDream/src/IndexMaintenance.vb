@@ -53,6 +53,13 @@ Public Class IndexMaintenance
         ' appears in the grid.
         formulaActionColumn.ValueMember = "Action"
         formulaActionColumn.DisplayMember = "Description"
+        ' Mono's combo cell stores the chosen description ("Remove"); its Action code is kept instead.
+        AddHandler KeyFormulasGridView.CellValueChanged,
+            Sub(s, ev)
+                Dim item = If(ev.ColumnIndex = 0 AndAlso ev.RowIndex >= 0, TryCast(KeyFormulasGridView.Rows(ev.RowIndex).DataBoundItem, XKeyFormula), Nothing)
+                Dim chosen = DirectCast(FormulaActionCollectionBindingSource.DataSource, FormulaActionCollection).Find(Function(a) item IsNot Nothing AndAlso a.Description = item.FormulaAction)
+                If chosen IsNot Nothing Then item.FormulaAction = chosen.Action
+            End Sub
 
         RefreshConnections()
         KeyGridView.[Select]()

@@ -25,11 +25,15 @@ Public Class IndexMaintenanceTests
         grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(row) predicate(row.DataBoundItem)).Cells(0)
     End Sub
 
-    ''' <summary>Adds an instruction to the selected item and types its action and text.</summary>
+    ''' <summary>Adds an instruction to the selected item, picks its action in the grid's list and types its text.</summary>
     Private Shared Sub AddInstruction(form As IndexMaintenance, action As String, text As String)
         form.NewInstructionButton.PerformClick()
-        DirectCast(form.KeyFormulaBindingSource.Current, XKeyFormula).FormulaAction = action
         Dim grid = form.KeyFormulasGridView
+        grid.CurrentCell = grid.Rows(grid.RowCount - 1).Cells(0)
+        grid.BeginEdit(True)
+        Dim list = DirectCast(grid.EditingControl, ComboBox)
+        list.SelectedIndex = list.FindStringExact(action)
+        grid.EndEdit()
         grid.CurrentCell = grid.Rows(grid.RowCount - 1).Cells(1)
         grid.BeginEdit(True)
         grid.EditingControl.Text = text
@@ -45,8 +49,8 @@ Public Class IndexMaintenanceTests
                 keys.AddRange(form.KeyBindingSource.List.Cast(Of XKey)().Select(Function(k) k.KeyName))
                 SelectItem(form.KeyGridView, Function(k) DirectCast(k, XKey).KeyName = "REGION")
                 SelectItem(form.KeyValuesGridView, Function(v) DirectCast(v, DKeyValue).KeyValue = "NORTH")
-                AddInstruction(form, "A", "4*")
-                AddInstruction(form, "R", "4010")
+                AddInstruction(form, "Add", "4*")
+                AddInstruction(form, "Remove", "4010")
                 TestSetup.WhenOpen(AppSettingshelpers.ProductName, Sub(box) TestSetup.Press(box, "Yes"))
                 form.RebuildButton.PerformClick()
                 form.CloseButton.PerformClick()
@@ -57,7 +61,7 @@ Public Class IndexMaintenanceTests
         Assert.Empty(TestSetup.Messages())
         ' Only the current indexes ('C') of the accounting system are taken in.
         Assert.Equal({"CLIENTS", "COSTCTR", "REGION"}, keys)
-        Assert.Equal({"4*", "4010"}, TestSetup.Sql("SELECT COMPARESTRING FROM dream.X_KEYFORMULA WHERE KEYNAME = 'REGION' ORDER BY FORMULANO").Select(Function(r) CStr(r(0))))
+        Assert.Equal({"A 4*", "R 4010"}, TestSetup.Sql("SELECT FORMULAACTION || ' ' || COMPARESTRING FROM dream.X_KEYFORMULA WHERE KEYNAME = 'REGION' ORDER BY FORMULANO").Select(Function(r) CStr(r(0))))
         ' Company 01's nominals starting 4, but 4010; the old link of 5000 is replaced.
         Assert.Equal({"4000", "4020"}, TestSetup.Sql("SELECT NOMINAL FROM dream.D_NOMKEYS WHERE KEYNAME = 'REGION' AND KEYVALUE = 'NORTH' ORDER BY NOMINAL").Select(Function(r) CStr(r(0))))
     End Sub
@@ -69,7 +73,7 @@ Public Class IndexMaintenanceTests
                 ClickRefresh(form)
                 SelectItem(form.KeyGridView, Function(k) DirectCast(k, XKey).KeyName = "COSTCTR")
                 form.OneToOneCheckbox.Checked = True
-                AddInstruction(form, "A", "5*")
+                AddInstruction(form, "Add", "5*")
                 TestSetup.WhenOpen(AppSettingshelpers.ProductName, Sub(box) TestSetup.Press(box, "Yes"))
                 form.RebuildButton.PerformClick()
                 form.CloseButton.PerformClick()
