@@ -61,7 +61,11 @@ Public Module Program
             ' The add-in folder is the domain's base, so the add-ins' dependencies are found there.
             Dim setup As New AppDomainSetup With {.ApplicationBase = folder, .ConfigurationFile = config}
             Dim hostArgs = {"-d", folder, "-a", String.Join(";", paths), "-n", name}.Concat(If(script Is Nothing, New String() {}, {script}))
-            Return AppDomain.CreateDomain(name, Nothing, setup).ExecuteAssembly(Assembly.GetEntryAssembly().Location, hostArgs.ToArray())
+            ' Excel runs them with no managed entry assembly (My.Application.Info then names the add-in
+            ' that asks), so the host starts there from a constructor, not as the domain's program.
+            AppDomain.CreateDomain(name, Nothing, setup).CreateInstanceFrom(Assembly.GetEntryAssembly().Location, GetType(AddInDomain).FullName, False,
+                BindingFlags.Instance Or BindingFlags.Public, Nothing, New Object() {hostArgs.ToArray()}, Nothing, Nothing)
+            Return 0
         End If
         DnaLibrary.CurrentLibrary = New DnaLibrary(name)
 
@@ -94,6 +98,13 @@ Public Module Program
         Environment.Exit(If(Failures > 0, 1, 0))
         Return 0
     End Function
+
+    ''' <summary>Starts the host in the add-ins' domain (Main ends the process).</summary>
+    Public Class AddInDomain
+        Public Sub New(args As String())
+            Main(args)
+        End Sub
+    End Class
 
     ''' <summary>
     ''' Writes the registry values the add-in reads (HKCU\Software\Fenmetia\Insight; Mono keeps them

@@ -149,6 +149,8 @@ Public Class StartTests
         Assert.Contains("XDIFMsgBox: ", output)
         Assert.Contains(ResourceHelper.GetString("Messages\Licensing", "Generic_License_Error"), output)
         Assert.DoesNotContain("Testing connections", output)
+        ' The host runs the add-ins as Excel does, with no managed entry assembly: the message gives the add-in's version.
+        Assert.Contains($"Insight: {GetType(InsightAddIn).Assembly.GetName().Version.ToString(3)} (", output)
     End Sub
 
 End Class
