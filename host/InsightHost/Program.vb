@@ -33,6 +33,7 @@ Public Module Program
     Private ResumeAt As Date
     Private Failures As Integer
     Private Quitting As Boolean
+    Private ContextMenu As Excel.CommandBar   ' the right-click menu open (shown by a right-click, closed by a pick)
 
     ' The types Excel-DNA passes between Excel and a function.
     Private ReadOnly ExcelTypes As Type() = {GetType(Object), GetType(String), GetType(Double), GetType(Single), GetType(Integer), GetType(Short),
@@ -70,7 +71,8 @@ Public Module Program
                 Using input = If(script Is Nothing, Console.In, New StreamReader(script))
                     Dim line = input.ReadLine()
                     While line IsNot Nothing
-                        Commands.Enqueue(line)
+                        ' Blank lines and # comments are skipped here, so they never wait for a modal form.
+                        If line.Trim() <> "" AndAlso Not line.TrimStart().StartsWith("#") Then Commands.Enqueue(line)
                         line = input.ReadLine()
                     End While
                 End Using
@@ -187,7 +189,7 @@ Public Module Program
         If Busy > 0 Then
             ' Excel is inside a command (a modal form is open): only the form commands are taken.
             Dim pending As String = Nothing
-            If Not Commands.TryPeek(pending) OrElse Not Regex.IsMatch(pending, "^\s*(forms|click|close|wait)\b", RegexOptions.IgnoreCase) Then Return
+            If Not Commands.TryPeek(pending) OrElse Not Regex.IsMatch(pending, "^\s*(forms|click|type|close|wait)\b", RegexOptions.IgnoreCase) Then Return
         Else
             Busily(Sub()
                        ExcelAsyncUtil.RunQueuedMacros(AddressOf Fail)
@@ -225,7 +227,7 @@ Public Module Program
 
     Private Sub Execute(line As String)
         Dim words = Regex.Matches(line, """([^""]*)""|(\S+)").Cast(Of Match)().Select(Function(w) If(w.Groups(1).Success, w.Groups(1).Value, w.Value)).ToList()
-        If words.Count = 0 OrElse words(0).StartsWith("#") Then Return
+        If words.Count = 0 Then Return
         Dim rest = words.Skip(1).ToList()
         Select Case words(0).ToLowerInvariant()
             Case "press" : Press(rest(0), rest.Skip(1).ToList())
@@ -238,7 +240,16 @@ Public Module Program
                 Dim target = Xl.Range(rest(0))
                 target.Worksheet.Activate()
                 target.Select()
-            Case "rightclick" : Xl.RightClick(Xl.Range(rest(0)))
+            Case "rightclick"
+                Dim target = Xl.Range(rest(0))
+                ContextMenu = If(Xl.RightClick(target), Nothing, Xl.CommandBars(ContextMenuName(target)))
+            Case "menu"
+                ' The entry as the user picks it: in the menu or one of its submenus, run by its OnAction.
+                Dim caption = String.Join(" ", rest)
+                Dim entry = If(ContextMenu Is Nothing, Nothing, Entries(ContextMenu.Controls).FirstOrDefault(Function(c) String.Equals(c.Caption, caption, StringComparison.OrdinalIgnoreCase)))
+                If entry Is Nothing OrElse Not entry.Enabled Then Throw New InvalidOperationException($"No entry {caption} to pick in the right-click menu")
+                ContextMenu = Nothing
+                entry.Execute()
             Case "doubleclick" : Xl.DoubleClick(Xl.Range(rest(0)))
             Case "open" : Xl.Workbooks.Open(Path.GetFullPath(rest(0)))
             Case "new" : Xl.Workbooks.Add()
@@ -250,12 +261,12 @@ Public Module Program
                 Next
             Case "forms"
                 For Each form As Form In Application.OpenForms
-                    If form.Visible Then Console.WriteLine($"{form.Name}: {form.Text}")
+                    If form.Visible Then Console.WriteLine($"{form.Name}: {form.Text}{String.Concat(Message(form).Select(Function(t) " | " & t))}")
                 Next
             Case "click"
-                Dim control = FindForm(rest(0)).Controls.Find(rest(1), True).FirstOrDefault()
-                If control Is Nothing Then Throw New ArgumentException($"No control {rest(1)} on {rest(0)}")
+                Dim control = FindControl(rest(0), rest(1))
                 If TypeOf control Is IButtonControl Then DirectCast(control, IButtonControl).PerformClick() Else control.GetType().GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control, {EventArgs.Empty})
+            Case "type" : TypeInto(FindControl(rest(0), rest(1)), String.Join(" ", rest.Skip(2)))
             Case "close" : FindForm(If(rest.FirstOrDefault(), "")).Close()
             Case "wait" : ResumeAt = Date.Now.AddMilliseconds(If(rest.Count > 0, CInt(rest(0)), 1000))
             Case "quit" : Quit()
@@ -265,15 +276,23 @@ Public Module Program
 
     ''' <summary>Presses a ribbon control as the user would: its onAction, with the control and, for a check box or gallery, what was chosen.</summary>
     Private Sub Press(id As String, given As List(Of String))
+        ' MENU-ID/LABEL names a button of a dynamic menu by its label, as its id is new each time the menu opens.
+        Dim menuId = id.Split("/"c)(0), label = If(id.Contains("/"), id.Substring(menuId.Length + 1), Nothing)
         For Each ribbon In Ribbons.Where(Function(r) r.Xml IsNot Nothing)
             ' A control of the ribbon XML, or of the content a dynamic menu shows when opened.
-            Dim control = ribbon.Xml.Descendants().FirstOrDefault(Function(c) CStr(c.Attribute("id")) = id)
-            If control Is Nothing Then
+            Dim control = ribbon.Xml.Descendants().FirstOrDefault(Function(c) CStr(c.Attribute("id")) = menuId)
+            If label IsNot Nothing Then
+                If control Is Nothing Then Continue For
+                If control.Attribute("getContent") Is Nothing OrElse Not ribbon.IsOn(control, "visible") OrElse Not ribbon.IsOn(control, "enabled") Then Throw New InvalidOperationException($"The menu {menuId} can't be opened now.")
+                ' A button before a submenu of the same label.
+                Dim labelled = ribbon.Content(control).Where(Function(c) c.Attribute("label") IsNot Nothing).ToList()
+                control = labelled.Where(Function(c) CStr(c.Attribute("label")) = label).OrderBy(Function(c) c.Attribute("onAction") Is Nothing).FirstOrDefault()
+                If control Is Nothing Then Throw New ArgumentException($"No button {label} in the menu {menuId}; it shows: {String.Join(", ", labelled.Select(Function(c) CStr(c.Attribute("label"))))}")
+            ElseIf control Is Nothing Then
                 control = ribbon.Xml.Descendants().Where(Function(c) c.Attribute("getContent") IsNot Nothing AndAlso ribbon.IsOn(c, "visible")).
-                    SelectMany(Function(menu) XElement.Parse(CStr(ribbon.Call(menu.Attribute("getContent").Value, New RibbonControl(menu)))).DescendantsAndSelf()).
-                    FirstOrDefault(Function(c) CStr(c.Attribute("id")) = id)
+                    SelectMany(AddressOf ribbon.Content).FirstOrDefault(Function(c) CStr(c.Attribute("id")) = id)
+                If control Is Nothing Then Continue For
             End If
-            If control Is Nothing Then Continue For
             If Not ribbon.IsOn(control, "visible") OrElse Not ribbon.IsOn(control, "enabled") Then Throw New InvalidOperationException($"The control {id} can't be pressed now.")
             Dim action = CStr(control.Attribute("onAction"))
             If action Is Nothing Then Throw New InvalidOperationException($"The control {id} has no onAction.")
@@ -290,6 +309,50 @@ Public Module Program
         Next
         Throw New ArgumentException($"No ribbon control {id}")
     End Sub
+
+    ''' <summary>What the user types into a form's box: the box focused, its text set (a combo box's item of that text chosen) and left.</summary>
+    Private Sub TypeInto(control As Control, text As String)
+        control.Focus()
+        Dim combo = TryCast(control, ComboBox)
+        If combo IsNot Nothing AndAlso combo.FindStringExact(text) >= 0 Then
+            combo.SelectedIndex = combo.FindStringExact(text)
+            combo.GetType().GetMethod("OnSelectionChangeCommitted", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(combo, {EventArgs.Empty})
+        ElseIf combo IsNot Nothing AndAlso combo.DropDownStyle = ComboBoxStyle.DropDownList Then
+            Throw New ArgumentException($"No item {text} in {control.Name}")
+        Else
+            control.Text = text
+        End If
+        control.FindForm().SelectNextControl(control, True, True, True, True)
+    End Sub
+
+    ''' <summary>What a form tells the user: its visible labels, or the text a message box (Mono's own, which has none) draws.</summary>
+    Private Function Message(form As Form) As IEnumerable(Of String)
+        Dim texts = Shown(form).OfType(Of Label)().Select(Function(l) l.Text).ToList()
+        Dim drawn = form.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+        If drawn IsNot Nothing Then texts.Add(CStr(drawn.GetValue(form)))
+        Return texts.Where(Function(t) Not String.IsNullOrWhiteSpace(t)).Select(Function(t) Regex.Replace(t.Trim(), "\s*\r?\n\s*", " "))
+    End Function
+
+    Private Function Shown(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control)().Where(Function(c) c.Visible).SelectMany(Function(c) {c}.Concat(Shown(c)))
+    End Function
+
+    ''' <summary>The right-click menu Excel shows for a range: a pivot table's, a table's (list object's) or the cell's.</summary>
+    Private Function ContextMenuName(target As Excel.Range) As String
+        If CType(target.Worksheet.PivotTables(), IEnumerable).Cast(Of Excel.PivotTable)().Any(Function(p) Xl.Intersect(p.TableRange1, target) IsNot Nothing) Then Return "PivotTable Context Menu"
+        Return If(target.ListObject IsNot Nothing, "List Range Popup", "Cell")
+    End Function
+
+    ''' <summary>The entries of a menu the user can pick: its visible buttons and those of its submenus.</summary>
+    Private Function Entries(controls As Excel.CommandBarControls) As IEnumerable(Of Excel.CommandBarControl)
+        Return controls.Cast(Of Excel.CommandBarControl)().Where(Function(c) c.Visible).SelectMany(Function(c) If(c.Controls Is Nothing, {c}, Entries(c.Controls)))
+    End Function
+
+    Private Function FindControl(form As String, name As String) As Control
+        Dim control = FindForm(form).Controls.Find(name, True).FirstOrDefault()
+        If control Is Nothing Then Throw New ArgumentException($"No control {name} on {form}")
+        Return control
+    End Function
 
     Private Function FindForm(name As String) As Form
         Dim forms = Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible).ToList()
@@ -358,6 +421,11 @@ Public Module Program
             If method Is Nothing Then Throw New MissingMethodException(Instance.GetType().Name, name)
             Dim ps = method.GetParameters()
             Return method.Invoke(Instance, args.Select(Function(a, i) If(a Is Nothing OrElse ps(i).ParameterType.IsInstanceOfType(a), a, Convert.ChangeType(a, ps(i).ParameterType, CultureInfo.InvariantCulture))).ToArray())
+        End Function
+
+        ''' <summary>The controls a dynamic menu shows when opened (its getContent).</summary>
+        Public Function Content(menu As XElement) As IEnumerable(Of XElement)
+            Return XElement.Parse(CStr([Call](menu.Attribute("getContent").Value, New RibbonControl(menu)))).DescendantsAndSelf()
         End Function
 
         ''' <summary>Whether a control and the groups and tabs around it are visible (or enabled), by attribute or get callback.</summary>

@@ -140,21 +140,30 @@ Friend NotInheritable Class AddIn
                 Return
             End If
             If InsightAddIn.InsightRibbon Is Nothing Then Call New InsightRibbon().Ribbon_Loaded(Ribbon)
-            Dim application = ExcelProviders.Application
-            Dim preventExcelInteractionDuringShutdown As Boolean
-            SplashScreen.ShowSplash(False)
-            Try
-                InsightAddIn.LoadManagers()
-                ' The user signed in to the connection (the License Manager's prompt gives these).
-                ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
-                InsightAddIn.ActivateLicensed(application, preventExcelInteractionDuringShutdown)
-            Finally
-                SplashScreen.CloseSplash()
-            End Try
-            InsightAddIn.AfterActivated(application)
+            ActivateAfterTheCheck()
             _activated = True
         End SyncLock
         StartBackgroundUI()
+    End Sub
+
+    ''' <summary>
+    ''' What Activate does on the started add-in, its configuration loaded, around the licence
+    ''' check: the managers loaded, then ActivateLicensed and AfterActivated (also the host's
+    ''' macro HostMacros.ActivateBehindTheLicenceCheck).
+    ''' </summary>
+    Friend Shared Sub ActivateAfterTheCheck()
+        Dim application = ExcelProviders.Application
+        Dim preventExcelInteractionDuringShutdown As Boolean
+        SplashScreen.ShowSplash(False)
+        Try
+            InsightAddIn.LoadManagers()
+            ' The user signed in to the connection (the License Manager's prompt gives these).
+            ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
+            InsightAddIn.ActivateLicensed(application, preventExcelInteractionDuringShutdown)
+        Finally
+            SplashScreen.CloseSplash()
+        End Try
+        InsightAddIn.AfterActivated(application)
     End Sub
 
     ''' <summary>

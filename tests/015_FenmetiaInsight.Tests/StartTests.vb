@@ -151,4 +151,22 @@ Public Class StartTests
         Assert.DoesNotContain("Testing connections", output)
     End Sub
 
+    <Fact>
+    Public Sub A_host_script_behind_the_licence_check_inserts_a_list_with_a_typed_value_and_answers_its_right_click_menu()
+        Dim script = Path.GetTempFileName()
+        File.WriteAllLines(script, {"run ActivateBehindTheLicenceCheck", "select B2", "press VerticalListDynamicMenu/Customers",
+            "type ArgumentsDialog valueTextbox00 South", "click ArgumentsDialog ButtonOK", "wait 3000", "get B3:C4",
+            "rightclick B2", "menu Remove List Menu Name", "# the question is open", "forms", "close", "menu Remove List Menu Name", "quit"})
+
+        AddIn.UseShippedConfiguration()
+        Dim output = RunHost("-a", "FenmetiaInsight.dll;" & GetType(HostMacros).Assembly.Location, script)
+
+        ' The South rows only, from the value typed; the question asked before the list is removed.
+        Assert.Contains("Beta plc" & vbTab & "0" & vbLf & vbTab & vbLf, output)
+        Assert.Contains(" | Remove the headerrowlist 'Customers", output)
+        ' Each command ran, but a second pick: the right-click menu closed with the first.
+        Assert.Equal({"error: InvalidOperationException: No entry Remove List Menu Name to pick in the right-click menu"},
+                     output.Split({vbLf}, StringSplitOptions.None).Where(Function(l) l.StartsWith("error:")))
+    End Sub
+
 End Class
