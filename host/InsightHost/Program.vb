@@ -325,7 +325,7 @@ Public Module Program
         control.FindForm().SelectNextControl(control, True, True, True, True)
     End Sub
 
-    ''' <summary>What a form tells the user: its visible labels, or the text a message box (Mono's own, which has none) draws.</summary>
+    ''' <summary>What a form tells the user: its visible labels, and the text a message box (Mono's own, which has none) draws.</summary>
     Private Function Message(form As Form) As IEnumerable(Of String)
         Dim texts = Shown(form).OfType(Of Label)().Select(Function(l) l.Text).ToList()
         Dim drawn = form.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)

@@ -123,8 +123,24 @@ Public Class StartTests
         Assert.Contains("DashboardModeButton", AddIn.Ribbon.InvalidatedControls)
     End Sub
 
-    ''' <summary>Runs the host (the add-ins' Excel) with the given arguments; gives its output.</summary>
+    ''' <summary>
+    ''' Runs the host (the add-ins' Excel) with the given arguments and the shipped configuration;
+    ''' gives its output. The registry is put back after, as it names what the add-in of the tests loaded.
+    ''' </summary>
     Private Shared Function RunHost(ParamArray args As String()) As String
+        Dim names = {"ProviderFile", "ConfigurationFile", "ConfigPath", "MenuFile", "FeatureFile"}
+        Dim before = names.Select(AddressOf RegistryManager.GetValue).ToList()
+        AddIn.UseShippedConfiguration()
+        Try
+            Return RunProcess(args)
+        Finally
+            For i = 0 To names.Length - 1
+                RegistryManager.SetValue(names(i), before(i))
+            Next
+        End Try
+    End Function
+
+    Private Shared Function RunProcess(args As String()) As String
         Dim host = Path.Combine(Directory.GetParent(AddIn.ShippedConfiguration).Parent.FullName, "host", "InsightHost", "bin", "Debug", "net48", "InsightHost.exe")
         Dim start As New Diagnostics.ProcessStartInfo("mono", String.Join(" ", {host}.Concat(args).Select(Function(a) """" & a & """"))) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
@@ -141,7 +157,6 @@ Public Class StartTests
         Dim script = Path.GetTempFileName()
         File.WriteAllLines(script, {"press ActivateButton", "wait 2000", "forms", "close XDIFMsgBox", "quit"})
 
-        AddIn.UseShippedConfiguration()
         Dim output = RunHost(script)
 
         Assert.Matches("ready: \d+ add-in\(s\), [1-9]\d* ribbon\(s\)", output)
@@ -158,7 +173,6 @@ Public Class StartTests
             "type ArgumentsDialog valueTextbox00 South", "click ArgumentsDialog ButtonOK", "wait 3000", "get B3:C4",
             "rightclick B2", "menu Remove List Menu Name", "# the question is open", "forms", "close", "menu Remove List Menu Name", "quit"})
 
-        AddIn.UseShippedConfiguration()
         Dim output = RunHost("-a", "FenmetiaInsight.dll;" & GetType(HostMacros).Assembly.Location, script)
 
         ' The South rows only, from the value typed; the question asked before the list is removed.
