@@ -173,7 +173,7 @@ Public Class StartTests
         Dim script = Path.GetTempFileName()
         File.WriteAllLines(script, {"run ActivateBehindTheLicenceCheck", "select B2", "press VerticalListDynamicMenu/Customers",
             "type ArgumentsDialog valueTextbox00 South", "click ArgumentsDialog ButtonOK", "wait 3000", "get B3:C4",
-            "rightclick B2", "menu Remove List Menu Name", "# the question is open", "forms", "close", "menu Remove List Menu Name", "quit"})
+            "rightclick B2", "menu Remove List", "# the question is open", "forms", "close", "menu Remove List", "quit"})
 
         Dim output = RunHost("-a", "FenmetiaInsight.dll;" & GetType(HostMacros).Assembly.Location, script)
 
@@ -181,7 +181,7 @@ Public Class StartTests
         Assert.Contains("Beta plc" & vbTab & "0" & vbLf & vbTab & vbLf, output)
         Assert.Contains(" | Remove the headerrowlist 'Customers", output)
         ' Each command ran, but a second pick: the right-click menu closed with the first.
-        Assert.Equal({"error: InvalidOperationException: No entry Remove List Menu Name to pick in the right-click menu"},
+        Assert.Equal({"error: InvalidOperationException: No entry Remove List to pick in the right-click menu"},
                      output.Split({vbLf}, StringSplitOptions.None).Where(Function(l) l.StartsWith("error:")))
     End Sub
 
