@@ -42,7 +42,7 @@ namespace InSight
     /// and the test manager's own parameters), shows the splash screen, loads the skin, builds the
     /// settings, project, processing, camera and card objects, and opens the main window. An
     /// unregistered program (all editions but Aerial) opens the registration window first; closing
-    /// it unregistered ends the program.
+    /// it unregistered ends the program unless a registration was attempted.
     /// </summary>
     internal class AppBootstrapper : BootstrapperBase
     {
@@ -127,7 +127,7 @@ namespace InSight
                 var processManager = new ProcessManager(distributedProcessManager, calibrationManager, (title, cancel) => ProgressBar.Create(title, cancel));
                 var previewGenerator = new PreviewGenerator(processManager);
                 var fileCopyManager = new FileCopyManager(uiConfiguration);
-                var processRecipeManager = new ProcessRecipeManager(_app.RecipeFolder, uiConfiguration, _programOptions.EnableSelectRecipes);
+                var processRecipeManager = new ProcessRecipeManager(Path.Combine(AppContext.BaseDirectory, "Recipes"), uiConfiguration, _programOptions.EnableSelectRecipes);
 
                 splash.ProgressText = "Starting camera support";
                 var firmwareService = CameraServicesFactory.CreateFirmwareService();
@@ -217,21 +217,32 @@ namespace InSight
         }
 
         /// <summary>
-        /// The registration window. At start (mustRegister) closing it while unregistered ends the
-        /// program.
+        /// The registration window. At start (mustRegister) closing it, by Cancel or by the window,
+        /// ends an unregistered program when the view model says so.
         /// </summary>
         private async void OpenRegistrationWindow(bool mustRegister)
         {
             var registration = new UiRegistrationViewModel(_registrationService);
             var window = new UiWindowViewModel("Registration", "Registration", _keyboardManager, registration);
             registration.WindowViewModel = window;
+            var isClosing = false;
             registration.OnCloseAction += terminate =>
             {
-                window.TryCloseAsync();
+                if (!isClosing)
+                {
+                    isClosing = true;
+                    window.TryCloseAsync();
+                }
                 if (terminate && mustRegister && !_registrationService.IsRegistered)
                     Terminate();
             };
             await _windowManager.ShowDialogAsync(window);
+            // The window's own close box goes through the view model's OnClose, as Cancel does.
+            if (!isClosing)
+            {
+                isClosing = true;
+                registration.OnClose();
+            }
         }
 
         private async void OpenLicenseWindow()
