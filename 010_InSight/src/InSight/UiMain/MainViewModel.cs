@@ -245,9 +245,19 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
             _cardMonitor = cardMonitor;
             _logicalDriveHelper = logicalDriveHelper;
             // Insert and remove notifications are marshalled to the UI thread because
-            // UpdateExternalDrives rebuilds a bound collection.
-            _cardMonitor.DeviceInserted += (sender, args) => Execute.OnUIThread(UpdateExternalDrives);
-            _cardMonitor.DeviceRemoved += (sender, args) => Execute.OnUIThread(UpdateExternalDrives);
+            // UpdateExternalDrives rebuilds a bound collection. An inserted card is imported into
+            // the project with the selected import recipe (after asking, unless the recipe imports
+            // inserted cards on its own).
+            _cardMonitor.DeviceInserted += (sender, args) => Execute.OnUIThread(() =>
+            {
+                UpdateExternalDrives();
+                _logicalDriveHelper.HandleImportFromDirectory(args.RootDirectory + Path.DirectorySeparatorChar, true);
+            });
+            _cardMonitor.DeviceRemoved += (sender, args) => Execute.OnUIThread(() =>
+            {
+                UpdateExternalDrives();
+                _logicalDriveHelper.HandleMemoryCardRemoved(args.RootDirectory);
+            });
             _cardMonitor.Start();
         }
 
@@ -584,6 +594,19 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
         // Shortcut help is built after every menu has been added, because it reads the keys from
         // _menuView.
         BuildShortcutHelpText();
+
+        // In test mode the test manager's command-line runs start once the program is up: a
+        // simulated memory card (-memoryCardRootDirectory) and a source folder
+        // (-sourceRootDirectory) imported with the selected recipe.
+        if (programOptions.IsTestMode)
+        {
+            Execute.BeginOnUIThread(async () =>
+            {
+                if (commandLineArguments.CheckCommandLineArgument("-memoryCardRootDirectory"))
+                    await _testManager.SimulateInsertMemoryCard(commandLineArguments);
+                await _testManager.AutomaticallyProcessImagesFromArguments(commandLineArguments);
+            });
+        }
 
         // Aerial mode starts on the aerial view. Every other mode starts on thumbnails.
         if (_programOptions.EnableAerial)
@@ -1313,6 +1336,18 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
     public void OnClose()
     {
         CheckBeforeTermination();
+    }
+
+    /// <summary>
+    /// The window's close box ends the program as File > Exit does (which may refuse); the window
+    /// itself closes when the program ends.
+    /// </summary>
+    public override Task<bool> CanCloseAsync(CancellationToken cancellationToken = default)
+    {
+        if (Termination.IsTerminating)
+            return Task.FromResult(true);
+        Execute.BeginOnUIThread(CheckBeforeTermination);
+        return Task.FromResult(false);
     }
 
     private void OnPreviousView()
