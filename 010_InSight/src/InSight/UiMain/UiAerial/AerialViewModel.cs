@@ -140,6 +140,8 @@ namespace InSight.UiMain.UiAerial
             // The all-cameras tab is added first so it sits at index 0, which the Shift+0 shortcut
             // relies on.
             AddTab(_aerialAllCameraViewModel, Tabs);
+            // The cameras found, to be made expected (connected), beside the camera tabs.
+            RightTabs.Add(new ExpectedCamerasViewModel("Cameras", cameraManager, keyboardHandler, windowManager, cameraEventGroup));
 
             // Shift+0 to Shift+4 select tabs by position; positions beyond the current tab count
             // are ignored by SelectTabNo.

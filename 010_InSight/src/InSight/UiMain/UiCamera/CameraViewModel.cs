@@ -15,6 +15,7 @@ using InSight.Camera.Services;
 using InSight.CaptureManagement;
 using InSight.EventGroups;
 using InSight.Project;
+using InSight.UiMain.UiAerial;
 using InSight.UiMain.UiCamera.Dialogs;
 using InSight.UiStatusBar;
 using IKeyboardHandler = P1WindowsFoundation.KeyboardManager.IPreviewKeyboardHandler;
@@ -106,6 +107,9 @@ namespace InSight.UiMain.UiCamera
             {
                 _cameraManager.AddIpCamera(name, ipAddress);
             }
+
+            // The cameras found, to be made expected: an expected camera is connected and can be opened.
+            ExpectedCameras = new ExpectedCamerasViewModel("Cameras", cameraManager, keyboardHandler, windowManager, cameraEventGroup);
 
             _cameraFileDialog = new CameraFileViewModel(keyboardHandler);
             _cameraTraceViewModel = new CameraTraceViewModel(keyboardHandler);
@@ -644,6 +648,8 @@ namespace InSight.UiMain.UiCamera
             // True when no row reports an available camera, including when the list is empty.
             get { return CameraList.Where(c => c.CameraIsAvailable == true).ToList().Count == 0; }
         }
+
+        public ExpectedCamerasViewModel ExpectedCameras { get; }
 
         public OpenCameraViewModel OpenCameraViewModel
         {

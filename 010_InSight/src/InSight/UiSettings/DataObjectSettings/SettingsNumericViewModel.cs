@@ -8,7 +8,7 @@ namespace InSight.UiSettings.DataObjectSettings;
 /// Settings row for a number: text entry, down/up buttons that step by the data object's step,
 /// and an optional slider. Values are kept within the data object's range.
 /// </summary>
-internal class SettingsNumericViewModel<T> : SettingsDataObjectBase<SettingsConvertedNumericView>
+internal class SettingsNumericViewModel<T> : SettingsDataObjectBase<SettingsNumericView>
 {
   private readonly INumericDataObject<T> _dataObject;
   private T _previous;
