@@ -15,6 +15,8 @@ public sealed class TempFolder : IDisposable
     public void Dispose() => Directory.Delete(Path, true);
 }
 
+/// <summary>The tests that capture share the one simulated camera, so they run one at a time.</summary>
+[Collection("Simulated camera")]
 public class ProjectTests
 {
     /// <summary>A raw image from the (simulated) camera, written as the program's receiver thread writes it.</summary>

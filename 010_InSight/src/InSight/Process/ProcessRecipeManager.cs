@@ -112,7 +112,7 @@ namespace InSight.Process
             }
 
             //get recipe
-            var recipeList = Directory.GetFiles(((IApplicationContext)Application.Current).RecipeFolder);
+            var recipeList = Directory.GetFiles(IApplicationContext.Current.RecipeFolder);
             List<ProcessRecipe> procRecipeList = new List<ProcessRecipe>();
             foreach (string filename in recipeList)
             {
@@ -544,7 +544,7 @@ namespace InSight.Process
         {
             // Both paths are made full so that relative segments in the recipe folder or name
             // cannot skew the folder comparison below.
-            var folder = Path.GetFullPath(((IApplicationContext)Application.Current).RecipeFolder);
+            var folder = Path.GetFullPath(IApplicationContext.Current.RecipeFolder);
             var file = Path.GetFullPath(Path.Combine(folder, recipeName + ".txt"));
             var parent = Path.GetDirectoryName(file);
             // The resolved file must sit directly in the recipe folder. A name with separators or
