@@ -177,7 +177,10 @@ namespace Fenmetia.Insight.Configuration
             }
         }
 
-        /// <summary>The connection's parameters: the data provider's, with the connection's values.</summary>
+        /// <summary>
+        /// The connection's parameters: the data provider's, with the connection's values (their
+        /// configured defaults, required ones included) as their user values.
+        /// </summary>
         public ParameterCollection Parameters
         {
             get
@@ -187,6 +190,7 @@ namespace Fenmetia.Insight.Configuration
                     _parameters = DataProvider == null
                         ? new ParameterCollection(this, (IEnumerable<IParameterBase>)_info.Parameters)
                         : new ParameterCollection(this, ConnectionManager.MergeParameters(_info, DataProvider).Cast<IParameterBase>());
+                    _parameters.DefaultUserValues(false, true);
                 }
                 return _parameters;
             }

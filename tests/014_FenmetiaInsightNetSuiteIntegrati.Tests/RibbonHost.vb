@@ -62,7 +62,6 @@ Friend NotInheritable Class RibbonHost
         Assert.True(HelperFunctions.ReloadConnectionFile())
         ConnectionManager.LoadFromConfigurationManager()
         Dim connection = ConnectionManager.GetConnection(1)
-        connection.Parameters.DefaultUserValues()
         ConnectionManager.SetCredentials(connection, "jane.smith@example.com", Encryption.EncryptString("Passw0rd!"), True)
         Return connection
     End Function
