@@ -32,9 +32,9 @@ Public Class BudgetUploadSettingsUserControl
     Private ReadOnly FieldsPanel As New TableLayoutPanel With {.ColumnCount = 4, .AutoSize = True, .Location = New Point(6, 6)}
     Private ReadOnly AccountCodeRadioButton As New RadioButton With {.Text = "Account Code", .AutoSize = True}
     Private ReadOnly AccountNameRadioButton As New RadioButton With {.Text = "Account Name", .AutoSize = True}
-    Private ReadOnly ButtonClear As New Button With {.Text = "Clea&r", .Width = 75}
-    Private ReadOnly ButtonSave As New Button With {.Text = "&Save", .Width = 75}
-    Private ReadOnly ButtonClose As New Button With {.Text = "&Close", .Width = 75}
+    Private ReadOnly ButtonClear As New Button With {.Name = "ButtonClear", .Text = "Clea&r", .Width = 75}
+    Private ReadOnly ButtonSave As New Button With {.Name = "ButtonSave", .Text = "&Save", .Width = 75}
+    Private ReadOnly ButtonClose As New Button With {.Name = "ButtonClose", .Text = "&Close", .Width = 75}
 
     Public Event AddressChanged(sender As Object, e As AddressEventArgs) Implements IBudgetUploadSheetSettingsView.AddressChanged
     Public Event Clear(sender As Object, e As EventArgs) Implements IBudgetUploadSheetSettingsView.Clear
@@ -138,8 +138,8 @@ Public Class BudgetUploadSettingsUserControl
 
     Private Sub AddRow(caption As String, getAddress As Func(Of String), setAddress As Action(Of String), getDetail As Func(Of String), setDetail As Action(Of String))
         Dim row As New FieldRow With {.Caption = caption, .GetAddress = getAddress, .SetAddress = setAddress, .GetDetail = getDetail, .SetDetail = setDetail,
-                                      .AddressTextBox = New TextBox With {.Width = 200},
-                                      .DetailComboBox = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 130}}
+                                      .AddressTextBox = New TextBox With {.Name = caption.Replace(" ", "") & "TextBox", .Width = 200},
+                                      .DetailComboBox = New ComboBox With {.Name = caption.Replace(" ", "") & "ComboBox", .DropDownStyle = ComboBoxStyle.DropDownList, .Width = 130}}
         row.DetailComboBox.Items.AddRange(_viewModel.DetailList.Cast(Of Object).ToArray())
         Dim pickButton As New Button With {.Text = "...", .Width = 28, .Height = row.AddressTextBox.Height}
         Dim index = FieldsPanel.RowCount

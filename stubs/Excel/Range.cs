@@ -613,9 +613,12 @@ namespace Excel
             return text;
         }
 
+        /// <summary>Merges the range, or each of its rows on its own when Across is true.</summary>
         public object Merge(object Across = null)
         {
-            foreach (var r in XlRanges()) ((IXLRange)r).Merge();
+            bool across = Across != null && Convert.ToBoolean(Across);
+            foreach (var r in XlRanges())
+                foreach (var part in across ? ((IXLRange)r).Rows().Select(row => row.AsRange()) : new[] { (IXLRange)r }) part.Merge();
             return true;
         }
 
