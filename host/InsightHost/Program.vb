@@ -275,8 +275,11 @@ Public Module Program
                     If form.Visible Then Console.WriteLine($"{form.Name}: {form.Text}{String.Concat(Message(form).Select(Function(t) " | " & t))}")
                 Next
             Case "click"
-                Dim control = FindControl(rest(0), rest(1))
+                ' BUTTON/ENTRY: the entry of the menu the button shows.
+                Dim target = String.Join(" ", rest.Skip(1)).Split({"/"c}, 2)
+                Dim control = FindControl(rest(0), target(0))
                 If TypeOf control Is IButtonControl Then DirectCast(control, IButtonControl).PerformClick() Else control.GetType().GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control, {EventArgs.Empty})
+                If target.Length > 1 Then MenuEntry(target(1)).PerformClick()
             Case "type" : TypeInto(FindControl(rest(0), rest(1)), String.Join(" ", rest.Skip(2)))
             Case "close" : FindForm(If(rest.FirstOrDefault(), "")).Close()
             Case "wait" : ResumeAt = Date.Now.AddMilliseconds(If(rest.Count > 0, CInt(rest(0)), 1000))
@@ -324,8 +327,24 @@ Public Module Program
     ''' <summary>What the user types into a form's box: the box focused, its text set (a combo box's item of that text chosen) and left.</summary>
     Private Sub TypeInto(control As Control, text As String)
         control.Focus()
-        Dim combo = TryCast(control, ComboBox)
-        If combo IsNot Nothing AndAlso combo.FindStringExact(text) >= 0 Then
+        Dim combo = TryCast(control, ComboBox), grid = TryCast(control, DataGridView), properties = TryCast(control, PropertyGrid)
+        If grid IsNot Nothing Then
+            ' A grid's row showing the text gets its check box ticked, as the user's click does.
+            Dim row = grid.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(r) Not r.ReadOnly AndAlso r.Cells.Cast(Of DataGridViewCell)().Any(Function(c) CStr(c.FormattedValue) = text))
+            If row Is Nothing Then Throw New ArgumentException($"No row {text} to tick in {control.Name}")
+            row.Cells.OfType(Of DataGridViewCheckBoxCell)().First().Value = True
+        ElseIf properties IsNot Nothing Then
+            ' LABEL=VALUE: the property grid's entry of that label selected and given the value typed.
+            Dim label = text.Split("="c)(0), root = properties.SelectedGridItem
+            While root.Parent IsNot Nothing
+                root = root.Parent
+            End While
+            Dim item = GridItems(root).FirstOrDefault(Function(g) g.Label = label AndAlso g.PropertyDescriptor IsNot Nothing)
+            If item Is Nothing Then Throw New ArgumentException($"No entry {label} in {control.Name}")
+            item.Select()
+            item.PropertyDescriptor.SetValue(properties.SelectedObject, text.Substring(label.Length + 1))
+            properties.Refresh()
+        ElseIf combo IsNot Nothing AndAlso combo.FindStringExact(text) >= 0 Then
             combo.SelectedIndex = combo.FindStringExact(text)
             combo.GetType().GetMethod("OnSelectionChangeCommitted", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(combo, {EventArgs.Empty})
         ElseIf combo IsNot Nothing AndAlso combo.DropDownStyle = ComboBoxStyle.DropDownList Then
@@ -344,6 +363,19 @@ Public Module Program
         Return texts.Where(Function(t) Not String.IsNullOrWhiteSpace(t)).Select(Function(t) Regex.Replace(t.Trim(), "\s*\r?\n\s*", " "))
     End Function
 
+    Private Function GridItems(item As GridItem) As IEnumerable(Of GridItem)
+        Return item.GridItems.Cast(Of GridItem)().SelectMany(Function(g) {g}.Concat(GridItems(g)))
+    End Function
+
+    ''' <summary>The entry of that text in a menu shown (Mono lists every tool strip in ToolStripManager).</summary>
+    Private Function MenuEntry(text As String) As ToolStripItem
+        Dim strips = DirectCast(GetType(ToolStripManager).GetField("toolstrips", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), IEnumerable(Of WeakReference))
+        Dim entry = strips.Select(Function(w) TryCast(w.Target, ToolStripDropDown)).Where(Function(m) m IsNot Nothing AndAlso m.Visible).
+            SelectMany(Function(m) m.Items.Cast(Of ToolStripItem)()).FirstOrDefault(Function(i) i.Enabled AndAlso i.Text = text)
+        If entry Is Nothing Then Throw New ArgumentException($"No entry {text} in the menu shown")
+        Return entry
+    End Function
+
     Private Function Shown(parent As Control) As IEnumerable(Of Control)
         Return parent.Controls.Cast(Of Control)().Where(Function(c) c.Visible).SelectMany(Function(c) {c}.Concat(Shown(c)))
     End Function
@@ -360,7 +392,8 @@ Public Module Program
     End Function
 
     Private Function FindControl(form As String, name As String) As Control
-        Dim control = FindForm(form).Controls.Find(name, True).FirstOrDefault()
+        ' A control by name, else by the text it shows (Mono's message-box buttons have no names).
+        Dim control = If(FindForm(form).Controls.Find(name, True).FirstOrDefault(), Shown(FindForm(form)).FirstOrDefault(Function(c) c.Text.Replace("&", "") = name))
         If control Is Nothing Then Throw New ArgumentException($"No control {name} on {form}")
         Return control
     End Function

@@ -71,13 +71,12 @@ Public Class NetSuiteLicenseManagerTests
         HelperFunctions.ConnectionFilePath = Path.Combine(folder, "Insight.con")
 
         ' What the add-in has set up by the time it starts the checker: Excel, its own version, the
-        ' configuration, the connection's parameter values and the user's credentials.
+        ' configuration and the user's credentials.
         ExcelProviders.Application = New ExcelDnaCOMProvider.Application(CreateObject("Excel.Application"), True)
         Globals.ApplicationInformation = New ApplicationInfo(New Version(1, 2, 3, 4), "64-bit", Nothing, "", Nothing)
         Assert.True(HelperFunctions.ReloadConnectionFile())
         ConnectionManager.LoadFromConfigurationManager()
         _connection = ConnectionManager.GetConnection(1)
-        _connection.Parameters.DefaultUserValues()
         ConnectionManager.SetCredentials(_connection, UserName, Encryption.EncryptString(Password), True)
 
         AddHandler LicenseChecker.LicenseCheckError, AddressOf Reported

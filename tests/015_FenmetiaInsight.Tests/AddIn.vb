@@ -157,8 +157,14 @@ Friend NotInheritable Class AddIn
         SplashScreen.ShowSplash(False)
         Try
             InsightAddIn.LoadManagers()
-            ' The user signed in to the connection (the License Manager's prompt gives these).
-            ConnectionManager.SetCredentials(ConnectionManager.GetConnection(1), "insight", Encryption.EncryptString("insight"), True)
+            ' The user signed in to the connection at the License Manager's prompt: with the login
+            ' the connection is configured with, else as the local database's user insight.
+            Dim connection = ConnectionManager.GetConnection(1)
+            If String.IsNullOrEmpty(connection.ConnectionInfo.UserName) Then
+                ConnectionManager.SetCredentials(connection, "insight", Encryption.EncryptString("insight"), True)
+            Else
+                ConnectionManager.SetCredentials(connection.ConnectionInfo, True)
+            End If
             InsightAddIn.ActivateLicensed(application, preventExcelInteractionDuringShutdown)
         Finally
             SplashScreen.CloseSplash()
