@@ -14,7 +14,8 @@ namespace NetSuiteStandIn
             {
                 server.Start(port);
                 Console.WriteLine("NetSuite stand-in listening on " + server.BaseUrl + " (web services: " + server.BaseUrl + "/services/NetSuitePort_2023_1). Press Enter to stop.");
-                Console.ReadLine();
+                // Enter stops it; started in the background with no input, it runs until it is killed.
+                if (Console.ReadLine() == null) System.Threading.Thread.Sleep(System.Threading.Timeout.Infinite);
             }
             return 0;
         }
