@@ -393,7 +393,8 @@ Public Module Program
 
     Private Function FindControl(form As String, name As String) As Control
         ' A control by name, else by the text it shows (Mono's message-box buttons have no names).
-        Dim control = If(FindForm(form).Controls.Find(name, True).FirstOrDefault(), Shown(FindForm(form)).FirstOrDefault(Function(c) c.Text.Replace("&", "") = name))
+        Dim found = FindForm(form)
+        Dim control = If(found.Controls.Find(name, True).FirstOrDefault(), Shown(found).FirstOrDefault(Function(c) c.Text.Replace("&", "") = name))
         If control Is Nothing Then Throw New ArgumentException($"No control {name} on {form}")
         Return control
     End Function
