@@ -328,6 +328,7 @@ Public Module Program
     Private Sub TypeInto(control As Control, text As String)
         control.Focus()
         Dim combo = TryCast(control, ComboBox), grid = TryCast(control, DataGridView), properties = TryCast(control, PropertyGrid)
+        Dim chosen = If(combo Is Nothing, -1, combo.FindStringExact(text))
         If grid IsNot Nothing Then
             ' A grid's row showing the text gets its check box ticked, as the user's click does.
             Dim row = grid.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(r) Not r.ReadOnly AndAlso r.Cells.Cast(Of DataGridViewCell)().Any(Function(c) CStr(c.FormattedValue) = text))
@@ -344,8 +345,8 @@ Public Module Program
             item.Select()
             item.PropertyDescriptor.SetValue(properties.SelectedObject, text.Substring(label.Length + 1))
             properties.Refresh()
-        ElseIf combo IsNot Nothing AndAlso combo.FindStringExact(text) >= 0 Then
-            combo.SelectedIndex = combo.FindStringExact(text)
+        ElseIf chosen >= 0 Then
+            combo.SelectedIndex = chosen
             combo.GetType().GetMethod("OnSelectionChangeCommitted", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(combo, {EventArgs.Empty})
         ElseIf combo IsNot Nothing AndAlso combo.DropDownStyle = ComboBoxStyle.DropDownList Then
             Throw New ArgumentException($"No item {text} in {control.Name}")
