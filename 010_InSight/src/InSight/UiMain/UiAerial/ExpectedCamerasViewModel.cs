@@ -381,6 +381,8 @@ namespace InSight.UiMain.UiAerial
                 }
             }
         }
+        public string CameraListLabel => Strings.Lookup("Camera", "Cameras");
+        public string NoCamerasText => Strings.Lookup("Camera", "No cameras found");
         public string AddButtonText => Strings.Lookup(
             "Camera", 
             "Add Network Camera...");

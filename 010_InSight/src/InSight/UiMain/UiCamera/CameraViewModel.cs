@@ -102,13 +102,8 @@ namespace InSight.UiMain.UiCamera
             // it differs from the default of true.
             AddImagesToProject = _cameraEventGroup.AddCapturedImagesToProject.Data;
 
-            var ipCameras = _cameraEventGroup.IpCameraList.Data;
-            foreach (var (name, ipAddress) in ipCameras)
-            {
-                _cameraManager.AddIpCamera(name, ipAddress);
-            }
-
             // The cameras found, to be made expected: an expected camera is connected and can be opened.
+            // It also adds the stored IP cameras.
             ExpectedCameras = new ExpectedCamerasViewModel("Cameras", cameraManager, keyboardHandler, windowManager, cameraEventGroup);
 
             _cameraFileDialog = new CameraFileViewModel(keyboardHandler);
@@ -656,6 +651,10 @@ namespace InSight.UiMain.UiCamera
             get { return _openCameraViewModel; }
             set { Set(ref _openCameraViewModel, value); }
         }
+
+        public string CameraListLabel => Strings.Lookup("Camera", "Cameras");
+
+        public string NoCamerasText => Strings.Lookup("Camera", "No cameras available");
 
         public string AddButtonText => Strings.Lookup("Camera", "Add Network Camera");
 

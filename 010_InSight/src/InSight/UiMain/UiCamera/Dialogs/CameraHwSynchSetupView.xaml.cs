@@ -85,6 +85,15 @@ namespace InSight.UiMain.UiCamera.Dialogs
             set => Set(ref _leadCameraName, value);
         }
 
+        private LeadCamera _selectedLeadCamera;
+        public LeadCamera SelectedLeadCamera
+        {
+            get => _selectedLeadCamera;
+            set => Set(ref _selectedLeadCamera, value);
+        }
+
+        public FollowerCamera SelectedFollowerCamera { get; set; }
+
         public bool EnableHwSynchronization
         {
             get => _cameraEventGroup.EnableHwSynchronization.Data;

@@ -15,6 +15,7 @@ using P1Infrastructure.Localization;
 using P1Infrastructure.Logging;
 using P1WindowsFoundation.KeyboardManager;
 using P1WindowsFoundation.UiCommon;
+using P1WindowsFoundation.UiTitleBar;
 
 namespace InSight.UiMain.UiCamera.Dialogs
 {
@@ -108,9 +109,19 @@ namespace InSight.UiMain.UiCamera.Dialogs
             }
         }
 
+        public TitleBarViewModel TitleBar { get; private set; }
+
         public CameraTraceViewModel(IPreviewKeyboardHandler keyboardHandler)
             : base("CameraTrace", Strings.Lookup("Generic", "Camera Trace"), keyboardHandler)
         {
+        }
+
+        protected override void OnViewLoaded(object view)
+        {
+            TitleBar = new TitleBarViewModel(this, () => TryCloseAsync(), false);
+            NotifyOfPropertyChange(nameof(TitleBar));
+
+            base.OnViewLoaded(view);
         }
 
         public void OnClose()
