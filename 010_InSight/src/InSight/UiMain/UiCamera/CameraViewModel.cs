@@ -654,7 +654,7 @@ namespace InSight.UiMain.UiCamera
 
         public string CameraListLabel => Strings.Lookup("Camera", "Cameras");
 
-        public string NoCamerasText => Strings.Lookup("Camera", "No cameras available");
+        public string NoCamerasText => Strings.Lookup("Camera", "No cameras found");
 
         public string AddButtonText => Strings.Lookup("Camera", "Add Network Camera");
 
