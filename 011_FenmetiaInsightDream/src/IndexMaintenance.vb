@@ -841,10 +841,12 @@ Public Class IndexMaintenance
     Private Sub ResultGridView_DataBindingComplete(sender As Object, e As DataGridViewBindingCompleteEventArgs) Handles ResultGridView.DataBindingComplete
         ResultsLabel.Text = String.Format("Results: {0} row{1}", ResultGridView.RowCount, IIf(ResultGridView.RowCount = 1, "", "s"))
     End Sub
-    Private Sub KeyGridView_DataBindingComplete(sender As Object, e As DataGridViewBindingCompleteEventArgs) Handles KeyGridView.DataBindingComplete
+    ' Mono raises DataBindingComplete only when a grid is bound, not when its binding source takes a
+    ' new list; the source's DataSourceChanged comes once the grid holds the new rows.
+    Private Sub KeyGridView_DataBindingComplete(sender As Object, e As EventArgs) Handles KeyGridView.DataBindingComplete, KeyBindingSource.DataSourceChanged
         IndicesLabel.Text = String.Format("Indices: {0} row{1}", KeyGridView.RowCount, IIf(KeyGridView.RowCount = 1, "", "s"))
     End Sub
-    Private Sub KeyValuesGridView_DataBindingComplete(sender As Object, e As DataGridViewBindingCompleteEventArgs) Handles KeyValuesGridView.DataBindingComplete
+    Private Sub KeyValuesGridView_DataBindingComplete(sender As Object, e As EventArgs) Handles KeyValuesGridView.DataBindingComplete, KeyValuesBindingSource.DataSourceChanged
         KeyValuesLabel.Text = String.Format("Items: {0} row{1}", KeyValuesGridView.RowCount, IIf(KeyValuesGridView.RowCount = 1, "", "s"))
     End Sub
 

@@ -42,12 +42,13 @@ Public Class IndexMaintenanceTests
 
     <Fact>
     Public Sub Instructions_RebuildTheIndexItem_FromTheNominals()
-        Dim keys As New List(Of String)
+        Dim keys As New List(Of String), labels As New List(Of String)
         TestSetup.WhenOpen(Of IndexMaintenance)(
             Sub(form)
                 ClickRefresh(form)
                 keys.AddRange(form.KeyBindingSource.List.Cast(Of XKey)().Select(Function(k) k.KeyName))
                 SelectItem(form.KeyGridView, Function(k) DirectCast(k, XKey).KeyName = "REGION")
+                labels.AddRange({form.IndicesLabel.Text, form.KeyValuesLabel.Text})
                 SelectItem(form.KeyValuesGridView, Function(v) DirectCast(v, DKeyValue).KeyValue = "NORTH")
                 AddInstruction(form, "Add", "4*")
                 AddInstruction(form, "Remove", "4010")
@@ -61,6 +62,7 @@ Public Class IndexMaintenanceTests
         Assert.Empty(TestSetup.Messages())
         ' Only the current indexes ('C') of the accounting system are taken in.
         Assert.Equal({"CLIENTS", "COSTCTR", "REGION"}, keys)
+        Assert.Equal({"Indices: 3 rows", "Items: 2 rows"}, labels)
         Assert.Equal({"A 4*", "R 4010"}, TestSetup.Sql("SELECT FORMULAACTION || ' ' || COMPARESTRING FROM dream.X_KEYFORMULA WHERE KEYNAME = 'REGION' ORDER BY FORMULANO").Select(Function(r) CStr(r(0))))
         ' Company 01's nominals starting 4, but 4010; the old link of 5000 is replaced.
         Assert.Equal({"4000", "4020"}, TestSetup.Sql("SELECT NOMINAL FROM dream.D_NOMKEYS WHERE KEYNAME = 'REGION' AND KEYVALUE = 'NORTH' ORDER BY NOMINAL").Select(Function(r) CStr(r(0))))
