@@ -6,11 +6,14 @@
 // The worksheet functions the add-ins register (through Excel-DNA, whose part the host plays) are
 // called where a formula names them: each call is worked out first and its result put into the
 // formula in its place (StandIns.FunctionCalls, shared with the SpreadsheetGear stand-in).
+// A reference qualified with the name of the formula's own workbook ([Book1]Sheet1!A1, as an
+// external Address gives it) is read, as Excel reads it, as that sheet's reference.
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Runtime.CompilerServices;
 using System.Text;
+using System.Text.RegularExpressions;
 using ClosedXML.Excel;
 
 namespace Excel
@@ -23,7 +26,7 @@ namespace Excel
         /// <summary>Sets the cell's formula (A1 text without "="), rewritten where ClosedXML needs it.</summary>
         public static void SetFormula(IXLCell cell, string formula)
         {
-            cell.FormulaA1 = Rewrite(formula);
+            cell.FormulaA1 = Rewrite(formula, Workbook.NameOf(cell.Worksheet.Workbook));
             var calculated = cell.FormulaA1; // ClosedXML writes some references its own way ("Sheet1!C3:C3" as "Sheet1!C3")
             var written = Written.GetOrCreateValue(cell.Worksheet);
             var key = cell.Address.ToString();
@@ -40,7 +43,9 @@ namespace Excel
             return formula;
         }
 
-        private static string Rewrite(string formula)
+        private static readonly Regex BookPrefix = new Regex(@"\G\[([^\[\]]+)\](?=[^\[\]!""]+!)");
+
+        internal static string Rewrite(string formula, string book)
         {
             var result = new StringBuilder();
             int i = 0;
@@ -56,10 +61,16 @@ namespace Excel
                     i = end + 1;
                     continue;
                 }
+                var prefix = BookPrefix.Match(formula, i);
+                if (prefix.Success && string.Equals(prefix.Groups[1].Value, book, StringComparison.OrdinalIgnoreCase))
+                {
+                    i += prefix.Length;
+                    continue;
+                }
                 if (IsCall(formula, i, "RANK(") && TryArguments(formula, i + 5, out var args, out var next) && (args.Count == 2 || args.Count == 3))
                 {
-                    string number = Rewrite(args[0]), reference = Rewrite(args[1]);
-                    string order = args.Count == 3 ? Rewrite(args[2]) : "0";
+                    string number = Rewrite(args[0], book), reference = Rewrite(args[1], book);
+                    string order = args.Count == 3 ? Rewrite(args[2], book) : "0";
                     result.Append($"IF(COUNTIF({reference},{number})=0,NA(),COUNTIF({reference},IF(({order})=0,\">\",\"<\")&({number}))+1)");
                     i = next;
                     continue;

@@ -5,6 +5,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using ClosedXML.Excel;
 
@@ -70,11 +71,13 @@ namespace Excel
         internal Worksheet ActiveSheetCore;
         internal int CodeNameCounter;
         private string _fullName;
+        private static readonly ConditionalWeakTable<XLWorkbook, Workbook> Of = new ConditionalWeakTable<XLWorkbook, Workbook>();
 
         internal Workbook(ApplicationClass app, XLWorkbook book, string name, string fullName)
         {
             _app = app;
             Book = book;
+            Of.Add(book, this);
             Name = name;
             _fullName = fullName;
             Window = new Window(app, this);
@@ -87,6 +90,7 @@ namespace Excel
         public ApplicationClass Application => _app;
         public object Parent => _app;
         public string Name { get; private set; }
+        internal static string NameOf(IXLWorkbook book) => Of.TryGetValue((XLWorkbook)book, out var b) ? b.Name : null;
         public string FullName => _fullName ?? Name;
         public string Path => _fullName == null ? "" : System.IO.Path.GetDirectoryName(_fullName);
         public Names Names { get; }

@@ -188,7 +188,7 @@ namespace Excel
             if (array != null) return array;
             try
             {
-                return CellValues.ToObject(Sheet.Evaluate(text.TrimStart('='), null), false);
+                return CellValues.ToObject(Sheet.Evaluate(Functions.Rewrite(text.TrimStart('='), Book.Name), null), false);
             }
             catch (Exception)
             {

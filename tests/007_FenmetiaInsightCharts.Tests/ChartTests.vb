@@ -18,11 +18,11 @@ Public Class ChartTests
     End Sub
 
     ''' <summary>Fills the chart dialog as a user would and presses Create.</summary>
-    Private Shared Sub FillAndCreate(dialog As CreateChart, Optional costs As String = "$C$1:$C$4")
+    Private Shared Sub FillAndCreate(dialog As CreateChart, Optional costs As String = "$C$1:$C$4", Optional seriesName As String = "Cost")
         dialog.ChartTitleTextBox.Text = "E1"
         dialog.ItemRangeTextBox.Text = "$A$1:$A$4"
         dialog.QuantityRangeTextBox.Text = "$B$1:$B$4"
-        dialog.DataGridView1.Rows.Add("1", costs, CStr(RGB(200, 0, 0)), "Cost")
+        dialog.DataGridView1.Rows.Add("1", costs, CStr(RGB(200, 0, 0)), seriesName)
         dialog.SortComboBox.SelectedIndex = 0
         dialog.CreateButton.PerformClick()
     End Sub
@@ -46,6 +46,21 @@ Public Class ChartTests
         ' Widths are the quantities scaled to 10000: D 10 of 110 ends at 909.09.
         Dim widths As Array = cost.XValues
         Assert.Equal(909.09, CDbl(widths.GetValue(1)), 2)
+    End Sub
+
+    ''' <summary>A series name given as a cell (as the Add Series dialog's picker gives it) is taken from the cell.</summary>
+    <Fact>
+    Public Sub ChartCommand_WithTheSeriesNameInACell_NamesTheSeriesFromTheCell()
+        _sheet.Range("D1").Value = "Unit cost"
+        TestSetup.WhenOpen(Of CreateChart)(Sub(dialog)
+                                                FillAndCreate(dialog, seriesName:="$D$1")
+                                                If dialog.Visible Then dialog.CancelFormButton.PerformClick()
+                                            End Sub)
+
+        MenuItems.ChartButton_Command()
+
+        Assert.Empty(TestSetup.Messages())
+        Assert.Equal("Unit cost", InsightChart().SeriesCollection(Nothing)("Unit cost").Name)
     End Sub
 
     <Fact>
