@@ -279,7 +279,14 @@ Public Module Program
                 Dim target = String.Join(" ", rest.Skip(1)).Split({"/"c}, 2)
                 Dim control = FindControl(rest(0), target(0))
                 If TypeOf control Is IButtonControl Then DirectCast(control, IButtonControl).PerformClick() Else control.GetType().GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control, {EventArgs.Empty})
-                If target.Length > 1 Then MenuEntry(target(1)).PerformClick()
+                If target.Length > 1 Then
+                    ' Mono's X11 driver serves every thread from one display, and a window's scroll (a tree's, as an entry adds
+                    ' to it) waits there for its own event: the entry runs under the driver's lock, so the add-in's background
+                    ' UI thread can't read that event first.
+                    SyncLock GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11").GetField("XlibLock", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+                        MenuEntry(target(1)).PerformClick()
+                    End SyncLock
+                End If
             Case "type" : TypeInto(FindControl(rest(0), rest(1)), String.Join(" ", rest.Skip(2)))
             Case "close" : FindForm(If(rest.FirstOrDefault(), "")).Close()
             Case "wait" : ResumeAt = Date.Now.AddMilliseconds(If(rest.Count > 0, CInt(rest(0)), 1000))
