@@ -337,10 +337,11 @@ Public Module Program
         Dim combo = TryCast(control, ComboBox), grid = TryCast(control, DataGridView), properties = TryCast(control, PropertyGrid)
         Dim chosen = If(combo Is Nothing, -1, combo.FindStringExact(text))
         If grid IsNot Nothing Then
-            ' A grid's row showing the text gets its check box ticked, as the user's click does.
-            Dim row = grid.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(r) Not r.ReadOnly AndAlso r.Cells.Cast(Of DataGridViewCell)().Any(Function(c) CStr(c.FormattedValue) = text))
-            If row Is Nothing Then Throw New ArgumentException($"No row {text} to tick in {control.Name}")
-            row.Cells.OfType(Of DataGridViewCheckBoxCell)().First().Value = True
+            ' A grid's row showing the text gets its check box ticked, as the user's click does; in a grid with none, the click selects the row.
+            Dim ticks = grid.Columns.OfType(Of DataGridViewCheckBoxColumn)().Any()
+            Dim row = grid.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(r) (Not ticks OrElse Not r.ReadOnly) AndAlso r.Cells.Cast(Of DataGridViewCell)().Any(Function(c) CStr(c.FormattedValue) = text))
+            If row Is Nothing Then Throw New ArgumentException($"No row {text} in {control.Name}")
+            If ticks Then row.Cells.OfType(Of DataGridViewCheckBoxCell)().First().Value = True Else grid.CurrentCell = row.Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
         ElseIf properties IsNot Nothing Then
             ' LABEL=VALUE: the property grid's entry of that label selected and given the value typed.
             Dim label = text.Split("="c)(0), root = properties.SelectedGridItem
