@@ -40,6 +40,8 @@ Public Module Program
         GetType(Long), GetType(Boolean), GetType(Date), GetType(Decimal), GetType(Object()), GetType(Object(,)), GetType(Double()), GetType(Double(,))}
 
     Public Function Main(args As String()) As Integer
+        ' Mono's X input method (libX11's XIM) crashes natively when the add-in's second message loop shares the display.
+        Environment.SetEnvironmentVariable("MONO_WINFORMS_XIM_STYLE", "disabled")
         If args.Length > 0 AndAlso args(0) = "-setup" Then Return Setup(args.Skip(1).ToArray())
         Dim folder = AppDomain.CurrentDomain.BaseDirectory, script As String = Nothing
         Dim files = ConfigurationManager.AppSettings("AddIns"), name = ConfigurationManager.AppSettings("LibraryName")
