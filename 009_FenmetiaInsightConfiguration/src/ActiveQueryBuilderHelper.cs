@@ -293,8 +293,8 @@ namespace Fenmetia.Insight.Configuration
 						// Gives an order-of-magnitude range around a number. For 250, Log10 is
 						// about 2.40, which rounds to 2, giving 100, and its ceiling is 3, giving
 						// 1000: "BETWEEN 100 AND 1000". For 750, both ends are 1000. A value of
-						// zero or below makes Log10 return negative infinity or NaN, and the
-						// checked cast to int then throws OverflowException.
+						// zero or below has no logarithm, so the condition is left as it was.
+						if (Conversions.ToDouble(prefetchParam.QueryValue) > 0.0)
 						text = string.Concat(
 							"BETWEEN ", 
 							Conversions.ToString(Math.Pow(10.0, (double)checked((int)Math.Round(Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))), 
@@ -309,6 +309,7 @@ namespace Fenmetia.Insight.Configuration
 						"%'");
 					break;
 				case DataType.Currency:
+					if (Conversions.ToDouble(prefetchParam.QueryValue) > 0.0)
 					text = string.Concat(
 						"BETWEEN ", 
 						Conversions.ToString(Math.Pow(10.0, (double)checked((int)Math.Round(Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))), 
@@ -794,7 +795,7 @@ namespace Fenmetia.Insight.Configuration
 				plainTextSQLBuilder.QueryBuilder = qb;
 				// Only in offline mode, each virtual table whose expression is not already in the
 				// SQL has its name, as a whole word, replaced by the expression. The following
-				// space or closing parenthesis is consumed by the match.
+				// space or closing parenthesis is left in place.
 				if (expandVirtualTablesAndFields && qb.OfflineMode)
 				{
 					using (IEnumerator<MetadataObject> enumerator = qb.MetadataContainer.Items.Objects.Where(mdo => !string.IsNullOrWhiteSpace(mdo.Expression)).GetEnumerator())
@@ -804,7 +805,7 @@ namespace Fenmetia.Insight.Configuration
 							MetadataObject current = enumerator.Current;
 							if (!qb.SQL.Contains(current.Expression))
 							{
-								qb.SQL = Regex.Replace(qb.SQL, "\\b" + current.Name + "[\\s)]", current.Expression);
+								qb.SQL = Regex.Replace(qb.SQL, "\\b" + current.Name + "(?=[\\s)]|$)", current.Expression);
 							}
 						}
 					}
@@ -950,10 +951,10 @@ namespace Fenmetia.Insight.Configuration
 					SQLExpressionInSet sQLExpressionInSet = (SQLExpressionInSet)node1;
 					SQLExpressionInSet sQLExpressionInSet2 = (SQLExpressionInSet)node2;
 					bool flag6 = ActiveQueryBuilderHelper.AreNodesEqual(sQLExpressionInSet.LExpression, sQLExpressionInSet2.LExpression, caseSensitive);
-					if (flag6) {
+					if (flag6 && sQLExpressionInSet.SetItems.Count == sQLExpressionInSet2.SetItems.Count) {
 						int num5 = checked(sQLExpressionInSet.SetItems.Count - 1);
-						// Set items are walked by the first set's count, with no check that the
-						// second set has as many items.
+						// Set items are walked by the first set's count, once both sets are known
+						// to hold the same number of items.
 						for (int m = 0; m <= num5; m = checked(m + 1)) {
 							if (!ActiveQueryBuilderHelper.AreNodesEqual(sQLExpressionInSet.SetItems[m], sQLExpressionInSet2.SetItems[m], caseSensitive)) {
 								result = false;
@@ -2831,6 +2832,10 @@ namespace Fenmetia.Insight.Configuration
 			}
 			else
 			{
+				if (sQLTable.MetadataTable == null)
+				{
+					throw new InsightException(string.Format("Unable to join from table {0} to table {1}", fromTable.MetadataTable.ShortName(), alias));
+				}
 				string text2;
 				try
 				{
