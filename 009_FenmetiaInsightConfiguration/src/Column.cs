@@ -25,7 +25,7 @@ namespace Fenmetia.Insight.Configuration
         private bool _showFooter;
         private string _visible;
         private CompareType _compareType;
-        private int _columnOrder;
+        private int _columnOrder = int.MaxValue;
 
         /// <summary>
         /// 建立實例
