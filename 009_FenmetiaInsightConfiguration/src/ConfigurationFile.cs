@@ -119,7 +119,7 @@ namespace Fenmetia.Insight.Configuration
     public ConfigurationFile(Stream stream)
     {
       this.RootInfo = new RootInfo();
-      // The stream has been read to its end here, so Load reads from wherever that leaves it.
+      // The stream has been read to its end here, so Load rewinds it before reading.
       this._stream = stream;
 
       // Copies into a memory stream so the contents can be read without disposing the caller's
@@ -158,7 +158,7 @@ namespace Fenmetia.Insight.Configuration
       StreamReader sReader = null;
       try
       {
-        if (_stream != null) sReader = new StreamReader(_stream);
+        if (_stream != null) { _stream.Seek(0, SeekOrigin.Begin); sReader = new StreamReader(_stream); }
         else sReader = new StreamReader(_fileInfo.FullName);
 
         XmlSerializer mySerializer = new XmlSerializer(typeof(RootInfo));
@@ -171,9 +171,9 @@ namespace Fenmetia.Insight.Configuration
       }
       finally
       {
-        // Closing the reader also closes the underlying stream, so a stream-based instance cannot
-        // be loaded a second time.
-        if (sReader != null) sReader.Close();
+        // Closing the reader also closes the underlying stream, so only a reader over the file is
+        // closed; a caller's stream stays open.
+        if (sReader != null && _stream == null) sReader.Close();
       }
     }
 
@@ -182,9 +182,8 @@ namespace Fenmetia.Insight.Configuration
       StreamWriter sWriter = null;
       try
       {
-        // Writes at the stream's current position; earlier content is neither truncated nor
-        // rewound.
-        if (_stream != null) sWriter = new StreamWriter(_stream);
+        // Rewinds and truncates the stream so earlier content is replaced.
+        if (_stream != null) { _stream.Seek(0, SeekOrigin.Begin); _stream.SetLength(0); sWriter = new StreamWriter(_stream); }
         else sWriter = new StreamWriter(_fileInfo.FullName);
 
         XmlSerializer mySerializer = new XmlSerializer(typeof(RootInfo));
