@@ -337,7 +337,7 @@ namespace Fenmetia.Insight.Configuration
                             // about 2.4, so the range is BETWEEN 100 AND 1000. A value of zero or
                             // below gives an infinite or NaN logarithm, and the checked cast then
                             // throws OverflowException.
-                            conditionString = "BETWEEN " + Conversions.ToString(System.Math.Pow(10, checked((int)System.Math.Round(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))) + " AND " + Conversions.ToString(System.Math.Pow(10, System.Math.Ceiling(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))));
+                            conditionString = "BETWEEN " + Conversions.ToString(System.Math.Pow(10, checked((int)System.Math.Floor(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))) + " AND " + Conversions.ToString(System.Math.Pow(10, System.Math.Ceiling(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))));
                         }
 
                         break;
@@ -349,7 +349,7 @@ namespace Fenmetia.Insight.Configuration
                         break;
 
                     case DataType.Whole:
-                        conditionString = "BETWEEN " + Conversions.ToString(System.Math.Pow(10, checked((int)System.Math.Round(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))) + " AND " + Conversions.ToString(System.Math.Pow(10, System.Math.Ceiling(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))));
+                        conditionString = "BETWEEN " + Conversions.ToString(System.Math.Pow(10, checked((int)System.Math.Floor(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))) + " AND " + Conversions.ToString(System.Math.Pow(10, System.Math.Ceiling(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))));
                         break;
 
                     case DataType.Date:
