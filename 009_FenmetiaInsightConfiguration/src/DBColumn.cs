@@ -373,7 +373,7 @@ namespace Fenmetia.Insight.Configuration
 
                     if (returnValue.Contains(PARENT_NAME_TOKEN))
                     {
-                        returnValue = returnValue.Replace(PARENT_NAME_TOKEN, Table.Alias);
+                        returnValue = returnValue.Replace(PARENT_NAME_TOKEN, Table.Name);
                     }
 
                     if (returnValue.Contains(PARENT_DISPLAY_NAME_TOKEN))
