@@ -323,11 +323,11 @@ namespace Fenmetia.Insight.Configuration
             var count = ((SubQuery)queryBuilder.Query).FirstSelect().FromClause.Count;
             for (int x = 0; x < count; x = checked(x + 1))
             {
-                DataSourceObject dataSource = (DataSourceObject)((SubQuery)queryBuilder.Query).FirstSelect().FromClause[x];
-                string ds_name = dataSource.MetadataObject.ShortName();
+                DataSource dataSource = (DataSource)((SubQuery)queryBuilder.Query).FirstSelect().FromClause[x];
+                string ds_name = dataSource.MetadataObject != null ? dataSource.MetadataObject.ShortName() : dataSource.DataSourceName;
                 string ds_alias = dataSource.Alias;
                 // Both the name and the alias must match under the provider's case rule.
-                if (ds_name.Equals(tableName, comparison) && ds_alias.Equals(tableAlias, comparison))
+                if (string.Equals(ds_name, tableName, comparison) && ds_alias.Equals(tableAlias, comparison))
                 {
                     retval = GetTable(DefaultSchema, tableName, tableAlias);
                     break;
@@ -484,7 +484,8 @@ namespace Fenmetia.Insight.Configuration
 
                     string fieldName = ((SQLQualifiedName)sqlColumn).NonQualifiedNameNames;
                     string fieldAlias = null;
-                    retval = dBTable.GetColumn(fieldName, fieldAlias, CaseSensitive);
+                    if (dBTable != null)
+                        retval = dBTable.GetColumn(fieldName, fieldAlias, CaseSensitive);
                 }
             }
             return retval;
@@ -691,8 +692,11 @@ namespace Fenmetia.Insight.Configuration
                                 sortDirection = "Desc";
                                 break;
                         }
-                        SortItem item = new SortItem(dBColumn, new IDBTable[] { dBColumn.Table }, sortDirection);
-                        results.Add(csi.SortOrder, item);
+                        if (dBColumn != null)
+                        {
+                            SortItem item = new SortItem(dBColumn, new IDBTable[] { dBColumn.Table }, sortDirection);
+                            results.Add(csi.SortOrder, item);
+                        }
                     }
                 }
             }
@@ -730,6 +734,7 @@ namespace Fenmetia.Insight.Configuration
                 for (int i = 0; i <= qtc; i = checked(i + 1))
                 {
                     var item = qlret.ElementAtOrDefault(i);
+                    var itemIndex = ((SubQuery)queryBuilder.Query).FirstSelect().QueryColumnList.Items.ToList().IndexOf(item);
                     DBColumn col = GetColumn(item);
                     if (col != null)
                     {
@@ -743,7 +748,7 @@ namespace Fenmetia.Insight.Configuration
                         {
                             if (((UnionGroup)queryBuilder.Query)[c] is UnionSubQuery)
                             {
-                                item = ((UnionSubQuery)((UnionGroup)queryBuilder.Query)[c]).QueryColumnList[i];
+                                item = ((UnionSubQuery)((UnionGroup)queryBuilder.Query)[c]).QueryColumnList[itemIndex];
                                 col = GetColumn(item);
                                 if (col != null)
                                 {
@@ -1278,6 +1283,8 @@ namespace Fenmetia.Insight.Configuration
                 {
                     foreach (Relationship r in rootTable.GetRelationships())
                     {
+                        if (r.GetToDBTable() == null)
+                            continue;
                         var aa = GetTablePath(r.GetToDBTable(), null, tableAlias, checked(maxIterations - 1));
                         if (aa != null)
                         {
