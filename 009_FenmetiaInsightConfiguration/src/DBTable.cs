@@ -503,7 +503,7 @@ namespace Fenmetia.Insight.Configuration {
 			DataTable.SetAttribute("Name", this.Name);
 			if (!extension)
 			{
-				DataTable.SetAttribute("Alias", this.Name);
+				DataTable.SetAttribute("Alias", this.Alias);
 			}
 			if (!string.IsNullOrWhiteSpace(this.Schema))
 			{
