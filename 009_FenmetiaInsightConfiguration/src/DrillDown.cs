@@ -340,11 +340,13 @@ namespace Fenmetia.Insight.Configuration {
                         // comparer value columns should replace
                         Column _mergedCol = _mergedDrill.Columns.FirstOrDefault(c => (Operators.CompareString(c.Name, _existingCol.Name, false) == 0));
                         Column _newCol = _col2.Clone();
-                        Column _cloned = _mergedCol.Clone();
-                        _cloned.Name = _cloned.Name + "1";
+                        if (_mergedCol != null) {
+                            Column _cloned = _mergedCol.Clone();
+                            _cloned.Name = _cloned.Name + "1";
+                            _mergedDrill.Columns.Remove(_mergedCol);
+                            _mergedDrill.Columns.Add(_cloned);
+                        }
                         _newCol.Name = _newCol.Name + "2";
-                        _mergedDrill.Columns.Remove(_mergedCol);
-                        _mergedDrill.Columns.Add(_cloned);
                         _mergedDrill.Columns.Add(_newCol);
                     }
                     else {
