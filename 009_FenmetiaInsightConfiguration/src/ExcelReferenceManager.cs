@@ -11,9 +11,9 @@ namespace Fenmetia.Insight.Configuration
     public sealed partial class ExcelReferenceManager
     {
         // references a range of cells.
-        private const string _referenceExpression = @"(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}|\$?([A-Za-z]+):\$?([A-Za-z]+))|(\$?([1-9]+):\$?([1-9]+))";
+        private const string _referenceExpression = @"(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}(:\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4})?|\$?([A-Za-z]+):\$?([A-Za-z]+)|\$?([1-9][0-9]*):\$?([1-9][0-9]*))";
         /// <summary>
-        /// Same two alternatives as the tail of the range pattern: whole columns such as A:A or
+        /// Whole columns such as A:A or
         /// $A:$B, and whole rows such as 1:1. Row numbers use only the digits 1 to 9.
         /// </summary>
         private const string _fullRowOrColumnExpression = @"(\$?([A-Za-z]+):\$?([A-Za-z]+))|(\$?([1-9]+):\$?([1-9]+))";
@@ -28,28 +28,28 @@ namespace Fenmetia.Insight.Configuration
 
         // A1 (excludes quoted text)
         // e.g. =A1+"A1:B2"
-        private const string _unqualifiedReferenceExpression = @"\A(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}|\$?([A-Za-z]+):\$?([A-Za-z]+))|(\$?([1-9]+):\$?([1-9]+))\Z";
+        private const string _unqualifiedReferenceExpression = @"\A(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}(:\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4})?|\$?([A-Za-z]+):\$?([A-Za-z]+)|\$?([1-9][0-9]*):\$?([1-9][0-9]*))\Z";
 
         // Sheet1!A1 (excludes quoted text)
         // e.g. ='C:\[file]sheet'!A1
         // e.g. =Sheet1!A1
         // e.g. ='Sheet with space'!A1
-        private const string _worksheetQualifiedReferenceExpression = @"\A'?(?<worksheet>.*)'?\!(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}|\$?([A-Za-z]+):\$?([A-Za-z]+))|(\$?([1-9]+):\$?([1-9]+))\Z";
+        private const string _worksheetQualifiedReferenceExpression = @"\A'?(?<worksheet>.*)'?\!(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}(:\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4})?|\$?([A-Za-z]+):\$?([A-Za-z]+)|\$?([1-9][0-9]*):\$?([1-9][0-9]*))\Z";
         /// <summary>
         /// Unanchored form of the workbook-qualified pattern, so it finds every [Book]Sheet!Range
         /// inside a longer formula.
         /// </summary>
-        private const string _containsWorkbookQualifiedReferenceExpression = @"'{0,1}\[(?<workbook>[^\]]*)\]'?(?<worksheet>.*)'?\!(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}|\$?([A-Za-z]+):\$?([A-Za-z]+))|(\$?([1-9]+):\$?([1-9]+))";
+        private const string _containsWorkbookQualifiedReferenceExpression = @"'{0,1}\[(?<workbook>[^\]]*)\]'?(?<worksheet>[^\[\]]*?)'?\!(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}(:\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4})?|\$?([A-Za-z]+):\$?([A-Za-z]+)|\$?([1-9][0-9]*):\$?([1-9][0-9]*))";
 
         // [Test File.xls]Sheet1!A1 (excludes quoted text)
         // Sometimes excel excludes the quotes around [Test File.xls]
         // e.g. 'C:\[file]sheet'!A1
         // e.g. =[Test File.xls]Sheet1!A1
         // e.g. ='C:\Users\User\Desktop\[Test File.xls]Sheet1'!A1
-        private const string _workbookQualifiedReferenceExpression = @"\A'{0,1}\[(?<workbook>[^\]]*)\]'?(?<worksheet>.*)'?\!(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}|\$?([A-Za-z]+):\$?([A-Za-z]+))|(\$?([1-9]+):\$?([1-9]+))\Z";
+        private const string _workbookQualifiedReferenceExpression = @"\A'{0,1}\[(?<workbook>[^\]]*)\]'?(?<worksheet>.*)'?\!(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}(:\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4})?|\$?([A-Za-z]+):\$?([A-Za-z]+)|\$?([1-9][0-9]*):\$?([1-9][0-9]*))\Z";
 
         // !A1 (for declaring local worksheets)
-        private const string _localReferenceExpression = @"\A!(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}|\$?([A-Za-z]+):\$?([A-Za-z]+))|(\$?([1-9]+):\$?([1-9]+))\Z";
+        private const string _localReferenceExpression = @"\A!(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}(:\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4})?|\$?([A-Za-z]+):\$?([A-Za-z]+)|\$?([1-9][0-9]*):\$?([1-9][0-9]*))\Z";
 
         /// <summary>
         /// Skips text that is not a $, a quote or an operator, then any quoted runs, before the
@@ -140,11 +140,11 @@ namespace Fenmetia.Insight.Configuration
                         // output.
                         foreach (string reference in ExcelReferenceManager.GetReferences(processed))
                         {
-                            // Skips references that already follow a '!'. The search starts at
-                            // index 1 so that index - 1 is never negative.
-                            if (!(processed.IndexOf(reference, 1) > -1 && processed[processed.IndexOf(reference, 1) - 1].ToString() == "!"))
+                            // Skips empty captures, and occurrences that already follow a '!'
+                            // or sit inside a longer reference.
+                            if (!string.IsNullOrEmpty(reference))
                             {
-                                processed = processed.Replace(reference, "!" + reference);
+                                processed = System.Text.RegularExpressions.Regex.Replace(processed, @"(?<![\w$!:])" + System.Text.RegularExpressions.Regex.Escape(reference) + @"(?![\w$])", m => "!" + m.Value);
                             }
                         }
                     }
@@ -165,9 +165,9 @@ namespace Fenmetia.Insight.Configuration
             {
                 foreach (string reference in ExcelReferenceManager.GetReferences(processed))
                 {
-                    if (!(processed.IndexOf(reference, 1) > -1 && processed[processed.IndexOf(reference, 1) - 1].ToString() == "!"))
+                    if (!string.IsNullOrEmpty(reference))
                     {
-                        processed = processed.Replace(reference, "!" + reference);
+                        processed = System.Text.RegularExpressions.Regex.Replace(processed, @"(?<![\w$!:])" + System.Text.RegularExpressions.Regex.Escape(reference) + @"(?![\w$])", m => "!" + m.Value);
                     }
                 }
             }
@@ -206,11 +206,11 @@ namespace Fenmetia.Insight.Configuration
                     {
                         foreach (string reference in ExcelReferenceManager.GetReferences(processed))
                         {
-                            if (!(processed.IndexOf(reference, 1) > -1 && processed[processed.IndexOf(reference, 1) - 1].ToString() == "!"))
+                            if (!string.IsNullOrEmpty(reference))
                             {
                                 // Adds the sheet prefix as 'worksheetName'!. The quotes are always
                                 // added, so names with spaces stay valid in formulas.
-                                processed = processed.Replace(reference, "'" + worksheetName + "'!" + reference);
+                                processed = System.Text.RegularExpressions.Regex.Replace(processed, @"(?<![\w$!:])" + System.Text.RegularExpressions.Regex.Escape(reference) + @"(?![\w$])", m => "'" + worksheetName + "'!" + m.Value);
                             }
                         }
                     }
@@ -227,14 +227,13 @@ namespace Fenmetia.Insight.Configuration
             {
                 foreach (string reference in ExcelReferenceManager.GetReferences(processed))
                 {
-                    // GetReferences can return empty range captures when the row or column
-                    // alternative matched outside the range group. Replacing an empty string would
+                    // Empty range captures are skipped, since replacing an empty string would
                     // throw.
                     if (!string.IsNullOrEmpty(reference))
                     {
-                        if (!(processed.IndexOf(reference, 1) > -1 && processed[processed.IndexOf(reference, 1) - 1].ToString() == "!"))
+                        if (processed.Contains(reference))
                         {
-                            processed = processed.Replace(reference, "'" + worksheetName + "'!" + reference);
+                            processed = System.Text.RegularExpressions.Regex.Replace(processed, @"(?<![\w$!:])" + System.Text.RegularExpressions.Regex.Escape(reference) + @"(?![\w$])", m => "'" + worksheetName + "'!" + m.Value);
                         }
                     }
                 }
