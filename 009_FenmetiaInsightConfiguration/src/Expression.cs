@@ -81,7 +81,7 @@ namespace Fenmetia.Insight.Configuration {
 		}
 		object result = RuntimeHelpers.GetObjectValue(Evaluator.EvalToObject(tmpExpr));
 		
-		if (ExcelProviders.Application.IsError(Value) || (ExcelProviders.HasThreadSafeApplication && ExcelProviders.ThreadSafeApplication.IsError(Value)))
+		if (ExcelProviders.Application.IsError(result) || (ExcelProviders.HasThreadSafeApplication && ExcelProviders.ThreadSafeApplication.IsError(result)))
 		{
 			result = 0;
 		}
