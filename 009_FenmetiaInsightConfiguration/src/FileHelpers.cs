@@ -164,7 +164,10 @@ namespace Fenmetia.Insight.Configuration
                 //if no exceptions, we can write to the folder
                 canWrite = true;
             }
-
+            catch (Exception)
+            {
+                canWrite = false;
+            }
             finally
             {
                 if (File.Exists(tempPath)) File.Move(tempPath, path);
@@ -270,7 +273,11 @@ namespace Fenmetia.Insight.Configuration
 
             //get the relative path
             //unescaping possible utf8 or other unicode characters and swap to windows file seperator
-            var relativePath = Uri.UnescapeDataString(fromUri.MakeRelativeUri(toUri).ToString());
+            var relativeUri = fromUri.MakeRelativeUri(toUri);
+            if (relativeUri.IsAbsoluteUri)
+                //no relative path exists (e.g. different drives), the relative path is not applicable
+                return toPath;
+            var relativePath = Uri.UnescapeDataString(relativeUri.ToString());
 
             //if the toPath is a file path, swap the directory seperators to conform with windows filesystem syntax
             if (toUri.Scheme.Equals("file", StringComparison.InvariantCultureIgnoreCase))
