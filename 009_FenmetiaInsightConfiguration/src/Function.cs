@@ -203,7 +203,7 @@ namespace Fenmetia.Insight.Configuration
         public FunctionExecutionMode ExecutionMode
         {
             // Undefined is never returned here; the application default is used instead. The
-            // IFunction implementation returns this resolved value too.
+            // IFunction implementation returns the raw field instead.
             get { return (_executionMode == FunctionExecutionMode.Undefined) ? AppSettingshelpers.DefaultExecutionMode : _executionMode; }
             protected set { _executionMode = value; }
         }
@@ -410,7 +410,7 @@ namespace Fenmetia.Insight.Configuration
         /// </summary>
         FunctionExecutionMode IFunction.ExecutionMode
         {
-            get { return ExecutionMode; }
+            get { return _executionMode; }
         }
         /// <summary>
         /// The return data type (text, float or integer)
