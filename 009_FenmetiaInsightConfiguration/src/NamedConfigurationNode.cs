@@ -188,7 +188,7 @@ namespace Fenmetia.Insight.Configuration
                 System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.FlattenHierarchy);
             foreach (var itemProperty in itemProperties)
             {
-                if (itemProperty.CanWrite )
+                if (itemProperty.CanWrite && itemProperty.GetIndexParameters().Count() == 0)
                 {
                     var propValue = itemProperty.GetValue(item, null);
                     if (propValue != null)
