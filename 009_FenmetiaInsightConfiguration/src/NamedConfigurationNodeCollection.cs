@@ -143,9 +143,18 @@ namespace Fenmetia.Insight.Configuration
 				oldName = base[index].Name;
 			}
 			base.SetItem(index, item);
-			if (oldName != null && oldName != (item.Name ?? string.Empty))
+			if (oldName != null)
 			{
-				this.HandleItemRename(oldName, item.Name);
+				this._index.Remove(oldName);
+				T remaining = this.FirstOrDefault(i => i.Name == oldName);
+				if (remaining != null)
+				{
+					this._index.Add(oldName, remaining);
+				}
+			}
+			if (item.Name != null)
+			{
+				this._index[item.Name] = this.First(i => i.Name == item.Name);
 			}
 		}
 
