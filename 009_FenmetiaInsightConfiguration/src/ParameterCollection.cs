@@ -449,7 +449,7 @@ namespace Fenmetia.Insight.Configuration
             return this.Where
                    (
                        item =>
-                       !item.UserValue.IsMissing &&
+                       !item.UserValue.IsMissing && item.UserValue.Value != null &&
                        (item.UserValue.Value.ToString().Contains("*") ||
                         item.UserValue.Value.ToString().Contains("?") ||
                         Regex.IsMatch(item.UserValue.Value.ToString(), @"\[.*\]"))
@@ -594,9 +594,9 @@ namespace Fenmetia.Insight.Configuration
                     if (resolvedQueryText.Contains(connection.DataProvider.ParameterPrefix + name) &&
                              String_MatchesAny.CompiledRegexMatch(resolvedQueryText, connection.DataProvider.ParameterPrefix + name + @"\b"))
                         used.Add(param);
-                    else if (resolvedQueryText.Contains(connection.DataProvider.ParameterPrefix + name + "Array") ||
-                        resolvedQueryText.Contains(connection.DataProvider.ParameterPrefix + name + "AndArray IS NOT NULL") ||
-                        resolvedQueryText.Contains(connection.DataProvider.ParameterPrefix + name + "OrArray IS NOT NULL"))
+                    else if (resolvedQueryText.Contains(connection.DataProvider.ParameterPrefix + name + (connection.DataProvider.CaseSensitive ? "Array" : "ARRAY")) ||
+                        resolvedQueryText.Contains(connection.DataProvider.ParameterPrefix + name + (connection.DataProvider.CaseSensitive ? "AndArray IS NOT NULL" : "ANDARRAY IS NOT NULL")) ||
+                        resolvedQueryText.Contains(connection.DataProvider.ParameterPrefix + name + (connection.DataProvider.CaseSensitive ? "OrArray IS NOT NULL" : "ORARRAY IS NOT NULL")))
                         used.Add(param);
                     else
                         all.Add(param);
