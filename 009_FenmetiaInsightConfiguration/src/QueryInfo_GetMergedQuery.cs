@@ -27,8 +27,8 @@ namespace Fenmetia.Insight.Configuration
             result.QueryData = other.QueryData ?? target.QueryData;
             result.QueryText = other.QueryText ?? target.QueryText;
             result.Remarks = other.Remarks ?? target.Remarks;
-            // When other has no parameters, target's are not copied, and result.Parameters stays
-            // unset. The same applies to Queries, Snippets and UsedTables.
+            // When other has no parameters, target's are kept in result.Parameters.
+            // The same applies to Queries, Snippets and UsedTables.
             if (other.Parameters is not null)
             {
                 // When only other has the collection, its array is reused as is, not cloned.
@@ -40,6 +40,8 @@ namespace Fenmetia.Insight.Configuration
                     result.Parameters = IEnumerable_OfNamedConfigurationNode.MergeWith(target.Parameters, other.Parameters).ToArray();
                 }
             }
+            else
+                result.Parameters = target.Parameters;
 
             if (other.Queries is not null)
             {
@@ -52,6 +54,8 @@ namespace Fenmetia.Insight.Configuration
                     result.Queries = IEnumerable_OfNamedConfigurationNode.MergeWith(target.Queries, other.Queries).ToArray();
                 }
             }
+            else
+                result.Queries = target.Queries;
 
             if (other.Snippets is not null) // merge snippets
             {
@@ -64,6 +68,8 @@ namespace Fenmetia.Insight.Configuration
                     result.Snippets = IEnumerable_OfNamedConfigurationNode.MergeWith(target.Snippets, other.Snippets).ToArray();
                 }
             }
+            else
+                result.Snippets = target.Snippets;
 
             if (other.UsedTables is not null)
             {
@@ -76,6 +82,8 @@ namespace Fenmetia.Insight.Configuration
                     result.UsedTables = IEnumerable_OfNamedConfigurationNode.MergeWith(target.UsedTables, other.UsedTables).ToArray();
                 }
             }
+            else
+                result.UsedTables = target.UsedTables;
 
             return result;
         }
