@@ -35,18 +35,22 @@ namespace Fenmetia.Insight.Configuration
             for (var i = 0; i <= targetChars.Length - 1; i++)
             {
                 char currentChar = targetChars[i];
-                isDoubledQuote = false;
                 if (currentChar.ToString() == "\"")
                 {
                     if (stringSearchOption == StringSearchOption.IgnoreQuotedText ||
                         (stringSearchOption == StringSearchOption.IgnoreTextInDoubledQuotes && isDoubledQuote))
                     {
                         quoteSearchActive = !quoteSearchActive;
+                        isDoubledQuote = false;
                     }
                     else
                     {
                         isDoubledQuote = true;
                     }
+                }
+                else
+                {
+                    isDoubledQuote = false;
                 }
                 if (!quoteSearchActive && values.Contains(currentChar)) return true;
             }
