@@ -1,6 +1,7 @@
 namespace Fenmetia.Insight.Configuration {
     using System;
     using System.Diagnostics.CodeAnalysis;
+    using System.Security;
     using System.Xml.Serialization;
 
     [SuppressMessage("Microsoft.Naming", "CA1704:IdentifiersShouldBeSpelledCorrectly", MessageId = "Visualisation", Justification = "Visualisation is spelt correctly with an S")]
@@ -48,11 +49,11 @@ namespace Fenmetia.Insight.Configuration {
 
         public override string RibbonButtonXML {
             get {
-                String _xml = "<item id='" + this.Name + "' label='" + this[false] +
+                String _xml = "<item id='" + SecurityElement.Escape(this.Name) + "' label='" + this[false] +
                   "' ";
                 // With Name Sales and ticks 123 this gives image='Sales_asat_123'. Each load
                 // yields a new image id, so an image from an earlier load is not reused.
-                _xml += "image='" + this.Name + "_asat_" + _dateLoaded.Ticks + "' />";
+                _xml += "image='" + SecurityElement.Escape(this.Name) + "_asat_" + _dateLoaded.Ticks + "' />";
                 return _xml;
             }
         }
