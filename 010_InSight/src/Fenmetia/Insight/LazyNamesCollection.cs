@@ -56,14 +56,14 @@ namespace Fenmetia.Insight
             object refersToR1C1Local = null)
         {
             var result = _names.Add(name, refersTo, visible, macroType, shortcutKey, category, nameLocal, refersToLocal, categoryLocal, refersToR1C1, refersToR1C1Local);
-            // This runs after the wrapped collection has already added the name. Dictionary.Add
-            // throws if the same name string is already cached, so the cache lookup is
-            // case-sensitive and ordinal.
-            _nameDictionary.Add(name, result);
-            // Count is read before adding one so that an unloaded count is fetched first. With
-            // three existing names the count becomes 4 and the new name is cached at index 3.
-            _count = Count + 1;
-            _indexDictionary[Count - 1] = result;
+            // This runs after the wrapped collection has already added the name. An entry cached
+            // under the same name string is replaced; the cache lookup is case-sensitive and
+            // ordinal.
+            _nameDictionary[name] = result;
+            // An existing name is replaced rather than added, so the count and the index cache
+            // are read again from the wrapped collection.
+            _count = -1;
+            _indexDictionary.Clear();
             return result;
         }
 
@@ -147,9 +147,10 @@ namespace Fenmetia.Insight
             // The name is fetched before any removal, so its Name can still be read to clear the
             // by-name cache.
             var name = _names[index];
-            _indexDictionary.Remove(index);
+            _indexDictionary.Clear();
             _nameDictionary.Remove(name.Name);
             _names.RemoveAt(index);
+            _count = -1;
         }
 
         void Interfaces.Excel.INames.RemoveAt(int index)
