@@ -63,6 +63,7 @@ public class AlarmList
         // Unknown keys are ignored.
         if (Alarms.TryGetValue(key, out var alarm))
         {
+            Alarms.Remove(key);
             RemovedAlarms.Add(alarm);
             AlarmRemoved?.Invoke(this, alarm);
         }
