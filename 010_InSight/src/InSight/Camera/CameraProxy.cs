@@ -482,16 +482,19 @@ namespace InSight.Camera
         }
 
         /// <summary>
-        /// Nothing is done unless the camera is open; notifications are stopped before the camera
-        /// is closed so no callback reads a closed camera.
+        /// Nothing is done unless a camera object exists; notifications are stopped before the
+        /// camera is closed so no callback reads a closed camera.
         /// </summary>
         private void Disconnect()
         {
-            if (Camera != null && Camera.IsOpen())
+            if (Camera != null)
             {
                 _propertyNotificationThread.Stop();
                 StopImageReceiverThread();
-                Camera.Close();
+                if (Camera.IsOpen())
+                {
+                    Camera.Close();
+                }
                 Camera.Dispose();
                 Camera = null;
                 IsReadyForCapture = false;
