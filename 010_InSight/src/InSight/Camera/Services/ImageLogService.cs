@@ -163,11 +163,11 @@ namespace InSight.Camera.Services
 
                     // Ensure directory exists and write file
                     Directory.CreateDirectory(directory);
-                    // With overwrite set, an existing file is appended to rather than replaced.
-                    // The header built above therefore appears again partway through the file.
+                    // With overwrite set, an existing file is replaced rather than appended to.
+                    // The header built above therefore appears once, at the start of the file.
                     if (fileExists && overwrite)
                     {
-                        File.AppendAllText(logPath, sb.ToString());
+                        File.WriteAllText(logPath, sb.ToString());
                     }
                     else
                     {
@@ -301,7 +301,7 @@ namespace InSight.Camera.Services
                     Directory.CreateDirectory(directory);
                     if (fileExists && overwrite)
                     {
-                        File.AppendAllText(logPath, sb.ToString());
+                        File.WriteAllText(logPath, sb.ToString());
                     }
                     else
                     {
