@@ -427,9 +427,6 @@ public class CaptureMetrics
                 HandleException(ex, "Stop()");
             }
 
-            // Signal writer task to stop
-            _cancellationTokenSource?.Cancel();
-
             // Wait for writer task to complete (with timeout)
             try
             {
@@ -441,6 +438,9 @@ public class CaptureMetrics
             {
                 Logger.LogWarning($"Image writer task did not complete cleanly: {ex.InnerException?.Message}");
             }
+
+            // Signal writer task to stop if it is still running
+            _cancellationTokenSource?.Cancel();
         }
         /// <summary>
         /// Method that loops while receiving and helping with downloading images. 
@@ -544,7 +544,7 @@ public class CaptureMetrics
                                             byte[] buffData = image.Data.ToArray();
                                             var pendingWrite = new PendingImageWrite
                                             {
-                                                FileName = image.FileName,
+                                                FileName = fileName,
                                                 FullPath = filePath,
                                                 Data = buffData,
                                                 SourceImage = image, // Keep reference to dispose after queuing
