@@ -348,6 +348,7 @@ namespace InSight.Camera.Threads
                 {
                     _listener?.Dispose();
                     _listener = null;
+                    _notificationList.Clear();
                 }
                 finally
                 {
