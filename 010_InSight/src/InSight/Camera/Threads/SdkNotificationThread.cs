@@ -90,10 +90,10 @@ namespace InSight.Camera.Threads
             _thread.SetApartmentState(ApartmentState.STA);
             _thread.Priority = ThreadPriority.Normal;
             _thread.IsBackground = true;
-            _thread.Start();
-            // The flag is set after the thread starts, so the loop in ThreadMain can read false
-            // and exit at once.
+            // The flag is set before the thread starts, so the loop in ThreadMain reads true
+            // on its first pass.
             _isRunning = true;
+            _thread.Start();
             return true;
         }
 
@@ -140,13 +140,16 @@ namespace InSight.Camera.Threads
             finally
             {
                 // These disable calls and Dispose run even after an exception in the try block,
-                // and they assume the listener was created.
-                _listener.DisableNotification(SdkEventType.CameraFound);
-                _listener.DisableNotification(SdkEventType.CameraRemoved);
-                _listener.DisableNotification(SdkEventType.CameraOpened);
-                _listener.DisableNotification(SdkEventType.CameraClosed);
-                _listener.Dispose();
-                _listener = null;
+                // when the listener was created.
+                if (_listener != null)
+                {
+                    _listener.DisableNotification(SdkEventType.CameraFound);
+                    _listener.DisableNotification(SdkEventType.CameraRemoved);
+                    _listener.DisableNotification(SdkEventType.CameraOpened);
+                    _listener.DisableNotification(SdkEventType.CameraClosed);
+                    _listener.Dispose();
+                    _listener = null;
+                }
             }
         }
 
