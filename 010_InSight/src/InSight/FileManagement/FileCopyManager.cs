@@ -199,10 +199,13 @@ internal class FileCopyManager : IDisposable
   private void OnComplete(Action<FileCopyResult> onCompletion, FileCopyResult result, IProgressBar progress)
   {
     progress.Close();
-    _task = null;
     // Both notifications are posted to the UI thread, so listeners there never run on the worker
-    // thread.
-    Execute.BeginOnUIThread(() => IsRunningEvent?.Invoke(false));
+    // thread. A worker whose task has been replaced by a newer job leaves that job's state alone.
+    if (_task == null || _task.Id == Task.CurrentId)
+    {
+      _task = null;
+      Execute.BeginOnUIThread(() => IsRunningEvent?.Invoke(false));
+    }
     Execute.BeginOnUIThread(() => { onCompletion.Invoke(result); });
   }
 
