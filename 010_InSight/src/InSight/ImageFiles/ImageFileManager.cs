@@ -728,7 +728,7 @@ namespace InSight.ImageFiles
         /// <summary>
         /// This function assumes that the caller is on the UI thread.
         /// </summary>
-        void OnProjectImagesRemovedEvent(ProjectData project, System.Collections.Generic.List<ImageData> imageDataList)
+        async void OnProjectImagesRemovedEvent(ProjectData project, System.Collections.Generic.List<ImageData> imageDataList)
         {
             // New ImageFile wrappers are built for removal, so RemoveListAsync has to match items
             // by something other than reference for them to be found.
@@ -741,8 +741,8 @@ namespace InSight.ImageFiles
                 imageFileList.Add(imageFile);
             }
 
-            // Not awaited; EnsureSelectedImageExist below can run before the removal has finished.
-            ImageList.RemoveListAsync(imageFileList);
+            // Awaited, so EnsureSelectedImageExist below runs after the removal has finished.
+            await ImageList.RemoveListAsync(imageFileList);
 
             EnsureSelectedImageExist();
 
