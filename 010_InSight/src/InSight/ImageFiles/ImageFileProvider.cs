@@ -14,8 +14,8 @@ namespace InSight.ImageFiles
     internal class ImageFileProvider : IItemsProvider<ImageFile>
     {
         /// <summary>
-        /// Cached size given by FetchCount; it is refreshed after adds, inserts and removes but not
-        /// after RemoveAtAsync or ClearAsync, so it can differ from the live count.
+        /// Cached size given by FetchCount; it is refreshed after adds, inserts, removes and
+        /// clears.
         /// </summary>
         int _count;
         ObservableCollection<ImageFile> _images;
@@ -177,6 +177,7 @@ namespace InSight.ImageFiles
             try
             {
                 await Application.Current.Dispatcher.InvokeAsync(() => _images.RemoveAt(index));
+                _count = _images.Count;
             }
             finally
             {
@@ -191,6 +192,7 @@ namespace InSight.ImageFiles
             try
             {
                 await Application.Current.Dispatcher.InvokeAsync(() => _images.Clear());
+                _count = _images.Count;
             }
             finally
             {
