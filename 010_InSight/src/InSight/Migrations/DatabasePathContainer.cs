@@ -16,11 +16,6 @@ namespace InSight.Migrations
         /// <inheritdoc />
         protected override void Up(MigrationBuilder migrationBuilder)
         {
-            // ProjectData is dropped before DatabasePaths is created, and no rows are copied, so
-            // any stored paths are lost when this step runs.
-            migrationBuilder.DropTable(
-                name: "ProjectData");
-
             // DatabasePaths has the same single-column layout as ProjectData; only the table name,
             // key name and mapped entity change.
             migrationBuilder.CreateTable(
@@ -35,6 +30,13 @@ namespace InSight.Migrations
                     // each path must be non-null.
                     table.PrimaryKey("PK_DatabasePaths", x => x.DatabasePath);
                 });
+
+            // Stored paths are copied from ProjectData into DatabasePaths before ProjectData is dropped.
+            migrationBuilder.Sql(
+                "INSERT INTO \"DatabasePaths\" (\"DatabasePath\") SELECT \"DatabasePath\" FROM \"ProjectData\";");
+
+            migrationBuilder.DropTable(
+                name: "ProjectData");
         }
 
         /// <inheritdoc />
