@@ -16,14 +16,14 @@ namespace InSight.Migrations
                 name: "Added",
                 table: "DatabasePaths");
 
-            // Existing rows take the SQL default when the column is added, since the column is
+            // Existing rows take the constant default when the column is added, since the column is
             // non-nullable.
             migrationBuilder.AddColumn<DateTime>(
                 name: "Created",
                 table: "DatabasePaths",
                 type: "TEXT",
                 nullable: false,
-                defaultValueSql: "getdate()");
+                defaultValue: DateTime.MinValue);
         }
 
         /// <inheritdoc />
