@@ -35,8 +35,8 @@ namespace InSight.Migrations
                 nullable: false,
                 defaultValue: "");
 
-            // Existing rows receive capture number 0 alongside the empty serial, so they all share
-            // the same pair until they are rewritten.
+            // Existing rows receive capture number 0 alongside the empty serial, and are given
+            // distinct capture numbers before the new key is added.
             migrationBuilder.AddColumn<ulong>(
                 name: "CaptureNumber",
                 table: "Images",
@@ -58,7 +58,10 @@ namespace InSight.Migrations
                 type: "INTEGER",
                 nullable: true);
 
-            // The key is added only after both columns exist and are filled with their defaults.
+            // Each existing row takes its row id as capture number so no two rows share a pair.
+            migrationBuilder.Sql("UPDATE \"Images\" SET \"CaptureNumber\" = rowid;");
+
+            // The key is added only after both columns exist and hold distinct pairs.
             // Images are now identified by serial plus capture number rather than by path.
             migrationBuilder.AddPrimaryKey(
                 name: "PK_Images",
