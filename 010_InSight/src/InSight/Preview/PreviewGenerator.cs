@@ -104,14 +104,17 @@ internal class PreviewGenerator {
                         });
                         break;
                     case ProcessManager.ProcessResult.Failed:
-                        // On a failed start the image is dropped from the queue, and no further
-                        // StartNextPreview is scheduled from this path.
+                        // On a failed start the image is dropped from the queue, and the next
+                        // queued image is started.
                         imageFile.ImageData.PreviewState = PreviewState.PreviewCannotBeCreated;
                         lock (_queue) {
                             _queue.Remove(imageFile);
                         }
                         StatusBar.Status("Unable to create preview for " + imageFile.FileName, 10);
                         SendStatusEvent();
+                        Task.Run(() => {
+                            StartNextPreview();
+                        });
                         break;
                 }
             }
