@@ -170,20 +170,20 @@ namespace InSight.Process
             // Only one job can wait at a time. A newer request replaces any job already waiting,
             // so during fast updates only the latest settings get rendered. The method returns
             // false whether the job was queued or another job was running.
-            if (ProcessPreviewsInProgress)
+            lock (_lockPendingProcessJob)
             {
-                Logger.LogDebug($"Processing already in progress");
-                lock (_lockPendingProcessJob)
+                if (ProcessPreviewsInProgress)
                 {
+                    Logger.LogDebug($"Processing already in progress");
                     bool skipped = _pendingProcessJob != null;
                     _pendingProcessJob = job;
                     Logger.LogDebug($"Job queued, skip={skipped}");
+
+                    return false;
                 }
 
-                return false;
+                ProcessPreviewsInProgress = true;
             }
-
-            ProcessPreviewsInProgress = true;
             StartJob(job);
             return true;
         }
@@ -332,7 +332,7 @@ namespace InSight.Process
 
             await Task.Run(() =>
             {
-                ProcessProject(project, processRecipe, imageList);
+                return ProcessProject(project, processRecipe, imageList);
             });
         }
 
@@ -378,7 +378,7 @@ namespace InSight.Process
         /// <summary>
         /// Receives the image list and processes every item, either locally or through the distributed process manager
         /// </summary>
-        private async void ProcessProject(ProjectData project, ProcessRecipe processRecipe, List<ImageData> imageList = null)
+        private async Task ProcessProject(ProjectData project, ProcessRecipe processRecipe, List<ImageData> imageList = null)
         {
             if (project == null)
             {
