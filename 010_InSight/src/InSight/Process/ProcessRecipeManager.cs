@@ -199,10 +199,10 @@ namespace InSight.Process
             //if they match replace
             if (matchList.Count > 0)
             {
-                // The number is taken from the last two characters of each matching name. For
-                // example, "Scan (2)" gives "2)", then "2".
+                // The number is taken from the text after the last "(" of each matching name. For
+                // example, "Scan (12)" gives "12)", then "12".
                 var parenthesisList = matchList.Where(n => n.Contains("("))
-                    .Select(n => n.Substring(n.Length - 2).Replace(")", "")).ToList();
+                    .Select(n => n.Substring(n.LastIndexOf("(", StringComparison.Ordinal) + 1).Replace(")", "")).ToList();
                 int num = 100000;
                 int numToUse = 0;
 
@@ -330,7 +330,7 @@ namespace InSight.Process
                     {
                         string cache = System.IO.File.ReadAllText(fileDlg.FileName);
                         var data = JsonSerializer.Deserialize<ProcessRecipe>(cache);
-                        data.SerializedCache = cache;
+                        data.SerializedCache = null;
 
                         // AddRecipe also checks the name. The second pass removes the number the
                         // first pass added and then adds a number again, based on the same list.
