@@ -409,24 +409,23 @@ namespace InSight.Process
 
       var stitchedImage = result.Image;
 
-      var iiqFileNIR0 = cluster.GetFile(Position.NIR0);
-      var convertConfigNIR0 = ConvertConfig.Deserialize(cluster.SerializedConvertConfigs[Position.NIR0]);
-      var rawImageNIR = new RawImage(iiqFileNIR0.FullPath);
-
-      if (_processRecipe.OutputFileType == ProcessRecipe.FileType.Jpeg)
-      {
-        convertConfigRGB0.SetOutputFormat(BitmapFormat.RGB);
-        convertConfigRGB1.SetOutputFormat(BitmapFormat.RGB);
-      }
-
-      statusId = StatusBar.Start(Lookup("Processing") + " " + iiqFileNIR0.FileName);
-      outputFocalLength = 0;
-      var irBitmapImage = rawImageNIR.Convert(convertConfigNIR0, ref outputFocalLength);
-      StatusBar.Completed(statusId);
-
-
       if (stack)
       {
+        var iiqFileNIR0 = cluster.GetFile(Position.NIR0);
+        var convertConfigNIR0 = ConvertConfig.Deserialize(cluster.SerializedConvertConfigs[Position.NIR0]);
+        var rawImageNIR = new RawImage(iiqFileNIR0.FullPath);
+
+        if (_processRecipe.OutputFileType == ProcessRecipe.FileType.Jpeg)
+        {
+          convertConfigRGB0.SetOutputFormat(BitmapFormat.RGB);
+          convertConfigRGB1.SetOutputFormat(BitmapFormat.RGB);
+        }
+
+        statusId = StatusBar.Start(Lookup("Processing") + " " + iiqFileNIR0.FileName);
+        outputFocalLength = 0;
+        var irBitmapImage = rawImageNIR.Convert(convertConfigNIR0, ref outputFocalLength);
+        StatusBar.Completed(statusId);
+
         statusId = StatusBar.Start(Lookup("Stacking") + " " + iiqFileRGB0.FileName + " " + iiqFileRGB1.FileName + " " + iiqFileNIR0.FileName);
 
         StackingOutput outputImages = null;
@@ -458,8 +457,18 @@ namespace InSight.Process
         {
           Logger.LogWarning($"Stacking failed with code exception: {ex.Message}");
           StatusBar.Completed(statusId, Lookup("Failed") ?? "");
+          rawImageNIR?.Dispose();
+          irBitmapImage?.Dispose();
+          rawImageLeft?.Dispose();
+          rawImageRight?.Dispose();
+          leftBitmapImage?.Dispose();
+          rightBitmapImage?.Dispose();
+          stitchedImage?.Dispose();
           return false;
         }
+
+        rawImageNIR?.Dispose();
+        irBitmapImage?.Dispose();
       }
 
       statusId = StatusBar.Start(Lookup("Writing file") + " " + newName);
