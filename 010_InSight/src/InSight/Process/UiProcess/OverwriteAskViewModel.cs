@@ -41,6 +41,7 @@ namespace InSight.Process.UiProcess
     private bool _overwriteFile = false;
     private bool _applyToAll = true;
     private string _fileName = "";
+    private bool _rememberedAnswer = true;
 
     public OverwriteAskViewModel()
     {
@@ -53,7 +54,7 @@ namespace InSight.Process.UiProcess
     {
       FileName = outputFile;
 
-      var continueProcessing = true;
+      var continueProcessing = _rememberedAnswer;
 
       if (NeedToAskUser)
       {
@@ -66,7 +67,8 @@ namespace InSight.Process.UiProcess
           () => { continueProcessing = false; });
 
         // With "apply to all" checked, which is the default, later calls skip the dialog and
-        // return true.
+        // return the same answer.
+        _rememberedAnswer = continueProcessing;
         NeedToAskUser = !ApplyToAll;
       }
 
