@@ -48,7 +48,7 @@ internal class ImageData : PropertyChangedBase, IDisposable
     {
         try
         {
-            RawImage img = new(AbsoluteRawPath);
+            using RawImage img = new(AbsoluteRawPath);
             // Returns false both when the file cannot be opened and when ReInitGpsData reports
             // failure.
             return MetaData.ReInitGpsData(img);
