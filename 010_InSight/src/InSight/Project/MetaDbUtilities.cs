@@ -26,7 +26,7 @@ static class MetaDbUtilities
             {
                 var mo = metaDb.GetObject(tagId);
                 if (mo.IsValid())
-                    stringValue = GetTagValueAsString(mo, errorString);
+                    stringValue = GetTagValueAsString(mo, errorString, maxBytesInBlob);
             }
         }
         catch (Exception e)
