@@ -113,9 +113,10 @@ namespace InSight.Project
                 foreach(var img in hiddenImages)
                 {
                     // Re-adding a path that is already in the database only unhides that image.
-                    // The change is saved by the next PerformOnDatabase call.
+                    // The change is saved and reported by ImageVisibilityChanged below.
                     img.IsHidden = false;
                 }
+                ImageVisibilityChanged(hiddenImages, true);
             }
 
             if (rawPathsThatIsntInDb.Any())
@@ -318,9 +319,9 @@ namespace InSight.Project
             {
                 bool success = false;
                 PerformOnDatabase("TryAddImage",
-                                  async (ProjectDataDbContext db) =>
+                                  (ProjectDataDbContext db) =>
                                   {
-                                      var newImage = await db.Images.AddAsync(imageData);
+                                      var newImage = db.Images.Add(imageData);
                                       if (newImage.State == EntityState.Added)
                                       {
                                           _projectManager.OnImagesChanged(this, addedOrRemovedImages: true);
