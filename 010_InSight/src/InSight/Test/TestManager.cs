@@ -210,9 +210,9 @@ namespace InSight.Test
                return false;
             }
 
-            // importedFiles is created above and never null here, so success is decided by the
-            // ImportFiles result alone. The files are not added to the project and not processed.
-            return importedFiles != null;
+            // The project already holds the source images; it is processed with the recipe copy
+            // that carries the command line overrides.
+            return await ProcessProjectAsync(currentProject, processRecipeDeepCopy);
             
            
         }
@@ -231,10 +231,15 @@ namespace InSight.Test
                 await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", "No project found."), null, true);
                 return false;
             }
-            // Picks the import recipe whose name matches the selection. If none matches, it is
-            // null and HandleUsbDiskInserted fails when it reads DestinationRootDirectory.
+            // Picks the import recipe whose name matches the selection. If none matches, nothing
+            // is imported.
             var importRecipe = _uiConfigurationEventGroup.ImportRecipes.Data.ToList().FirstOrDefault(r =>
               r.Name == _uiConfigurationEventGroup.SelectedImportRecipe.Data);
+            if (importRecipe == null)
+            {
+                await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", "No import recipe selected."), null, true);
+                return false;
+            }
             return await HandleUsbDiskInserted(project, importRecipe, commandLineArguments, memoryCardRootDirectoryString);
 
         }
@@ -367,10 +372,9 @@ namespace InSight.Test
             }
             if (commandLineArguments.TryGetNamedParameter("-overwriteExistingOutputFiles", out string overwriteExistingOutputFilesString))
             {
-                if (bool.TryParse(overwriteExistingOutputFilesString, out bool overwriteExistingFiles))
+                if (bool.TryParse(overwriteExistingOutputFilesString, out bool overwriteExistingFiles) && overwriteExistingFiles)
                 {
-                    // Any parsable bool turns on Overwrite, "false" included; only the presence of
-                    // the argument matters.
+                    // Only a value of true turns on Overwrite; false leaves the recipe's mode.
                     processRecipeDeepCopy.OverwriteMode = ProcessRecipe.OverwriteModeType.Overwrite;
                 }
             }
