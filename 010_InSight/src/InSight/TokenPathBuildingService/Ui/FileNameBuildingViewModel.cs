@@ -453,7 +453,7 @@ namespace InSight.TokenPathBuildingService.Ui
         {
             var buildingList = Service.BuildingList;
 
-            if (EditingIndex <= buildingList.Count)
+            if (EditingIndex < buildingList.Count)
             {
                 var textSegment = (FreeTextSegment<IProcessImageParams>)buildingList[EditingIndex];
                 _editingSegment!.MutableContent = textSegment.MutableContent;  // Restore back the editing segment
