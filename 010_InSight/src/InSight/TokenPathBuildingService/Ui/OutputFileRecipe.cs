@@ -20,13 +20,14 @@ namespace InSight.TokenPathBuildingService.Ui
         public bool Deserialize(string text)
         {
             // Splits on the first two colons only, so a colon inside the file-name blocks
-            // survives. A destination folder holding a colon (such as a drive letter) shifts every
-            // part and breaks the round trip with Serialize.
-            string[] lines = text.Split(':', 3);
+            // survives. A leading drive letter (such as C:\) is kept with the destination folder
+            // and is not counted as a separator.
+            int driveLength = (text.Length > 2 && char.IsLetter(text[0]) && text[1] == ':' && (text[2] == '\\' || text[2] == '/')) ? 2 : 0;
+            string[] lines = text.Substring(driveLength).Split(':', 3);
             // Text with fewer than two colons leaves the recipe unchanged and reports failure.
             if (lines.Length < 3)
                 return false;
-            DestinationFolder = lines[0];
+            DestinationFolder = text.Substring(0, driveLength) + lines[0];
             FolderNameBuildingService.DeserializeBlocks(lines[1]);
             FileNameBuildingService.DeserializeBlocks(lines[2]);
             return true;
