@@ -34,7 +34,7 @@ namespace InSight.UiCustomControls
                 typeof(ObservableCollection<Tuple<long, bool>>),
                 typeof(TimeLineControl),
                 new PropertyMetadata(
-                    new ObservableCollection<Tuple<long, bool>>(),
+                    null,
                     OnEventsChanged
                 )
             );
@@ -96,12 +96,20 @@ namespace InSight.UiCustomControls
         }
 
         /// <summary>
+        /// Gives each control its own Events collection so instances never share one.
+        /// </summary>
+        public TimeLineControl()
+        {
+            SetCurrentValue(EventsProperty, new ObservableCollection<Tuple<long, bool>>());
+        }
+
+        /// <summary>
         /// Wrapper for TimeLineData ////////////////////////
         /// </summary>
         public ObservableCollection<Tuple<long, bool>> Events
         {
-            // A single collection instance is the metadata default, so every control that never
-            // sets Events shares it; adding to that default on one control changes all of them.
+            // Each control starts with its own collection, so adding to it on one control does
+            // not change any other.
             get => (ObservableCollection<Tuple<long, bool>>)GetValue(EventsProperty);
             set => SetValue(EventsProperty, value);
         }
