@@ -21,10 +21,10 @@ namespace InSight.UiCustomControls
    public class TimeLineZoomScroller : FrameworkElement
    {
       public static readonly DependencyProperty ThumbPos1Property = DependencyProperty.Register("ThumbPosStart", typeof(double), typeof(TimeLineZoomScroller),
-         new FrameworkPropertyMetadata(0.0, FrameworkPropertyMetadataOptions.AffectsRender));
+         new FrameworkPropertyMetadata(0.0, FrameworkPropertyMetadataOptions.AffectsRender, OnThumbPosChanged));
 
       public static readonly DependencyProperty ThumbPos2Property = DependencyProperty.Register("ThumbPosStop", typeof(double), typeof(TimeLineZoomScroller),
-         new FrameworkPropertyMetadata(0.0, FrameworkPropertyMetadataOptions.AffectsRender));
+         new FrameworkPropertyMetadata(1.0, FrameworkPropertyMetadataOptions.AffectsRender, OnThumbPosChanged));
       public static readonly DependencyProperty ThumbTimeUpperProperty = DependencyProperty.Register("ThumbTimeUpper", typeof(int), typeof(TimeLineZoomScroller),
          new FrameworkPropertyMetadata(0, FrameworkPropertyMetadataOptions.AffectsRender));
 
@@ -38,8 +38,8 @@ namespace InSight.UiCustomControls
         new FrameworkPropertyMetadata(0.0, FrameworkPropertyMetadataOptions.AffectsRender));
 
     /// <summary>
-    /// The shared default collection is a single instance for every control that never assigns its
-    /// own, so adding items to it affects all of them.
+    /// Each control gets its own collection in the constructor, so adding items to one control's
+    /// collection does not affect any other.
     /// </summary>
     public static readonly DependencyProperty EventsProperty = DependencyProperty.Register("NormalizedEvents", typeof(ObservableCollection<Tuple<double, bool>>), typeof(TimeLineZoomScroller),
       new FrameworkPropertyMetadata(new ObservableCollection<Tuple<double, bool>>(), FrameworkPropertyMetadataOptions.AffectsRender, OnEventsChanged));
@@ -73,7 +73,7 @@ namespace InSight.UiCustomControls
       double _thumbPos2 = 1.0;
       double _thumbSize = 0.1f;
       double _thumbPos1Prev;
-      double _thumbPos2Prev;
+      double _thumbPos2Prev = 1.0;
       double _innerTrackWidth;
       double _eventWidth = 2.5;
       const int kInnerTrackOffset = 2;
@@ -152,6 +152,7 @@ namespace InSight.UiCustomControls
       public TimeLineZoomScroller ()
       {
          this.SnapsToDevicePixels = true;
+         SetCurrentValue(EventsProperty, new ObservableCollection<Tuple<double, bool>>());
          Loaded += new RoutedEventHandler(Surface_Loaded);
       }
 
@@ -159,8 +160,8 @@ namespace InSight.UiCustomControls
       {
          get { return (double)GetValue(ThumbPos1Property); }
          // The CLR setter also mirrors the value into _thumbPos1 and ThumbTimeLowerProportion. A
-         // binding or style that writes the dependency property directly does not run this
-         // wrapper, so those copies are not updated.
+         // binding or style that writes the dependency property directly reaches them through
+         // OnThumbPosChanged.
          set
          {
             SetValue(ThumbPos1Property, value);
@@ -243,6 +244,14 @@ namespace InSight.UiCustomControls
       {
          Debug.WriteLine($"Events collection changed: {e.Action}");
          InvalidateVisual();
+      }
+
+      private static void OnThumbPosChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
+      {
+         TimeLineZoomScroller s = (TimeLineZoomScroller)d;
+         double field = e.Property == ThumbPos1Property ? s._thumbPos1 : s._thumbPos2;
+         if (field != (double)e.NewValue)
+            s.SetThumbProportionalPositions(s.ThumbPosStart, s.ThumbPosStop);
       }
 
       /// <summary>
@@ -596,7 +605,7 @@ namespace InSight.UiCustomControls
          {
             // A negative delta narrows from both ends. SetThumbProportionalPositions ignores the
             // result if the ends meet or cross.
-            _thumbPos1 = (_thumbPos1 < _thumbPos2 + kMouseWheelDeltaResolution) ? _thumbPos1 + kMouseWheelDeltaResolution : _thumbPos1;
+            _thumbPos1 = (_thumbPos1 + kMouseWheelDeltaResolution < _thumbPos2 - kMouseWheelDeltaResolution) ? _thumbPos1 + kMouseWheelDeltaResolution : _thumbPos1;
             _thumbPos2 = (_thumbPos2 > _thumbPos1 + kMouseWheelDeltaResolution) ? _thumbPos2 - kMouseWheelDeltaResolution : _thumbPos2;
          }
          SetThumbProportionalPositions(_thumbPos1, _thumbPos2);
