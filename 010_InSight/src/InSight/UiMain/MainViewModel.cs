@@ -479,7 +479,7 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
             if (programOptions.EnableCopying)
             {
                 _copyViewModel = new CopyViewModel("Card", _projectManager, _uiConfigurationEventGroup,
-                    AddLocalShortcut, RemoveGlobalShortcut, fileCopyManager);
+                    AddLocalShortcut, RemoveLocalShortcut, fileCopyManager);
                 _copyViewModel.CloseEvent += OnPreviousView;
             }
         }
@@ -697,17 +697,22 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
             var log = new BusyCursor();
             var optionalDiagnosticsFiles = new Dictionary<string, string>();
             optionalDiagnosticsFiles.Add("Recipe", ((IApplicationContext)Application.Current).RecipeFolder);
-            if (_cameraManager != null)
+            try
             {
-                // Camera logs are attached only when at least one log was retrieved into the
-                // camera log folder.
-                if (await _cameraManager.GetCameraLogsAsync(((IApplicationContext)Application.Current).CameraLogFolder, true) > 0)
+                if (_cameraManager != null)
                 {
-                    optionalDiagnosticsFiles.Add("Camera Logs", ((IApplicationContext)Application.Current).CameraLogFolder);
+                    // Camera logs are attached only when at least one log was retrieved into the
+                    // camera log folder.
+                    if (await _cameraManager.GetCameraLogsAsync(((IApplicationContext)Application.Current).CameraLogFolder, true) > 0)
+                    {
+                        optionalDiagnosticsFiles.Add("Camera Logs", ((IApplicationContext)Application.Current).CameraLogFolder);
+                    }
                 }
             }
-
-            log.Dispose();
+            finally
+            {
+                log.Dispose();
+            }
 
             using (var dlg = new Forms.FolderBrowserDialog())
             {
@@ -919,7 +924,7 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
                 }
 
                 // remove old drives
-                foreach (var drive in _outputDriveList)
+                foreach (var drive in _outputDriveList.ToList())
                 {
                     if (driveLetters.Contains(drive) == false)
                     {
@@ -927,6 +932,7 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
                         // thread. The tracked list is updated anyway, and drives recorded before
                         // creation are not replayed into the monitor.
                         ResourceMonitor?.RemoveDriveFromWarningList(drive);
+                        _outputDriveList.Remove(drive);
                     }
                 }
                 
