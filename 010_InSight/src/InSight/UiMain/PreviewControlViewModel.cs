@@ -80,6 +80,10 @@ namespace InSight.UiMain
         {
             // Called from the view's Loaded event; the wheel cannot be animated before this.
             _wheelImage = wheelImage;
+            if (IsRunning && PreviewsInQueue)
+            {
+                StartWheels();
+            }
         }
 
         /// <summary>
@@ -88,7 +92,7 @@ namespace InSight.UiMain
         /// </summary>
         private void StartWheels()
         {
-            if (_wheelStoryBoard == null)
+            if (_wheelStoryBoard == null && _wheelImage != null)
             {
                 DoubleAnimation angleAnimation = new DoubleAnimation
                 {
@@ -108,7 +112,7 @@ namespace InSight.UiMain
 
                 _isWheelsRunning = true;
             }
-            else if (_isWheelsRunning == false)
+            else if (_wheelStoryBoard != null && _isWheelsRunning == false)
             {
                 _wheelStoryBoard?.Resume(_wheelImage);
                 _isWheelsRunning = true;
