@@ -388,6 +388,11 @@ namespace InSight.UiMain.UiAerial
                 // passed through to the service as its limits and are not interpreted here.
                 rebootDetected = await _cameraFirmwareService.TrackFirmwareUpdateAsync(proxy, 120, 210);
             }
+            catch (Exception ex)
+            {
+                Logger.LogWarning("Firmware update tracking failed. " + ex.Message);
+                rebootDetected = false;
+            }
             finally
             {
                 // Runs even if tracking throws, so the handler, the in-progress flag and the bar
@@ -522,43 +527,49 @@ namespace InSight.UiMain.UiAerial
             int statusId = StatusBar.Status(Strings.Lookup("Generic", "Open camera") + " " + Name);
             // If the camera is not connected, nothing is built and the tab stays closed, but the
             // opening flag and busy indicator are still reset below.
-            if (_cameraProxy.Connected)
+            try
             {
-                Execute.OnUIThread(() =>
+                if (_cameraProxy.Connected)
                 {
-                    ImageModel = new CameraImageViewModel(_cameraProxy, _cameraSettingsEventGroup.CaptureFolder, _onImageReceived, _selectImageForViewing, _captureManager);
-                    ImageModel.ImageReceivedEvent += OnImageReceived;
-                    _captureManager.ImageReceived += OnCaptureImageReceived;
+                    Execute.OnUIThread(() =>
+                    {
+                        ImageModel = new CameraImageViewModel(_cameraProxy, _cameraSettingsEventGroup.CaptureFolder, _onImageReceived, _selectImageForViewing, _captureManager);
+                        ImageModel.ImageReceivedEvent += OnImageReceived;
+                        _captureManager.ImageReceived += OnCaptureImageReceived;
 
-                    PropertyModel = new PropertyBrowserViewModel(_keyboardHandler, _windowManager, _cameraProxy);
-                    PropertyModel.ConnectedEvent += OnCameraConnectedChange;
-                    PropertyModel.PropertyChangeEvent += OnPropertyChanged;
-                    PropertyModel.MessageEvent += OnMessageReceived;
+                        PropertyModel = new PropertyBrowserViewModel(_keyboardHandler, _windowManager, _cameraProxy);
+                        PropertyModel.ConnectedEvent += OnCameraConnectedChange;
+                        PropertyModel.PropertyChangeEvent += OnPropertyChanged;
+                        PropertyModel.MessageEvent += OnMessageReceived;
 
-                    PropertyModel.ShowInfoButton = false;
-                    PropertyModel.SetExpandedGroups(_cameraSettingsSet.DefaultExpandedGroupList);
-                    PropertyModel.SetSharedExpansionState(_cameraSettingsSet);
-                    PropertyModel.SetPropertyIds(_cameraSettingsSet.SelectedPropertySet);
-                    PropertyModel.Open(true);
+                        PropertyModel.ShowInfoButton = false;
+                        PropertyModel.SetExpandedGroups(_cameraSettingsSet.DefaultExpandedGroupList);
+                        PropertyModel.SetSharedExpansionState(_cameraSettingsSet);
+                        PropertyModel.SetPropertyIds(_cameraSettingsSet.SelectedPropertySet);
+                        PropertyModel.Open(true);
 
-                    UpdateUnsavedImages();
-                    // Reads any message already pending on the camera at open time instead of
-                    // waiting for the next change.
-                    OnMessageReceived();
-                    OnReadyForCaptureChanged(_cameraProxy.IsReadyForCapture);
+                        UpdateUnsavedImages();
+                        // Reads any message already pending on the camera at open time instead of
+                        // waiting for the next change.
+                        OnMessageReceived();
+                        OnReadyForCaptureChanged(_cameraProxy.IsReadyForCapture);
 
-                    SyncTimeToPC();
-                    // Set only after every model and subscription exists, so Close and Dispose see
-                    // a fully built tab once this is true.
-                    _isOpen = true;
-                    NotifyOfPropertyChange(() => IsConnected);
-                });
+                        SyncTimeToPC();
+                        // Set only after every model and subscription exists, so Close and Dispose see
+                        // a fully built tab once this is true.
+                        _isOpen = true;
+                        NotifyOfPropertyChange(() => IsConnected);
+                    });
+                }
             }
-            // May run before the UI-thread block has finished if OnUIThread posts asynchronously;
-            // in that window neither _isOpening nor _isOpen is true.
-            _isOpening = false;
-            StatusBar.Completed(statusId, null);
-            IsIndicatorFlashing = false;
+            finally
+            {
+                // May run before the UI-thread block has finished if OnUIThread posts asynchronously;
+                // in that window neither _isOpening nor _isOpen is true.
+                _isOpening = false;
+                StatusBar.Completed(statusId, null);
+                IsIndicatorFlashing = false;
+            }
         }
 
         public void Close()
