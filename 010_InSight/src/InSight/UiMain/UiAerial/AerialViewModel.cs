@@ -383,6 +383,12 @@ namespace InSight.UiMain.UiAerial
                         cameraViewModel.Close();
                         _aerialAllCameraViewModel.RemoveCameraViewModel(cameraViewModel);
                         RemoveTab(cameraViewModel, Tabs);
+                        // A camera that left the list is forgotten, so it gets a new view model
+                        // when it comes back; one no longer expected keeps its view model.
+                        if (!cameraProxies.Contains(cameraViewModel.CameraProxy))
+                        {
+                            _aerialCameraViewModels.Remove(cameraViewModel);
+                        }
                     }
                 }
             }
