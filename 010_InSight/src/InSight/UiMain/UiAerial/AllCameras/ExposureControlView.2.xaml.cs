@@ -33,8 +33,7 @@ namespace InSight.UiMain.UiAerial.AllCameras
             return base.ValueToText(value);
         }
         /// <summary>
-        /// False whenever HideIfReadonly is off; otherwise it mirrors IsWritable as the code
-        /// stands.
+        /// False whenever HideIfReadonly is off; otherwise it is the inverse of IsWritable.
         /// </summary>
         public bool Hide
         {
@@ -43,7 +42,7 @@ namespace InSight.UiMain.UiAerial.AllCameras
                 if (!HideIfReadonly)
                     return false;
 
-                return IsWritable;
+                return !IsWritable;
             }
         }
         public bool HideIfReadonly { get; set; }
