@@ -62,10 +62,11 @@ namespace InSight.UiMain.UiAerial.AllCameras
 
         public void OnCanvasSizeChanged(object sender, SizeChangedEventArgs e)
         {
-            if (sender is not Canvas)
+            if (sender is not Canvas canvas)
             {
                 return;
             }
+            _canvas = canvas;
             Update();
         }
         private void Update()
@@ -78,7 +79,7 @@ namespace InSight.UiMain.UiAerial.AllCameras
         /// </summary>
         private void DrawGridLines()
         {
-            // Assumes OnCanvasLoaded has run; _canvas is null before that.
+            // Assumes OnCanvasLoaded or OnCanvasSizeChanged has run; _canvas is null before that.
             _canvas.Children.Clear();
 
             double height = _canvas.ActualHeight;
