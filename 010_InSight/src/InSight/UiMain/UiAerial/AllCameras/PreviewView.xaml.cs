@@ -167,8 +167,8 @@ namespace InSight.UiMain.UiAerial.AllCameras
         }
 
         /// <summary>
-        /// Adds the valid dot only once and afterwards just moves it; an invalid image adds a new
-        /// transparent dot on every width change.
+        /// Adds the dot (valid or transparent) only once and afterwards just moves it on width
+        /// changes.
         /// </summary>
         private void UpdateExposureDeviation()
         {
@@ -185,7 +185,14 @@ namespace InSight.UiMain.UiAerial.AllCameras
             }
             else
             {
-                _exposureGraphViewModel.AddImage(_exposureDeviation, Width, false);
+                if (_exposureDeviationObject == null)
+                {
+                    _exposureDeviationObject = _exposureGraphViewModel.AddImage(_exposureDeviation, Width, false);
+                }
+                else
+                {
+                    _exposureDeviationObject.Width = Width;
+                }
             }
         }
 
