@@ -195,15 +195,14 @@ namespace InSight.UiMain.UiAerial
                                     if (noOfExpected < _maxCameraTabs)
                                     {
                                         knownCameraViewModel.IsExpected = knownCameraViewModel.CameraIsAvailable;
-                                        // This changes the field directly while the local count is
-                                        // used for the check, and the local count then overwrites
-                                        // the field below.
-                                        NoOfExpected++;
+                                        // This updates the local count used for the check, which
+                                        // then sets the field below.
+                                        noOfExpected++;
                                     }
                                 }
                                 else if (knownCameraViewModel.IsExpected)
                                 {
-                                    NoOfExpected--;
+                                    noOfExpected--;
                                     knownCameraViewModel.IsExpected = knownCameraViewModel.CameraIsAvailable;
                                 }
                             }
