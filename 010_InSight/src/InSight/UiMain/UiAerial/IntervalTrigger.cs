@@ -90,6 +90,7 @@ namespace InSight.UiMain.UiAerial
         public void Stop()
         {
             _isIntervalRunning = false;
+            _startIntervalEvent.Reset();
             _tickTimer?.Stop();
         }
 
