@@ -96,7 +96,7 @@ namespace InSight.UiMain.UiAerial
                         }
                         else if (fileList.Count < (_maxQueueSize / 2))
                         {
-                            _maxQueueSize = Math.Max(_maxQueueSize * 2, _maxQueueSizeDefault);
+                            _maxQueueSize = Math.Max(_maxQueueSize / 2, _maxQueueSizeDefault);
                         }
                         Logger.LogDebug($"ImageQueueSize: {_maxQueueSize}");
                         // Not awaited, so the next flush may overlap a write that is still in
