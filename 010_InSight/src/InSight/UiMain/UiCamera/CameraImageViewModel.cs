@@ -60,9 +60,9 @@ namespace InSight.UiMain.UiCamera
         #endregion
 
         /// <summary>
-        /// The capture manager defaults to null, yet OnCapture and the ImageFolder setter call it
-        /// without a check, so a null manager makes a folder change throw and makes capture show
-        /// the error popup.
+        /// The capture manager defaults to null. OnCapture calls it without a check, so a null
+        /// manager makes capture show the error popup, while the ImageFolder setter then skips the
+        /// uniqueness check.
         /// </summary>
         public CameraImageViewModel(CameraProxy cameraProxy, DataEvent<string> captureFolder, Action<string> onImageReceived, Action<string, bool> selectImageForViewing, CaptureManager captureManager= null)
         {
@@ -354,7 +354,7 @@ namespace InSight.UiMain.UiCamera
                 {
                     // The folder must exist, pass the capture manager's uniqueness check and be
                     // accepted by the receiver thread before it is saved to the shared data event.
-                    if (_captureManager.ValidateImageFolder(_cameraProxy, value))
+                    if (_captureManager?.ValidateImageFolder(_cameraProxy, value) ?? true)
                     {
                         if (_imageReceiverThread.SetImageFolder(value))
                         {
