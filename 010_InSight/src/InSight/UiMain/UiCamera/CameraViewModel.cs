@@ -237,9 +237,9 @@ namespace InSight.UiMain.UiCamera
             // This unsubscribe must come before the state refresh so later connection events from
             // the closed view model no longer reach this panel.
             OpenCameraViewModel.ConnectedEvent -= OnCameraConnectedChange;
-            // The actual connection state is passed, so menus and the trace target follow the
-            // camera rather than assuming a disconnect.
-            OnCameraConnectedChange(cameraProxy.Connected);
+            // The closed camera is treated as disconnected, so the camera menus are disabled, the
+            // list menus are enabled and the trace target is cleared.
+            OnCameraConnectedChange(false);
             ShowCameraList = true;
             ShowOpenCamera = false;
         }
@@ -507,6 +507,12 @@ namespace InSight.UiMain.UiCamera
                     cameraProxy,
                     120,
                     210);
+            }
+            catch (Exception ex)
+            {
+                Logger.LogWarning("Firmware update tracking failed: " + ex.Message);
+                StatusBar.Completed(statusId, Strings.Lookup("Generic", "failed"));
+                return;
             }
             finally
             {
