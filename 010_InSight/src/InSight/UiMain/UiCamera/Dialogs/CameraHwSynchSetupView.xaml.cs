@@ -227,14 +227,15 @@ namespace InSight.UiMain.UiCamera.Dialogs
             var currentLeader = LeadCameras.FirstOrDefault(l => l.CameraProxy.GetId() == _cameraEventGroup.LeadCamera.Data);
             if (currentLeader != null)
             {
+                currentLeader.IsLeader = true;
                 OnHwTriggeringEnabledChanged(currentLeader);
             }
         }
 
         private void OnHwTriggeringEnabledChanged(LeadCamera camera)
         {
-            // A camera that is not leader clears the shared lead id, so the last camera to uncheck
-            // leadership leaves the id empty.
+            // The stored lead camera, once it is no longer leader, clears the shared lead id, so
+            // the last camera to uncheck leadership leaves the id empty.
             if (camera != null && camera.CameraProxy != null && camera.IsLeader)
             {
                 LeadCameraId = camera.CameraProxy.GetId();
@@ -256,7 +257,7 @@ namespace InSight.UiMain.UiCamera.Dialogs
                 }
 
             }
-            else
+            else if (camera?.CameraProxy == null || camera.CameraProxy.GetId() == LeadCameraId)
             {
                 LeadCameraId = string.Empty;
             }
