@@ -363,7 +363,8 @@ namespace InSight.UiMain.UiCamera.Dialogs
 
         private void NotificationThreadMain()
         {
-            _listener = new Listener(_cameraProxy.Camera, 6050);
+            var listener = new Listener(_cameraProxy.Camera, 6050);
+            _listener = listener;
 
             // The first read is queued immediately, so trace text that is already waiting appears
             // before any notification arrives.
@@ -373,7 +374,7 @@ namespace InSight.UiMain.UiCamera.Dialogs
             {
                 // Blocks until a notification arrives or StopThread wakes the wait; a null result
                 // just goes back to check the running flag.
-                var notification = _listener.WaitForNotification();
+                var notification = listener.WaitForNotification();
                 if (notification != null)
                 {
                     if (notification.PropertyId == null)
@@ -394,7 +395,7 @@ namespace InSight.UiMain.UiCamera.Dialogs
             }
 
             // The listener is disposed on the thread that created it, once the loop has ended.
-            _listener.Dispose();
+            listener.Dispose();
         }
     }
 }
