@@ -46,7 +46,7 @@ internal class PropertyFloatViewModel : PropertyTextViewModel
         if (value.Type == PropertyType.PropDouble)
         {
             var v = value.FloatValue;
-            return string.Format(Format, v);
+            return string.Format(new CultureInfo("en-US"), Format, v);
         }
 
         return "";
