@@ -193,8 +193,8 @@ internal class PropertyListViewModel : PropertyViewModel
   #region Private methods
 
   /// <summary>
-  /// The index is the current value's position in _valueToString enumeration order, assumed to
-  /// match PropertyValueList and ValueMapper positions.
+  /// The index is the current value's position in PropertyValueList, counted in ValueMapper order
+  /// over the values present in _valueToString.
   /// </summary>
   private void CalculateIndex()
   {
@@ -205,9 +205,14 @@ internal class PropertyListViewModel : PropertyViewModel
       var cameraValue = _propertySpecification.Value;
       if (cameraValue != null)
       {
-        foreach (var item in _valueToString)
+        foreach (var item in _propertySpecification.ValueMapper)
         {
-          if (item.Key.Equals(cameraValue))
+          if (!_valueToString.ContainsKey(item))
+          {
+            continue;
+          }
+
+          if (item.Equals(cameraValue))
           {
             found = true;
             break;
@@ -221,7 +226,7 @@ internal class PropertyListViewModel : PropertyViewModel
     if (found)
     {
       _isFirstInList = count == 0;
-      _isLastInList = count == (_propertySpecification.ValueMapper.Length - 1);
+      _isLastInList = count == (PropertyValueList.Count - 1);
       _index = count;
     }
     else
@@ -246,7 +251,7 @@ internal class PropertyListViewModel : PropertyViewModel
     if (!_isSpecificationValid) return;
 
     // With _index -1, incrementing picks the first entry, PropertyValueList[0].
-    if (_index < _valueToString.Count - 1)
+    if (_index < PropertyValueList.Count - 1)
     {
       var newValue = TextToValue(PropertyValueList[_index + 1]);
       if (newValue != null)
