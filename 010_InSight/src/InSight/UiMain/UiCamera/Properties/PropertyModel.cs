@@ -95,12 +95,13 @@ namespace InSight.UiMain.UiCamera.Properties
                     return false;
                 }
 
-                _propertySpecification = _camera.PropertySpec(PropertyId);
-                if (_propertySpecification == null)
+                PropertySpec propertySpecification = _camera.PropertySpec(PropertyId);
+                if (propertySpecification == null)
                 {
                     Logger.LogWarning($"Cannot get property spec for propertyId {PropertyId}");
                     return false;
                 }
+                _propertySpecification = propertySpecification;
 
                 // The valid flag is only ever set here and never cleared, so a later spec with a
                 // null Value still counts as valid.
