@@ -73,7 +73,7 @@ namespace InSight.UiMain.UiCamera.Properties
 
          if (showMessage)
          {
-             ShowUserMessage("Property Value", "Illegal value format " + text + " -> too long");
+             ShowUserMessage("Property Value", "Illegal value format " + text.Replace("{", "{{").Replace("}", "}}") + " -> too long");
          }
          else
          {
