@@ -156,7 +156,7 @@ namespace InSight.UiMain.UiCamera.Properties
          }
 
          string inserted;
-         if (t.CaretIndex == t.Text.Length)
+         if (t.SelectionLength == 0 && t.CaretIndex == t.Text.Length)
          {
             // end of the current text is a typical case -> no substring function when inserting at the end
             inserted = t.Text + e.Text;
@@ -164,7 +164,7 @@ namespace InSight.UiMain.UiCamera.Properties
          else
          {
             // Example: text "abc", caret at 1, input "X" gives "aXbc".
-            inserted = t.Text.Substring(0, t.CaretIndex) + e.Text + t.Text.Substring(t.CaretIndex);
+            inserted = t.Text.Substring(0, t.SelectionStart) + e.Text + t.Text.Substring(t.SelectionStart + t.SelectionLength);
          }
 
          e.Handled = !IsTextBoxTextValid(inserted, TextBoxValidationAction.Reject, false);
