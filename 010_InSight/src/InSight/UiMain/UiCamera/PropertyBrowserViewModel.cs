@@ -134,6 +134,7 @@ namespace InSight.UiMain.UiCamera
             catch(Exception e)
             {
                 Logger.LogInformation("Unable to open camera. " + e.Message);
+                StopThread();
                 StatusText = $"Unable to open camera: {_cameraProxy?.Connected}";
             }
         }
@@ -185,19 +186,20 @@ namespace InSight.UiMain.UiCamera
 
         private void NotificationThreadMain()
         {
-            _listener = new Listener();
+            Listener listener = new Listener();
+            _listener = listener;
             // The listener is created on this thread and disposed on it when the loop ends.
-            _listener.EnableNotification(_cameraProxy.Camera, EventType.CameraDisconnected);
+            listener.EnableNotification(_cameraProxy.Camera, EventType.CameraDisconnected);
             foreach (uint propertyId in _cameraProxy.Camera.AllPropertyIds())
             {
-                _listener.EnableNotification(_cameraProxy.Camera, propertyId, false);
+                listener.EnableNotification(_cameraProxy.Camera, propertyId, false);
             }
 
             int cnt = 0;
             while (_isThreadRunning)
             {
                 // A null result is logged and the loop keeps running until the flag is cleared.
-                INotificationEvent? @event = _listener.WaitForNotification(0);
+                INotificationEvent? @event = listener.WaitForNotification(0);
                 if (@event != null)
                 {
                     if (@event.IsCameraEvent)
@@ -219,8 +221,8 @@ namespace InSight.UiMain.UiCamera
                     Logger.LogInformation("PropertyBrowser: Notification is null, we probably terminate");
                 }
             }
-            _listener.Dispose();
-            _listener = null;
+            listener.Dispose();
+            Interlocked.CompareExchange(ref _listener, null, listener);
         }
 
         private Thread? _thread;
