@@ -350,6 +350,7 @@ namespace InSight.UiMain.UiCopyView
                 {
                     _currentImportRecipe.DestinationRootDirectory = dialog.SelectedPath;
                     NotifyOfPropertyChange(nameof(DestinationPath));
+                    UpdateRecipe();
                 }
             }
         }
@@ -439,7 +440,10 @@ namespace InSight.UiMain.UiCopyView
             {
                 // After a cancelled or failed copy the destination is searched again so files that
                 // did get copied are marked.
-                StartDestinationSearch();
+                if (_fileDestinationSearcher?.IsRunning != true)
+                {
+                    StartDestinationSearch();
+                }
             }
 
             if (AddCopiedFilesToProject && result.DestinationPathList.Count > 0)
@@ -481,7 +485,7 @@ namespace InSight.UiMain.UiCopyView
 
             ImagesFoundText = "";
 
-            _progressBar = ProgressBar.Create("Searching for images", () => _fileDestinationSearcher.StopSearch());
+            _progressBar = ProgressBar.Create("Searching for images", () => _fileDestinationSearcher?.StopSearch());
 
             if (!_fileDestinationSearcher.StartSearch(OnDestinationSearchComplete, _progressBar))
             {
@@ -947,10 +951,11 @@ namespace InSight.UiMain.UiCopyView
             if (_fileDestinationSearcher != null)
             {
                 _fileDestinationSearcher.Dispose();
+                _fileDestinationSearcher = null;
             }
 
-            // A missing destination folder leaves the previous searcher disposed but still
-            // assigned, so a later destination search would use it.
+            // A missing destination folder leaves no searcher, so a later destination search is
+            // skipped.
             if (DestinationPath != null && Directory.Exists(DestinationPath))
             {
                 _fileDestinationSearcher = new FileSearch(DestinationPath);
