@@ -341,6 +341,8 @@ namespace InSight.UiMain.UiImageInfoView.CalibrationEditor
             try
             {
                 int i = 0;
+                _values = new string[10];
+                _pixelSize = "";
 
                 using StreamReader sr = new StreamReader(fileName);
                 while (sr.Peek() >= 0)
