@@ -97,7 +97,7 @@ namespace InSight.UiMain.UiImageInfoView
             { "0x927C", "MakerNote" },
             { "0xA002", "ValidImageWidth" },
             { "0xA003", "ValidImageHeight" },
-            { "0xA20E", "FocalLength (35mm Equiv.)" },
+            { "0xA20E", "FocalPlaneXResolution" },
             { "0xA20F", "DigitalZoom" },
             { "0xA210", "LensMinimumFocalLength" },
             { "0xA217", "SensingMethod" },
