@@ -90,10 +90,13 @@ namespace InSight.UiMain.UiImageInfoView
                     break;
 
                 case EventId.kJpegQuality:
-                    // A change to the quality writes straight into the recipe item. This assumes
-                    // an item has been selected, which the constructor's call to
-                    // UpdateSelectedRecipe is there to ensure.
-                    SelectedRecipeItem.JpegQuality = _jpegQualityDataEvent.Data;
+                    // A change to the quality writes straight into the recipe item. This applies
+                    // only once an item has been selected, which the constructor's call to
+                    // UpdateSelectedRecipe may not achieve when no recipe is selected.
+                    if (SelectedRecipeItem != null)
+                    {
+                        SelectedRecipeItem.JpegQuality = _jpegQualityDataEvent.Data;
+                    }
                     break;
             }
         }
