@@ -131,12 +131,19 @@ internal class ProtoTypeViewModel : MainWindowContents
     public ScrollUnit ScrollUnit
     {
         get => _scrollUnit;
-        set => Set(ref _scrollUnit, value);
+        set
+        {
+            if (Set(ref _scrollUnit, value))
+            {
+                NotifyOfPropertyChange(nameof(IsScrollByPixel));
+                NotifyOfPropertyChange(nameof(IsScrollByItem));
+            }
+        }
     }
     
     /// <summary>
-    /// These two are computed from ScrollUnit and no change notification is raised for them here,
-    /// so bindings to them are not refreshed by the ScrollUnit setter.
+    /// These two are computed from ScrollUnit; the ScrollUnit setter raises change notification
+    /// for them, so bindings to them are refreshed.
     /// </summary>
     public bool IsScrollByPixel => ScrollUnit == ScrollUnit.Pixel;
     
