@@ -149,6 +149,10 @@ internal class SettingsViewModel : MainWindowContents, IDataEventHandler
             _cameraEventGroup.EnableNoGpsAlarm.Subscribe(_dataEventDispatcher, (int) EventId.kEnableNoGpsAlarm);
             _cameraEventGroup.EnableHwSynchronization.Subscribe(_dataEventDispatcher, (int) EventId.kEnableHwSynchronization);
             _cameraEventGroup.GpsTimeIsUTC.Subscribe(_dataEventDispatcher, (int) EventId.kGpsTimeIsUTCChanged);
+            _cameraEventGroup.InvertIsoControl.Subscribe(_dataEventDispatcher, (int) EventId.kIsoInvertedChanged);
+            _cameraEventGroup.InvertAvControl.Subscribe(_dataEventDispatcher, (int) EventId.kAvInvertedChanged);
+            _cameraEventGroup.InvertTvControl.Subscribe(_dataEventDispatcher, (int) EventId.kTvInvertedChanged);
+            _cameraEventGroup.InvertExposureCompensationControl.Subscribe(_dataEventDispatcher, (int) EventId.kExposureCompensationChanged);
         }
 
         // Wraps the process type setting so the view can bind to it as a list of strings and a
@@ -327,8 +331,8 @@ internal class SettingsViewModel : MainWindowContents, IDataEventHandler
             case EventId.kEnableHwSynchronization:
                 NotifyOfPropertyChange(() => EnableHwSynchronization);
                 break;
-            // These four ids are never subscribed in the constructor, so external changes to the
-            // invert settings do not refresh the view through this path.
+            // These four ids are subscribed in the constructor, so external changes to the
+            // invert settings refresh the view through this path.
             case EventId.kIsoInvertedChanged:
                 NotifyOfPropertyChange(() => IsoInverted);
                 break;
