@@ -295,6 +295,9 @@ namespace InSight.UiMain.UiThumbnailView
             storyboard.Stop();
          }
 
+         // The first two entries are the cog storyboards; the rest are drops of this batch.
+         _storyboardList.RemoveRange(2, _storyboardList.Count - 2);
+
          // Removes thumbnails still in flight or dropping, so none are left on the canvas after a
          // stop.
          foreach (Image image in _imageList)
@@ -453,8 +456,11 @@ namespace InSight.UiMain.UiThumbnailView
          {
             Logger.LogWarning("Could not start animation, one is already running");
 
-            ImageFile imageFile = _imageFileManager.ImageList[0].Data;
-            _imageFileManager.MoveImageToProcessedImages(imageFile);
+            if (_imageFileManager.Images.Count > 0)
+            {
+               ImageFile imageFile = _imageFileManager.ImageList[0].Data;
+               _imageFileManager.MoveImageToProcessedImages(imageFile);
+            }
 
             return;
          }
@@ -702,6 +708,13 @@ namespace InSight.UiMain.UiThumbnailView
                _canAnimationStart = true;
             };
          }
+         else
+         {
+            droneMoveStoryboard.Completed += (s, e) =>
+            {
+               AnimationDone();
+            };
+         }
 
          // Removing and re-adding the wheels puts them last among the canvas children, so they are
          // drawn above the thumbnail that is flying in.
@@ -750,6 +763,7 @@ namespace InSight.UiMain.UiThumbnailView
 
          dropStoryboard.Completed += (s, e) =>
          {
+            _storyboardList.Remove(dropStoryboard);
             _canvas.Children.Remove(image);
 
             AnimationDone();
