@@ -251,9 +251,10 @@ namespace InSight.UiPerformanceDashboard
       {
         // Create ViewModel for completed sync group
         var vm = new SyncGroupMetricsViewModel();
-        // The start time is the time this handler runs, not when the capture was triggered, so it
-        // can lag the real trigger.
-        vm.Initialize(args.SyncGroupId, "Manual", System.DateTime.UtcNow, args.CameraCount);
+        // The start time is the trigger time of this group's triggered row; without one it is the
+        // completion time, so it never comes after the completion.
+        var triggered = _syncGroups.FirstOrDefault(g => g.SyncGroupId == args.SyncGroupId);
+        vm.Initialize(args.SyncGroupId, "Manual", triggered?.TriggerTime ?? args.CompletionTime, args.CameraCount);
         vm.MarkComplete(args.CompletionTime);
 
         // Add to collection (newest at top)
