@@ -9,11 +9,12 @@ namespace InSight.UiSettings.DataObjectSettings
   public partial class SettingsButtonView : UserControl
   {
     /// <summary>
-    /// InitializeComponent is not called here, so the named Label from the XAML is not created by
+    /// InitializeComponent is called here, so the named Label from the XAML is created by
     /// this constructor.
     /// </summary>
     public SettingsButtonView()
     {
+      InitializeComponent();
     }
   }
 }
