@@ -9,6 +9,7 @@ namespace InSight.UiStatusBar
     class ScopedActivity : IDisposable
     {
         int _id;
+        bool _cancelled;
 
         public ScopedActivity(string message)
         {
@@ -17,12 +18,14 @@ namespace InSight.UiStatusBar
 
         public void Cancel()
         {
+            _cancelled = true;
             StatusBar.Cancelled(_id);
         }
 
         public void Dispose()
         {
-            StatusBar.Done(_id);
+            if (!_cancelled)
+                StatusBar.Done(_id);
         }
     }
 }
