@@ -47,7 +47,7 @@ namespace InSight.Undo
         }
 
         /// <summary>
-        /// A new operation empties the redo stack, but undone entries stay in History.
+        /// A new operation empties the redo stack and removes the undone entries from History.
         /// </summary>
         public void AddOperation(UndoableOperation operation)
         {
@@ -61,6 +61,10 @@ namespace InSight.Undo
             History.Add(operation);
 
             //  clear redo stack
+            foreach (UndoableOperation undone in undoneOperations)
+            {
+                History.Remove(undone);
+            }
             undoneOperations.Clear();
 
             return;
