@@ -398,9 +398,9 @@ public class CaptureMetrics
             _thread.Priority = ThreadPriority.AboveNormal;
             // A background thread does not keep the process alive at exit.
             _thread.IsBackground = true;
+            _isRunning = true;
             _thread.Start();
 
-            _isRunning = true;
             return true;
         }
         /// <summary>
