@@ -116,13 +116,16 @@ namespace InSight.Process
 
                 // Previews are rejected, not queued, while a preview or a project run is active.
                 // This differs from ProcessToBitmapSource, which queues the request.
-                if (ProcessPreviewsInProgress || ProcessingProjectInProgress)
+                lock (_lockPendingProcessJob)
                 {
-                    rawImage.Dispose();
-                    return ProcessResult.Rejected;
-                }
+                    if (ProcessPreviewsInProgress || ProcessingProjectInProgress)
+                    {
+                        rawImage.Dispose();
+                        return ProcessResult.Rejected;
+                    }
 
-                ProcessPreviewsInProgress = true;
+                    ProcessPreviewsInProgress = true;
+                }
 
                 P1Infrastructure.Logging.Logger.LogDebug("Generate preview for " + fileName);
                 StartJob(job);
