@@ -4,6 +4,8 @@ using InSight.Process;
 using InSight.Project;
 using InSight.TokenPathBuildingService;
 using Microsoft.EntityFrameworkCore;
+using Microsoft.EntityFrameworkCore.Infrastructure;
+using Microsoft.EntityFrameworkCore.Migrations;
 using P1.CameraSdk;
 
 namespace InSight.Program.Tests;
@@ -64,6 +66,24 @@ public class ProjectTests
             Assert.Equal(image.MetaData.Lens, stored.MetaData.Lens);
             Assert.Equal(image.MetaData.GpsTimeStampUTC, stored.MetaData.GpsTimeStampUTC);
             Assert.Equal(project, db.DatabasePaths.Single().DatabasePath);
+        }
+    }
+
+    [Fact]
+    public void AnOlderProjectDatabaseKeepsItsStoredPathWhenMigrated()
+    {
+        using var folder = new TempFolder();
+        using (var db = new ProjectDataDbContext(folder.Path))
+        {
+            // A database last written when the path table was still called ProjectData.
+            db.GetService<IMigrator>().Migrate("20240605133907_addedProjectDataTable");
+            db.Database.ExecuteSqlRaw("INSERT INTO \"ProjectData\" (\"DatabasePath\") VALUES ('Survey')");
+            db.Database.Migrate();
+        }
+
+        using (var db = new ProjectDataDbContext(folder.Path))
+        {
+            Assert.Equal("Survey", db.DatabasePaths.Single().DatabasePath);
         }
     }
 
