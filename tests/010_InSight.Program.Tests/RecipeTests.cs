@@ -61,4 +61,24 @@ public class RecipeTests
         Assert.Equal(System.IO.Path.GetFileNameWithoutExtension(image.AbsoluteRawPath) + ".jpg", System.IO.Path.GetFileName(output));
         Assert.Equal([0xFF, 0xD8], File.ReadAllBytes(output)[..2]);
     }
+
+    [Fact]
+    public void EachCopyOfARecipeIsSavedUnderItsOwnNumberPastTen()
+    {
+        using var folder = new TempFolder();
+        IApplicationContext.Current = new Installation(folder.Path);
+        var settings = new UiConfigurationEventGroup(true, true, true);
+        var manager = new ProcessRecipeManager(System.IO.Path.Combine(AppContext.BaseDirectory, "Recipes"), settings, true);
+
+        for (int copy = 0; copy < 12; copy++)
+        {
+            var recipe = new ProcessRecipe { Name = "Survey" };
+            manager.AddRecipe(ref recipe);
+        }
+
+        var names = settings.ProcessRecipeList.Select(r => r.Name).Where(n => n.StartsWith("Survey")).ToList();
+        Assert.Equal(12, names.Distinct().Count());
+        Assert.Contains("Survey (11)", names);
+        Assert.Equal(12, Directory.GetFiles(IApplicationContext.Current.RecipeFolder, "Survey*.txt").Length);
+    }
 }
