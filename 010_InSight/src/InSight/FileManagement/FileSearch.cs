@@ -162,7 +162,11 @@ internal class FileSearch : IDisposable
 
   private void OnComplete(Action<List<FileInformation>> onCompletion, List<FileInformation> fileList)
   {
-    _task = null;
+    // A worker whose task has been replaced by a newer search leaves that search's state alone.
+    if (_task == null || _task.Id == Task.CurrentId)
+    {
+      _task = null;
+    }
     Execute.BeginOnUIThread(() => { onCompletion.Invoke(fileList); });
   }
 
