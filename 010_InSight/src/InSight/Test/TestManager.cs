@@ -378,10 +378,10 @@ namespace InSight.Test
                     processRecipeDeepCopy.OverwriteMode = ProcessRecipe.OverwriteModeType.Overwrite;
                 }
             }
-            // Checked after the overwrite flag, so when both are given Skip wins.
+            // Checked after the overwrite flag, so when both are true Skip wins.
             if (commandLineArguments.TryGetNamedParameter("-skipExistingOutputFiles", out string skipExistingOutputFilesString))
             {
-                if (bool.TryParse(skipExistingOutputFilesString, out bool overwriteExistingFiles))
+                if (bool.TryParse(skipExistingOutputFilesString, out bool overwriteExistingFiles) && overwriteExistingFiles)
                 {
                     processRecipeDeepCopy.OverwriteMode = ProcessRecipe.OverwriteModeType.Skip;
                 }
