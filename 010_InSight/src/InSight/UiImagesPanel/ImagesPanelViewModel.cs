@@ -848,7 +848,11 @@ namespace InSight.UiImagesPanel
 			}
 			set
 			{
-				this.Set(ref this._scrollUnit, value);
+				if (this.Set(ref this._scrollUnit, value))
+				{
+					this.NotifyOfPropertyChange("IsScrollByPixel");
+					this.NotifyOfPropertyChange("IsScrollByItem");
+				}
 			}
 		}
 
