@@ -527,6 +527,7 @@ namespace Fenmetia.Insight.Configuration
                     for (int i = 0; i <= qtc; i = checked(i + 1))
                     {
                         var item = qlret.ElementAtOrDefault(i);
+                        var itemIndex = ((SubQuery)queryBuilder.Query).FirstSelect().QueryColumnList.Items.ToList().IndexOf(item);
                         string fn = item.ExpressionString;
                         // A "*" or "x.*" item expands into every metadata field of its data
                         // source. A star with no data source is dropped.
@@ -581,7 +582,7 @@ namespace Fenmetia.Insight.Configuration
                                 {
                                     if (((UnionGroup)queryBuilder.Query)[c] is UnionSubQuery)
                                     {
-                                        item = ((UnionSubQuery)((UnionGroup)queryBuilder.Query)[c]).QueryColumnList[i];
+                                        item = ((UnionSubQuery)((UnionGroup)queryBuilder.Query)[c]).QueryColumnList[itemIndex];
                                         dBColumn = GetColumn(item);
                                         if (dBColumn != null)
                                         {
