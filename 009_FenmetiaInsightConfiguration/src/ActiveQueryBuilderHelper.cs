@@ -291,13 +291,13 @@ namespace Fenmetia.Insight.Configuration
 					else if (Versioned.IsNumeric(RuntimeHelpers.GetObjectValue(prefetchParam.QueryValue)))
 					{
 						// Gives an order-of-magnitude range around a number. For 250, Log10 is
-						// about 2.40, which rounds to 2, giving 100, and its ceiling is 3, giving
-						// 1000: "BETWEEN 100 AND 1000". For 750, both ends are 1000. A value of
-						// zero or below has no logarithm, so the condition is left as it was.
+						// about 2.40, whose floor is 2, giving 100, and its ceiling is 3, giving
+						// 1000: "BETWEEN 100 AND 1000". A value of zero or below has no
+						// logarithm, so the condition is left as it was.
 						if (Conversions.ToDouble(prefetchParam.QueryValue) > 0.0)
 						text = string.Concat(
 							"BETWEEN ", 
-							Conversions.ToString(Math.Pow(10.0, (double)checked((int)Math.Round(Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))), 
+							Conversions.ToString(Math.Pow(10.0, (double)checked((int)Math.Floor(Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))), 
 							" AND ", 
 							Conversions.ToString(Math.Pow(10.0, Math.Ceiling(Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue))))));
 					}
@@ -312,7 +312,7 @@ namespace Fenmetia.Insight.Configuration
 					if (Conversions.ToDouble(prefetchParam.QueryValue) > 0.0)
 					text = string.Concat(
 						"BETWEEN ", 
-						Conversions.ToString(Math.Pow(10.0, (double)checked((int)Math.Round(Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))), 
+						Conversions.ToString(Math.Pow(10.0, (double)checked((int)Math.Floor(Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))), 
 						" AND ", 
 						Conversions.ToString(Math.Pow(10.0, Math.Ceiling(Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue))))));
 					break;
