@@ -335,8 +335,8 @@ namespace Fenmetia.Insight.Configuration
                         {
                             // This uses the order of magnitude of the value. For 250, Log10 is
                             // about 2.4, so the range is BETWEEN 100 AND 1000. A value of zero or
-                            // below gives an infinite or NaN logarithm, and the checked cast then
-                            // throws OverflowException.
+                            // below has no logarithm, so the condition is left as it was.
+                            if (Conversions.ToDouble(prefetchParam.QueryValue) > 0.0)
                             conditionString = "BETWEEN " + Conversions.ToString(System.Math.Pow(10, checked((int)System.Math.Floor(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))) + " AND " + Conversions.ToString(System.Math.Pow(10, System.Math.Ceiling(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))));
                         }
 
@@ -349,6 +349,7 @@ namespace Fenmetia.Insight.Configuration
                         break;
 
                     case DataType.Whole:
+                        if (Conversions.ToDouble(prefetchParam.QueryValue) > 0.0)
                         conditionString = "BETWEEN " + Conversions.ToString(System.Math.Pow(10, checked((int)System.Math.Floor(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))) + " AND " + Conversions.ToString(System.Math.Pow(10, System.Math.Ceiling(System.Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))));
                         break;
 
