@@ -69,11 +69,11 @@ Friend Class LazyNamesCollection
 
     Friend Function Add(name As String, Optional refersTo As Object = Nothing, Optional visible As Boolean = True, Optional macroType As Object = Nothing, Optional shortcutKey As Object = Nothing, Optional category As Object = Nothing, Optional nameLocal As Object = Nothing, Optional refersToLocal As Object = Nothing, Optional categoryLocal As Object = Nothing, Optional refersToR1C1 As Object = Nothing, Optional refersToR1C1Local As Object = Nothing) As IName Implements INames.Add
         Dim item = _names.Add(name, refersTo, visible, macroType, shortcutKey, category, nameLocal, refersToLocal, categoryLocal, refersToR1C1, refersToR1C1Local)
-        _nameDictionary.Add(name, item)
-        _count = Count + 1
-        ' The new name is cached at the last index: with 3 names, the count becomes 4 and the item
-        ' is stored at index 3.
-        _indexDictionary(Count - 1) = item
+        _nameDictionary(name) = item
+        ' An existing name is replaced rather than added, so the count and the index cache are read
+        ' again from the wrapped collection.
+        _count = -1
+        _indexDictionary.Clear()
         Return item
     End Function
 
@@ -120,9 +120,10 @@ Friend Class LazyNamesCollection
         ' The item is read before removal so its name is still known for evicting it from the name
         ' cache.
         Dim item = _names.Item(index)
-        _indexDictionary.Remove(index)
+        _indexDictionary.Clear()
         _nameDictionary.Remove(item.Name)
         _names.RemoveAt(index)
+        _count = -1
     End Sub
 
     Friend Function GetEnumerator() As IEnumerator(Of IName) Implements IEnumerable(Of IName).GetEnumerator
