@@ -39,12 +39,11 @@ Namespace Fenmetia.Insight.Configuration
         End Sub
         Public Overrides ReadOnly Property RibbonButtonXML As String
             Get
-                ' Name and label are concatenated without escaping, so an apostrophe in either
-                ' ends the attribute early.
-                Dim result As String = "<item id='" + Name + "' label='" + Me(False) + "' "
+                ' The label comes escaped from Me(False); the name is escaped here.
+                Dim result As String = "<item id='" + System.Security.SecurityElement.Escape(Name) + "' label='" + Me(False) + "' "
                 ' The load time in ticks makes the image id differ for each loaded instance, as in
                 ' image='Sales_asat_<ticks>'.
-                result += "image='" + Name + "_asat_" & _dateLoaded.Ticks & "' />"
+                result += "image='" + System.Security.SecurityElement.Escape(Name) + "_asat_" & _dateLoaded.Ticks & "' />"
                 Return result
             End Get
         End Property
