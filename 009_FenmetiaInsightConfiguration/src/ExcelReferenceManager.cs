@@ -55,7 +55,7 @@ namespace Fenmetia.Insight.Configuration
         /// Skips text that is not a $, a quote or an operator, then any quoted runs, before the
         /// range group, so a reference is found after plain text and after quoted literals.
         /// </summary>
-        private const string _containsReferenceExpression = @"[^$""" + ExcelOperatorsExpression + @"]*("""+"[^\"]+\")*[^$\"" + ExcelOperatorsExpression + @"]*(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}|\$?([A-Za-z]+):\$?([A-Za-z]+))|(\$?([1-9]+):\$?([1-9]+))";
+        private const string _containsReferenceExpression = @"[^$""" + ExcelOperatorsExpression + @"]*("""+"[^\"]+\")*[^$\"" + ExcelOperatorsExpression + @"]*(?<range>\$?[A-Z][A-Z]?\$?[0-9][0-9]{0,4}|\$?([A-Za-z]+):\$?([A-Za-z]+))|(\$?([1-9][0-9]*):\$?([1-9][0-9]*))";
 
         /// <summary>
         /// Escaped for use inside a regex character class. It must list the same operators, in the
