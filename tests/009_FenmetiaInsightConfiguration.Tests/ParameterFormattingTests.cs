@@ -51,5 +51,17 @@ namespace Fenmetia.Insight.Configuration.Tests
 
             Assert.Equal("South", parameters["Region"].QueryValue);
         }
+
+        [Fact]
+        public void Array_form_of_a_parameter_is_used_by_a_query_on_a_case_insensitive_provider()
+        {
+            var list = ConfigurationManager.Instance.Lists("Customers");
+            var connection = ConnectionManager.GetConnection(1);
+            var parameters = ParameterCollection.CreateRuntimeParameters(list, connection);
+
+            var used = parameters.GetParametersUsedByQuery(new Query("SELECT name FROM customers WHERE region = ANY(@RegionArray)"), connection);
+
+            Assert.Contains(parameters["Region"], used);
+        }
     }
 }
