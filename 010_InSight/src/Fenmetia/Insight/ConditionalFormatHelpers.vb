@@ -94,7 +94,7 @@ Namespace Fenmetia.Insight
                             If Reference.IndexOf("$") = 0 Then Continue For
 
                             Dim sheetRange As IRange = cell.Worksheet.Range(Reference).Offset(0, offset)
-                            formula = formula.Replace(Reference, sheetRange.Address(True, True, XlReferenceStyle.xlA1, False, Nothing))
+                            formula = System.Text.RegularExpressions.Regex.Replace(formula, "(?<![\w$])" & System.Text.RegularExpressions.Regex.Escape(Reference) & "(?![\w$])", Function(m) sheetRange.Address(True, True, XlReferenceStyle.xlA1, False, Nothing))
                         Next
 
                         If formatCondition.Application.Evaluate(formula).Equals(True) Then Return formatCondition
