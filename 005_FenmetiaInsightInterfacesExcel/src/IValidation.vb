@@ -10,7 +10,7 @@ Public Interface IValidation
     ''' <summary>
     ''' Adds data validation to the object.
     ''' </summary>
-    Sub Add(ByVal type As XIDVTYPE,
+    Sub Add(ByVal type As XlDVType,
 Optional ByVal alertstyle As AlertStyle = Global.Fenmetia.Insight.Interfaces.Excel.AlertStyle.xlValidAlertWarning,
 Optional ByVal [operator] As XlFormatConditionOperator = XlFormatConditionOperator.xlEqual,
 Optional formula1 As Object = Nothing,

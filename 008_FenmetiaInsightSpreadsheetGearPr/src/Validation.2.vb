@@ -13,7 +13,7 @@ Public Class Validation
     ''' The default value is written with Global because, inside this class, the AlertStyle
     ''' property hides the enum of the same name.
     ''' </summary>
-    Public Sub Add(type As XIDVTYPE, Optional alertstyle As AlertStyle = Global.Fenmetia.Insight.Interfaces.Excel.AlertStyle.xlValidAlertWarning, Optional [operator] As xlFormatConditionOperator = xlFormatConditionOperator.xlEqual, Optional formula1 As Object = Nothing, Optional formula2 As Object = Nothing) Implements IValidation.Add
+    Public Sub Add(type As XlDVType, Optional alertstyle As AlertStyle = Global.Fenmetia.Insight.Interfaces.Excel.AlertStyle.xlValidAlertWarning, Optional [operator] As xlFormatConditionOperator = xlFormatConditionOperator.xlEqual, Optional formula1 As Object = Nothing, Optional formula2 As Object = Nothing) Implements IValidation.Add
         Throw New NotImplementedException()
     End Sub
 

@@ -12,12 +12,12 @@ Public Class Validation
    ''' The defaults are CType casts of 2 and 3 to the enums. This body throws before reading any
    ''' argument, so the defaults have no effect here.
    ''' </summary>
-   Public Sub Add(type As XIDVTYPE, Optional alertstyle As AlertStyle = CType(2, AlertStyle), Optional [operator] As xlFormatConditionOperator = CType(3, xlFormatConditionOperator), Optional formula1 As Object = Nothing, Optional formula2 As Object = Nothing) Implements IValidation.Add
+   Public Sub Add(type As XlDVType, Optional alertstyle As AlertStyle = CType(2, AlertStyle), Optional [operator] As xlFormatConditionOperator = CType(3, xlFormatConditionOperator), Optional formula1 As Object = Nothing, Optional formula2 As Object = Nothing) Implements IValidation.Add
       Throw New NotImplementedException()
    End Sub
 
    ''' <summary>
-   ''' AlertStyle and Type are exposed as Integer, not as the AlertStyle and XIDVTYPE enums that
+   ''' AlertStyle and Type are exposed as Integer, not as the AlertStyle and XlDVType enums that
    ''' Add takes.
    ''' </summary>
    Public ReadOnly Property AlertStyle As Integer Implements IValidation.AlertStyle

@@ -11,7 +11,7 @@ Public Class Validation
     ''' the property below. The defaults give a stop alert with a between test. Add fails on a range
     ''' that already has validation, so call Delete first.
     ''' </summary>
-    Public Sub Add(type As Interfaces.Excel.XIDVTYPE, Optional alertstyle As Interfaces.Excel.AlertStyle = Interfaces.Excel.AlertStyle.xlValidAlertWarning, Optional [operator] As Interfaces.Excel.xlFormatConditionOperator = Interfaces.Excel.xlFormatConditionOperator.xlEqual, Optional formula1 As Object = Nothing, Optional formula2 As Object = Nothing) Implements Interfaces.Excel.IValidation.Add
+    Public Sub Add(type As Interfaces.Excel.XlDVType, Optional alertstyle As Interfaces.Excel.AlertStyle = Interfaces.Excel.AlertStyle.xlValidAlertWarning, Optional [operator] As Interfaces.Excel.xlFormatConditionOperator = Interfaces.Excel.xlFormatConditionOperator.xlEqual, Optional formula1 As Object = Nothing, Optional formula2 As Object = Nothing) Implements Interfaces.Excel.IValidation.Add
         COMObject.Add(type, alertstyle, [operator], MissingHelper.Resolve(formula1), MissingHelper.Resolve(formula2))
     End Sub
 

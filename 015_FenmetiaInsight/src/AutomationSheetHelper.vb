@@ -96,7 +96,7 @@ Namespace Fenmetia.Insight
                 ' Existing validation is removed first, so repeated calls replace the list.
                 .Validation.Delete()
                 ' The warning alert still allows a heading that is not in the list.
-                .Validation.Add(XIDVTYPE.xlValidateList, _
+                .Validation.Add(XlDVType.xlValidateList, _
                     AlertStyle.xlValidAlertWarning, xlFormatConditionOperator.xlEqual,
                     possibleValues.ToCSVString(False, Integer.MaxValue, ",", "Nothing", Nothing), Nothing)
                 .Font.Bold = True

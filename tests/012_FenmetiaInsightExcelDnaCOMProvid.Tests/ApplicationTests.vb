@@ -142,13 +142,13 @@ Public Class ApplicationTests
     Public Sub KeepsNotesAndListValidation()
         Dim sheet As IWorksheet = _application.Workbooks.Add().Worksheets(0)
         sheet.Range("A1").Note = "remember"
-        sheet.Range("B1").Validation.Add(XIDVTYPE.xlValidateList, AlertStyle.xlValidAlertStop, XlFormatConditionOperator.xlBetween, "a,b,c")
+        sheet.Range("B1").Validation.Add(XlDVType.xlValidateList, AlertStyle.xlValidAlertStop, XlFormatConditionOperator.xlBetween, "a,b,c")
 
         Assert.Equal("remember", sheet.Range("A1").Note)
         sheet.Range("A1").Note = ""
         Assert.Equal(String.Empty, sheet.Range("A1").Note)
         Assert.Equal("a,b,c", sheet.Range("B1").Validation.Formula1)
-        Assert.Equal(CInt(XIDVTYPE.xlValidateList), sheet.Range("B1").Validation.Type)
+        Assert.Equal(CInt(XlDVType.xlValidateList), sheet.Range("B1").Validation.Type)
     End Sub
 
     <Fact>

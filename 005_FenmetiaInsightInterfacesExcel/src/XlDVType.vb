@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Defines values that specify the type of data validation constraint in a range of cells.
 ''' </summary>
-Public Enum XIDVTYPE
+Public Enum XlDVType
     ''' <summary>
     ''' The constraint comes from a custom rule rather than a range. Values 0 to 7 are each used
     ''' once.
