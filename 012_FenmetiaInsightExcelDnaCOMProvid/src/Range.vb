@@ -130,8 +130,8 @@ Public Class Range
         COMObject.AutoFill(destination.NativeObject, type)
     End Sub
 
-    Public Sub AutoFilter(Optional field As Integer = 0, Optional criteria1 As Object = Nothing, Optional [operator] As XlAutoFilterOperator = CType(0, XlAutoFilterOperator), Optional criteria2 As Object = Nothing, Optional visibleDropDown As Boolean = True) Implements IRange.AutoFilter
-        COMObject.AutoFilter(MissingHelper.Resolve(field, 0), MissingHelper.Resolve(criteria1), MissingHelper.Resolve([operator], CType(0, XlAutoFilterOperator)), MissingHelper.Resolve(criteria2), MissingHelper.Resolve(visibleDropDown, True))
+    Public Sub AutoFilter(Optional field As Integer = 0, Optional criteria1 As Object = Nothing, Optional [operator] As XlAutoFilterOperator = XlAutoFilterOperator.NotSet, Optional criteria2 As Object = Nothing, Optional visibleDropDown As Boolean = True) Implements IRange.AutoFilter
+        COMObject.AutoFilter(MissingHelper.Resolve(field, 0), MissingHelper.Resolve(criteria1), MissingHelper.Resolve([operator], XlAutoFilterOperator.NotSet), MissingHelper.Resolve(criteria2), MissingHelper.Resolve(visibleDropDown, True))
     End Sub
 
     ''' <summary>
@@ -326,8 +326,8 @@ Public Class Range
     End Property
 
     Public Function Find(What As Object, Optional After As Object = Nothing,
-                   Optional LookIn As xlFindLookIn = CType(-4163, xlFindLookIn),
-                   Optional LookAt As xlLookAt = CType(2, xlLookAt),
+                   Optional LookIn As xlFindLookIn = xlFindLookIn.xlValues,
+                   Optional LookAt As xlLookAt = xlLookAt.xlPart,
                    Optional SearchOrder As XlSearchOrder = XlSearchOrder.xlByRows,
                    Optional SearchDirection As XlSearchDirection = XlSearchDirection.xlNext,
                    Optional MatchCase As Boolean = False, Optional MatchByte As Boolean = False,
@@ -550,7 +550,7 @@ Public Class Range
         End Set
     End Property
 
-    Public Sub PasteSpecial(Optional paste As xlPasteType = CType(-4104, xlPasteType), Optional operation As xlPasteSpecialOperation = xlPasteSpecialOperation.xlPasteSpecialOperationNone, Optional Skipblanks As Boolean = False, Optional transpose As Boolean = False) Implements IRange.PasteSpecial
+    Public Sub PasteSpecial(Optional paste As xlPasteType = xlPasteType.xlPasteAll, Optional operation As xlPasteSpecialOperation = xlPasteSpecialOperation.xlPasteSpecialOperationNone, Optional Skipblanks As Boolean = False, Optional transpose As Boolean = False) Implements IRange.PasteSpecial
         COMObject.PasteSpecial(paste, operation, Skipblanks, transpose)
     End Sub
 
@@ -559,7 +559,7 @@ Public Class Range
         COMObject.RemoveSubtotal()
     End Sub
 
-    Public Function Replace(What As Object, Replacement As Object, Optional LookAt As xlLookAt = CType(2, xlLookAt), Optional SearchOrder As Object = Nothing, Optional MatchCase As Boolean = False, Optional MatchByte As Boolean = False, Optional SearchFormat As Object = Nothing, Optional ReplaceFormat As Object = Nothing) As Boolean Implements IRange.Replace
+    Public Function Replace(What As Object, Replacement As Object, Optional LookAt As xlLookAt = xlLookAt.xlPart, Optional SearchOrder As Object = Nothing, Optional MatchCase As Boolean = False, Optional MatchByte As Boolean = False, Optional SearchFormat As Object = Nothing, Optional ReplaceFormat As Object = Nothing) As Boolean Implements IRange.Replace
         Return COMObject.Replace(
             MissingHelper.Resolve(What), MissingHelper.Resolve(Replacement), MissingHelper.Resolve(LookAt), MissingHelper.Resolve(SearchOrder), MissingHelper.Resolve(MatchCase), MissingHelper.Resolve(MatchByte),
             MissingHelper.Resolve(SearchFormat), MissingHelper.Resolve(ReplaceFormat)
@@ -659,15 +659,15 @@ Public Class Range
         COMObject.ShowPrecedents(remove)
     End Sub
 
-    Public Sub Sort(Optional key1 As Object = Nothing, Optional order1 As xlSortOrder = CType(0, xlSortOrder), Optional key2 As Object = Nothing, Optional type As Object = Nothing, Optional order2 As xlSortOrder = CType(0, xlSortOrder), Optional key3 As Object = Nothing, Optional order3 As xlSortOrder = CType(0, xlSortOrder), Optional header As xlYesNoGuess = CType(2, xlYesNoGuess), Optional orderCustom As Integer = Nothing, Optional matchCase As Boolean? = Nothing, Optional orientation As xlSortOrientation = CType(0, xlSortOrientation), Optional sortMethod As Object = Nothing, Optional dataOption1 As XlSortDataOption = XlSortDataOption.xlSortNormal, Optional dataOption2 As XlSortDataOption = XlSortDataOption.xlSortNormal, Optional dataOption3 As XlSortDataOption = XlSortDataOption.xlSortNormal) Implements IRange.Sort
-        COMObject.sort(ParameterHelper.Resolve(key1), MissingHelper.Resolve(order1, CType(0, xlSortOrder)), ParameterHelper.Resolve(key2), ParameterHelper.Resolve(type), MissingHelper.Resolve(order2, CType(0, xlSortOrder)), ParameterHelper.Resolve(key3), MissingHelper.Resolve(order3, CType(0, xlSortOrder)), header, MissingHelper.Resolve(orderCustom, 0), matchCase, MissingHelper.Resolve(orientation, CType(0, xlSortOrientation)), ParameterHelper.Resolve(sortMethod), dataOption1, dataOption2, dataOption3)
+    Public Sub Sort(Optional key1 As Object = Nothing, Optional order1 As xlSortOrder = xlSortOrder.NotSet, Optional key2 As Object = Nothing, Optional type As Object = Nothing, Optional order2 As xlSortOrder = xlSortOrder.NotSet, Optional key3 As Object = Nothing, Optional order3 As xlSortOrder = xlSortOrder.NotSet, Optional header As xlYesNoGuess = xlYesNoGuess.xlNo, Optional orderCustom As Integer = Nothing, Optional matchCase As Boolean? = Nothing, Optional orientation As xlSortOrientation = xlSortOrientation.NotSet, Optional sortMethod As Object = Nothing, Optional dataOption1 As XlSortDataOption = XlSortDataOption.xlSortNormal, Optional dataOption2 As XlSortDataOption = XlSortDataOption.xlSortNormal, Optional dataOption3 As XlSortDataOption = XlSortDataOption.xlSortNormal) Implements IRange.Sort
+        COMObject.sort(ParameterHelper.Resolve(key1), MissingHelper.Resolve(order1, xlSortOrder.NotSet), ParameterHelper.Resolve(key2), ParameterHelper.Resolve(type), MissingHelper.Resolve(order2, xlSortOrder.NotSet), ParameterHelper.Resolve(key3), MissingHelper.Resolve(order3, xlSortOrder.NotSet), header, MissingHelper.Resolve(orderCustom, 0), matchCase, MissingHelper.Resolve(orientation, xlSortOrientation.NotSet), ParameterHelper.Resolve(sortMethod), dataOption1, dataOption2, dataOption3)
     End Sub
 
     ''' <summary>
     ''' Excel raises a COM error when no cells match the requested type. Every COMException here,
     ''' not only that case, returns Nothing.
     ''' </summary>
-    Public Function SpecialCells(type As xlCellType, Optional value As xlSpecialCellsValue = CType(23, xlSpecialCellsValue)) As IRange Implements IRange.SpecialCells
+    Public Function SpecialCells(type As xlCellType, Optional value As xlSpecialCellsValue = xlSpecialCellsValue.xlErrors Or xlSpecialCellsValue.xlLogical Or xlSpecialCellsValue.xlNumbers Or xlSpecialCellsValue.xlTextValues) As IRange Implements IRange.SpecialCells
         Try
             Dim comRange As Object = COMObject.SpecialCells(type, value)
             Return GetChildObject(Of Range)(comRange)

@@ -152,7 +152,7 @@ Public Class Series
             ' reaches the COM series as given.
             If TypeOf value Is IRange Then
                 ' execute this formula to convert range to string
-                Dim arAddress = COMObject.Application.ConvertFormula(DirectCast(value, IRange).Address(True, True), 1, -4150)
+                Dim arAddress = COMObject.Application.ConvertFormula(DirectCast(value, IRange).Address(True, True), xlReferenceStyle.xlA1, xlReferenceStyle.xlR1C1)
                 ' The address is absolute on row and column and goes through the application's
                 ' ConvertFormula, whose last two arguments pick the source and target reference
                 ' styles. The sheet name is quoted so names with spaces still parse, giving a
@@ -176,7 +176,7 @@ Public Class Series
             ' ranges the same way.
             If TypeOf value Is IRange Then
                 ' execute this formula to convert range to string
-                Dim arAddress = COMObject.Application.ConvertFormula(DirectCast(value, IRange).Address(True, True), 1, -4150)
+                Dim arAddress = COMObject.Application.ConvertFormula(DirectCast(value, IRange).Address(True, True), xlReferenceStyle.xlA1, xlReferenceStyle.xlR1C1)
                 Dim rightFormula As String = "='" & DirectCast(value, IRange).Worksheet.Name & "'!" & arAddress
                 COMObject.XValues = rightFormula
             Else
