@@ -9,10 +9,10 @@ Public Class Validation
    Implements IValidation
 
    ''' <summary>
-   ''' The defaults are CType casts of 2 and 3 to the enums. This body throws before reading any
+   ''' The defaults are those of IValidation.Add. This body throws before reading any
    ''' argument, so the defaults have no effect here.
    ''' </summary>
-   Public Sub Add(type As XlDVType, Optional alertstyle As AlertStyle = CType(2, AlertStyle), Optional [operator] As xlFormatConditionOperator = CType(3, xlFormatConditionOperator), Optional formula1 As Object = Nothing, Optional formula2 As Object = Nothing) Implements IValidation.Add
+   Public Sub Add(type As XlDVType, Optional alertstyle As AlertStyle = Global.Fenmetia.Insight.Interfaces.Excel.AlertStyle.xlValidAlertWarning, Optional [operator] As xlFormatConditionOperator = xlFormatConditionOperator.xlEqual, Optional formula1 As Object = Nothing, Optional formula2 As Object = Nothing) Implements IValidation.Add
       Throw New NotImplementedException()
    End Sub
 
