@@ -92,10 +92,10 @@ Namespace Fenmetia.Insight
         Private Sub SetDestinationRange(ByVal desiredRange As IRange)
             With desiredRange
                 Dim rowLast = .RowLast, colLast = .ColumnLast
-                ' Plane 0 lays items across columns, so the columns grow with the item count.
+                ' Horizontal lays items across columns, so the columns grow with the item count.
                 ' Example: start C5, 3 items, headers on gives C5:E6. Otherwise items run down
                 ' rows and the column span is kept.
-                If Plane = 0 Then
+                If Plane = Plane.Horizontal Then
                     colLast = .ColumnFirst + VisibleSelectItemsCount - 1
                     If InsertColumnHeaders Then rowLast += 1
                 Else
@@ -216,12 +216,12 @@ Namespace Fenmetia.Insight
 
         Protected Friend Overrides Function FillRange(ByVal fillData As System.Data.DataTable, ByVal includeColumnHeaders As Boolean, ByVal includeFooter As Boolean) As Boolean
             Dim ranges As IEnumerable(Of IRange)
-            ' Existing lists refill each non-blank cell of the first column (Plane 0) or first
+            ' Existing lists refill each non-blank cell of the first column (Horizontal) or first
             ' row. When GetNonBlankCells gives Nothing, they fall back to Cells(1, -1).
             If IsNew Then
                 ranges = DestinationRange.Cells(1, -1)
             Else
-                If Plane = 0 Then
+                If Plane = Plane.Horizontal Then
                     ranges = If(DestinationRange.Columns(1).GetNonBlankCells(Nothing), DestinationRange.Cells(1, -1))
                 Else
                     ranges = If(DestinationRange.Rows(1).GetNonBlankCells(Nothing), DestinationRange.Cells(1, -1))
@@ -284,7 +284,7 @@ Namespace Fenmetia.Insight
                 Dim column = 1
                 Dim row = 1
                 For index = 0 To selectItems.Count - 1
-                    If Plane = 0 Then
+                    If Plane = Plane.Horizontal Then
                         column = index + 1
                     Else
                         row = index + 1
@@ -522,9 +522,9 @@ Namespace Fenmetia.Insight
 
         Public Function GetLookupRange(ByVal fromCell As IRange, Optional ByRef isMergedCell As Boolean = Nothing) As IRange
             Dim range As IRange
-            ' Plane 0 gives the active cell's row across the destination columns. Otherwise it
+            ' Horizontal gives the active cell's row across the destination columns. Otherwise it
             ' gives the active cell's column down the destination rows.
-            If Plane = 0 Then
+            If Plane = Plane.Horizontal Then
                 range = fromCell.Worksheet.Range(fromCell.RowFirst, fromCell.RowLast, DestinationRange.ColumnFirst, DestinationRange.ColumnLast)
             Else
                 range = fromCell.Worksheet.Range(DestinationRange.RowFirst, DestinationRange.RowLast, fromCell.ColumnFirst, fromCell.ColumnLast)

@@ -843,7 +843,7 @@ Namespace Fenmetia.Insight
         Private Function GetXlConsolidationFunction(grouping As String) As XlConsolidationFunction
             ' Any other grouping string, including Nothing, returns this default. Matching is
             ' case-sensitive.
-            Const defaultValue As XlConsolidationFunction = CType(1000, XlConsolidationFunction)
+            Const defaultValue As XlConsolidationFunction = XlConsolidationFunction.xlUnknown
 
             Dim result As XlConsolidationFunction = defaultValue
 
