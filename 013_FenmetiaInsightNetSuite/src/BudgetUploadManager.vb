@@ -274,20 +274,20 @@ Public NotInheritable Class BudgetUploadManager
         Dim totalNewRecords = newRecords.Count
         Dim totalExistingRecords = existingRecords.Count
 
-        Dim isCancelled1 As Boolean = False
+        Dim isCancelled As Boolean = False
 
         ' New budgets are added before existing ones are updated. A cancel during the adds
         ' skips the updates.
-        isCancelled1 = UploadRecords(newRecords, UploadManager.UploadType.Add, budgetBatch.SheetName)
+        isCancelled = UploadRecords(newRecords, UploadManager.UploadType.Add, budgetBatch.SheetName)
 
-        If Not isCancelled1 Then
-            isCancelled1 = UploadRecords(existingRecords, UploadManager.UploadType.Update, budgetBatch.SheetName)
+        If Not isCancelled Then
+            isCancelled = UploadRecords(existingRecords, UploadManager.UploadType.Update, budgetBatch.SheetName)
         End If
 
         OnUploaded(New UploadedEventArgs(budgetBatch.SheetName))
 
         buf.Stop()
-        Return isCancelled1
+        Return isCancelled
     End Function
 
     ''' <summary>
