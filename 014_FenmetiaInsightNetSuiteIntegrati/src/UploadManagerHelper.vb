@@ -69,11 +69,9 @@ Friend Class UploadManagerHelper
 
     Private Shared Sub UpdatePreparingStatus(progressIndicator As IProgress(Of ProgressReport), sheetName As String, sheetIndex As Integer, sheetCount As Integer, percentage As Double)
         Dim title = $"Processing '{sheetName}'"
-        Dim message = $"{sheetIndex} of {sheetCount}"
-        Dim message2 = "Fetching data from NetSuite"
-        ' The fixed fetching text goes to Message and the sheet counter to Message2, the
-        ' reverse of the local names.
-        progressIndicator.Report(New ProgressReport() With {.Title = title, .Message = message2, .Message2 = message, .Style = ProgressBarStyle.Blocks, .Value = CInt(percentage), .Total = 100})
+        Dim message2 = $"{sheetIndex} of {sheetCount}"
+        Dim message = "Fetching data from NetSuite"
+        progressIndicator.Report(New ProgressReport() With {.Title = title, .Message = message, .Message2 = message2, .Style = ProgressBarStyle.Blocks, .Value = CInt(percentage), .Total = 100})
     End Sub
 
     Private Shared Sub UploadManager_Prepared(sender As Object, e As CompletedEventArgs, progressIndicator As IProgress(Of ProgressReport))
