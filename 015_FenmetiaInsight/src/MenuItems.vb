@@ -718,16 +718,16 @@ Namespace Fenmetia.Insight
                     SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
 
                     application.Cursor = ExcelInterfaces.xlMousePointer.xlWait
-                    Dim ltasks1 As New List(Of Task)
+                    Dim lTasks As New List(Of Task)
                     ' Both queries run in parallel on the thread pool, and Task.WaitAll blocks
                     ' Excel's thread until both finish. A failure in either arrives as an
                     ' AggregateException and is shown by the general handler. dd1 keeps each
                     ' lambda bound to its own item.
-                    For Each item1 In lDataDrilldowns
-                        Dim dd1 = item1
-                        ltasks1.Add(Task.Run(Sub() dd1.ExecuteQuery()))
+                    For Each lItem In lDataDrilldowns
+                        Dim dd1 = lItem
+                        lTasks.Add(Task.Run(Sub() dd1.ExecuteQuery()))
                     Next
-                    Task.WaitAll(ltasks1.ToArray)
+                    Task.WaitAll(lTasks.ToArray)
                     ' The first drilldown that returned data becomes the merge target. If neither
                     ' returned a table, First throws.
                     Dim lFirstDataDrilldown = lDataDrilldowns.First(Function(dd As DataDrilldown) dd.DataTableToInsert IsNot Nothing)
