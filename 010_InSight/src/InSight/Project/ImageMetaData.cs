@@ -240,13 +240,13 @@ internal class ImageMetaData
         InitGpsDataOld(image);
 
         // The same flag is reused for each lookup, so it only ever reflects the most recent call.
-        bool exists;
+        bool error;
 
         // Getting Lat, Lon and Elevation perferably from different MetaData perhaps
-        Latitude = MetaDbUtilities.GetTagBlobValueAsDouble(metaData, "ixdevik:0x0500", out exists, Latitude);
-        Longitude = MetaDbUtilities.GetTagBlobValueAsDouble(metaData, "ixdevik:0x0501", out exists, Longitude);
-        float elevation = MetaDbUtilities.GetTagBlobValueAsFloat(metaData, "ixdevik:0x0502", out exists, 0);
-        if (exists || elevation == 0)
+        Latitude = MetaDbUtilities.GetTagBlobValueAsDouble(metaData, "ixdevik:0x0500", out error, Latitude);
+        Longitude = MetaDbUtilities.GetTagBlobValueAsDouble(metaData, "ixdevik:0x0501", out error, Longitude);
+        float elevation = MetaDbUtilities.GetTagBlobValueAsFloat(metaData, "ixdevik:0x0502", out error, 0);
+        if (error || elevation == 0)
         {
             // Failing to get a good Elevation (or this was 0, perhaps this should be fixed later too)
             // we use the old value from the old lookup method
@@ -262,8 +262,8 @@ internal class ImageMetaData
 
         bool hasGoodDate = false;
 
-        uint gpsWeek = MetaDbUtilities.GetTagBlobValueAsUInt(metaData, "ixdevik:0x0504", out exists, 0);
-        double gpsWeekSecs = MetaDbUtilities.GetTagBlobValueAsDouble(metaData, "ixdevik:0x0505", out exists, 0);
+        uint gpsWeek = MetaDbUtilities.GetTagBlobValueAsUInt(metaData, "ixdevik:0x0504", out error, 0);
+        double gpsWeekSecs = MetaDbUtilities.GetTagBlobValueAsDouble(metaData, "ixdevik:0x0505", out error, 0);
 
         // Week and seconds are only trusted when both are non-zero. Every later check uses the
         // same rule.
@@ -275,7 +275,7 @@ internal class ImageMetaData
                 UtcToGps(ref gpsWeek, ref gpsWeekSecs);
             }
 
-            ulong tag = MetaDbUtilities.GetTagBlobValueAsULong(metaData, "ixdevik:0x0503", out exists, 0);
+            ulong tag = MetaDbUtilities.GetTagBlobValueAsULong(metaData, "ixdevik:0x0503", out error, 0);
 
             if (tag != 0)
             { // We have a timestamp
