@@ -381,7 +381,7 @@ namespace InSight.Test
             // Checked after the overwrite flag, so when both are true Skip wins.
             if (commandLineArguments.TryGetNamedParameter("-skipExistingOutputFiles", out string skipExistingOutputFilesString))
             {
-                if (bool.TryParse(skipExistingOutputFilesString, out bool overwriteExistingFiles) && overwriteExistingFiles)
+                if (bool.TryParse(skipExistingOutputFilesString, out bool skipExistingFiles) && skipExistingFiles)
                 {
                     processRecipeDeepCopy.OverwriteMode = ProcessRecipe.OverwriteModeType.Skip;
                 }
