@@ -261,16 +261,16 @@ internal class SettingsViewModel : MainWindowContents, IDataEventHandler
         if (textBox == null)
             return;
 
-        bool flag = false;
+        bool isValid = false;
         // Dispatch depends on the TextBox Name in the view matching these strings exactly; a box
-        // with any other name always gets the error color because flag stays false.
+        // with any other name always gets the error color because isValid stays false.
         if (textBox.Name == "IntervalMinText")
         {
-            flag = IsTextBoxMinTextValid(textBox.Text, TextBoxValidationAction.Color);
+            isValid = IsTextBoxMinTextValid(textBox.Text, TextBoxValidationAction.Color);
         }
         else if (textBox.Name == "IntervalMaxText")
         {
-            flag = IsTextBoxMaxTextValid(textBox.Text, TextBoxValidationAction.Color);
+            isValid = IsTextBoxMaxTextValid(textBox.Text, TextBoxValidationAction.Color);
         }
 
         // The first box seen supplies the normal brush, captured before it is ever recolored, and
@@ -278,7 +278,7 @@ internal class SettingsViewModel : MainWindowContents, IDataEventHandler
         if (_textColorNormal == null)
             _textColorNormal = textBox.Foreground;
 
-        if (flag)
+        if (isValid)
             textBox.Foreground = _textColorNormal;
         else
             textBox.Foreground = _textColorError;
