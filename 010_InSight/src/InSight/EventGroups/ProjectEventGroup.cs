@@ -21,8 +21,7 @@ namespace InSight.EventGroups
         /// structural equality (like Queue<>), so this event is defined as a 
         /// TriggerEvent which should be used for Trigger mode DataEvents. There
         /// are straightforward ways to make Queue<> implement structural equality
-        /// by defining a custom IEqualityComparer so if this looks wrong, review the issue
-        /// discussion #96
+        /// by defining a custom IEqualityComparer.
         /// </summary>
         public TriggerEvent StatusBarQueueUpdated { get; internal set; } 
         /// <summary>
