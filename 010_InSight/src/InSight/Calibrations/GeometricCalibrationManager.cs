@@ -51,7 +51,7 @@ internal class GeometricCalibrationManager
                     Logger.LogWarning("Calibration file " + _calibrationFile + " has wrong version");
                     // A version mismatch is shown to the user as well as logged. Parse errors only
                     // reach the log.
-                    UiMessageBox.PopupMessage.Show((int)MessageNumber.Calibrations, "Calibration",
+                    UiMessageBox.PopupMessage.Show(MessageNumber.Calibrations, "Calibration",
                         $"Calibration file has wrong version, version {formatVersion}.\nNo calibrations available.",
                         window);
                 }
@@ -82,7 +82,7 @@ internal class GeometricCalibrationManager
             }
             else
             {
-                UiMessageBox.PopupMessage.Show((int)MessageNumber.Calibrations, "Calibration",
+                UiMessageBox.PopupMessage.Show(MessageNumber.Calibrations, "Calibration",
                     "Calibration successfully saved",
                     window);
             }
@@ -95,7 +95,7 @@ internal class GeometricCalibrationManager
             }
             else
             {
-                UiMessageBox.PopupMessage.Show((int)MessageNumber.Calibrations, "Calibration",
+                UiMessageBox.PopupMessage.Show(MessageNumber.Calibrations, "Calibration",
                     "Failed to save calibration data in file " + _calibrationFile, window);
             }
         }
