@@ -5,6 +5,7 @@ namespace InSight.Camera
     using InSight.Camera.Services;
     using InSight.Camera.Threads;
     using InSight.CaptureManagement;
+    using InSight.Definitions;
     using InSight.EventGroups;
     using InSight.UiStatusBar;
     using P1;
@@ -198,7 +199,7 @@ namespace InSight.Camera
 
             Execute.OnUIThread(() =>
             {
-                PopupMessage.Show(-1, "Camera " + Name, "Unable to open camera", null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, "Camera " + Name, "Unable to open camera", null, true);
             });
             return false;
         }

@@ -1,5 +1,6 @@
 using InSight.Camera;
 using InSight.Camera.Alarms;
+using InSight.Definitions;
 using P1Infrastructure.Logging;
 using P1WindowsFoundation;
 using System;
@@ -291,7 +292,7 @@ public partial class CaptureManager {
 
         if (_cameraManager.IsCaptureBlocked) {
             Logger.LogWarning( "CaptureManager.TriggerCapture: Capture is blocked due to non-unique image folders" );
-            UiMessageBox.PopupMessage.Show( -1, "Capturing", "Capture is blocked due to non-unique image folders" );
+            UiMessageBox.PopupMessage.Show( MessageNumber.NoMessageNumber, "Capturing", "Capture is blocked due to non-unique image folders" );
             return;
         }
 
@@ -332,7 +333,7 @@ public partial class CaptureManager {
             //  FIND CURRENT LEAD CAMERA AND START CAPTURE
             var leadCamera = _availableCameras.Values.FirstOrDefault( c => _cameraManager.IsLeadCamera( c ) );
             if (leadCamera == null) {
-                UiMessageBox.PopupMessage.Show( -1, "Capturing", "Unable to start capturing.\n\nCannot find the lead camera to start the triggering\nCheck the Hardware Synchronization Setup" );
+                UiMessageBox.PopupMessage.Show( MessageNumber.NoMessageNumber, "Capturing", "Unable to start capturing.\n\nCannot find the lead camera to start the triggering\nCheck the Hardware Synchronization Setup" );
                 return;
             }
 

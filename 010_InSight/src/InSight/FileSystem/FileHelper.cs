@@ -1,3 +1,4 @@
+using InSight.Definitions;
 using InSight.Project;
 using InSight.Project.Abstract;
 using P1Infrastructure.Localization;
@@ -34,13 +35,13 @@ namespace InSight.FileSystem
                 if(!paths.sourceExists)
                 {
                     message = "Source path not found: " + sourceDirectory.FullName + ".";
-                    PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                     return false;
                 }
                 else if(!paths.destinationExists)
                 {
                     message = "Destination path not found: " + destinationDirectory.FullName + ".";
-                    PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                     return false;
                 }
                 else
@@ -54,7 +55,7 @@ namespace InSight.FileSystem
                     if(!sourceDirectory.GetDirectories("*", searchOption, out var sourceDirectories, out message))
                     {
                         message = "Failed retrieving source directories during file import: " + message;
-                        PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                        PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                         return false;
                     }
                     else
@@ -73,14 +74,14 @@ namespace InSight.FileSystem
                             if(!sourceDirectory.GetFiles(searchPattern,searchOption,out filesToImport, out message))
                             {
                                 message = "Failed retrieving source files during file import: " + message;
-                                PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                                PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                                 return false;
                             }
                         }
                         else if(!GetFilesNotInDestination(sourceDirectory, destinationDirectory, out filesToImport, out message, "*.IIQ"))
                         {
                             message = "Failed retrieving source files during file import: " + message;
-                            PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                            PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                             return false;
                         }
                         foreach(var file in filesToImport)
@@ -121,13 +122,13 @@ namespace InSight.FileSystem
                 // ones.
                 if(sourceFiles.Where(file => !file.Exists).Select(file => file.FullName).ToList().Any())
                 {
-                    PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", "Source path(s) not found: " + string.Join(",", sourceFiles.Select(file => file.FullName)) + "."), null, true);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", "Source path(s) not found: " + string.Join(",", sourceFiles.Select(file => file.FullName)) + "."), null, true);
                     return false;
                 }
                 else if(!destinationDirectory.Exists)
                 {
                     message = "Destination path not found: " + destinationDirectory.FullName + ".";
-                    PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                     return false;
                 }
                 else
@@ -140,7 +141,7 @@ namespace InSight.FileSystem
                     else if(!GetFilesNotInDestination(sourceFiles, destinationDirectory, out filesToImport, out message, "*.IIQ"))
                     {
                         message = "Failed retrieving source files during file import: " + message;
-                        PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                        PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                         return false;
                     }
                     foreach(var file in filesToImport)
@@ -171,7 +172,7 @@ namespace InSight.FileSystem
             if(!source.Exists)
             {
                 message = "Source path not found: " + source.FullName + ".";
-                PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                 return false;
             }
             FileData file = new FileData(sourcePath: source.FullName, destinationPath: destination.FullName);
@@ -219,12 +220,12 @@ namespace InSight.FileSystem
 
                 if(!paths.sourceExists)
                 {
-                    PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", "Source path not found: " + sourceDirectory.FullName + "."), null, true);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", "Source path not found: " + sourceDirectory.FullName + "."), null, true);
                     return false;
                 }
                 else if(!paths.destinationExists)
                 {
-                    PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", "Destination path not found: " + destinationDirectory.FullName + "."), null, true);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", "Destination path not found: " + destinationDirectory.FullName + "."), null, true);
                     return false;
                 }
                 else
@@ -236,7 +237,7 @@ namespace InSight.FileSystem
                     if(!sourceDirectory.GetFiles(searchPattern, searchOption, out var sourceFiles, out message))
                     {
                         message = "Failed retrieving source files during file import: " + message;
-                        PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                        PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                         return false;
                     }
                     // Strips the source root, leaving relative paths such as Day1\a.IIQ for
@@ -246,7 +247,7 @@ namespace InSight.FileSystem
                     if(!destinationDirectory.GetFiles(searchPattern, searchOption, out var destinationFiles, out  message))
                     {
                         message = "Failed retrieving destination files during file import: " + message;
-                        PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                        PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                         return false;
                     }
                     var destinationFileList = destinationFiles.Select(file => file.FullName.Replace(paths.destinationPath, string.Empty)).ToList();
@@ -286,12 +287,12 @@ namespace InSight.FileSystem
                     destinationDirectory.FullName + "\\";
                 if(sourceFiles.Where(file => !file.Exists).Select(file => file.FullName).ToList().Any())
                 {
-                    PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", "Source path(s) not found: " + string.Join(",", sourceFiles.Select(file => file.FullName)) + "."), null, true);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", "Source path(s) not found: " + string.Join(",", sourceFiles.Select(file => file.FullName)) + "."), null, true);
                     return false;
                 }
                 else if(!destinationDirectory.Exists)
                 {
-                    PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", "Destination path not found: " + destinationDirectory.FullName + "."), null, true);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", "Destination path not found: " + destinationDirectory.FullName + "."), null, true);
                     return false;
                 }
                 else
@@ -303,7 +304,7 @@ namespace InSight.FileSystem
                     if(!destinationDirectory.GetFiles(searchPattern, searchOption, out var destinationFiles, out  message))
                     {
                         message = "Failed retrieving destination files during file import: " + message;
-                        PopupMessage.Show(-1, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
+                        PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "File import failed"), Strings.Lookup("Message.Message", message), null, true);
                         return false;
                     }
                     var destinationFileList = destinationFiles.Select(file => file.FullName.Replace(destinationPath, string.Empty)).ToList();

@@ -9,6 +9,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using ImageProcessNode;
 using InSight.Calibrations;
+using InSight.Definitions;
 using InSight.Project;
 using InSight.TokenPathBuildingService;
 using InSight.UiStatusBar;
@@ -104,7 +105,7 @@ internal class DistributedProcessManager
                     sb.AppendLine(destinationDir);
                     sb.AppendLine();
                     sb.AppendLine(P1Infrastructure.Localization.Strings.Lookup("Generic", "Processing will be stopped"));
-                    await PopupMessage.Show(-1, "Processing" ,sb.ToString());
+                    await PopupMessage.Show(MessageNumber.NoMessageNumber, "Processing" ,sb.ToString());
                     Cancel = true;
                     break;
                 }

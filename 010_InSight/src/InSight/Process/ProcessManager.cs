@@ -13,6 +13,7 @@ using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Media.Imaging;
 using InSight.Calibrations;
+using InSight.Definitions;
 using InSight.Process.SideCar;
 using InSight.Project;
 using InSight.UiStatusBar;
@@ -417,7 +418,7 @@ namespace InSight.Process
             {
                 string caption = Strings.Lookup("Generic", "Processing");
                 string message = Strings.Lookup("Generic", "Root directory and folder are both empty\n\nPlease specify at least one of them in the output settings");
-                PopupMessage.Show(-1, caption, message);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, caption, message);
                 return;
             }
 
@@ -508,7 +509,7 @@ namespace InSight.Process
             {
                 string caption = Strings.Lookup("Generic", "Processing");
                 string message = Strings.Lookup("Generic", "Preview generation in progress\n\nPlease pause preview generation before processing");
-                PopupMessage.Show(-1, caption, message);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, caption, message);
                 return true;
             }
             return false;
@@ -593,7 +594,7 @@ namespace InSight.Process
                     sb.AppendLine(outputDestinationFolder);
                     sb.AppendLine();
                     sb.AppendLine(Strings.Lookup("Generic", "Processing will be stopped"));
-                    await PopupMessage.Show(-1, "Processing", sb.ToString());
+                    await PopupMessage.Show(MessageNumber.NoMessageNumber, "Processing", sb.ToString());
                     // An unwritable destination reports cancelled, which makes ProcessProject stop
                     // instead of failing on every image that follows.
                     return (false, true);

@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Windows;
 using System.Windows.Forms;
+using InSight.Definitions;
 using InSight.EventGroups;
 using P1Infrastructure.DataEvents;
 using P1Infrastructure.Localization;
@@ -535,7 +536,7 @@ namespace InSight.Process
             }
             catch (Exception e)
             {
-                PopupMessage.Show(-1, "Export ConvertConfig", "Failed to export convert config.\n" + e.Message, null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, "Export ConvertConfig", "Failed to export convert config.\n" + e.Message, null, true);
                 Logger.LogWarning("Could not export convert config. " + e.Message);
             }
         }

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Text;
 using System.Threading.Tasks;
+using InSight.Definitions;
 using InSight.Process.SideCar;
 using InSight.Project;
 using InSight.UiStatusBar;
@@ -302,7 +303,7 @@ namespace InSight.Process
 
       if (errorCount > 0)
       {
-        PopupMessage.Show(-1, "Processing Using Sidecars", $"{errorCount} out of {_imageList.Count} failed\n\nNo valid sidecar could be found");
+        PopupMessage.Show(MessageNumber.NoMessageNumber, "Processing Using Sidecars", $"{errorCount} out of {_imageList.Count} failed\n\nNo valid sidecar could be found");
       }
     }
 
@@ -632,7 +633,7 @@ namespace InSight.Process
 
       if (noOfFailingImages > 0)
       {
-        await PopupMessage.Show(-1, "Processing Using Sidecars", $"{noOfFailingImages} out of {_imageList.Count} failed\n\nNo valid sidecar could be found");
+        await PopupMessage.Show(MessageNumber.NoMessageNumber, "Processing Using Sidecars", $"{noOfFailingImages} out of {_imageList.Count} failed\n\nNo valid sidecar could be found");
         return false;
       }
 
@@ -697,7 +698,7 @@ namespace InSight.Process
             break;
           }
         }
-        PopupMessage.Show(-1, Lookup("Processing SideCars"), sb.ToString());
+        PopupMessage.Show(MessageNumber.NoMessageNumber, Lookup("Processing SideCars"), sb.ToString());
       }
     }
 

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
+using InSight.Definitions;
 using InSight.EventGroups;
 using InSight.Project.Abstract;
 using P1Infrastructure.Localization;
@@ -36,12 +37,12 @@ internal class LogicalDriveCardHelper : ILogicalDriveCardHelper
         ProjectData project = _projectManager.CurrentProject;
         if (project == null)
         {
-            await PopupMessage.Show(-1, title, Strings.Lookup("Message.Message", "No project found."), null, true);
+            await PopupMessage.Show(MessageNumber.NoMessageNumber, title, Strings.Lookup("Message.Message", "No project found."), null, true);
             return false;
         }
         if (!Directory.Exists(sourceRootDirectoryString))
         {
-            await PopupMessage.Show(-1, title, Strings.Lookup("Message.Message", "Source path not found: " + sourceRootDirectoryString + "."), null, true);
+            await PopupMessage.Show(MessageNumber.NoMessageNumber, title, Strings.Lookup("Message.Message", "Source path not found: " + sourceRootDirectoryString + "."), null, true);
             return false;
         }
 
@@ -49,7 +50,7 @@ internal class LogicalDriveCardHelper : ILogicalDriveCardHelper
             .FirstOrDefault(r => r.Name == _uiConfigurationEventGroup.SelectedImportRecipe.Data);
         if (string.IsNullOrEmpty(importRecipe?.DestinationRootDirectory))
         {
-            await PopupMessage.Show(-1, title, Strings.Lookup("Message.Message", "DestinationRootDirectory not specified on the selected copy recipe. Please specify this value and try again."), null, true);
+            await PopupMessage.Show(MessageNumber.NoMessageNumber, title, Strings.Lookup("Message.Message", "DestinationRootDirectory not specified on the selected copy recipe. Please specify this value and try again."), null, true);
             return false;
         }
 
@@ -58,19 +59,19 @@ internal class LogicalDriveCardHelper : ILogicalDriveCardHelper
         if (!_fileHelper.GetFilesNotInDestination(sourceDirectory, destinationDirectory, out var files, out string message, "*.IIQ", true))
         {
             Logger.LogWarning("Import from " + sourceRootDirectoryString + " failed: " + message);
-            await PopupMessage.Show(-1, title, Strings.Lookup("Message.Message", message), null, true);
+            await PopupMessage.Show(MessageNumber.NoMessageNumber, title, Strings.Lookup("Message.Message", message), null, true);
             return false;
         }
         if (files.Length == 0)
         {
-            await PopupMessage.Show(-1, title, Strings.Lookup("Message.Message", "No files were imported."), null, true);
+            await PopupMessage.Show(MessageNumber.NoMessageNumber, title, Strings.Lookup("Message.Message", "No files were imported."), null, true);
             return false;
         }
 
         if (isMemoryCard && !importRecipe.AutoImportOnMemoryCardInsert)
         {
             bool importFiles = false;
-            await PopupMessage.ShowYesNo(-1, title,
+            await PopupMessage.ShowYesNo(MessageNumber.NoMessageNumber, title,
                 Strings.Lookup("Message.Message", $"New drive inserted: {sourceRootDirectoryString}{Environment.NewLine}It contains {files.Length} IIQ files. Would you like to import these files using the selected import recipe?"),
                 () => { importFiles = true; }, () => { importFiles = false; });
             if (!importFiles)
@@ -85,7 +86,7 @@ internal class LogicalDriveCardHelper : ILogicalDriveCardHelper
             Logger.LogWarning($"{failed} files failed during import from {sourceRootDirectoryString}");
         if (copied.Count == 0)
         {
-            await PopupMessage.Show(-1, title, Strings.Lookup("Message.Message", "No files were imported."), null, true);
+            await PopupMessage.Show(MessageNumber.NoMessageNumber, title, Strings.Lookup("Message.Message", "No files were imported."), null, true);
             return false;
         }
         return await project.TryAddImages(copied, true);
@@ -105,7 +106,7 @@ internal class LogicalDriveCardHelper : ILogicalDriveCardHelper
     public async Task<bool> HandleMemoryCardRemoved(string memoryCardRootDirectoryString)
     {
         Logger.LogInformation("Drive removed: " + memoryCardRootDirectoryString);
-        await PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Card Monitor"), Strings.Lookup("Message.Message", "Drive removed: " + memoryCardRootDirectoryString), null, true);
+        await PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Card Monitor"), Strings.Lookup("Message.Message", "Drive removed: " + memoryCardRootDirectoryString), null, true);
         return true;
     }
 }

@@ -1,3 +1,4 @@
+using InSight.Definitions;
 using InSight.Process;
 using InSight.Project;
 using InSight.Project.Abstract;
@@ -221,14 +222,14 @@ namespace InSight.Test
             if (!commandLineArguments.CheckCommandLineArgument("-memoryCardRootDirectory"))
             {
                 string msg = Strings.Lookup("Message.Message", "-memoryCardRootDirectory not specified in command line arguments. Specify -memoryCardRootDirectory followed by the desired value.");
-                await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Memory Card Simulation"), msg, null, true);
+                await UiMessageBox.PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Memory Card Simulation"), msg, null, true);
                 return false;
             }
             string memoryCardRootDirectoryString = commandLineArguments.GetNamedParameter("-memoryCardRootDirectory");
             ProjectData project = _projectManager.CurrentProject;
             if (project == null)
             {
-                await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", "No project found."), null, true);
+                await UiMessageBox.PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", "No project found."), null, true);
                 return false;
             }
             // Picks the import recipe whose name matches the selection. If none matches, nothing
@@ -237,7 +238,7 @@ namespace InSight.Test
               r.Name == _uiConfigurationEventGroup.SelectedImportRecipe.Data);
             if (importRecipe == null)
             {
-                await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", "No import recipe selected."), null, true);
+                await UiMessageBox.PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", "No import recipe selected."), null, true);
                 return false;
             }
             return await HandleUsbDiskInserted(project, importRecipe, commandLineArguments, memoryCardRootDirectoryString);
@@ -262,7 +263,7 @@ namespace InSight.Test
             if (string.IsNullOrEmpty(importRecipe.DestinationRootDirectory))
             {
                 string recipeMsg = Strings.Lookup("Message.Message", "DestinationRootDirectory not specified on the selected copy recipe (" + importRecipe.Name + "). Please specify this value and try again.");
-                await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Copy Image Files"), recipeMsg, null, true);
+                await UiMessageBox.PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Copy Image Files"), recipeMsg, null, true);
                 return false;
             }
 
@@ -286,7 +287,7 @@ namespace InSight.Test
             }
             else
             {
-                await UiMessageBox.PopupMessage.ShowYesNo(-1, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", $"New drive inserted: {memoryCardRootDirectoryString}{Environment.NewLine}It contains {files.Count()} IIQ files. Would you like to import these files using the selected import recipe?"),
+                await UiMessageBox.PopupMessage.ShowYesNo(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", $"New drive inserted: {memoryCardRootDirectoryString}{Environment.NewLine}It contains {files.Count()} IIQ files. Would you like to import these files using the selected import recipe?"),
                     () =>
                     { importFiles = true; },
                     () => { importFiles = false; },
@@ -304,7 +305,7 @@ namespace InSight.Test
             // on with zero files.
             if (importedFiles == null)
             {
-                await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", "No files were imported."), null, true);
+                await UiMessageBox.PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", "No files were imported."), null, true);
                 return false;
             }
 
@@ -327,23 +328,23 @@ namespace InSight.Test
                 $"{successfullyImported.Count} files were successfully imported to {importRecipe.DestinationRootDirectory}." +
                 $"{Environment.NewLine}{failedImportedMessage}" +
                 $"{Environment.NewLine} The successful ones will now be added to the current project.");
-            await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Copy Image Files"), successfulImportedStatusMessage, null, true);
+            await UiMessageBox.PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Copy Image Files"), successfulImportedStatusMessage, null, true);
             // Only the destination copies of completed files are added; failed ones are only
             // listed in the message.
             bool added = await project.TryAddImages(successfullyImported.Select(file => file.DestinationPath).ToList(), true);
             if(!added)
             {
-                await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", "Failed to add images to current project."), null, true);
+                await UiMessageBox.PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Copy Image Files"), Strings.Lookup("Message.Message", "Failed to add images to current project."), null, true);
                 return false;
             }
 
-            await UiMessageBox.PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Card Monitor"), Strings.Lookup("Message.Message", "Drive removed: " + memoryCardRootDirectoryString), null, true);
+            await UiMessageBox.PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Card Monitor"), Strings.Lookup("Message.Message", "Drive removed: " + memoryCardRootDirectoryString), null, true);
 
             bool projectCreatedAndProcessed = false;
             string msg = Strings.Lookup("Message.Message", $"{successfullyImported.Count} files were added to the project. Would you like to process these files using the selected process recipe?");
             // The yes callback is async. The result below is true only if ShowYesNo awaits that
             // callback before returning; otherwise it can still read false.
-            await UiMessageBox.PopupMessage.ShowYesNo(-1, Strings.Lookup("Message.Title", "Process IIQ Files"), msg, async () =>
+            await UiMessageBox.PopupMessage.ShowYesNo(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Process IIQ Files"), msg, async () =>
             {
                 // Get the process recipe
                 ProcessRecipe processRecipe = _uiConfigurationEventGroup.GetSelectedProcessRecipe();

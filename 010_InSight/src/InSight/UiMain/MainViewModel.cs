@@ -17,6 +17,7 @@ using P1Infrastructure.Diagnostics;
 using P1Infrastructure.Logging;
 using InSight.CardDetect;
 using InSight.CardDetect.Abstract;
+using InSight.Definitions;
 using InSight.Import;
 using InSight.Project.Abstract;
 using InSight.UiMain.UiAboutView;
@@ -621,7 +622,7 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
 
     private void NotSupported()
     {
-        PopupMessage.Show(-1, "iX Trigger", "Not supported");
+        PopupMessage.Show(MessageNumber.NoMessageNumber, "iX Trigger", "Not supported");
     }
 
     private void SetFocus()
@@ -1242,7 +1243,7 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
         if (message != null)
         {
             string title = Strings.Lookup("Message.Title", "Processing in Progress");
-            PopupMessage.Show(-1, title, message);
+            PopupMessage.Show(MessageNumber.NoMessageNumber, title, message);
             return;
         }
 
@@ -1567,7 +1568,7 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
         // Nothing is started when the selection is empty. The user is told instead.
         if (images.Count == 0)
         {
-            await PopupMessage.Show(-1, "Process Selected Images", "No Images Selected");
+            await PopupMessage.Show(MessageNumber.NoMessageNumber, "Process Selected Images", "No Images Selected");
             return;
         }
 
@@ -1616,7 +1617,7 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
 
         if (images.Count == 0)
         {
-            await PopupMessage.Show(-1, "Process Selected Images", "No Images Selected");
+            await PopupMessage.Show(MessageNumber.NoMessageNumber, "Process Selected Images", "No Images Selected");
             return;
         }
 
@@ -1634,7 +1635,7 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
 
         if (images.Count == 0)
         {
-            await PopupMessage.Show(-1, "Process Selected Images", "No Images Selected");
+            await PopupMessage.Show(MessageNumber.NoMessageNumber, "Process Selected Images", "No Images Selected");
             return;
         }
 
@@ -1728,14 +1729,14 @@ internal class MainViewModel : UiWindow, IMenuViewModel, IDataEventHandler
         // message and the view does not change.
         if (_imageFileManager.Images.Count == 0)
         {
-            PopupMessage.Show(-1, Strings.Lookup("Message.Title", "View Image"), Strings.Lookup("Message.Message", "Please add an image before viewing a single image"));
+            PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "View Image"), Strings.Lookup("Message.Message", "Please add an image before viewing a single image"));
             return;
         }
 
         ProcessRecipe processRecipe = _uiConfigurationEventGroup.GetSelectedProcessRecipe();
         if (processRecipe == null)
         {
-            PopupMessage.Show(-1, Strings.Lookup("Message.Title", "View Image"), Strings.Lookup("Message.Message", "Could not find process recipe"));
+            PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "View Image"), Strings.Lookup("Message.Message", "Could not find process recipe"));
             return;
         }
 

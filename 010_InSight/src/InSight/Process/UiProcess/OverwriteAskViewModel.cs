@@ -1,5 +1,6 @@
 using System.Threading.Tasks;
 using Caliburn.Micro;
+using InSight.Definitions;
 using P1Infrastructure.Localization;
 using P1WindowsFoundation.UiMessageBox;
 
@@ -60,7 +61,7 @@ namespace InSight.Process.UiProcess
       {
         FileName = outputFile;
 
-        await PopupMessage.ShowYesNoWithContent(-1,
+        await PopupMessage.ShowYesNoWithContent(MessageNumber.NoMessageNumber,
           "Processing",
           this,
           () => { continueProcessing = true; },

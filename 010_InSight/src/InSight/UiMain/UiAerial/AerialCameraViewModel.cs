@@ -13,6 +13,7 @@ using InSight.Camera;
 using InSight.Camera.Alarms;
 using InSight.Camera.Services;
 using InSight.CaptureManagement;
+using InSight.Definitions;
 using InSight.UIAlarms;
 using InSight.UiMain.UiCamera;
 using InSight.UiMain.UiCamera.Dialogs;
@@ -257,13 +258,13 @@ namespace InSight.UiMain.UiAerial
             {
                 result = Strings.Lookup("Camera", "successfully downloaded to");
                 _lastDownloadedFileName = fileName;
-                PopupMessage.Show(-1, Strings.Lookup("Camera", "Download Successful"), $"Successfully downloaded file '{fileDescriptor.Description}' to '{fileName}'", null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Camera", "Download Successful"), $"Successfully downloaded file '{fileDescriptor.Description}' to '{fileName}'", null, true);
             }
             else
             {
                 result = Strings.Lookup("Camera", "failed to download to");
                 _lastDownloadedFileName = string.Empty;
-                PopupMessage.Show(-1, Strings.Lookup("Camera", "Download Failed"), $"Could not download file '{fileDescriptor.Description}' to '{fileName}'", null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Camera", "Download Failed"), $"Could not download file '{fileDescriptor.Description}' to '{fileName}'", null, true);
             }
 
             Logger.LogDebug($"'{fileDescriptor.Description}' {result} '{fileName}'");
@@ -427,12 +428,12 @@ namespace InSight.UiMain.UiAerial
                 // ignores the call if the tab is still open or opening.
                 Open();
                 StatusBar.Completed(statusId, Strings.Lookup("Generic", "completed"));
-                await PopupMessage.Show(-1, "Firmware Update", "The firmware of camera " + Name + " was updated successfully and the camera has reconnected." + cameraMessageContent);
+                await PopupMessage.Show(MessageNumber.NoMessageNumber, "Firmware Update", "The firmware of camera " + Name + " was updated successfully and the camera has reconnected." + cameraMessageContent);
             }
             else
             {
                 StatusBar.Completed(statusId, Strings.Lookup("Generic", "failed"));
-                await PopupMessage.Show(-1, "Firmware Update", "The firmware update of camera " + Name + " did not complete. Please check the camera and try again." + cameraMessageContent);
+                await PopupMessage.Show(MessageNumber.NoMessageNumber, "Firmware Update", "The firmware update of camera " + Name + " did not complete. Please check the camera and try again." + cameraMessageContent);
             }
         }
 
@@ -483,7 +484,7 @@ namespace InSight.UiMain.UiAerial
             string title = $"Camera " + cameraSerial + " Alarms";
             // The dialog callback either clears all alarms or keeps them visible but stops
             // flashing, turning the alarm button green as acknowledged.
-            PopupMessage.ShowOkWithContent(-1, title, _alarmViewModel, () =>
+            PopupMessage.ShowOkWithContent(MessageNumber.NoMessageNumber, title, _alarmViewModel, () =>
             {
                 if(_alarmViewModel.ClearAlarms)
                 {

@@ -1,3 +1,4 @@
+using InSight.Definitions;
 using InSight.Project;
 using P1Infrastructure.Localization;
 using P1Infrastructure.Logging;
@@ -123,7 +124,7 @@ namespace InSight.UiMain.UiAerial
             var result = await project.TryAddImages(fileList);
             if (!result)
             {
-                PopupMessage.Show(-1,
+                PopupMessage.Show(MessageNumber.NoMessageNumber,
                     Strings.Lookup("Message.Title", "Camera"),
                     Strings.Lookup("Message.Message", "Failed adding image to the project"),
                     null,

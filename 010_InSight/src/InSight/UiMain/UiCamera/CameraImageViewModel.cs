@@ -5,6 +5,7 @@ using P1Infrastructure.Logging;
 using P1WindowsFoundation.UiMessageBox;
 using P1WindowsFoundation.UiProgressBar;
 using InSight.Camera;
+using InSight.Definitions;
 using InSight.UiMain.UiProgressBar;
 using InSight.Camera.Threads;
 using InSight.CaptureManagement;
@@ -91,7 +92,7 @@ namespace InSight.UiMain.UiCamera
             {
                 // When the user confirms, the folder browser opens so a valid folder can be
                 // chosen.
-                PopupMessage.ShowOK(-1, "Camera Capture Folder", "Please specify a capture folder that exists", OnBrowseImageFolder);
+                PopupMessage.ShowOK(MessageNumber.NoMessageNumber, "Camera Capture Folder", "Please specify a capture folder that exists", OnBrowseImageFolder);
             }
         }
 
@@ -170,7 +171,7 @@ namespace InSight.UiMain.UiCamera
             }
             catch (System.Exception)
             {
-                PopupMessage.Show(-1, "Camera Error", "Unable to trigger camera. Is it still connected?");
+                PopupMessage.Show(MessageNumber.NoMessageNumber, "Camera Error", "Unable to trigger camera. Is it still connected?");
             }
         }
 
@@ -377,7 +378,7 @@ namespace InSight.UiMain.UiCamera
                 if (!string.IsNullOrEmpty(msg))
                 {
                     StatusText = msg;
-                    PopupMessage.Show(-1, "Camera " + _cameraProxy.NiceName + " Image Folder", msg);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, "Camera " + _cameraProxy.NiceName + " Image Folder", msg);
                 }
                 NotifyOfPropertyChange(() => ImageFolder);
             }

@@ -13,6 +13,7 @@ using Caliburn.Micro;
 using InSight.Camera;
 using InSight.Camera.Services;
 using InSight.CaptureManagement;
+using InSight.Definitions;
 using InSight.EventGroups;
 using InSight.Project;
 using InSight.UiMain.UiAerial;
@@ -215,7 +216,7 @@ namespace InSight.UiMain.UiCamera
             }
             else
             {
-                PopupMessage.Show(-1, _popupTitle, "Unable to access camera");
+                PopupMessage.Show(MessageNumber.NoMessageNumber, _popupTitle, "Unable to access camera");
             }
             StatusBar.Completed(statusId);
         }
@@ -536,7 +537,7 @@ namespace InSight.UiMain.UiCamera
             }
             else
             {
-                await PopupMessage.Show(-1, "Firmware Update", "Firmware update timed out or failed");
+                await PopupMessage.Show(MessageNumber.NoMessageNumber, "Firmware Update", "Firmware update timed out or failed");
                 StatusBar.Completed(statusId, Strings.Lookup("Generic", "failed"));
             }
         }
@@ -566,7 +567,7 @@ namespace InSight.UiMain.UiCamera
             if (fileName == null)
                 return;
 
-            PopupMessage.Show(-1, "Camera", "Not supported yet");
+            PopupMessage.Show(MessageNumber.NoMessageNumber, "Camera", "Not supported yet");
         }
 
         public bool AddImagesToProject
@@ -612,7 +613,7 @@ namespace InSight.UiMain.UiCamera
             // logged.
             if (!await project.TryAddImages(fileList, true))
             {
-                _ = PopupMessage.Show(-1, Strings.Lookup("Message.Title", "Camera"), Strings.Lookup("Message.Message", "Failed adding image to the project"));
+                _ = PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Message.Title", "Camera"), Strings.Lookup("Message.Message", "Failed adding image to the project"));
                 Logger.LogWarning("Unable to add all images to project");
                 return;
             }

@@ -1,4 +1,5 @@
 using Caliburn.Micro;
+using InSight.Definitions;
 using InSight.EventGroups;
 using InSight.FileManagement;
 using InSight.Import;
@@ -364,7 +365,7 @@ namespace InSight.UiMain.UiCopyView
                                                 .ToList();
             if (sourceFileList.Count == 0)
             {
-                PopupMessage.Show(-1, "File Copying", "No files to copy", null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, "File Copying", "No files to copy", null, true);
                 return;
             }
 
@@ -376,11 +377,11 @@ namespace InSight.UiMain.UiCopyView
                     break;
 
                 case FileCopyManager.ReturnCode.JobAlreadyRunning:
-                    PopupMessage.Show(-1, "File Copying", "Unable to start copying.\nJob is already running", null, true);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, "File Copying", "Unable to start copying.\nJob is already running", null, true);
                     break;
 
                 case FileCopyManager.ReturnCode.DestinationDirectoryDoesNotExist:
-                    PopupMessage.Show(-1, "File Copying", "Unable to start copying.\nDestination directory does not exist", null, true);
+                    PopupMessage.Show(MessageNumber.NoMessageNumber, "File Copying", "Unable to start copying.\nDestination directory does not exist", null, true);
                     break;
             }
         }
@@ -427,7 +428,7 @@ namespace InSight.UiMain.UiCopyView
                 builder.AppendLine($"  Files already copied: {result.FilesAlreadyExistList.Count}");
             }
 
-            PopupMessage.Show(-1, Strings.Lookup("Generic", "File Copy"), builder.ToString(), null, false);
+            PopupMessage.Show(MessageNumber.NoMessageNumber, Strings.Lookup("Generic", "File Copy"), builder.ToString(), null, false);
 
             // On success the list is cleared to null so the next visit searches the destination
             // again, and the view closes.
@@ -491,7 +492,7 @@ namespace InSight.UiMain.UiCopyView
             {
                 _progressBar?.Close();
 
-                PopupMessage.Show(-1, "Search for IIQ files", "Search is already in progress", null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, "Search for IIQ files", "Search is already in progress", null, true);
                 return;
             }
 
@@ -544,7 +545,7 @@ namespace InSight.UiMain.UiCopyView
             {
                 _progressBar?.Close();
 
-                PopupMessage.Show(-1, "Search for IIQ files", "Search is already in progress", null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, "Search for IIQ files", "Search is already in progress", null, true);
                 return;
             }
 
@@ -1010,7 +1011,7 @@ namespace InSight.UiMain.UiCopyView
             }
             else
             {
-                PopupMessage.Show(-1, "Copy Files", "Folder does not exist" + "\n\n" + folder, null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, "Copy Files", "Folder does not exist" + "\n\n" + folder, null, true);
             }
         }
 
@@ -1023,7 +1024,7 @@ namespace InSight.UiMain.UiCopyView
             }
             else
             {
-                PopupMessage.Show(-1, "Copy Files", "Folder does not exist" + "\n\n" + folder, null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, "Copy Files", "Folder does not exist" + "\n\n" + folder, null, true);
             }
         }
 

@@ -1,5 +1,6 @@
 using Caliburn.Micro;
 using InSight.Calibrations;
+using InSight.Definitions;
 using InSight.EventGroups;
 using InSight.ImageFiles;
 using InSight.Preview;
@@ -187,7 +188,7 @@ namespace InSight.UiMain.UiImageInfoView
       }
       catch (Exception e)
       {
-        PopupMessage.Show(-1, "Color Profiles", "Unable to read color profiles", null, true);
+        PopupMessage.Show(MessageNumber.NoMessageNumber, "Color Profiles", "Unable to read color profiles", null, true);
         Logger.LogWarning("Unable to read color profiles: " + e.Message);
       }
     }
@@ -334,7 +335,7 @@ namespace InSight.UiMain.UiImageInfoView
       }
       catch (Exception e)
       {
-        PopupMessage.Show(-1, "Film Curves", "Unable to read film curves", null, true);
+        PopupMessage.Show(MessageNumber.NoMessageNumber, "Film Curves", "Unable to read film curves", null, true);
         Logger.LogWarning("Unable to read film curves: " + e.Message);
       }
     }

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using InSight.Definitions;
 using InSight.EventGroups;
 using P1WindowsFoundation.KeyboardManager;
 using System.Collections.ObjectModel;
@@ -466,7 +467,7 @@ class ImageViewModel : MainWindowContents, IViewAware, IDataEventHandler
                     // instead.
                     if (WbItemsRaw.Count == 5)
                     {
-                        PopupMessage.Show(-1, "White Balance", "You can only have 5 points.\nRemove a point to add a new");
+                        PopupMessage.Show(MessageNumber.NoMessageNumber, "White Balance", "You can only have 5 points.\nRemove a point to add a new");
                     }
                     else
                     {

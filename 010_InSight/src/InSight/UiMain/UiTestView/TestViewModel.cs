@@ -10,6 +10,7 @@ using P1WindowsFoundation.UiMessageBox;
 using P1WindowsFoundation.UiProgressBar;
 using P1WindowsFoundation.Window;
 using System.Windows.Threading;
+using InSight.Definitions;
 using InSight.UiMain.UiProgressBar;
 using InSight.UiTestWindow;
 using Caliburn.Micro;
@@ -132,7 +133,7 @@ class TestViewModel : MainWindowContents
                 break;
             case 1:
                 // Uses -1 as the id to test a popup that has no id.
-                PopupMessage.Show(-1,
+                PopupMessage.Show(MessageNumber.NoMessageNumber,
                                   "Test",
                                   "No id",
                                   myWindow:       null,

@@ -14,6 +14,7 @@ using Caliburn.Micro;
 
 using P1WindowsFoundation.UiProgressBar;
 
+using InSight.Definitions;
 using InSight.Project;
 using P1WindowsFoundation.UiMessageBox;
 using P1Infrastructure.Logging;
@@ -810,13 +811,13 @@ namespace InSight.UiMain.UiThumbnailView
                // The flag set by Cancel decides which closing message is shown.
                if (_isCancelled)
                {
-                  PopupMessage.Show(-1, 
+                  PopupMessage.Show(MessageNumber.NoMessageNumber, 
                      Strings.Lookup("Message.Title", "Processing"), 
                      Strings.Lookup("Message.Message", "Processing Cancelled"));
                }
                else
                {
-                  PopupMessage.Show(-1, 
+                  PopupMessage.Show(MessageNumber.NoMessageNumber, 
                      Strings.Lookup("Message.Title", "Processing"), 
                      Strings.Lookup("Message.Message", "Processing Finished"));
                }

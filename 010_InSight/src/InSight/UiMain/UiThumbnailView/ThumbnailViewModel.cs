@@ -5,6 +5,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Input;
 using Caliburn.Micro;
+using InSight.Definitions;
 using InSight.EventGroups;
 using InSight.ImageFiles;
 using InSight.Preview;
@@ -493,7 +494,7 @@ namespace InSight.UiMain.UiThumbnailView
         public void ClearProjectAsk()
         {
 
-            PopupMessage.ShowOKCancel(-1, "Images", "Remove All Images\n\nThe image files themselves are not deleted.\nIt is only the program that forgets about the images.\nThey can always be added again later\n\n\nThis cannot be undone", ClearProject);
+            PopupMessage.ShowOKCancel(MessageNumber.NoMessageNumber, "Images", "Remove All Images\n\nThe image files themselves are not deleted.\nIt is only the program that forgets about the images.\nThey can always be added again later\n\n\nThis cannot be undone", ClearProject);
         }
 
         public void ClearProject()

@@ -1,4 +1,5 @@
 using Caliburn.Micro;
+using InSight.Definitions;
 using InSight.UiSettings.DataObjectSettings;
 using P1Infrastructure.DataEvents;
 using P1Infrastructure.DataEventStorage;
@@ -159,7 +160,7 @@ class ImportExportViewModel : UiWindow
         return true;
     }
 
-    PopupMessage.Show(-1, _popupWindowTitle, Strings.Lookup("Message.Message", "Please select at least one group"), Window, true);
+    PopupMessage.Show(MessageNumber.NoMessageNumber, _popupWindowTitle, Strings.Lookup("Message.Message", "Please select at least one group"), Window, true);
 
     return false;
   }

@@ -10,6 +10,7 @@ using P1WindowsFoundation.UiCommon;
 using P1Infrastructure.Logging;
 using P1Infrastructure.Localization;
 using InSight.Camera;
+using InSight.Definitions;
 using P1WindowsFoundation.KeyboardManager;
 using Screen = Caliburn.Micro.Screen;
 using P1WindowsFoundation.UiMessageBox;
@@ -128,7 +129,7 @@ namespace InSight.UiMain.UiCamera.Dialogs
         {
             if (TransferInProgress)
             {
-                PopupMessage.Show(-1, "File Transfer", "File transfer in progress",null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, "File Transfer", "File transfer in progress",null, true);
             }
             else
             {
@@ -237,7 +238,7 @@ namespace InSight.UiMain.UiCamera.Dialogs
             }
             catch (Exception e)
             {
-                PopupMessage.Show(-1, "Camera", "Unable to obtain file list",null, true);
+                PopupMessage.Show(MessageNumber.NoMessageNumber, "Camera", "Unable to obtain file list",null, true);
                 Logger.LogWarning("Exception: " + e.Message);
             }
 

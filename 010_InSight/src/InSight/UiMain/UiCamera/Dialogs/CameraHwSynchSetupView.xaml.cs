@@ -9,6 +9,7 @@ using System.Windows;
 using System.Windows.Threading;
 using Caliburn.Micro;
 using InSight.Camera;
+using InSight.Definitions;
 using InSight.EventGroups;
 using InSight.UiMain.UiProgressBar;
 using P1Infrastructure.DataEvents;
@@ -271,7 +272,7 @@ namespace InSight.UiMain.UiCamera.Dialogs
         {
             if (!EnableHwSynchronization)
             {
-                await PopupMessage.Show(-1, TitleBar.WindowTitle, "Hardware synchronization is not enabled.");
+                await PopupMessage.Show(MessageNumber.NoMessageNumber, TitleBar.WindowTitle, "Hardware synchronization is not enabled.");
                 return;
             }
 
@@ -484,7 +485,7 @@ namespace InSight.UiMain.UiCamera.Dialogs
             if (!EnableHwSynchronization)
             {
                 // Not awaited, so the method returns while the popup is still showing.
-                PopupMessage.Show(-1, TitleBar.WindowTitle, "Hardware synchronization is not enabled.");
+                PopupMessage.Show(MessageNumber.NoMessageNumber, TitleBar.WindowTitle, "Hardware synchronization is not enabled.");
                 return;
             }
             Logger.LogDebug("HW Trigger Auto: Starting auto-detection of lead camera");

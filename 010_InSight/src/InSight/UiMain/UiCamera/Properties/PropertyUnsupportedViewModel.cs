@@ -1,3 +1,4 @@
+using InSight.Definitions;
 using P1WindowsFoundation.KeyboardManager;
 using P1WindowsFoundation.UiMessageBox;
 using P1WindowsFoundation.UiCommon;
@@ -26,7 +27,7 @@ namespace InSight.UiMain.UiCamera.Properties
       /// </summary>
       public override bool IsTextBoxTextValid(string text, TextBoxValidationAction validationType, bool showMessage = false)
       {
-         PopupMessage.Show(-1, "Property Value", "The property type " + _propertySpecification.Value.Type.ToString() + " is not supported for write", null, false);
+         PopupMessage.Show(MessageNumber.NoMessageNumber, "Property Value", "The property type " + _propertySpecification.Value.Type.ToString() + " is not supported for write", null, false);
          return false;             
       }
    }
