@@ -103,10 +103,10 @@ internal class ImageMetaData
             // GetRawCaptureUInt32Tag? gives a kinda 'pseudo' formatted tag, as it's coming as hex.
             // But we can just read it as uint instead, it'll read the raw tag value.
             tag = GetTag(image, new TagId(TagType.RawCapture, 0x212), nameof(BlackTimeStamp));
-            BlackTimeStamp = (uint)(tag?.UIntValue ?? 0);
+            BlackTimeStamp = tag?.UIntValue ?? 0;
 
             tag = GetTag(image, new TagId(TagType.RawCapture, 0x112), nameof(CaptureTimeStamp));
-            CaptureTimeStamp = (uint)(tag?.UIntValue ?? 0);
+            CaptureTimeStamp = tag?.UIntValue ?? 0;
 
             tag = GetTag(image, new TagId(TagType.RawCapture, (uint)RawCaptureTag.kRawCapTagImageFrameTemperature), nameof(ImageFrameTemperature));
             ImageFrameTemperature = tag?.DoubleValue ?? 0;
@@ -143,7 +143,7 @@ internal class ImageMetaData
             InitGpsData(image, metaData);
             InitImuData(image);
             // A failed lookup gives a null result, which becomes GpsEventId 0.
-            GpsEventId = (uint)RunSafe(image.GetGpsEventId, nameof(GpsEventId)).GetValueOrDefault();
+            GpsEventId = RunSafe(image.GetGpsEventId, nameof(GpsEventId)).GetValueOrDefault();
 
             return true;
         }

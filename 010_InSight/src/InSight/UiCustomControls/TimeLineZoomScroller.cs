@@ -609,7 +609,7 @@ namespace InSight.UiCustomControls
             _thumbPos2 = (_thumbPos2 > _thumbPos1 + kMouseWheelDeltaResolution) ? _thumbPos2 - kMouseWheelDeltaResolution : _thumbPos2;
          }
          SetThumbProportionalPositions(_thumbPos1, _thumbPos2);
-         _zoomDirection = GetZoomDirection((double)e.Delta);
+         _zoomDirection = GetZoomDirection(e.Delta);
          _scrollDirection = ScrollDirection.None;
          UpdateInteractionStatus();
       }
@@ -732,8 +732,8 @@ namespace InSight.UiCustomControls
                xSum += point.X;
                ySum += point.Y;
             }
-            xAverage = (xSum / (float)_mousePath.Count);
-            yAverage = (ySum / (float)_mousePath.Count);
+            xAverage = (xSum / _mousePath.Count);
+            yAverage = (ySum / _mousePath.Count);
          }
       }
 

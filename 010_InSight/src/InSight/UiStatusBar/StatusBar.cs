@@ -46,7 +46,7 @@ namespace InSight.UiStatusBar
         /// Event start times are sent relative to this process-wide reference, so 0 means the
         /// moment the class was first used.
         /// </summary>
-        static long _referenceTimeMs = (long)DateTimeOffset.Now.ToUnixTimeMilliseconds();
+        static long _referenceTimeMs = DateTimeOffset.Now.ToUnixTimeMilliseconds();
         static int _id = 1;
         /// <summary>
         /// Entries are never removed, so every id stays in the list for the life of the process.

@@ -142,9 +142,9 @@ namespace InSight.Camera.Services
                 // synchronization is enabled. Every other camera is set to Off, not Default.
                 var isLeadCamera = !string.IsNullOrEmpty(_cameraEventGroup.LeadCamera.Data) &&
                                    camera.GetId() == _cameraEventGroup.LeadCamera.Data;
-                var triggerValue = (CameraHwTriggerService.TriggerValue)(_cameraEventGroup.EnableHwSynchronization.Data && isLeadCamera
+                var triggerValue = _cameraEventGroup.EnableHwSynchronization.Data && isLeadCamera
                     ? CameraHwTriggerService.TriggerValue.kTriggerOn
-                    : CameraHwTriggerService.TriggerValue.kTriggerOff);
+                    : CameraHwTriggerService.TriggerValue.kTriggerOff;
 
                 if (_cameraHwTriggerService.SetHwTrigger(camera, triggerValue))
                 {

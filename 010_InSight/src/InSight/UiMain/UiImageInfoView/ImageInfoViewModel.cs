@@ -918,7 +918,7 @@ namespace InSight.UiMain.UiImageInfoView
             dateTimeOriginal = parts[0].Replace(":", "/") + " " + parts[1];
             // The camera time is parsed as if it were UTC and kept in UTC, so no local-time shift
             // is applied to it.
-            dateTimeOriginal = DateTime.Parse(dateTimeOriginal, CultureInfo.InvariantCulture, (DateTimeStyles)(DateTimeStyles.AssumeUniversal | DateTimeStyles.AdjustToUniversal)).ToString("dd/MM/yyyy HH:mm:ss");
+            dateTimeOriginal = DateTime.Parse(dateTimeOriginal, CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal | DateTimeStyles.AdjustToUniversal).ToString("dd/MM/yyyy HH:mm:ss");
           }
           catch(Exception e)
           {

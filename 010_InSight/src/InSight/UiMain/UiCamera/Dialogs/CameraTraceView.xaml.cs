@@ -274,7 +274,7 @@ namespace InSight.UiMain.UiCamera.Dialogs
             try
             {
                 _cameraProxy.Camera.SetProperty(1027297, (PropertyValue)1u);
-                var value = new PropertyValue(PropertyType.kBool){IntValue = (long?)PropertyValue.kTrue };
+                var value = new PropertyValue(PropertyType.kBool){IntValue = PropertyValue.kTrue };
 
                 // Checked before the thread starts, so a camera without trace support never gets a
                 // listener.
@@ -310,7 +310,7 @@ namespace InSight.UiMain.UiCamera.Dialogs
         {
             try
             {
-                var value = new PropertyValue(PropertyType.kBool) { IntValue = (long?)PropertyValue.kTrue };
+                var value = new PropertyValue(PropertyType.kBool) { IntValue = PropertyValue.kTrue };
                 if (_cameraProxy != null)
                 {
                     // The message is read on the UI thread and then acknowledged with the second

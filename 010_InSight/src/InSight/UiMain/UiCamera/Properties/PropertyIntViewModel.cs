@@ -128,7 +128,7 @@ internal class PropertyIntViewModel : PropertyTextViewModel
       }
 
       // Valid text moves the slider through the field, so the camera is not written during typing.
-      _sliderValue = (long)v;
+      _sliderValue = v;
       NotifyOfPropertyChange(() => SliderValue);
     }
 
