@@ -853,17 +853,17 @@ namespace Fenmetia.Insight.Configuration
 			} else if (node1 is SQLExpressionConstant) {
 				SQLExpressionConstant sQLExpressionConstant = (SQLExpressionConstant)node1;
 				SQLExpressionConstant sQLExpressionConstant2 = (SQLExpressionConstant)node2;
-				bool flag = sQLExpressionConstant.Items.Count == sQLExpressionConstant2.Items.Count;
-				if (flag) {
-					int num = checked(sQLExpressionConstant.Items.Count - 1);
-					for (int i = 0; i <= num; i = checked(i + 1)) {
+				bool constantsMatch = sQLExpressionConstant.Items.Count == sQLExpressionConstant2.Items.Count;
+				if (constantsMatch) {
+					int lastIndex = checked(sQLExpressionConstant.Items.Count - 1);
+					for (int i = 0; i <= lastIndex; i = checked(i + 1)) {
 						if (!ActiveQueryBuilderHelper.AreNodesEqual(sQLExpressionConstant.Items[i], sQLExpressionConstant2.Items[i], caseSensitive)) {
-							flag = false;
+							constantsMatch = false;
 							break;
 						}
 					}
 				}
-				result = flag;
+				result = constantsMatch;
 				return result;
 			} else if (node1 is AstToken) {
 				result = ((AstToken)node1).Token.Equals(((AstToken)node2).Token, ordinalComparison);
@@ -875,23 +875,22 @@ namespace Fenmetia.Insight.Configuration
 					result = (sQLExpressionFunction2.Params == null);
 					return result;
 				}
-				bool flag2 = sQLExpressionFunction.Params.Count == sQLExpressionFunction2.Params.Count;
-				bool flag3 = flag2;
-				if (flag3) {
+				bool functionsMatch = sQLExpressionFunction.Params.Count == sQLExpressionFunction2.Params.Count;
+				if (functionsMatch) {
 					// Function names are always compared case-insensitively, whatever the
 					// caseSensitive argument says.
-					flag2 = sQLExpressionFunction.Name.QualifiedName.Equals(sQLExpressionFunction2.Name.QualifiedName, StringHelper.GetOrdinalComparison(false));
+					functionsMatch = sQLExpressionFunction.Name.QualifiedName.Equals(sQLExpressionFunction2.Name.QualifiedName, StringHelper.GetOrdinalComparison(false));
 				}
-				if (flag2) {
-					int num2 = checked(sQLExpressionFunction.Params.Count - 1);
-					for (int j = 0; j <= num2; j = checked(j + 1)) {
+				if (functionsMatch) {
+					int lastIndex = checked(sQLExpressionFunction.Params.Count - 1);
+					for (int j = 0; j <= lastIndex; j = checked(j + 1)) {
 						if (!ActiveQueryBuilderHelper.AreNodesEqual(sQLExpressionFunction.Params[j], sQLExpressionFunction2.Params[j], caseSensitive)) {
-							flag2 = false;
+							functionsMatch = false;
 							break;
 						}
 					}
 				}
-				result = flag2;
+				result = functionsMatch;
 				return result;
 			} else if (node1 is SQLExpressionTypeCast) {
 				result = (ActiveQueryBuilderHelper.AreNodesEqual(((SQLExpressionTypeCast)node1).LExpression, ((SQLExpressionTypeCast)node2).LExpression, caseSensitive) && ActiveQueryBuilderHelper.AreNodesEqual(((SQLExpressionTypeCast)node1).CastToType, ((SQLExpressionTypeCast)node2).CastToType, caseSensitive));
@@ -903,8 +902,8 @@ namespace Fenmetia.Insight.Configuration
 					result = false;
 					return result;
 				}
-				int num3 = checked(items.Count - 1);
-				for (int k = 0; k <= num3; k = checked(k + 1)) {
+				int lastIndex = checked(items.Count - 1);
+				for (int k = 0; k <= lastIndex; k = checked(k + 1)) {
 					if (!ActiveQueryBuilderHelper.AreNodesEqual(items[k], items2[k], caseSensitive)) {
 						result = false;
 						return result;
@@ -921,15 +920,14 @@ namespace Fenmetia.Insight.Configuration
 				if (node1 is SQLExpressionAggregate) {
 					SQLExpressionAggregate sQLExpressionAggregate = (SQLExpressionAggregate)node1;
 					SQLExpressionAggregate sQLExpressionAggregate2 = (SQLExpressionAggregate)node2;
-					bool flag4 = ActiveQueryBuilderHelper.AreNodesEqual(sQLExpressionAggregate.Name, sQLExpressionAggregate2.Name, caseSensitive);
+					bool aggregatesMatch = ActiveQueryBuilderHelper.AreNodesEqual(sQLExpressionAggregate.Name, sQLExpressionAggregate2.Name, caseSensitive);
 					int count = sQLExpressionAggregate.Params.Items.Count;
-					bool flag5 = flag4;
-					if (flag5) {
-						flag4 = (count == sQLExpressionAggregate2.Params.Items.Count);
+					if (aggregatesMatch) {
+						aggregatesMatch = (count == sQLExpressionAggregate2.Params.Items.Count);
 					}
-					if (flag4) {
-						int num4 = checked(sQLExpressionAggregate.Params.Items.Count - 1);
-						for (int l = 0; l <= num4; l = checked(l + 1)) {
+					if (aggregatesMatch) {
+						int lastIndex = checked(sQLExpressionAggregate.Params.Items.Count - 1);
+						for (int l = 0; l <= lastIndex; l = checked(l + 1)) {
 							if (!ActiveQueryBuilderHelper.AreNodesEqual(sQLExpressionAggregate.Params.Items[l], sQLExpressionAggregate2.Params.Items[l], caseSensitive)) {
 								result = false;
 								return result;
@@ -950,12 +948,12 @@ namespace Fenmetia.Insight.Configuration
 				if (node1 is SQLExpressionInSet) {
 					SQLExpressionInSet sQLExpressionInSet = (SQLExpressionInSet)node1;
 					SQLExpressionInSet sQLExpressionInSet2 = (SQLExpressionInSet)node2;
-					bool flag6 = ActiveQueryBuilderHelper.AreNodesEqual(sQLExpressionInSet.LExpression, sQLExpressionInSet2.LExpression, caseSensitive);
-					if (flag6 && sQLExpressionInSet.SetItems.Count == sQLExpressionInSet2.SetItems.Count) {
-						int num5 = checked(sQLExpressionInSet.SetItems.Count - 1);
+					bool operandsMatch = ActiveQueryBuilderHelper.AreNodesEqual(sQLExpressionInSet.LExpression, sQLExpressionInSet2.LExpression, caseSensitive);
+					if (operandsMatch && sQLExpressionInSet.SetItems.Count == sQLExpressionInSet2.SetItems.Count) {
+						int lastIndex = checked(sQLExpressionInSet.SetItems.Count - 1);
 						// Set items are walked by the first set's count, once both sets are known
 						// to hold the same number of items.
-						for (int m = 0; m <= num5; m = checked(m + 1)) {
+						for (int m = 0; m <= lastIndex; m = checked(m + 1)) {
 							if (!ActiveQueryBuilderHelper.AreNodesEqual(sQLExpressionInSet.SetItems[m], sQLExpressionInSet2.SetItems[m], caseSensitive)) {
 								result = false;
 								return result;
@@ -999,16 +997,16 @@ namespace Fenmetia.Insight.Configuration
 		/// </summary>
 		internal static string GetSchemaQualifiedTableName(string name, string defaultSchema)
 		{
-			string str;
-			string result = defaultSchema;
+			string tableName;
+			string schema = defaultSchema;
 			if (name.Contains(".")) {
-				string[] array = name.Split('.');
-				str = array.Last<string>();
-				result = array[checked(unchecked(array.Length) - 2)];
+				string[] parts = name.Split('.');
+				tableName = parts.Last<string>();
+				schema = parts[checked(parts.Length - 2)];
 			} else {
-				str = name;
+				tableName = name;
 			}
-			return result + "." + str;
+			return schema + "." + tableName;
 		}
 
 		internal static bool IsMetadataItemNameEqual(MetadataItem MetadataItem, string name, bool caseSensitive)
