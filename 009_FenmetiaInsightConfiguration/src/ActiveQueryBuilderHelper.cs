@@ -608,11 +608,11 @@ namespace Fenmetia.Insight.Configuration
 			lock (_queryBuilders)
 			{
 				QueryBuilder queryBuilder = ActiveQueryBuilderHelper.GetQueryBuilder(con);
-				string text = ActiveQueryBuilderHelper.SetSQLToLastValidSelectStatement(queryBuilder, sql, true);
+				string prefix = ActiveQueryBuilderHelper.SetSQLToLastValidSelectStatement(queryBuilder, sql, true);
 				ActiveQueryBuilderHelper.FullyQualifySql(queryBuilder, con);
 				// The prefix that precedes the last select is put back in front of the qualified
 				// statement.
-				result = text + queryBuilder.SQL;
+				result = prefix + queryBuilder.SQL;
 			}
 			return result;
 		}
@@ -768,10 +768,9 @@ namespace Fenmetia.Insight.Configuration
 				QueryBuilder queryBuilder = ActiveQueryBuilderHelper.GetQueryBuilder(connection);
 				// Qualifying runs first on the raw text. The last select is then taken again from
 				// the qualified result, and tidied with its prefix put back.
-				string text = ActiveQueryBuilderHelper.FullyQualifySql(sql, connection);
-				text = ActiveQueryBuilderHelper.SetSQLToLastValidSelectStatement(queryBuilder, text);
-				text = (text + ActiveQueryBuilderHelper.TidySQL(queryBuilder, expandVirtualFieldsAndTables));
-				result = text;
+				string qualifiedSql = ActiveQueryBuilderHelper.FullyQualifySql(sql, connection);
+				string prefix = ActiveQueryBuilderHelper.SetSQLToLastValidSelectStatement(queryBuilder, qualifiedSql);
+				result = prefix + ActiveQueryBuilderHelper.TidySQL(queryBuilder, expandVirtualFieldsAndTables);
 			}
 			return result;
 		}
@@ -2445,7 +2444,7 @@ namespace Fenmetia.Insight.Configuration
 					qb.SQL = tuple.Item1;
 					result = tuple.Item2;
 				} else {
-					bool flag = false;
+					bool wholeHasSelect = false;
 					try {
 						// Assigning SQL makes the builder parse again, so the assignment is
 						// skipped when the text is already loaded.
@@ -2453,71 +2452,69 @@ namespace Fenmetia.Insight.Configuration
 							qb.SQL = sql;
 						}
 						if (ActiveQueryBuilderHelper.HasSelect(qb)) {
-							flag = true;
+							wholeHasSelect = true;
 						}
 					} catch (SQLParsingException ex) {
 						ProjectData.SetProjectError(ex);
-						SQLParsingException ex2 = ex;
 						ProjectData.ClearProjectError();
 					}
-					string text = string.Empty;
-					if (!flag) {
+					string prefix = string.Empty;
+					if (!wholeHasSelect) {
 						// The statement did not parse as a whole with a select, so it is split
 						// into lines on the last character of Environment.NewLine, which is the
 						// line feed on Windows. The loop then grows a suffix from the bottom
 						// upward. Take five lines where only lines 4 and 5 form a select. The
 						// suffix "4,5" is the first to report a select, so qb.SQL keeps it. Lines
-						// 1 to 3 are then gathered in text, in their original order, and returned
+						// 1 to 3 are then gathered in prefix, in their original order, and returned
 						// as the prefix.
-						string[] array = sql.Split(System.Environment.NewLine[checked(System.Environment.NewLine.Length - 1)]);
-						string text2 = string.Empty;
-						bool flag2 = false;
+						string[] lines = sql.Split(System.Environment.NewLine[checked(System.Environment.NewLine.Length - 1)]);
+						string suffix = string.Empty;
+						bool selectFound = false;
 						qb.SQL = string.Empty;
-						text = string.Empty;
-						SQLParsingException ex3 = null;
+						prefix = string.Empty;
+						SQLParsingException lastParseError = null;
 						// The walk runs from the last line backward, so the select found is the
-						// last valid one in the script. Once flag2 is set, qb.SQL stops changing
+						// last valid one in the script. Once selectFound is set, qb.SQL stops changing
 						// and every earlier line goes into the returned prefix instead.
-						for (int i = checked(array.Length - 1); i >= 0; i = checked(i + -1)) {
-							text2 = array[i] + System.Environment.NewLine + text2;
+						for (int i = checked(lines.Length - 1); i >= 0; i = checked(i + -1)) {
+							suffix = lines[i] + System.Environment.NewLine + suffix;
 							// A parse failure on a partial suffix is expected while the suffix is
 							// still incomplete. It is remembered and the walk goes on. It is
 							// rethrown only when nothing parsed and the caller passed
 							// throwIfNotSet.
 							try {
-								if (!string.IsNullOrWhiteSpace(text2)) {
-									if (!flag2) {
-										qb.SQL = text2;
-										flag2 = ActiveQueryBuilderHelper.HasSelect(qb);
+								if (!string.IsNullOrWhiteSpace(suffix)) {
+									if (!selectFound) {
+										qb.SQL = suffix;
+										selectFound = ActiveQueryBuilderHelper.HasSelect(qb);
 									} else {
-										text = array[i] + System.Environment.NewLine + text;
+										prefix = lines[i] + System.Environment.NewLine + prefix;
 									}
 								}
-							} catch (SQLParsingException ex4) {
-								ProjectData.SetProjectError(ex4);
-								SQLParsingException ex = ex4;
-								ex3 = ex;
+							} catch (SQLParsingException ex) {
+								ProjectData.SetProjectError(ex);
+								lastParseError = ex;
 								ProjectData.ClearProjectError();
 							}
 						}
 						// If no suffix yielded a select, the whole input becomes the prefix and
 						// the builder is left empty. Callers that prepend the prefix then return
 						// the input unchanged.
-						if (!flag2) {
-							text = sql;
+						if (!selectFound) {
+							prefix = sql;
 							qb.SQL = string.Empty;
 						}
-						if (string.IsNullOrWhiteSpace(qb.SQL) && ex3 != null && throwIfNotSet) {
-							throw ex3;
+						if (string.IsNullOrWhiteSpace(qb.SQL) && lastParseError != null && throwIfNotSet) {
+							throw lastParseError;
 						}
 					}
 					// Only a result whose selected SQL is a literal substring of the input is
 					// cached. If the builder reformatted the text, the result is recomputed on the
 					// next call rather than cached under a key it does not match.
 					if (sql.Contains(qb.SQL)) {
-						cache[sql] = new Tuple<string, string>(qb.SQL, text);
+						cache[sql] = new Tuple<string, string>(qb.SQL, prefix);
 					}
-					result = text;
+					result = prefix;
 				}
 			}
 			return result;
@@ -2560,7 +2557,7 @@ namespace Fenmetia.Insight.Configuration
 			lock (_queryBuilders)
 			{
 				QueryBuilder queryBuilder = ActiveQueryBuilderHelper.GetQueryBuilder(con);
-				string text = ActiveQueryBuilderHelper.SetSQLToLastValidSelectStatement(queryBuilder, sql);
+				string prefix = ActiveQueryBuilderHelper.SetSQLToLastValidSelectStatement(queryBuilder, sql);
 				if (selectMode != QueryTransformerSelectMode.Normal)
 				{
 					QueryTransformer queryTransformer = new QueryTransformer();
@@ -2576,7 +2573,7 @@ namespace Fenmetia.Insight.Configuration
 				}
 				// The non-select prefix that SetSQLToLastValidSelectStatement split off is put
 				// back in front of the rewritten statement.
-				result = text + ActiveQueryBuilderHelper.TidySQL(queryBuilder, true);
+				result = prefix + ActiveQueryBuilderHelper.TidySQL(queryBuilder, true);
 			}
 			return result;
 		}
