@@ -100,12 +100,11 @@ namespace Fenmetia.Insight.Configuration
 					catch (Exception ex)
 					{
 						ProjectData.SetProjectError(ex);
-						Exception ex2 = ex;
 						if (throwExceptions)
 						{
 							throw;
 						}
-						_loadErrors.Add(connection.ConnectionNo, ex2);
+						_loadErrors.Add(connection.ConnectionNo, ex);
 						queryBuilder = null;
 						ProjectData.ClearProjectError();
 					}
@@ -163,13 +162,11 @@ namespace Fenmetia.Insight.Configuration
 				catch (Exception ex)
 				{
 					ProjectData.SetProjectError(ex);
-					Exception ex2 = ex;
-					InsightException ex3 = new InsightException(string.Concat(
+					throw new InsightException(string.Concat(
 						"The provider '", 
 						dataprovider.MetaDataProviderType, 
 						"' could not be loaded."), 
-						ex2);
-					throw ex3;
+						ex);
 				}
 			}
 			return result;
@@ -259,7 +256,7 @@ namespace Fenmetia.Insight.Configuration
 		{
 			if (prefetchParam.PrefetchMode == PrefetchMode.Similar)
 			{
-				string text = string.Empty;
+				string condition = string.Empty;
 				switch (prefetchParam.DataType)
 				{
 				case DataType.Number:
@@ -269,7 +266,7 @@ namespace Fenmetia.Insight.Configuration
 						// Only the first character of the value is kept. A value of "Smith"
 						// becomes LIKE 'S%', so the prefetch returns rows starting with the same
 						// letter.
-						text = string.Concat(
+						condition = string.Concat(
 							"LIKE '", 
 							Strings.Left(Conversions.ToString(prefetchParam.QueryValue), 1), 
 							"%'");
@@ -279,7 +276,7 @@ namespace Fenmetia.Insight.Configuration
 						// A date value is widened to a window of 183 days either side of its date
 						// part, written in the sortable "s" format. For 2000-07-01, that is
 						// "BETWEEN '1999-12-31T00:00:00' AND '2000-12-31T00:00:00'".
-						text = string.Concat(new string[]
+						condition = string.Concat(new string[]
 						{
 							"BETWEEN '", 
 							Conversions.ToDate(prefetchParam.QueryValue).Date.AddDays(-183.0).ToString("s"), 
@@ -295,7 +292,7 @@ namespace Fenmetia.Insight.Configuration
 						// 1000: "BETWEEN 100 AND 1000". A value of zero or below has no
 						// logarithm, so the condition is left as it was.
 						if (Conversions.ToDouble(prefetchParam.QueryValue) > 0.0)
-						text = string.Concat(
+						condition = string.Concat(
 							"BETWEEN ", 
 							Conversions.ToString(Math.Pow(10.0, (double)checked((int)Math.Floor(Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))), 
 							" AND ", 
@@ -303,14 +300,14 @@ namespace Fenmetia.Insight.Configuration
 					}
 					break;
                     case DataType.TextContains:
-					text = string.Concat(
+					condition = string.Concat(
 						"LIKE '", 
 						Strings.Left(Conversions.ToString(prefetchParam.QueryValue), 1), 
 						"%'");
 					break;
 				case DataType.Currency:
 					if (Conversions.ToDouble(prefetchParam.QueryValue) > 0.0)
-					text = string.Concat(
+					condition = string.Concat(
 						"BETWEEN ", 
 						Conversions.ToString(Math.Pow(10.0, (double)checked((int)Math.Floor(Math.Log10(Conversions.ToDouble(prefetchParam.QueryValue)))))), 
 						" AND ", 
@@ -318,7 +315,7 @@ namespace Fenmetia.Insight.Configuration
 					break;
 				case DataType.Date:
 				case DataType.DateTime:
-					text = string.Concat(new string[]
+					condition = string.Concat(new string[]
 					{
 						"BETWEEN '", 
 						Conversions.ToDate(prefetchParam.QueryValue).Date.AddDays(-183.0).ToString("s"), 
@@ -330,9 +327,9 @@ namespace Fenmetia.Insight.Configuration
 				}
 				// If no branch produced a condition, because the data type or value type did not
 				// match, the existing condition string is left as it was.
-				if (!string.IsNullOrWhiteSpace(text))
+				if (!string.IsNullOrWhiteSpace(condition))
 				{
-					QueryColumnListItem.ConditionStrings[0] = text;
+					QueryColumnListItem.ConditionStrings[0] = condition;
 				}
 			}
 			else
@@ -673,55 +670,55 @@ namespace Fenmetia.Insight.Configuration
 				{
 					QueryColumnListItem current = enumerator.Current;
 					string expressionString = current.ExpressionString;
-					int num = checked(dataSourceGroup.Count - 1);
-					for (int num2 = 0; num2 <= num; num2 = checked(num2 + 1))
+					int lastIndex = checked(dataSourceGroup.Count - 1);
+					for (int i = 0; i <= lastIndex; i = checked(i + 1))
 					{
-						bool flag = false;
-						DataSourceBase dataSourceBase = dataSourceGroup[num2];
+						bool qualified = false;
+						DataSourceBase dataSourceBase = dataSourceGroup[i];
 						if (dataSourceBase is DataSource)
 						{
 							DataSource dataSource = (DataSource)dataSourceBase;
 							if (dataSource.MetadataObject != null)
 							{
-								using (IEnumerator<MetadataField> enumerator2 = dataSource.MetadataObject.Items.Fields.GetEnumerator())
+								using (IEnumerator<MetadataField> fieldEnumerator = dataSource.MetadataObject.Items.Fields.GetEnumerator())
 								{
-									while (!flag && enumerator2.MoveNext())
+									while (!qualified && fieldEnumerator.MoveNext())
 									{
-										MetadataField current2 = enumerator2.Current;
+										MetadataField field = fieldEnumerator.Current;
 										// CompareString with false compares binary, so field names
 										// must match in case here, whatever the provider's
 										// setting.
-										if (Operators.CompareString(current2.Name, expressionString, false) == 0)
+										if (Operators.CompareString(field.Name, expressionString, false) == 0)
 										{
 											if (dataSourceBase is DataSourceGroup)
 											{
 												ActiveQueryBuilderHelper.FullyQualifyQueryColumnList(QueryColumnListItems, (DataSourceGroup)dataSourceBase, metadataContainer);
-												flag = true;
+												qualified = true;
 											}
 											else if (dataSourceBase is DataSourceQuery)
 											{
 												// A bare column name is rewritten as "alias.column".
 												// A table with no alias uses its qualified name
 												// instead, for example "dbo.Orders.Id".
-												current.ExpressionString = ((DataSourceQuery)dataSourceBase).Alias + "." + current2.Name;
-												flag = true;
+												current.ExpressionString = ((DataSourceQuery)dataSourceBase).Alias + "." + field.Name;
+												qualified = true;
 											}
 											else if (dataSourceBase is DataSourceObject)
 											{
-												string text = ((DataSourceObject)dataSourceBase).Alias;
-												if (string.IsNullOrEmpty(text))
+												string qualifier = ((DataSourceObject)dataSourceBase).Alias;
+												if (string.IsNullOrEmpty(qualifier))
 												{
-													text = ((DataSourceObject)dataSourceBase).DatabaseObject.QualifiedName;
+													qualifier = ((DataSourceObject)dataSourceBase).DatabaseObject.QualifiedName;
 												}
-												current.ExpressionString = text + "." + current2.Name;
-												flag = true;
+												current.ExpressionString = qualifier + "." + field.Name;
+												qualified = true;
 											}
 										}
 									}
 								}
 							}
 						}
-						if (flag)
+						if (qualified)
 						{
 							break;
 						}
@@ -732,24 +729,24 @@ namespace Fenmetia.Insight.Configuration
 							MetadataItem metadataObjectFromDataSourceObject = ActiveQueryBuilderHelper.GetMetadataObjectFromDataSourceObject((DataSourceObject)dataSourceBase, metadataContainer, false);
 							if (metadataObjectFromDataSourceObject != null)
 							{
-								using (IEnumerator<MetadataField> enumerator3 = metadataObjectFromDataSourceObject.Items.Fields.GetEnumerator())
+								using (IEnumerator<MetadataField> fieldEnumerator = metadataObjectFromDataSourceObject.Items.Fields.GetEnumerator())
 								{
-									while (!flag && enumerator3.MoveNext())
+									while (!qualified && fieldEnumerator.MoveNext())
 									{
-										MetadataField current3 = enumerator3.Current;
-										if (Operators.CompareString(current3.Name, expressionString, false) == 0)
+										MetadataField field = fieldEnumerator.Current;
+										if (Operators.CompareString(field.Name, expressionString, false) == 0)
 										{
-											string text2 = ((DataSourceObject)dataSourceBase).Alias;
-											if (string.IsNullOrEmpty(text2))
+											string qualifier = ((DataSourceObject)dataSourceBase).Alias;
+											if (string.IsNullOrEmpty(qualifier))
 											{
-												text2 = ((DataSourceObject)dataSourceBase).DatabaseObject.QualifiedName;
+												qualifier = ((DataSourceObject)dataSourceBase).DatabaseObject.QualifiedName;
 											}
-											current.ExpressionString = text2 + "." + current3.Name;
-											flag = true;
+											current.ExpressionString = qualifier + "." + field.Name;
+											qualified = true;
 										}
 									}
 								}
-								if (flag)
+								if (qualified)
 								{
 									break;
 								}
@@ -1103,7 +1100,7 @@ namespace Fenmetia.Insight.Configuration
 		private static void AddMetadataRelationships(MetadataContainer metadataContainer, DBModel dbModel, Connection connection)
 		{
 			RelationshipCollection relationshipCollection = new RelationshipCollection();
-			List<Exception> list = new List<Exception>();
+			List<Exception> errors = new List<Exception>();
 			using (IEnumerator<DBTable> enumerator = dbModel.DBTables.GetEnumerator())
 			{
 				while (enumerator.MoveNext())
@@ -1121,15 +1118,14 @@ namespace Fenmetia.Insight.Configuration
 					catch (InsightException ex)
 					{
 						ProjectData.SetProjectError(ex);
-						InsightException ex2 = ex;
-						list.Add(ex2);
+						errors.Add(ex);
 						ProjectData.ClearProjectError();
 					}
 				}
 			}
-			if (list.Any<Exception>())
+			if (errors.Any<Exception>())
 			{
-				throw list.First<Exception>();
+				throw errors.First<Exception>();
 			}
 			bool caseSensitive = connection.DataProvider.CaseSensitive;
 			using (IEnumerator<Relationship> enumerator2 = dbModel.Relationships.GetEnumerator())
@@ -1265,29 +1261,29 @@ namespace Fenmetia.Insight.Configuration
 				{
 					throw new ArgumentException(string.Format("The DataTable '{0}' does not have a valid expression: Virtual Tables cannot refer to themselves.", dbTable.Name));
 				}
-				string text = dbTable.Expression.Text.Trim();
-				if (string.IsNullOrWhiteSpace(text))
+				string expressionText = dbTable.Expression.Text.Trim();
+				if (string.IsNullOrWhiteSpace(expressionText))
 				{
-					result = text;
+					result = expressionText;
 				}
 				else
 				{
 					// A bare SELECT is put in parentheses so it parses as a derived table. Any
 					// other text that is not already parenthesized is stored as is, without
 					// parsing.
-					if (text.StartsWith("SELECT", StringComparison.OrdinalIgnoreCase))
+					if (expressionText.StartsWith("SELECT", StringComparison.OrdinalIgnoreCase))
 					{
-						text = "(" + text + ")";
+						expressionText = "(" + expressionText + ")";
 					}
-					else if (!text.StartsWith("(") || !text.EndsWith(")"))
+					else if (!expressionText.StartsWith("(") || !expressionText.EndsWith(")"))
 					{
-						result = text;
+						result = expressionText;
 						return result;
 					}
 					// Parameters wrapped in braces become literal identifiers before parsing. With
 					// prefix "@", "{@Id}" becomes "@Id_Literal".
-					text = Regex.Replace(text, "{(" + connection.DataProvider.ParameterPrefix + "\\w+)}", "$1_Literal");
-					qb.SQL = text;
+					expressionText = Regex.Replace(expressionText, "{(" + connection.DataProvider.ParameterPrefix + "\\w+)}", "$1_Literal");
+					qb.SQL = expressionText;
 					UnionSubQuery unionSubQuery = null;
 					UnionSubQuery secondSelect = null;
 					// With several union parts, the part that selects one of the table's model
@@ -1363,10 +1359,8 @@ namespace Fenmetia.Insight.Configuration
 				catch (SQLParsingException ex)
 				{
 					ProjectData.SetProjectError(ex);
-					SQLParsingException ex2 = ex;
 					string message = string.Format("The DataTable '{0}' does not have a valid expression.", dbTable.Alias);
-					InsightException ex3 = new InsightException(message, ex2);
-					throw ex3;
+					throw new InsightException(message, ex);
 				}
 			}
 			return metadataObjectFromDBTable;
@@ -1379,19 +1373,18 @@ namespace Fenmetia.Insight.Configuration
 
 		internal static void BuildMetadataTable(QueryBuilder qb, DBTable dbTable, Connection connection, MetadataLoadType loadType, int schemaCacheKey)
 		{
-			MetadataObject metadataObject2 = ActiveQueryBuilderHelper.AddMetadataTable(qb, dbTable, connection);
+			MetadataObject metadataObject = ActiveQueryBuilderHelper.AddMetadataTable(qb, dbTable, connection);
 			try
 			{
-				if (metadataObject2 != null)
+				if (metadataObject != null)
 				{
-					ActiveQueryBuilderHelper.AddMetadataFields(metadataObject2, dbTable.DBColumns, connection, loadType, schemaCacheKey);
+					ActiveQueryBuilderHelper.AddMetadataFields(metadataObject, dbTable.DBColumns, connection, loadType, schemaCacheKey);
 				}
 			}
 			catch (Exception ex)
 			{
 				ProjectData.SetProjectError(ex);
-				Exception ex2 = ex;
-				throw new InsightException(string.Format("Error loading DataColumns for the DataTable '{0}'.", dbTable.Alias), ex2);
+				throw new InsightException(string.Format("Error loading DataColumns for the DataTable '{0}'.", dbTable.Alias), ex);
 			}
 		}
 
@@ -1494,21 +1487,21 @@ namespace Fenmetia.Insight.Configuration
 					// A column counts as having an expression only if the expression text differs
 					// from its name. A column whose expression is just its own name stays a plain
 					// field.
-					bool flag = dBColumn.Expression != null && !dBColumn.Expression.Text.Equals(dBColumn.Name, connection.OrdinalStringComparison);
-					bool flag2 = false;
+					bool hasExpression = dBColumn.Expression != null && !dBColumn.Expression.Text.Equals(dBColumn.Name, connection.OrdinalStringComparison);
+					bool isNewField = false;
 					MetadataField metadataField = table.Items.GetFieldByName(dBColumn.Name);
 					if (metadataField == null)
 					{
 						metadataField = table.AddField(dBColumn.Name);
-						flag2 = true;
+						isNewField = true;
 					}
-					if (flag)
+					if (hasExpression)
 					{
 						string fixedExpressionText = ActiveQueryBuilderHelper.GetFixedExpressionText(dBColumn.Expression.Text, connection.DataProvider.ParameterPrefix);
 						// A new field takes the expression. An existing database field with the
 						// same name must already carry the identical expression, or the model
 						// conflicts with the database and loading stops.
-						if (flag2)
+						if (isNewField)
 						{
 							metadataField.Expression = fixedExpressionText;
 						}
@@ -1626,18 +1619,18 @@ namespace Fenmetia.Insight.Configuration
 				{
 					while (enumerator.MoveNext())
 					{
-						string text = ActiveQueryBuilderHelper.GetTablePath(enumerator.Current, metadataContainer, dataSource, caseSensitive);
-						if (!string.IsNullOrWhiteSpace(text))
+						string path = ActiveQueryBuilderHelper.GetTablePath(enumerator.Current, metadataContainer, dataSource, caseSensitive);
+						if (!string.IsNullOrWhiteSpace(path))
 						{
 							if (treeNode.Data is DataSourceObject && ((DataSourceObject)treeNode.Data).DatabaseObject != null)
 							{
-								text = ((DataSourceObject)treeNode.Data).DatabaseObject.QualifiedName + ";" + text;
+								path = ((DataSourceObject)treeNode.Data).DatabaseObject.QualifiedName + ";" + path;
 							}
 							else
 							{
-								text = treeNode.Data.DataSourceName + ";" + text;
+								path = treeNode.Data.DataSourceName + ";" + path;
 							}
-							result = text;
+							result = path;
 							return result;
 						}
 					}
@@ -1832,7 +1825,7 @@ namespace Fenmetia.Insight.Configuration
 
 		internal static IEnumerable<MetadataObject> GetMetadataObjectsFromDataSourceObjects(DataSourceGroup dataSourceObjects, MetadataContainer metadataContainer, bool caseSensitive)
 		{
-			List<MetadataObject> list = new List<MetadataObject>();
+			List<MetadataObject> metadataObjects = new List<MetadataObject>();
 			using (List<DataSourceBase>.Enumerator enumerator = dataSourceObjects.Items.GetEnumerator())
 			{
 				while (enumerator.MoveNext())
@@ -1843,13 +1836,13 @@ namespace Fenmetia.Insight.Configuration
 						MetadataObject metadataObjectFromDataSourceObject = ActiveQueryBuilderHelper.GetMetadataObjectFromDataSourceObject((DataSourceObject)current, metadataContainer, caseSensitive);
 						if (metadataObjectFromDataSourceObject != null)
 						{
-							list.Add(metadataObjectFromDataSourceObject);
+							metadataObjects.Add(metadataObjectFromDataSourceObject);
 						}
 					}
 					else if (current is DataSourceQuery)
 					{
 						DataSourceQuery dataSourceQuery = (DataSourceQuery)current;
-						list.AddRange(ActiveQueryBuilderHelper.GetMetadataObjectsFromDataSourceObjects(dataSourceQuery.Query.FirstSelect().FromClause, metadataContainer, caseSensitive));
+						metadataObjects.AddRange(ActiveQueryBuilderHelper.GetMetadataObjectsFromDataSourceObjects(dataSourceQuery.Query.FirstSelect().FromClause, metadataContainer, caseSensitive));
 						dataSourceQuery = null;
 					}
 					else
@@ -1858,11 +1851,11 @@ namespace Fenmetia.Insight.Configuration
 						{
 							throw new NotImplementedException();
 						}
-						list.AddRange(ActiveQueryBuilderHelper.GetMetadataObjectsFromDataSourceObjects((DataSourceGroup)current, metadataContainer, caseSensitive));
+						metadataObjects.AddRange(ActiveQueryBuilderHelper.GetMetadataObjectsFromDataSourceObjects((DataSourceGroup)current, metadataContainer, caseSensitive));
 					}
 				}
 			}
-			return list;
+			return metadataObjects;
 		}
 
 		internal static MetadataObject GetMetadataObjectFromDBTable(MetadataContainer metadataContainer, DBTable dbTable, bool caseSensitive)
@@ -1880,16 +1873,16 @@ namespace Fenmetia.Insight.Configuration
 			else
 			{
 				tablesToSearch = TableSearchType.OnlyRealTables;
-				string str;
+				string schemaPrefix;
 				if (!string.IsNullOrWhiteSpace(dbTable.Schema))
 				{
-					str = dbTable.Schema + ".";
+					schemaPrefix = dbTable.Schema + ".";
 				}
 				else
 				{
-					str = string.Empty;
+					schemaPrefix = string.Empty;
 				}
-				name = str + dbTable.TableName;
+				name = schemaPrefix + dbTable.TableName;
 			}
 			return ActiveQueryBuilderHelper.GetMetadataObjectFromName(metadataContainer, name, caseSensitive, false, tablesToSearch);
 		}
@@ -1906,16 +1899,16 @@ namespace Fenmetia.Insight.Configuration
 			else
 			{
 				tablesToSearch = TableSearchType.OnlyRealTables;
-				string str;
+				string schemaPrefix;
 				if (!string.IsNullOrWhiteSpace(dbTable.Schema))
 				{
-					str = dbTable.Schema + ".";
+					schemaPrefix = dbTable.Schema + ".";
 				}
 				else
 				{
-					str = string.Empty;
+					schemaPrefix = string.Empty;
 				}
-				name = str + dbTable.TableName;
+				name = schemaPrefix + dbTable.TableName;
 			}
 			return ActiveQueryBuilderHelper.GetMetadataObjectFromName(metadataContainer, name, caseSensitive, false, tablesToSearch);
 		}
@@ -2595,14 +2588,14 @@ namespace Fenmetia.Insight.Configuration
 			SQLTable controlOwner = default(SQLTable);
 			DBModel dbModel = qbContext.Connection.GetDBModel();
 			SQLTable tableDefintionFromDbTable = default(SQLTable);
-			int num = 0;
+			int pathIndex = 0;
 			foreach (IDBTable current in queryItem.Path)
 			{
 				// After the first table in the path, a table with an explicit alias must match
 				// that alias exactly. This stops a second join to the same table from being folded
 				// into the first.
-				bool flag = num > 0 && !string.IsNullOrWhiteSpace(current.Alias);
-				tableDefintionFromDbTable = ActiveQueryBuilderHelper.GetTableDefintionFromDbTable(qbContext, current, flag);
+				bool exactMatch = pathIndex > 0 && !string.IsNullOrWhiteSpace(current.Alias);
+				tableDefintionFromDbTable = ActiveQueryBuilderHelper.GetTableDefintionFromDbTable(qbContext, current, exactMatch);
 				if (tableDefintionFromDbTable.DataSource == null)
 				{
 					// A table not yet in the FROM clause can only be joined from the previous
@@ -2626,7 +2619,6 @@ namespace Fenmetia.Insight.Configuration
 					catch (InsightException ex)
 					{
 						ProjectData.SetProjectError(ex);
-						InsightException ex2 = ex;
 						queryItem.IsValid = false;
 						ProjectData.ClearProjectError();
 						break;
@@ -2634,7 +2626,7 @@ namespace Fenmetia.Insight.Configuration
 				}
 				// Each resolved table becomes the join source for the next step of the path.
 				controlOwner = tableDefintionFromDbTable;
-				num = checked(num + 1);
+				pathIndex = checked(pathIndex + 1);
 			}
 			if (queryItem.IsValid)
 			{
@@ -2737,8 +2729,8 @@ namespace Fenmetia.Insight.Configuration
 			// Counts the select items that were meant to be added and are still valid. If the
 			// query has fewer selected columns than that, it is treated as a partial failure and
 			// the call throws.
-			int num = itemDefinitions.Count((QueryItem item) => item.IsValid && !item.IsSkipped && !item.IsFunction);
-			if (!queryBuilder.Query.FirstSelect().QueryColumnList.Items.Where((QueryColumnListItem item) => item.Select).HasAtLeast(num))
+			int expectedSelectCount = itemDefinitions.Count((QueryItem item) => item.IsValid && !item.IsSkipped && !item.IsFunction);
+			if (!queryBuilder.Query.FirstSelect().QueryColumnList.Items.Where((QueryColumnListItem item) => item.Select).HasAtLeast(expectedSelectCount))
 				throw new InsightException("Error setting select items for query: not all select items could be set.");
 		}
 
@@ -2764,7 +2756,7 @@ namespace Fenmetia.Insight.Configuration
 			string pattern = "\\s\\d+$";
 			string alias = toTable.Alias;
 			Match match = Regex.Match(alias, pattern);
-			string text = alias.Substring(0, checked(alias.Length - match.Length));
+			string aliasBase = alias.Substring(0, checked(alias.Length - match.Length));
 			// Assumes the source table exists in the model under its schema and short name. The
 			// indexer result is used without a null check.
 			IEnumerable<IRelationship> relationshipsForTable = model.DBTables[fromTable.MetadataTable.SchemaName(), fromTable.MetadataTable.ShortName(), caseSensitive].GetRelationships();
@@ -2773,7 +2765,7 @@ namespace Fenmetia.Insight.Configuration
 				while (enumerator.MoveNext())
 				{
 					Relationship relation = (Relationship)enumerator.Current;
-					if (Operators.CompareString(relation.GetDisplayName(true), text, false) == 0)
+					if (Operators.CompareString(relation.GetDisplayName(true), aliasBase, false) == 0)
 					{
 						relationship = relation;
 						break;
@@ -2831,25 +2823,25 @@ namespace Fenmetia.Insight.Configuration
 				{
 					throw new InsightException(string.Format("Unable to join from table {0} to table {1}", fromTable.MetadataTable.ShortName(), alias));
 				}
-				string text2;
+				string fromAlias;
 				try
 				{
 					// If the alias had no numeric suffix, the relationship's display name becomes
 					// the alias of the new joined source.
-					if (relationship != null && Operators.CompareString(text, alias, false) == 0)
+					if (relationship != null && Operators.CompareString(aliasBase, alias, false) == 0)
 					{
 						alias = relationship.GetDisplayName(true);
 					}
-					text2 = fromTable.Alias;
-					if (text2 == null)
+					fromAlias = fromTable.Alias;
+					if (fromAlias == null)
 					{
-						text2 = "";
+						fromAlias = "";
 					}
 					// BeginUpdate and EndUpdate bracket the join, so the builder rebuilds its SQL
 					// once. EndUpdate sits in finally so a failing join still leaves the builder
 					// out of update mode.
 					qbContext.QueryBuilder.BeginUpdate();
-					sQLTable.DataSource = ActiveQueryBuilderHelper.AddJoin(qbContext.FirstSelect, fromTable, sQLTable, text2, alias, caseSensitive);
+					sQLTable.DataSource = ActiveQueryBuilderHelper.AddJoin(qbContext.FirstSelect, fromTable, sQLTable, fromAlias, alias, caseSensitive);
 					if (sQLTable.MetadataTable == null)
 					{
 						sQLTable.MetadataTable = ActiveQueryBuilderHelper.GetMetadataObjectFromDataSource(sQLTable.DataSource, qbContext);
