@@ -20,20 +20,19 @@ namespace Fenmetia.Insight.Configuration
         public static DataType GetDataTypeFromType(Type type)
         {
             DataType result = default(DataType);
-            Type type2 = type;
-            if (type2 == typeof(string))
+            if (type == typeof(string))
             {
                 result = DataType.String;
             }
-            else if (type2 == typeof(double) || type2 == typeof(int) || type2 == typeof(decimal) || type2 == typeof(byte) || type2 == typeof(short) || type2 == typeof(int) || type2 == typeof(long) || type2 == typeof(sbyte) || type2 == typeof(float))
+            else if (type == typeof(double) || type == typeof(int) || type == typeof(decimal) || type == typeof(byte) || type == typeof(short) || type == typeof(int) || type == typeof(long) || type == typeof(sbyte) || type == typeof(float))
             {
                 result = DataType.Number;
             }
-            else if (type2 == typeof(bool))
+            else if (type == typeof(bool))
             {
                 result = DataType.BOOL;
             }
-            else if (type2 == typeof(DateTime))
+            else if (type == typeof(DateTime))
             {
                 result = DataType.Date;
             }
@@ -43,8 +42,7 @@ namespace Fenmetia.Insight.Configuration
         public static Type GetTypeFromDataType(DataType datatype)
         {
             Type result = typeof(object);
-            DataType datatype2 = datatype;
-            switch (datatype2)
+            switch (datatype)
             {
                 case DataType.String:
                     result = typeof(string);
@@ -74,56 +72,54 @@ namespace Fenmetia.Insight.Configuration
             }
             else
             {
-                var flag = true;
+                var isValid = true;
                 if (!(input is ICollection))
                 {
-                    var dataType2 = excelDataType;
-                    
-                    switch (dataType2)
+                    switch (excelDataType)
                     {
                         case DataType.String:
-                            flag = true;
+                            isValid = true;
                             break;
                         case DataType.Number:
-                            double num;
-                            if (!double.TryParse(input.ToString(), out num))
+                            double number;
+                            if (!double.TryParse(input.ToString(), out number))
                             {
-                                flag = false;
+                                isValid = false;
                             }
                             break;
                         case DataType.Date:
                         case DataType.DateTime:
                             if (Versioned.IsNumeric(RuntimeHelpers.GetObjectValue(input)))
                             {
-                                flag = ((Conversions.ToDouble(input) >= MinDaysToAdd) & (Conversions.ToDouble(input) <= MaxDaysToAdd));
+                                isValid = ((Conversions.ToDouble(input) >= MinDaysToAdd) & (Conversions.ToDouble(input) <= MaxDaysToAdd));
                             }
                             else
                             {
                                 var dt = default(DateTime);
                                 if (!DateTime.TryParse(input.ToString(), out dt))
                                 {
-                                    flag = false;
+                                    isValid = false;
                                 }
                             }
                             break;
                         case DataType.BOOL:
-                            var str = input.ToString().ToUpper();
-			     if ((Operators.CompareString(str, "1", false) == 0) || (Operators.CompareString(str, "TRUE", false) == 0) || (Operators.CompareString(str, "0", false) == 0) || (Operators.CompareString(str, "FALSE", false) == 0))
+                            var upperText = input.ToString().ToUpper();
+			     if ((Operators.CompareString(upperText, "1", false) == 0) || (Operators.CompareString(upperText, "TRUE", false) == 0) || (Operators.CompareString(upperText, "0", false) == 0) || (Operators.CompareString(upperText, "FALSE", false) == 0))
                             {
-                                flag = true;
+                                isValid = true;
                             }
                             else
                             {
-                                var flag2 = false;
-                                if (!bool.TryParse(input.ToString(), out flag2))
+                                var parsed = false;
+                                if (!bool.TryParse(input.ToString(), out parsed))
                                 {
-                                    flag = false;
+                                    isValid = false;
                                 }
                             }
                             break;
                     }
                 }
-                result = flag;
+                result = isValid;
             }
             return result;
         }
@@ -139,50 +135,49 @@ namespace Fenmetia.Insight.Configuration
             {
 		if (input is object[,])
                 {
-                    var array = (object[,])input;
-                    var lowerBound = array.GetLowerBound(0);
-                    var upperBound = array.GetUpperBound(0);
-                    for (var i = lowerBound; i <= upperBound; i = checked(i + 1))
+                    var table = (object[,])input;
+                    var firstRow = table.GetLowerBound(0);
+                    var lastRow = table.GetUpperBound(0);
+                    for (var i = firstRow; i <= lastRow; i = checked(i + 1))
                     {
-                        var lowerBound2 = array.GetLowerBound(1);
-                        var upperBound2 = array.GetUpperBound(1);
-                        for (var j = lowerBound2; j <= upperBound2; j = checked(j + 1))
+                        var firstColumn = table.GetLowerBound(1);
+                        var lastColumn = table.GetUpperBound(1);
+                        for (var j = firstColumn; j <= lastColumn; j = checked(j + 1))
                         {
-                            array[i, j] = RuntimeHelpers.GetObjectValue(Convert(RuntimeHelpers.GetObjectValue(array[i, j]), excelDataType));
+                            table[i, j] = RuntimeHelpers.GetObjectValue(Convert(RuntimeHelpers.GetObjectValue(table[i, j]), excelDataType));
                         }
                     }
                 }
                 else if (input is Array)
                 {
-                    var array2 = (Array)input;
-                    if (array2.Rank == 1)
+                    var array = (Array)input;
+                    if (array.Rank == 1)
                     {
-                        var lowerBound3 = array2.GetLowerBound(0);
-                        var upperBound3 = array2.GetUpperBound(0);
-                        for (var k = lowerBound3; k <= upperBound3; k = checked(k + 1))
+                        var lowerBound = array.GetLowerBound(0);
+                        var upperBound = array.GetUpperBound(0);
+                        for (var k = lowerBound; k <= upperBound; k = checked(k + 1))
                         {
-                            array2.SetValue(RuntimeHelpers.GetObjectValue(Convert(RuntimeHelpers.GetObjectValue(array2.GetValue(k)), excelDataType)), k);
+                            array.SetValue(RuntimeHelpers.GetObjectValue(Convert(RuntimeHelpers.GetObjectValue(array.GetValue(k)), excelDataType)), k);
                         }
                     }
                 }
                 else
                 {
- 		var dataType2 = excelDataType;
-                    switch (dataType2)
+ 		switch (excelDataType)
                     {
                         case DataType.String:
                             return input.ToString();
                         case DataType.Number:
-				var value3 = input.ToString();
-                            double num;
+				var numberText = input.ToString();
+                            double number;
                             if (input is DateTime)
                             {
-                                var value = checked(DateAndTime.DateDiff(DateInterval.Day, new DateTime(1900, 1, 1), Conversions.ToDate(input), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 2L);
-                                value3 = value.ToString();
+                                var serialDate = checked(DateAndTime.DateDiff(DateInterval.Day, new DateTime(1900, 1, 1), Conversions.ToDate(input), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 2L);
+                                numberText = serialDate.ToString();
                             }
-                            if (double.TryParse(value3, out num))
+                            if (double.TryParse(numberText, out number))
                             {
-                                return num;
+                                return number;
                             }
                             break;
                             case DataType.Date:
@@ -190,12 +185,12 @@ namespace Fenmetia.Insight.Configuration
                             var dt = new DateTime(1900, 1, 1);
 				if ((Versioned.IsNumeric(RuntimeHelpers.GetObjectValue(input))))
                             {
-                                var num2 = Conversions.ToDouble(input) - 2.0;
-                                if ((num2 < MinDaysToAdd || num2 > MaxDaysToAdd))
+                                var daysToAdd = Conversions.ToDouble(input) - 2.0;
+                                if ((daysToAdd < MinDaysToAdd || daysToAdd > MaxDaysToAdd))
                                 {
                                     break;
                                 }
-                                dt = dt.AddDays(num2);
+                                dt = dt.AddDays(daysToAdd);
                                 if (excelDataType == DataType.Date)
                                 {
                                     return dt.Date;
@@ -212,12 +207,12 @@ namespace Fenmetia.Insight.Configuration
                             }
                             break;
                         case DataType.BOOL:
-                            var text3 = input.ToString().ToUpper();
-				if ((Operators.CompareString(text3, "1", false) == 0) || (Operators.CompareString(text3, "TRUE", false) == 0))
+                            var upperText = input.ToString().ToUpper();
+				if ((Operators.CompareString(upperText, "1", false) == 0) || (Operators.CompareString(upperText, "TRUE", false) == 0))
                             {
                                 return true;
                             }
-				if ((Operators.CompareString(text3, "0", false) == 0) || (Operators.CompareString(text3, "FALSE", false) == 0))
+				if ((Operators.CompareString(upperText, "0", false) == 0) || (Operators.CompareString(upperText, "FALSE", false) == 0))
                             {
                                 return false;
                             }
