@@ -365,9 +365,9 @@ namespace Fenmetia.Insight.Configuration
 					using (var enumerator = QueryColumnListItem.QueryColumnList.OrderByItems.GetEnumerator())
 					{
 						while (enumerator.MoveNext()) {
-							QueryColumnListItem obj = enumerator.Current;
-							if (ActiveQueryBuilderHelper.AreNodesEqual(QueryColumnListItem.ExpressionColumnAST, obj.ExpressionColumnAST, caseSensitive)) {
-								return obj.SortTypeString;
+							QueryColumnListItem orderByItem = enumerator.Current;
+							if (ActiveQueryBuilderHelper.AreNodesEqual(QueryColumnListItem.ExpressionColumnAST, orderByItem.ExpressionColumnAST, caseSensitive)) {
+								return orderByItem.SortTypeString;
 							}
 						}
 					}

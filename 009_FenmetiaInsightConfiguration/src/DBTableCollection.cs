@@ -67,25 +67,24 @@ namespace Fenmetia.Insight.Configuration {
 		/// name.
 		/// </summary>
 		public IEnumerable<string> GetTableNames(BuildModelType searchType, string pattern) {
-			List<string> list = new List<string>();
-			foreach (DBTable table in this) {
-				var currentTable = table;
+			List<string> tableNames = new List<string>();
+			foreach (DBTable currentTable in this) {
 				if (searchType == BuildModelType.Wildcard) {
-					string str = RegexHelper.WildcardToRegex(pattern);
-					if (Regex.IsMatch(currentTable.Name, str)) {
-						list.Add(currentTable.Name);
+					string regex = RegexHelper.WildcardToRegex(pattern);
+					if (Regex.IsMatch(currentTable.Name, regex)) {
+						tableNames.Add(currentTable.Name);
 					}
 				}
 				else if (searchType == BuildModelType.Table) {
 					if (pattern.Split(':').Any(tableName => String.CompareOrdinal(tableName ?? string.Empty, currentTable.Name ?? string.Empty) == 0)) {
-						list.Add(currentTable.Name);
+						tableNames.Add(currentTable.Name);
 					}
 				}
 				else {
-					list.Add(currentTable.Name);
+					tableNames.Add(currentTable.Name);
 				}
 			}
-			return list;
+			return tableNames;
 		}
 	}
 }

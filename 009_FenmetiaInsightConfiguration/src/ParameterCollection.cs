@@ -325,10 +325,10 @@ namespace Fenmetia.Insight.Configuration
         {
             // The leading "R" stands for the return value, followed by one "R" per parameter.
             // Three parameters give "RRRR".
-            var str = "R";
+            var signature = "R";
             foreach (Parameter p in this)
-                str = str + "R";
-            return str;
+                signature = signature + "R";
+            return signature;
         }
 
         /// <summary>
@@ -337,19 +337,18 @@ namespace Fenmetia.Insight.Configuration
         /// </summary>
         public string ToXLLArgumentDescription()
         {
-            var str = "";
-            var flag = "";
-            foreach (var item in this)
+            var description = "";
+            var separator = "";
+            foreach (var p in this)
             {
-                var p = item;
                 if (!string.IsNullOrEmpty(p.DisplayName))
-                    str = str + flag + p.DisplayName;
+                    description = description + separator + p.DisplayName;
                 else
-                    str = str + flag + p.Name;
-                flag = ", ";
+                    description = description + separator + p.Name;
+                separator = ", ";
             }
 
-            return str;
+            return description;
         }
 
         public void DefaultUserValues()
@@ -677,31 +676,31 @@ namespace Fenmetia.Insight.Configuration
             // value is never changed in place. Arrays of rank higher than 2 are copied unchanged.
             if (input is object[,])
             {
-                object[,] obj = (object[,])((object[,])input).Clone();
-                var upperBound1 = obj.GetUpperBound(0);
-                var lowerBound1 = obj.GetLowerBound(0);
+                object[,] copy = (object[,])((object[,])input).Clone();
+                var upperBound1 = copy.GetUpperBound(0);
+                var lowerBound1 = copy.GetLowerBound(0);
                 for (var boundX = lowerBound1; boundX <= upperBound1; ++boundX)
                 {
-                    var upperBound2 = obj.GetUpperBound(1);
-                    var lowerBound2 = obj.GetLowerBound(1);
+                    var upperBound2 = copy.GetUpperBound(1);
+                    var lowerBound2 = copy.GetLowerBound(1);
                     for (var boundY = lowerBound2; boundY <= upperBound2; ++boundY)
-                        obj[boundX, boundY] = RuntimeHelpers.GetObjectValue(ApplySubstitutions(RuntimeHelpers.GetObjectValue(obj[boundX, boundY]), subs));
+                        copy[boundX, boundY] = RuntimeHelpers.GetObjectValue(ApplySubstitutions(RuntimeHelpers.GetObjectValue(copy[boundX, boundY]), subs));
                 }
 
-                applySubstitutions = obj;
+                applySubstitutions = copy;
             }
             else if (input is Array)
             {
-                Array Input = (Array)((Array)input).Clone();
-                if(Input.Rank == 1)
+                Array copy = (Array)((Array)input).Clone();
+                if(copy.Rank == 1)
                 {
-                    var upperBound = Input.GetUpperBound(0);
-                    var lowerBound = Input.GetLowerBound(0);
+                    var upperBound = copy.GetUpperBound(0);
+                    var lowerBound = copy.GetLowerBound(0);
                     for (var index = lowerBound; index <= upperBound; ++index)
-                        Input.SetValue(RuntimeHelpers.GetObjectValue(ApplySubstitutions(RuntimeHelpers.GetObjectValue(Input.GetValue(index)), subs)), index);
+                        copy.SetValue(RuntimeHelpers.GetObjectValue(ApplySubstitutions(RuntimeHelpers.GetObjectValue(copy.GetValue(index)), subs)), index);
                 }
 
-                applySubstitutions = Input;
+                applySubstitutions = copy;
             }
             else if (!ReferenceEquals(input, string.Empty))
             {
@@ -755,8 +754,8 @@ namespace Fenmetia.Insight.Configuration
             {
                 // Non-word characters are removed to form the name. "Order Date" gives
                 // "OrderDate", while the alias stays as the display name.
-                string str = Regex.Replace(filter.ColumnAlias, "\\W", "");
-                var parameter = new Parameter(str, filter.ColumnAlias, filter.Column.DataType, true, false);
+                string name = Regex.Replace(filter.ColumnAlias, "\\W", "");
+                var parameter = new Parameter(name, filter.ColumnAlias, filter.Column.DataType, true, false);
                 Add(parameter);
             }
         }

@@ -27,7 +27,7 @@ namespace Fenmetia.Insight.Configuration
             // column names, so both are matched the same way.
             var comparison = caseSensitive.GetOrdinalComparison();
             var comparer = caseSensitive.GetOrdinalComparer();
-            List<Relationship> list = new List<Relationship>();
+            List<Relationship> matches = new List<Relationship>();
             foreach (var item in this)
             {
                 if (item.FromObjectName.Equals(fromDBTable, comparison) &&
@@ -36,11 +36,11 @@ namespace Fenmetia.Insight.Configuration
                     (item.ToDBColumns.ItemNames.SequenceEqual(toKeys, comparer))
                    )
                 {
-                    list.Add(item);
+                    matches.Add(item);
                 }
             }
 
-            return list;
+            return matches;
         }
 
         public Relationship GetByDisplayName(string displayName, bool caseSensitive)
