@@ -1132,17 +1132,17 @@ namespace Fenmetia.Insight.Configuration
 			{
 				while (enumerator2.MoveNext())
 				{
-					Relationship current2 = enumerator2.Current;
+					Relationship relationship = enumerator2.Current;
 					// Model-level relationships already added through a table are skipped. The
 					// rest are matched by name without schema and are added only if both ends
 					// exist.
-					if (!relationshipCollection.Contains(current2.Name, caseSensitive))
+					if (!relationshipCollection.Contains(relationship.Name, caseSensitive))
 					{
-						MetadataObject metadataObjectFromName = ActiveQueryBuilderHelper.GetMetadataObjectFromName(metadataContainer, current2.FromObjectName, caseSensitive, true);
-						MetadataObject metadataObjectFromName2 = ActiveQueryBuilderHelper.GetMetadataObjectFromName(metadataContainer, current2.ToObjectName, caseSensitive, true);
+						MetadataObject metadataObjectFromName = ActiveQueryBuilderHelper.GetMetadataObjectFromName(metadataContainer, relationship.FromObjectName, caseSensitive, true);
+						MetadataObject metadataObjectFromName2 = ActiveQueryBuilderHelper.GetMetadataObjectFromName(metadataContainer, relationship.ToObjectName, caseSensitive, true);
 						if (metadataObjectFromName != null && metadataObjectFromName2 != null)
 						{
-							ActiveQueryBuilderHelper.AddMetadataRelationship(metadataObjectFromName, metadataObjectFromName2, current2);
+							ActiveQueryBuilderHelper.AddMetadataRelationship(metadataObjectFromName, metadataObjectFromName2, relationship);
 						}
 					}
 				}
@@ -1220,13 +1220,13 @@ namespace Fenmetia.Insight.Configuration
 				{
 					while (enumerator.MoveNext())
 					{
-						var current4 = enumerator.Current;
+						var dbColumn = enumerator.Current;
 						// This is a plain substring check on the select list text. A column whose
 						// name appears inside another column's name counts as present and is not
 						// added.
-						if (!firstSelect.SelectListString.Contains(current4.Name))
+						if (!firstSelect.SelectListString.Contains(dbColumn.Name))
 						{
-							MetadataField metadataField = metadataTable.Items.Fields.FirstOrDefault((MetadataField mdf) => Operators.CompareString(mdf.Name, current4.Name, false) == 0);
+							MetadataField metadataField = metadataTable.Items.Fields.FirstOrDefault((MetadataField mdf) => Operators.CompareString(mdf.Name, dbColumn.Name, false) == 0);
 							if (metadataField != null)
 							{
 								firstSelect.AddField(metadataTable, metadataField);
@@ -1237,7 +1237,7 @@ namespace Fenmetia.Insight.Configuration
 									// aligned.
 									QueryColumnListItem queryColumnListItem = secondSelect.QueryColumnList.AddExpression("NULL");
 									queryColumnListItem.Select = true;
-									queryColumnListItem.AliasString = current4.Name;
+									queryColumnListItem.AliasString = dbColumn.Name;
 								}
 							}
 						}
@@ -1303,8 +1303,8 @@ namespace Fenmetia.Insight.Configuration
 								{
 									while (enumerator2.MoveNext())
 									{
-										var current2 = enumerator2.Current;
-										if (usQuery.QueryColumnList.ToList().Any((QueryColumnListItem qcli) => qcli.ExpressionField != null && Operators.CompareString(qcli.ExpressionField.Name, current2.Name, false) == 0))
+										var dbColumn = enumerator2.Current;
+										if (usQuery.QueryColumnList.ToList().Any((QueryColumnListItem qcli) => qcli.ExpressionField != null && Operators.CompareString(qcli.ExpressionField.Name, dbColumn.Name, false) == 0))
 										{
 											unionSubQuery = usQuery;
 											break;
@@ -1550,8 +1550,8 @@ namespace Fenmetia.Insight.Configuration
 			{
 				while (enumerator2.MoveNext())
 				{
-					IDBColumn dBColumn2 = enumerator2.Current;
-					MetadataForeignKey.ReferencedFields.Add(dBColumn2.Name);
+					IDBColumn dBColumn = enumerator2.Current;
+					MetadataForeignKey.ReferencedFields.Add(dBColumn.Name);
 				}
 			}
 		}
@@ -1776,15 +1776,14 @@ namespace Fenmetia.Insight.Configuration
 			{
 				throw new ArgumentNullException("dataSourceObject");
 			}
-			DataSourceObject dataSourceObject2 = dataSourceObject;
-			MetadataObject metadataObject = dataSourceObject2.MetadataObject;
+			MetadataObject metadataObject = dataSourceObject.MetadataObject;
 			if (metadataObject == null)
 			{
-				metadataObject = ActiveQueryBuilderHelper.GetMetadataObjectFromName(metadataContainer, dataSourceObject2.DatabaseObject.QualifiedName, caseSensitive);
+				metadataObject = ActiveQueryBuilderHelper.GetMetadataObjectFromName(metadataContainer, dataSourceObject.DatabaseObject.QualifiedName, caseSensitive);
 			}
 			if (metadataObject == null)
 			{
-				metadataObject = ActiveQueryBuilderHelper.GetMetadataObjectFromName(metadataContainer, dataSourceObject2.DatabaseObject.NonQualifiedNameNames, caseSensitive);
+				metadataObject = ActiveQueryBuilderHelper.GetMetadataObjectFromName(metadataContainer, dataSourceObject.DatabaseObject.NonQualifiedNameNames, caseSensitive);
 			}
 			return metadataObject;
 		}
@@ -1966,10 +1965,10 @@ namespace Fenmetia.Insight.Configuration
 				{
 					while (enumerator2.MoveNext())
 					{
-						MetadataObject current2 = enumerator2.Current;
-						if (name.Equals(current2.Name, ordinalComparison))
+						MetadataObject metadataObject = enumerator2.Current;
+						if (name.Equals(metadataObject.Name, ordinalComparison))
 						{
-							result = current2;
+							result = metadataObject;
 							return result;
 						}
 					}
@@ -2321,8 +2320,8 @@ namespace Fenmetia.Insight.Configuration
 			{
 				while (enumerator2.MoveNext())
 				{
-					SQLTable current2 = enumerator2.Current;
-					sQLTableCollection.Add(current2);
+					SQLTable joinedTable = enumerator2.Current;
+					sQLTableCollection.Add(joinedTable);
 				}
 			}
 			return sQLTableCollection;
@@ -2883,29 +2882,29 @@ namespace Fenmetia.Insight.Configuration
 			if (!string.IsNullOrWhiteSpace(toAlias)) {
 				((DataSource)dataSourceObject).Alias = toAlias;
 			}
-			DataSourceObject dataSourceObject2 = fromTable.DataSource as DataSourceObject;
+			DataSourceObject fromDataSource = fromTable.DataSource as DataSourceObject;
 			// Without a known source data source, the FROM clause is scanned for an object that
 			// the relationship starts from and whose alias matches fromAlias. The match is ordinal
 			// and case-sensitive.
-			if (dataSourceObject2 == null) {
+			if (fromDataSource == null) {
 				int num = checked(usQuery.FromClause.Count - 1);
 				for (int i = 0; i <= num; i = checked(i + 1)) {
 					DataSource dataSource = (DataSource)usQuery.FromClause[i];
 					if (dataSource is DataSourceObject) {
-						DataSourceObject dataSourceObject3 = (DataSourceObject)dataSource;
-						if (toTable.FromRelation.Object.Name.EndsWith(dataSourceObject3.DatabaseObject.QualifiedName, ordinalComparison) || (dataSource.MetadataObject != null && toTable.FromRelation.Object.Name.Equals(dataSource.MetadataObject.NameFull, ordinalComparison))) {
-							if (((DataSource)dataSourceObject3).Alias.Equals(fromAlias)) {
-								dataSourceObject2 = dataSourceObject3;
+						DataSourceObject candidate = (DataSourceObject)dataSource;
+						if (toTable.FromRelation.Object.Name.EndsWith(candidate.DatabaseObject.QualifiedName, ordinalComparison) || (dataSource.MetadataObject != null && toTable.FromRelation.Object.Name.Equals(dataSource.MetadataObject.NameFull, ordinalComparison))) {
+							if (((DataSource)candidate).Alias.Equals(fromAlias)) {
+								fromDataSource = candidate;
 								break;
 							}
 						}
 					}
 				}
 			}
-			if (dataSourceObject2 == null) {
+			if (fromDataSource == null) {
 				throw new ArgumentException("Cannot add join to query as no tables in the from clause can join to " + toTable.MetadataTable.Name, "usQuery");
 			}
-			Link link = usQuery.AddLink(dataSourceObject2, toTable.FromRelation.Fields.First<string>(), dataSourceObject, toTable.FromRelation.ReferencedFields.First<string>());
+			Link link = usQuery.AddLink(fromDataSource, toTable.FromRelation.Fields.First<string>(), dataSourceObject, toTable.FromRelation.ReferencedFields.First<string>());
 			// The source side is required, which makes the join a left outer join.
 			link.LeftType = LinkSideType.Required;
 			// AddLink only joins on the first field pair. For composite keys, the link condition
@@ -2916,7 +2915,7 @@ namespace Fenmetia.Insight.Configuration
 				int num2 = checked(Math.Min(toTable.FromRelation.Fields.Count, toTable.FromRelation.ReferencedFields.Count) - 1);
 				for (int j = 0; j <= num2; j = checked(j + 1)) {
 					SQLExpressionOperatorBinary sQLExpressionOperatorBinary = new SQLExpressionOperatorBinary(link.SQLContext, "=");
-					sQLExpressionOperatorBinary.LExpression = ActiveQueryBuilderHelper.GetSQLExpressionColumnFromName(toTable.FromRelation.Fields[j], link.SQLContext, dataSourceObject2);
+					sQLExpressionOperatorBinary.LExpression = ActiveQueryBuilderHelper.GetSQLExpressionColumnFromName(toTable.FromRelation.Fields[j], link.SQLContext, fromDataSource);
 					sQLExpressionOperatorBinary.RExpression = ActiveQueryBuilderHelper.GetSQLExpressionColumnFromName(toTable.FromRelation.ReferencedFields[j], link.SQLContext, dataSourceObject);
 					sQLExpressionAnd.Add(sQLExpressionOperatorBinary);
 				}
