@@ -144,7 +144,7 @@ namespace Fenmetia.Insight.Configuration
                             // or sit inside a longer reference.
                             if (!string.IsNullOrEmpty(reference))
                             {
-                                processed = System.Text.RegularExpressions.Regex.Replace(processed, @"(?<![\w$!:])" + System.Text.RegularExpressions.Regex.Escape(reference) + @"(?![\w$])", m => "!" + m.Value);
+                                processed = ExcelReferenceManager.PrefixReference(processed, reference, "!");
                             }
                         }
                     }
@@ -167,7 +167,7 @@ namespace Fenmetia.Insight.Configuration
                 {
                     if (!string.IsNullOrEmpty(reference))
                     {
-                        processed = System.Text.RegularExpressions.Regex.Replace(processed, @"(?<![\w$!:])" + System.Text.RegularExpressions.Regex.Escape(reference) + @"(?![\w$])", m => "!" + m.Value);
+                        processed = ExcelReferenceManager.PrefixReference(processed, reference, "!");
                     }
                 }
             }
@@ -210,7 +210,7 @@ namespace Fenmetia.Insight.Configuration
                             {
                                 // Adds the sheet prefix as 'worksheetName'!. The quotes are always
                                 // added, so names with spaces stay valid in formulas.
-                                processed = System.Text.RegularExpressions.Regex.Replace(processed, @"(?<![\w$!:])" + System.Text.RegularExpressions.Regex.Escape(reference) + @"(?![\w$])", m => "'" + worksheetName + "'!" + m.Value);
+                                processed = ExcelReferenceManager.PrefixReference(processed, reference, "'" + worksheetName + "'!");
                             }
                         }
                     }
@@ -233,7 +233,7 @@ namespace Fenmetia.Insight.Configuration
                     {
                         if (processed.Contains(reference))
                         {
-                            processed = System.Text.RegularExpressions.Regex.Replace(processed, @"(?<![\w$!:])" + System.Text.RegularExpressions.Regex.Escape(reference) + @"(?![\w$])", m => "'" + worksheetName + "'!" + m.Value);
+                            processed = ExcelReferenceManager.PrefixReference(processed, reference, "'" + worksheetName + "'!");
                         }
                     }
                 }
@@ -242,6 +242,15 @@ namespace Fenmetia.Insight.Configuration
             output += processed;
 
             return output;
+        }
+
+        /// <summary>
+        /// Puts the prefix before each occurrence of the reference that does not already follow a
+        /// '!' or sit inside a longer reference.
+        /// </summary>
+        private static string PrefixReference(string formula, string reference, string prefix)
+        {
+            return System.Text.RegularExpressions.Regex.Replace(formula, @"(?<![\w$!:])" + System.Text.RegularExpressions.Regex.Escape(reference) + @"(?![\w$])", m => prefix + m.Value);
         }
 
         /// <summary>

@@ -115,10 +115,18 @@ namespace Fenmetia.Insight.Configuration
 			base.RemoveItem(index);
 			// Another node may share the removed name; the index is pointed at the first such node
 			// left so lookups by name still succeed.
+			this.IndexFirstNamed(name);
+		}
+
+		/// <summary>
+		/// Points the index entry of the name at the first node left with that name, if any.
+		/// </summary>
+		private void IndexFirstNamed(string name)
+		{
 			T remaining = this.FirstOrDefault(i => i.Name == name);
 			if (remaining != null)
 			{
-				this._index.Add(name, remaining);
+				this._index[name] = remaining;
 			}
 		}
 
@@ -146,15 +154,11 @@ namespace Fenmetia.Insight.Configuration
 			if (oldName != null)
 			{
 				this._index.Remove(oldName);
-				T remaining = this.FirstOrDefault(i => i.Name == oldName);
-				if (remaining != null)
-				{
-					this._index.Add(oldName, remaining);
-				}
+				this.IndexFirstNamed(oldName);
 			}
 			if (item.Name != null)
 			{
-				this._index[item.Name] = this.First(i => i.Name == item.Name);
+				this.IndexFirstNamed(item.Name);
 			}
 		}
 
