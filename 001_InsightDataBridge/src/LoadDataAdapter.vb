@@ -78,14 +78,16 @@ Public Class LoadDataAdapter
 
     Dim filledCount As Integer
 
-    Using reader = SelectCommand.ExecuteReader()
-      ' The reader cannot seek, so records before startRecord are read and discarded.
-      filledCount = MyBase.Fill({dataTable}, reader, startRecord, maxRecords)
-    End Using
-
-    If wasClosed Then
-      connection.Close()
-    End If
+    Try
+      Using reader = SelectCommand.ExecuteReader()
+        ' The reader cannot seek, so records before startRecord are read and discarded.
+        filledCount = MyBase.Fill({dataTable}, reader, startRecord, maxRecords)
+      End Using
+    Finally
+      If wasClosed Then
+        connection.Close()
+      End If
+    End Try
 
     Return filledCount
   End Function
