@@ -77,7 +77,7 @@ Public Class RemoteConnection
 
   Friend ReadOnly Property Channel() As IRemoteDataService
     Get
-      ' The channel is created once and reused across Close and Open.
+      ' The channel is created on first use and released by Close.
       If _channel Is Nothing Then _channel = ChannelFactory.CreateChannel()
       Return _channel
     End Get
@@ -87,8 +87,8 @@ Public Class RemoteConnection
 
   Private ReadOnly Property ChannelFactory() As ChannelFactory(Of IRemoteDataService)
     Get
-      ' The factory is built once from the endpoint current at first use; changing
-      ' ConnectionString afterwards does not change an existing factory.
+      ' The factory is built from the endpoint current at first use; Close releases it, so the
+      ' next Open uses the ConnectionString current at that time.
       If _channelFactory Is Nothing Then
         Dim binding = New BasicHttpBinding
         Dim endpoint = New EndpointAddress(ConnectionStringBuilder.Endpoint)
@@ -144,7 +144,45 @@ Public Class RemoteConnection
         _remoteConnectionId = Guid.Empty
       End If
       _state = ConnectionState.Closed
+      ReleaseChannel()
     End If
+  End Sub
+
+  Private Sub ReleaseChannel()
+    If _channel IsNot Nothing Then
+      Dim communicationObject = TryCast(_channel, ICommunicationObject)
+      If communicationObject IsNot Nothing Then
+        Try
+          communicationObject.Close()
+        Catch ex As CommunicationException
+          communicationObject.Abort()
+        Catch ex As TimeoutException
+          communicationObject.Abort()
+        End Try
+      End If
+      _channel = Nothing
+    End If
+    If _channelFactory IsNot Nothing Then
+      Try
+        _channelFactory.Close()
+      Catch ex As CommunicationException
+        _channelFactory.Abort()
+      Catch ex As TimeoutException
+        _channelFactory.Abort()
+      End Try
+      _channelFactory = Nothing
+    End If
+  End Sub
+
+  Protected Overrides Sub Dispose(disposing As Boolean)
+    If disposing Then
+      Try
+        Close()
+      Finally
+        ReleaseChannel()
+      End Try
+    End If
+    MyBase.Dispose(disposing)
   End Sub
 
   Public Overrides Sub ChangeDatabase(databaseName As String)
