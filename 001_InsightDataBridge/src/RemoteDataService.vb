@@ -42,8 +42,13 @@ Public Class RemoteDataService
     Public Function OpenConnection(ByVal apiKey As String, ByVal providerAssemblyName As String, ByVal providerTypeName As String, ByVal connectionString As String) As Guid Implements IRemoteDataService.OpenConnection
 
         Dim conn As IDbConnection = DirectCast(Activator.CreateInstance(Assembly.LoadWithPartialName(ResolveProviderAssemblyName(apiKey, providerAssemblyName)).GetType(ResolveProviderTypeName(apiKey, providerTypeName))), IDbConnection)
-        conn.ConnectionString = ResolveConnectionString(apiKey, connectionString)
-        conn.Open()
+        Try
+            conn.ConnectionString = ResolveConnectionString(apiKey, connectionString)
+            conn.Open()
+        Catch
+            conn.Dispose()
+            Throw
+        End Try
 
         Dim id As Guid = Guid.NewGuid
 
@@ -63,7 +68,11 @@ Public Class RemoteDataService
                                 ByVal parameters As IEnumerable(Of RemoteParameter)) As Guid Implements IRemoteDataService.OpenReader
 
 
-        Dim command As IDbCommand = ActiveConnections(connectionId).CreateCommand
+        Dim connection As IDbConnection
+        SyncLock ActiveConnections
+            connection = ActiveConnections(connectionId)
+        End SyncLock
+        Dim command As IDbCommand = connection.CreateCommand
         With CType(command, IDbCommand)
             .CommandText = commandText
             For Each param As IDbDataParameter In parameters
@@ -94,7 +103,10 @@ Public Class RemoteDataService
                                 ByVal startRecord As Integer,
                                 ByVal maxRecords As Integer) As DataTable Implements IRemoteDataService.ReadData
 
-        Dim CachedTable As DataTable = ActiveReaders(readerId)
+        Dim CachedTable As DataTable
+        SyncLock ActiveReaders
+            CachedTable = ActiveReaders(readerId)
+        End SyncLock
         Dim ResultTable = CachedTable.Clone
         For Each Row As DataRow In CachedTable.AsEnumerable.Skip(startRecord).Take(maxRecords)
             ResultTable.ImportRow(Row)
@@ -114,7 +126,11 @@ Public Class RemoteDataService
 
 
     Public Sub CloseConnection(ByVal apiKey As String, ByVal connectionId As Guid) Implements IRemoteDataService.CloseConnection
-        ActiveConnections(connectionId).Close()
+        Dim connection As IDbConnection
+        SyncLock ActiveConnections
+            connection = ActiveConnections(connectionId)
+        End SyncLock
+        connection.Close()
         SyncLock ActiveConnections
             ActiveConnections.Remove(connectionId)
         End SyncLock
