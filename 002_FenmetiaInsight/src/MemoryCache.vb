@@ -9,6 +9,7 @@ Imports System.Threading.Thread
 Public Class MemoryCache
     Inherits NestedDictionary
     Private Shared _instance As MemoryCache
+    Private Shared ReadOnly _instanceLock As New Object()
 
     Shared _cacheFilePath As String = Path.GetTempPath() + "Insight BI.cache"
     Shared _loading As Boolean = False
@@ -27,6 +28,7 @@ Public Class MemoryCache
         While _loading
             Threading.Thread.Sleep(500)
         End While
+        SyncLock _instanceLock
         If System.Web.HttpContext.Current IsNot Nothing Then
             If System.Web.HttpContext.Current.Application("InsightCache") Is Nothing Then
 
@@ -39,6 +41,7 @@ Public Class MemoryCache
             _instance = New MemoryCache
         End If
         Return _instance
+        End SyncLock
     End Function
 
     Public Overrides Sub Clear()
