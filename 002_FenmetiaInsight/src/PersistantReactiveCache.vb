@@ -41,6 +41,10 @@ Public Class PersistantReactiveCache(Of TKey, TValue)
         End If
     End Sub
 
+    Private ReadOnly _fileLock As New Object()
+    Private _saveSequence As Long
+    Private ReadOnly _savedSequences As New Dictionary(Of String, Long)
+
     Private _storagePath As String
     Public ReadOnly Property StoragePath As String
         Get
@@ -67,10 +71,19 @@ Public Class PersistantReactiveCache(Of TKey, TValue)
 
     Public Overrides Sub SetValue(key As TKey, value As TValue, effectiveFrom As Date, [error] As Exception, resetWaitHandle As Boolean)
         MyBase.SetValue(key, value, effectiveFrom, [error], resetWaitHandle)
+        Dim fileName = GetFileName(key)
+        Dim sequence = Interlocked.Increment(_saveSequence)
         Task.Factory.StartNew(
             Sub()
-                EnsureStoragePathExists()
-                SaveValueToFile(value, GetFileName(key))
+                SyncLock _fileLock
+                    Dim lastSequence As Long
+                    If _savedSequences.TryGetValue(fileName, lastSequence) AndAlso lastSequence > sequence Then
+                        Return
+                    End If
+                    _savedSequences(fileName) = sequence
+                    EnsureStoragePathExists()
+                    SaveValueToFile(value, fileName)
+                End SyncLock
             End Sub).ContinueWith(Sub(item)
                                       If item.Exception IsNot Nothing Then
                                           Trace.WriteLine(item.Exception.Flatten().InnerException)
@@ -120,29 +133,31 @@ Public Class PersistantReactiveCache(Of TKey, TValue)
     End Function
 
     Private Sub LoadItemFromFile(item As ReactiveValue(Of TValue), fileName As String)
-        Dim fileInfo = New FileInfo(fileName)
-        If fileInfo.Exists Then
-            Dim [object] = Nothing
-            Dim stream As Stream = fileInfo.OpenRead()
-            Try
-                If SymmetricAlgorithm IsNot Nothing Then
-                    stream = New CryptoStream(stream, SymmetricAlgorithm.CreateDecryptor(), CryptoStreamMode.Read)
+        SyncLock _fileLock
+            Dim fileInfo = New FileInfo(fileName)
+            If fileInfo.Exists Then
+                Dim [object] = Nothing
+                Dim stream As Stream = fileInfo.OpenRead()
+                Try
+                    If SymmetricAlgorithm IsNot Nothing Then
+                        stream = New CryptoStream(stream, SymmetricAlgorithm.CreateDecryptor(), CryptoStreamMode.Read)
+                    End If
+                    [object] = Formatter.Deserialize(stream)
+                Finally
+                    stream.Close()
+                End Try
+                If [object] IsNot Nothing AndAlso TypeOf ([object]) Is TValue AndAlso fileInfo.LastWriteTime > item.EffectiveFrom Then
+                    item.Value = DirectCast([object], TValue)
+                    item.EffectiveFrom = fileInfo.LastWriteTime
                 End If
-                [object] = Formatter.Deserialize(stream)
-            Finally
-                stream.Close()
-            End Try
-            If [object] IsNot Nothing AndAlso TypeOf ([object]) Is TValue Then
-                item.Value = DirectCast([object], TValue)
-                item.EffectiveFrom = fileInfo.LastWriteTime
             End If
-        End If
+        End SyncLock
     End Sub
 
     Private Sub SaveValueToFile(value As TValue, fileName As String)
         Dim fileInfo = New FileInfo(fileName)
         If value IsNot Nothing Then
-            Dim stream As Stream = fileInfo.OpenWrite()
+            Dim stream As Stream = fileInfo.Open(FileMode.Create, FileAccess.Write)
             Try
                 If SymmetricAlgorithm IsNot Nothing Then
                     stream = New CryptoStream(stream, SymmetricAlgorithm.CreateEncryptor(), CryptoStreamMode.Write)
