@@ -23,7 +23,7 @@ Public Class HelperFunctions
                                   CType(licServiceHost.Description.Behaviors(GetType(ServiceDebugBehavior)), ServiceDebugBehavior).IncludeExceptionDetailInFaults = True
                                   If licServiceHost.Description.Endpoints.Count = 0 Then licServiceHost.AddServiceEndpoint(GetType(Configuration.ILicenceService), credServiceBinding, licServiceUri)
                                   licServiceHost.Open()
-                              End Sub)
+                              End Sub).Wait()
 
     End Sub
 
