@@ -30,7 +30,7 @@ Public Class AppSettingsHelpers
 
 		If value = -1 Then
 			If SafeConfigurationManager.AppSettings(name) IsNot Nothing Then
-				Integer.TryParse(SafeConfigurationManager.AppSettings(name), returnValue)
+				If Not Integer.TryParse(SafeConfigurationManager.AppSettings(name), returnValue) Then returnValue = _DefaultColour
 			End If
 		Else
 			returnValue = value
