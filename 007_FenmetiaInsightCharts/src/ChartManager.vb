@@ -185,7 +185,7 @@ Friend Class ChartManager
             ' Read inside the Try: while the list is being bound there may be no current chart yet.
             Dim selectedChart As Chart = DirectCast(chartsBindingSource.Current, Chart)
             Dim chartObject As IChartObject =
-                CleanUpHelpers.GetInsightChart(NameManager.GetUniqueId(selectedChart.ChartId))
+                CleanUpHelpers.GetInsightChart(selectedChart.ChartId)
             If chartObject IsNot Nothing Then
                 ' Selects the cell one row down and one column right of the chart's top-left cell,
                 ' which brings the chart into view.
@@ -333,7 +333,7 @@ Friend Class ChartManager
                                              "Enter a new name for this Chart.",
                                              currentChart.ChartName)
 
-        If newName <> currentChart.ChartName Then
+        If Not String.IsNullOrWhiteSpace(newName) AndAlso newName <> currentChart.ChartName Then
             currentChart.ChartName = newName
             CleanUpHelpers.GetInsightChart(currentChart.ChartId).Name = newName
             LoadDataGridView()
@@ -350,7 +350,7 @@ Friend Class ChartManager
         If e.Button = MouseButtons.Right Then
 
             ' e.X and e.Y are relative to the clicked cell, so the widths of earlier columns and
-            ' the heights of rows up to and including the clicked one are added. For example,
+            ' the heights of displayed rows up to and including the clicked one are added. For example,
             ' column 0, row 2, 24-pixel rows and e.Y = 5 give y = 5 + 72 = 77.
             Dim x As Integer = e.X
 
@@ -360,7 +360,7 @@ Friend Class ChartManager
 
             Dim y As Integer = e.Y
 
-            For i As Integer = 0 To e.RowIndex
+            For i As Integer = DataGridView1.FirstDisplayedScrollingRowIndex To e.RowIndex
                 y += DataGridView1.Rows(i).Height
             Next
 
