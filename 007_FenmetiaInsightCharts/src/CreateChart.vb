@@ -61,10 +61,11 @@ Public Class CreateChart
     Public Shared Function Show() As DialogResult
 
         ' Display the new form to allow the user to input chart details
-        Dim cv As New CreateChart(ExcelProviders.Application)
+        Using cv As New CreateChart(ExcelProviders.Application)
 
-        cv.ShowDialog()
-        Return cv.DialogResult
+            cv.ShowDialog()
+            Return cv.DialogResult
+        End Using
 
     End Function
 
@@ -583,9 +584,9 @@ Public Class CreateChart
                     'Update the grid
                     selectedRows.Item(0).Cells(1).Value = row.SeriesRange
                     selectedRows.Item(0).Cells(2).Value = row.SeriesColour
-                    ' The default name takes its number from CurrentRow, not from the selected row
+                    ' The default name takes its number from the selected row
                     ' that is being updated.
-                    selectedRows.Item(0).Cells(3).Value = GetSeriesName(row.SeriesName, gridview.CurrentRow.Index, (gridview Is DataGridView2))
+                    selectedRows.Item(0).Cells(3).Value = GetSeriesName(row.SeriesName, selectedRows.Item(0).Index, (gridview Is DataGridView2))
                 End If
             Else
                 isExecuted = False
