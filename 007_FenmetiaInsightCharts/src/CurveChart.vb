@@ -698,12 +698,12 @@ Public Class CurveChart
     End Function
     Private Shared Function GetChartWorksheet(uniqueId As String, workbook As IWorkbook) As IWorksheet
         Dim worksheets As IWorksheets = workbook.Worksheets
-        ' The sheet name must be xdif, digits, _Chart and contain the chart id. A sheet inserted
-        ' for an id that is not all digits is not found by this lookup.
+        ' The sheet name must be xdif, digits, _Chart, and its digits must equal the chart id. A
+        ' sheet inserted for an id that is not all digits is not found by this lookup.
         Dim regEx As Regex = New Regex("(xdif)(\d+)(_Chart)")
         Return (From item In worksheets Where
             regEx.IsMatch(item.Name)
-            Where item.Name.Contains(uniqueId)).FirstOrDefault
+            Where regEx.Match(item.Name).Groups(2).Value = uniqueId).FirstOrDefault
     End Function
 
     Private Shared Function GetChartWorksheetName(uniqueId As String, workbook As IWorkbook) As String
@@ -1435,14 +1435,9 @@ Public Class CurveChart
         For Each unitQuantityCell In quantity
             Dim cellValue As Object = Application.Evaluate(unitQuantityCell)
             If TypeOf cellValue Is IRange Then
-                Dim firstCellValue As String = DirectCast(cellValue, IRange).Value(axisLabelSize)
-
-                Dim result As XlError
-                ' Cell text that parses as a defined XlError member counts as an error value.
-                If [Enum].TryParse(firstCellValue, result) Then
-                    If [Enum].IsDefined(GetType(XlError), result) Then
-                        Throw New Exception("The x axis range you defined contains errors, please ensure every cell in the range has valid value.")
-                    End If
+                ' A cell for which the worksheet ISERROR function is true counts as an error value.
+                If CBool(Application.Evaluate($"ISERROR({unitQuantityCell})")) Then
+                    Throw New Exception("The x axis range you defined contains errors, please ensure every cell in the range has valid value.")
                 End If
             End If
 
