@@ -81,10 +81,12 @@ Namespace Fenmetia.Insight.Configuration
             ' A Boolean has no unset state, so the merged item always decides.
             _showEmptyText = item.ShowEmptyText
 
-            ' The base is kept in step. It is merged in place, replaced by a merged copy, or, when
-            ' absent or of another type, replaced by item.
+            ' The base is kept in step. It is replaced by a merged copy, or, when absent or of
+            ' another type, replaced by item.
             If (_drillDownBase IsNot Nothing) AndAlso (TypeOf (_drillDownBase) Is XDIFObjectBase) Then
-                CType(_drillDownBase, XDIFObjectBase).MergeWith(item)
+                Dim baseCopy = CType(_drillDownBase, XDIFObjectBase).Clone()
+                baseCopy.MergeWith(item)
+                _drillDownBase = CType(baseCopy, IDrilldown)
             ElseIf (_drillDownBase IsNot Nothing) AndAlso (TypeOf (_drillDownBase) Is DrilldownInfo) Then
                 _drillDownBase = CType(_drillDownBase, DrilldownInfo).GetMergedObject(item)
             Else
@@ -301,7 +303,7 @@ Namespace Fenmetia.Insight.Configuration
             Dim newDrill = CType(drill1.Clone, DrillDown)
             If (Not String.IsNullOrWhiteSpace(drill2.CategoryName)) Then newDrill.CategoryName = drill2.CategoryName
             If (Not String.IsNullOrWhiteSpace(drill2.ConnectionNo)) Then newDrill.ConnectionNo = drill2.ConnectionNo
-            If (Not String.IsNullOrWhiteSpace(drill2.Description)) Then newDrill.Description = drill2.Description
+            If (Not String.IsNullOrWhiteSpace(drill2.Description)) AndAlso drill2.Description <> drill2.DefaultName Then newDrill.Description = drill2.Description
             If (Not String.IsNullOrWhiteSpace(drill2.DisplayName)) Then newDrill.DisplayName = drill2.DisplayName
             If (drill2.Examples IsNot Nothing) Then newDrill.Examples = drill2.Examples
             If (newDrill.Options IsNot Nothing OrElse drill2.Options IsNot Nothing) Then
