@@ -80,6 +80,8 @@ Public Class ExcelUserValueConverter
                 evalValue = UserValuesManager.ResolveValue(evalValue, DataType.Any, False)
                 If TypeName(evalValue) <> "ExcelError" Then
                     returnValue = inputValue
+                Else
+                    returnValue = """" & inputValue & """"
                 End If
             ElseIf UserValuesManager.ContainsParameterToken(inputValue) Then
                 returnValue = inputValue
