@@ -8,7 +8,7 @@ Public Module INames_Remove
     Public Sub Remove(target As INames, item As IName)
         Dim count = target.Count
         ' Stops after removing the first item equal to item, so later duplicates remain.
-        For index As Integer = 0 To count
+        For index As Integer = 0 To count - 1
             Dim currentItem = target.Item(index)
             If currentItem.Equals(item) Then
                 target.RemoveAt(index)
