@@ -118,7 +118,7 @@ Public Module String_AllIndexesOf
             Dim intertextQuoteWasAfterEscape As Boolean = False
             For index As Integer = startAt To targetChars.Length - 1
                 Dim currentChar As Char = targetChars(index)
-                intertextQuoteWasAfterEscape = False
+                If currentChar <> """" Then intertextQuoteWasAfterEscape = False
                 If Not stringSearchOption = StringSearchOption.IncludeAllText AndAlso currentChar = """" Then
                     If stringSearchOption = StringSearchOption.IgnoreQuotedText OrElse (stringSearchOption = StringSearchOption.IgnoreTextInDoubledQuotes AndAlso intertextQuoteWasAfterEscape) Then
                         isInQuotes = Not isInQuotes
