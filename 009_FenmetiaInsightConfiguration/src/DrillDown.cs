@@ -85,10 +85,12 @@ namespace Fenmetia.Insight.Configuration {
                 }
             }
             _showEmptyText = item.ShowEmptyText;
-            // An XDIFObjectBase base is merged in place, a DrilldownInfo base is replaced by a
-            // merged copy, and with no base the item itself becomes the base.
+            // An XDIFObjectBase or DrilldownInfo base is replaced by a merged copy, and with no
+            // base the item itself becomes the base.
             if (((this._drillDownBase != null) && (this._drillDownBase is XDIFObjectBase))) {
-                ((NamedConfigurationNode)(this._drillDownBase)).MergeWith(item);
+                XDIFObjectBase baseCopy = ((XDIFObjectBase)this._drillDownBase).Clone();
+                baseCopy.MergeWith((IXDIFObjectBase)item);
+                this._drillDownBase = (IDrilldown)baseCopy;
             }
             else if (((this._drillDownBase != null) && (this._drillDownBase is DrilldownInfo))) {
                 DrilldownInfo drillDownInfo = ((DrilldownInfo)this._drillDownBase);
