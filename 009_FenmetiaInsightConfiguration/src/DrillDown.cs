@@ -304,7 +304,7 @@ namespace Fenmetia.Insight.Configuration {
             if ((String.IsNullOrWhiteSpace(drill2.ConnectionNo) == false)) {
                 _mergedDrill.ConnectionNo = drill2.ConnectionNo;
             }
-            if ((String.IsNullOrWhiteSpace(drill2.Description) == false)) {
+            if ((String.IsNullOrWhiteSpace(drill2.Description) == false) && (Operators.CompareString(drill2.Description, DrillDown.DefaultName, false) != 0)) {
                 _mergedDrill.Description = drill2.Description;
             }
             if ((String.IsNullOrWhiteSpace(drill2.DisplayName) == false)) {
