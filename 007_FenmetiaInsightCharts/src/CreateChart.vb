@@ -523,6 +523,7 @@ Public Class CreateChart
                 Dim editSeriesDiag As New EditSeries(_excelApplication)
 
                 Dim row = editSeriesDiag.ShowAndReturnObject()
+                editSeriesDiag.Dispose()
                 If row IsNot Nothing Then
                     rowString(1) = row.SeriesRange
                     rowString(2) = row.SeriesColour.ToString
@@ -579,6 +580,7 @@ Public Class CreateChart
                 }
 
                 Dim row = editSeriesDiag.ShowAndReturnObject(selectedRows.Item(0).Cells(3).Value.ToString, selectedRows.Item(0).Cells(1).Value.ToString, selectedRows.Item(0).Cells(2).Value.ToString)
+                editSeriesDiag.Dispose()
 
                 If row IsNot Nothing Then
                     'Update the grid
