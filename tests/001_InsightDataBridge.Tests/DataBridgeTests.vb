@@ -120,4 +120,15 @@ Public Class DataBridgeTests
     End Using
   End Sub
 
+  <Fact>
+  Public Sub LoadDataAdapterClosesTheConnectionItOpenedWhenTheQueryFails()
+    Using connection As New NpgsqlConnection("Host=127.0.0.1;Database=insight;" & Credentials)
+      Dim command As New NpgsqlCommand("SELECT missing_column FROM customers", connection)
+      Using adapter As New LoadDataAdapter(command)
+        Assert.ThrowsAny(Of Exception)(Function() adapter.Fill(New DataTable))
+      End Using
+      Assert.Equal(ConnectionState.Closed, connection.State)
+    End Using
+  End Sub
+
 End Class
