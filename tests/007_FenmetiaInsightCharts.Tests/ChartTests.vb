@@ -63,6 +63,21 @@ Public Class ChartTests
         Assert.Equal("Unit cost", InsightChart().SeriesCollection(Nothing)("Unit cost").Name)
     End Sub
 
+    ''' <summary>A quantity of 2000 is a number like any other, not an error value.</summary>
+    <Fact>
+    Public Sub ChartCommand_WithAQuantityOf2000_BuildsTheChart()
+        _sheet.Range("B2").Value = 2000
+        TestSetup.WhenOpen(Of CreateChart)(Sub(dialog)
+                                                FillAndCreate(dialog)
+                                                If dialog.Visible Then dialog.CancelFormButton.PerformClick()
+                                            End Sub)
+
+        MenuItems.ChartButton_Command()
+
+        Assert.Empty(TestSetup.Messages())
+        Assert.Single(_sheet.ChartObjects())
+    End Sub
+
     <Fact>
     Public Sub ChartCommand_WithRangesOfDifferentSizes_KeepsTheDialogOpen_AndBuildsNothing()
         Dim stillOpen As Boolean
