@@ -28,5 +28,15 @@ namespace Fenmetia.Insight.Configuration.Tests
 
             Assert.Equal(new[] { "Account", "Budget2" }, compare.Columns.Select(c => c.Name));
         }
+
+        [Fact]
+        public void Compare_drilldown_keeps_the_first_description_when_the_second_has_none()
+        {
+            var drill1 = new DrillDown(new DrilldownInfo { Name = "Sales", Description = "Sales by account" });
+
+            var compare = DrillDown.GetCompareDrilldown(drill1, Drilldown());
+
+            Assert.Equal("Sales by account", compare.Description);
+        }
     }
 }
