@@ -211,9 +211,9 @@ Public Interface IApplication
 
     Event SheetSelectionChange(ByVal Sh As IWorksheet, ByVal Target As IRange)
 
-    Event WorkbookBeforeClose(ByVal Wb As IWorkbook, ByVal Cancel As Boolean)
+    Event WorkbookBeforeClose(ByVal Wb As IWorkbook, ByRef Cancel As Boolean)
 
-    Event WorkbookBeforeSave(ByVal Wb As IWorkbook, ByVal SaveAsUI As Boolean, ByVal Cancel As Boolean)
+    Event WorkbookBeforeSave(ByVal Wb As IWorkbook, ByVal SaveAsUI As Boolean, ByRef Cancel As Boolean)
 
     ''' <summary>
     ''' Excel raises this once all pending calculation has finished, not once per sheet.

@@ -59,8 +59,8 @@ Public Class Application
     Public Event WorkbookOpen(Wb As IWorkbook) Implements IApplication.WorkbookOpen
     Public Event WorkbookNewSheet(Wb As IWorkbook, Sh As IWorksheet) Implements IApplication.WorkbookNewSheet
     Public Event SheetSelectionChange(Sh As IWorksheet, Target As IRange) Implements IApplication.SheetSelectionChange
-    Public Event WorkbookBeforeClose(Wb As IWorkbook, Cancel As Boolean) Implements IApplication.WorkbookBeforeClose
-    Public Event WorkbookBeforeSave(Wb As IWorkbook, SaveAsUI As Boolean, Cancel As Boolean) Implements IApplication.WorkbookBeforeSave
+    Public Event WorkbookBeforeClose(Wb As IWorkbook, ByRef Cancel As Boolean) Implements IApplication.WorkbookBeforeClose
+    Public Event WorkbookBeforeSave(Wb As IWorkbook, SaveAsUI As Boolean, ByRef Cancel As Boolean) Implements IApplication.WorkbookBeforeSave
     Public Event AfterCalculate() Implements IApplication.AfterCalculate
     Public Event SheetPivotTableUpdate(Sh As IWorksheet, Target As IPivotTable) Implements IApplication.SheetPivotTableUpdate
     Public Event WorkbookActivate(Wb As IWorkbook) Implements IApplication.WorkbookActivate

@@ -360,7 +360,7 @@ Namespace Fenmetia.Insight
 		''' The lookup buttons are drawn on the sheets only while the workbook is open: they go
 		''' before it closes.
 		''' </summary>
-		Public Shared Sub WorkbookBeforeClose(ByVal Wb As IWorkbook, ByVal Cancel As Boolean)
+		Public Shared Sub WorkbookBeforeClose(ByVal Wb As IWorkbook, ByRef Cancel As Boolean)
 			Try
 				Wb.RemoveLookupButtonsX()
 			Catch ex As Exception
@@ -371,7 +371,7 @@ Namespace Fenmetia.Insight
 		''' <summary>
 		''' Lookup buttons are not saved with the workbook.
 		''' </summary>
-		Public Shared Sub WorkbookBeforeSave(ByVal Wb As IWorkbook, ByVal SaveAsUI As Boolean, ByVal Cancel As Boolean)
+		Public Shared Sub WorkbookBeforeSave(ByVal Wb As IWorkbook, ByVal SaveAsUI As Boolean, ByRef Cancel As Boolean)
 			Try
 				Wb.RemoveLookupButtonsX()
 			Catch ex As Exception
