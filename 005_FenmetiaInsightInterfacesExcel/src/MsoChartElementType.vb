@@ -71,7 +71,7 @@ Public Enum MsoChartElementType
     msoElementPrimaryValueAxisNone = 352
     msoElementPrimaryValueAxisShow = 353
     msoElementPrimaryValueAxisThousands = 354
-    msoElementPrimaryValueAxisTitleAdjacentToAxis = 306
+    msoElementPrimaryValueAxisTitleAdjacentToAxis = 307
     msoElementPrimaryValueAxisTitleBelowAxis = 308
     msoElementPrimaryValueAxisTitleHorizontal = 311
     msoElementPrimaryValueAxisTitleNone = 306
