@@ -95,7 +95,7 @@ Partial Public Class GenericFunction
 
 		End If
 
-		resultValue.Text = resultArgument.Value.ToString
+		resultValue.Text = If(resultArgument.Value Is Nothing, String.Empty, resultArgument.Value.ToString)
 
 	End Sub
 
