@@ -82,9 +82,9 @@ Public Class Names
 
    Public ReadOnly Property Item(ByVal name As String) As IName Implements INames.Item
       Get
-         ' Matches by suffix, not equality. The first engine name ending with the text wins, so
-         ' "Total" also finds "GrandTotal". EndsWith is case-sensitive, and a null name throws.
-         Dim gearName As SpreadsheetGear.IName = CType(CType(_names, IEnumerable).Cast(Of Object)().Where(Function(n) CType(n, SpreadsheetGear.IName).Name.EndsWith(name)).FirstOrDefault, SpreadsheetGear.IName)
+         ' Matches the whole name, or the part after a sheet qualifier ending in "!", so "Total"
+         ' does not find "GrandTotal". The comparison is case-sensitive.
+         Dim gearName As SpreadsheetGear.IName = CType(CType(_names, IEnumerable).Cast(Of Object)().Where(Function(n) CType(n, SpreadsheetGear.IName).Name = name OrElse CType(n, SpreadsheetGear.IName).Name.EndsWith("!" & name)).FirstOrDefault, SpreadsheetGear.IName)
          If gearName IsNot Nothing Then
             Return New Name(gearName, _parent)
          Else
