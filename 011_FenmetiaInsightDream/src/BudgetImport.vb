@@ -30,6 +30,8 @@ Public Class BudgetImport
         Dim vOutRange As IRange
         ' "N" makes nominals the range walked alongside the periods. Otherwise accounts take that
         ' role and nominals become the outer list.
+        ' Without an account range, nominals are the only range that can be walked.
+        If vAccRange Is Nothing Then vNomAccount = "N"
         If vNomAccount = "N" Then
             vStartRange = vNomRange
             vOutRange = vAccRange
