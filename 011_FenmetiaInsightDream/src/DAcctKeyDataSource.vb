@@ -62,7 +62,7 @@ Friend Class DAcctKeyDataSource
 
     Friend Function GetCollection() As DAcctKeyCollection
         ' _whereClause and the command parameters are left as the last GetCollectionByKeyName set
-        ' them. Before any such call the clause is Nothing and all keys are listed.
+        ' them, until an insert or delete clears the clause. While it is Nothing all keys are listed.
         Me._command.CommandText = (Me._selectClause & Me._fromClause & Me._joinClause & Me._whereClause & Me._orderByClause)
         Return Me.GetCollection(Me._command)
     End Function
@@ -92,8 +92,10 @@ Friend Class DAcctKeyDataSource
     End Function
 
     Private Function GetCollection(dBCommand As Data.IDbCommand) As DAcctKeyCollection
-        Dim reader As Data.IDataReader = Me.GetDataReader(dBCommand)
+        Dim reader As Data.IDataReader = Nothing
         Dim collection As New DAcctKeyCollection
+        Try
+        reader = Me.GetDataReader(dBCommand)
         Do While (reader.Read)
             Dim nextKey As New DAcctKey
 
@@ -108,8 +110,11 @@ Friend Class DAcctKeyDataSource
             collection.Add(nextKey)
         Loop
 
+        Finally
         ' Closing the reader also closes the connection, through CloseConnection.
-        reader.Close()
+        If reader IsNot Nothing Then reader.Close()
+        If Me._connection.State = ConnectionState.Open Then Me._connection.Close()
+        End Try
         Return collection
     End Function
 
@@ -154,6 +159,7 @@ Friend Class DAcctKeyDataSource
                     "   D_INDEXMAP.SQSIDENTITY IS NULL ", _tableOwner, _parameterPrefix)
         End If
         Me._command.Parameters.Clear()
+        Me._whereClause = Nothing
         AddParamWithValue(Me._command, _parameterPrefix, "KEYNAME", keyName)
         AddParamWithValue(Me._command, _parameterPrefix, "COMPARESTRING", compareString)
 
@@ -207,6 +213,7 @@ Friend Class DAcctKeyDataSource
 
 
         Me._command.Parameters.Clear()
+        Me._whereClause = Nothing
         AddParamWithValue(Me._command, _parameterPrefix, "KEYNAME", keyName)
         AddParamWithValue(Me._command, _parameterPrefix, "KEYVALUE", keyValue)
         AddParamWithValue(Me._command, _parameterPrefix, "COMPARESTRING", compareString)
@@ -259,6 +266,7 @@ Friend Class DAcctKeyDataSource
 
 
         Me._command.Parameters.Clear()
+        Me._whereClause = Nothing
         AddParamWithValue(Me._command, _parameterPrefix, "KEYNAME", keyName)
         AddParamWithValue(Me._command, _parameterPrefix, "KEYVALUE", keyValue)
         AddParamWithValue(Me._command, _parameterPrefix, "COMPARESTRING", compareString)
