@@ -21,6 +21,7 @@ Friend Class DKeyValueDataSource
 
     Private _tableOwner As String
     Private _companyCode As String
+    Private _keyName As String
 
     ''' <summary>
     ''' Throws if the TableOwner or CompanyCode connection parameter is missing.
@@ -56,16 +57,23 @@ Friend Class DKeyValueDataSource
         With command
             _connection.Open()
             ' With CloseConnection, closing the reader also closes the connection.
-            Return command.ExecuteReader(CommandBehavior.CloseConnection)
+            Try
+                Return command.ExecuteReader(CommandBehavior.CloseConnection)
+            Catch
+                _connection.Close()
+                Throw
+            End Try
         End With
     End Function
 
     ''' <summary>
-    ''' Uses the _whereClause and parameters left by the last GetCollectionByKeyName call. Before
+    ''' Uses the _whereClause and key name left by the last GetCollectionByKeyName call. Before
     ''' any such call, _whereClause is Nothing, which joins as empty text, so every row is returned.
     ''' </summary>
     Friend Function GetCollection() As DKeyValueCollection
         _command.CommandText = _selectClause & _fromClause & _joinClause & _whereClause & _orderByClause
+        _command.Parameters.Clear()
+        If _whereClause IsNot Nothing Then CommandManager.AddParamWithValue(_command, _parameterPrefix, "KeyName", _keyName)
         Return GetCollection(_command)
     End Function
     Private Function GetCollection(ByVal dBCommand As IDbCommand) As DKeyValueCollection
@@ -74,6 +82,7 @@ Friend Class DKeyValueDataSource
         Dim coll As New DKeyValueCollection
 
         reader = GetDataReader(dBCommand)
+        Try
         With reader
             While .Read
                 ent = New DKeyValue
@@ -85,6 +94,9 @@ Friend Class DKeyValueDataSource
             ' Closing the reader also closes the connection opened in GetDataReader.
             .Close()
         End With
+        Finally
+            reader.Close()
+        End Try
 
         Return coll
     End Function
@@ -93,6 +105,7 @@ Friend Class DKeyValueDataSource
         ' The placeholder and the parameter name both carry the provider's prefix so that they
         ' match.
         _whereClause = String.Format("WHERE KEYNAME = {0}KeyName ", _parameterPrefix)
+        _keyName = keyName
         _command.CommandText = _selectClause & _fromClause & _joinClause & _whereClause & _orderByClause
         ' Clear first, because the shared command still holds parameters from the previous call.
         _command.Parameters.Clear()
