@@ -24,6 +24,8 @@ Friend Class DNomKeyDataSource
     Private _parameterPrefix As String
     Private _tableOwner As String
     Private _companyCode As String
+    Private _lastKeyName As String
+    Private _lastKeyValue As String
 
 
     ''' <summary>
@@ -89,6 +91,12 @@ Friend Class DNomKeyDataSource
     ''' </summary>
     Friend Function GetCollection() As DNomKeyCollection
         Me._command.CommandText = _selectClause & _fromClause & _joinClause & _whereClause & _orderByClause
+        If _whereClause IsNot Nothing Then
+            Me._command.Parameters.Clear()
+            CommandManager.AddParamWithValue(Me._command, Me._parameterPrefix, "KeyName", _lastKeyName)
+            CommandManager.AddParamWithValue(Me._command, Me._parameterPrefix, "KeyValue", _lastKeyValue)
+            CommandManager.AddParamWithValue(Me._command, Me._parameterPrefix, "CompanyCode", _companyCode)
+        End If
         Return GetCollection(_command)
     End Function
 
@@ -110,6 +118,8 @@ Friend Class DNomKeyDataSource
         ' The command object is shared by every method, so the parameters from the previous
         ' call must be cleared first.
         Me._command.Parameters.Clear()
+        _lastKeyName = keyName
+        _lastKeyValue = keyValue
         CommandManager.AddParamWithValue(Me._command, Me._parameterPrefix, "KeyName", keyName)
         CommandManager.AddParamWithValue(Me._command, Me._parameterPrefix, "KeyValue", keyValue)
         CommandManager.AddParamWithValue(Me._command, Me._parameterPrefix, "CompanyCode", _companyCode)
@@ -117,24 +127,32 @@ Friend Class DNomKeyDataSource
     End Function
 
     Private Function GetCollection(ByVal dBCommand As IDbCommand) As DNomKeyCollection
-        Dim reader As IDataReader
+        Dim reader As IDataReader = Nothing
         Dim collection As DNomKeyCollection
         Dim item As DNomKey
 
-        reader = GetDataReader(dBCommand)
-        collection = New DNomKeyCollection
-        Do While reader.Read
-            item = New DNomKey
-            ' DBNull.ToString gives an empty string. TITLE is null when the outer join finds
-            ' no matching nominal.
-            item.CompanyCode = reader("COMPANYCODE").ToString()
-            item.KeyName = reader("KEYNAME").ToString()
-            item.KeyValue = reader("KEYVALUE").ToString()
-            item.Nominal = reader("NOMINAL").ToString()
-            item.Title = reader("TITLE").ToString()
-            collection.Add(item)
-        Loop
-        reader.Close()
+        Try
+            reader = GetDataReader(dBCommand)
+            collection = New DNomKeyCollection
+            Do While reader.Read
+                item = New DNomKey
+                ' DBNull.ToString gives an empty string. TITLE is null when the outer join finds
+                ' no matching nominal.
+                item.CompanyCode = reader("COMPANYCODE").ToString()
+                item.KeyName = reader("KEYNAME").ToString()
+                item.KeyValue = reader("KEYVALUE").ToString()
+                item.Nominal = reader("NOMINAL").ToString()
+                item.Title = reader("TITLE").ToString()
+                collection.Add(item)
+            Loop
+        Finally
+            If reader IsNot Nothing Then
+                reader.Close()
+            End If
+            If _connection.State = ConnectionState.Open Then
+                _connection.Close()
+            End If
+        End Try
         Return collection
     End Function
 
