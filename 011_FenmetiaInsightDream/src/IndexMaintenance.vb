@@ -523,6 +523,7 @@ Public Class IndexMaintenance
     Private Sub ConnectionsComboBox_DrawItem(sender As Object, e As System.Windows.Forms.DrawItemEventArgs) Handles ConnectionsComboBox.DrawItem
 
         e.DrawBackground()
+        If e.Index < 0 Then Exit Sub
 
         Dim conn As Connection = CType(ConnectionsComboBox.Items(e.Index), Connection)
 
@@ -560,7 +561,7 @@ Public Class IndexMaintenance
             KeyBindingSource.DataSource = New XKeyCollection
             OneToOneCheckbox.Enabled = False
             SetButtonsEnabled(False)
-            RefreshLinkLabel.Enabled = False
+            RefreshLinkLabel.Enabled = True
             ' A SQL error while reading keys is reported as index maintenance not being
             ' configured. The buttons are disabled and the link text turns to "Enable".
             If TypeOf ex Is System.Data.SqlClient.SqlException Then
@@ -827,7 +828,7 @@ Public Class IndexMaintenance
         ' Writes only when the checkbox differs from the stored flag. Setting Checked from the
         ' stored value on key change therefore never writes back. Only "Y" and "N" are recognised;
         ' any other stored value is never updated here.
-        If (keyBin.KeyOneToOne = "Y" And Not OneToOneCheckbox.Checked) OrElse (keyBin.KeyOneToOne = "N" And OneToOneCheckbox.Checked) Then
+        If keyBin IsNot Nothing AndAlso ((keyBin.KeyOneToOne = "Y" And Not OneToOneCheckbox.Checked) OrElse (keyBin.KeyOneToOne = "N" And OneToOneCheckbox.Checked)) Then
             Dim keyNameDataSource As XKeyDataSource = New XKeyDataSource(Connection)
             keyBin.KeyOneToOne = IIf(OneToOneCheckbox.Checked, "Y", "N").ToString
             keyNameDataSource.Update(keyBin)
@@ -938,7 +939,7 @@ Public Class IndexMaintenance
             If currentRowIndex >= indexes(indexes.Count - 1) Then
                 gridView.CurrentCell = gridView(gridView.CurrentCell.ColumnIndex, indexes(0))
             ElseIf currentRowIndex = rowIndex Then
-                gridView.CurrentCell = gridView(gridView.CurrentCell.ColumnIndex, rowIndex + 1)
+                gridView.CurrentCell = gridView(gridView.CurrentCell.ColumnIndex, indexes(indexes.IndexOf(rowIndex) + 1))
                 Exit For
             ElseIf currentRowIndex < indexes(0) Then
                 gridView.CurrentCell = gridView(gridView.CurrentCell.ColumnIndex, rowIndex)
