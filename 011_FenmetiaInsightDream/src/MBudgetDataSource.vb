@@ -45,12 +45,13 @@ Friend Class MBudgetDataSource
         command.CommandText = "SELECT COUNT(1) " & Me._fromClause & _primaryWhereClause
         AddParamWithValue(command, Me._parameterPrefix, "BudgetCode", budgetCode)
         ' The connection closes only when this reader is closed.
-        Dim reader As IDataReader = Me.GetDataReader(command)
-        If reader.Read() Then
-            Return CInt(reader(0))
-        Else
-            Return 0
-        End If
+        Using reader As IDataReader = Me.GetDataReader(command)
+            If reader.Read() Then
+                Return CInt(reader(0))
+            Else
+                Return 0
+            End If
+        End Using
     End Function
 
 End Class
