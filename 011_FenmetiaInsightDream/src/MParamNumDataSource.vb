@@ -50,12 +50,13 @@ Friend Class MParamNumDataSource
         Me._command.CommandText = "SELECT PARAMVALUE " & Me._fromClause & Me._primaryWhereClause
         Me._command.Parameters.Clear()
         AddParamWithValue(Me._command, Me._parameterPrefix, "ParamKey", 0)
-        Dim reader As IDataReader = Me.GetDataReader(Me._command)
-        If Not reader.Read() Then
-            Return 0
-        Else
-            ' CInt throws if PARAMVALUE is NULL or not numeric.
-            Return CInt(reader.Item(0))
-        End If
+        Using reader As IDataReader = Me.GetDataReader(Me._command)
+            If Not reader.Read() Then
+                Return 0
+            Else
+                ' CInt throws if PARAMVALUE is NULL or not numeric.
+                Return CInt(reader.Item(0))
+            End If
+        End Using
     End Function
 End Class
