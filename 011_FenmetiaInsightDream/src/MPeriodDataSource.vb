@@ -51,11 +51,12 @@ Friend Class MPeriodDataSource
         Me._command.Parameters.Clear()
         AddParamWithValue(Me._command, Me._parameterPrefix, "YearCode", yearCode)
         AddParamWithValue(Me._command, Me._parameterPrefix, "Period", period)
-        Dim reader As IDataReader = Me.GetDataReader(Me._command)
-        If (reader.Read()) Then
-            Return CInt(reader.Item(0))
-        Else
-            Return 0
-        End If
+        Using reader As IDataReader = Me.GetDataReader(Me._command)
+            If (reader.Read()) Then
+                Return CInt(reader.Item(0))
+            Else
+                Return 0
+            End If
+        End Using
     End Function
 End Class
