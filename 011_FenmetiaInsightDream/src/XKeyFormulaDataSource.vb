@@ -67,7 +67,12 @@ Friend Class XKeyFormulaDataSource
     ''' </summary>
     Private Function GetDataReader(ByVal command As IDbCommand) As IDataReader
         _connection.Open()
-        Return command.ExecuteReader(CommandBehavior.CloseConnection)
+        Try
+            Return command.ExecuteReader(CommandBehavior.CloseConnection)
+        Catch
+            _connection.Close()
+            Throw
+        End Try
     End Function
 
 #End Region
@@ -75,18 +80,18 @@ Friend Class XKeyFormulaDataSource
 #Region "Read Methods"
 
     ''' <summary>
-    ''' The filter is whatever _whereClause holds. It stays empty until a keyed read sets it,
-    ''' and keyed reads leave it set for later calls.
+    ''' No filter is applied. The _whereClause that keyed reads leave set is not used here.
     ''' </summary>
     Friend Function GetCollection() As XKeyFormulaCollection
-        _command.CommandText = _selectClause + _fromClause + _joinClause + _whereClause + _orderByClause
+        _command.CommandText = _selectClause + _fromClause + _joinClause + _orderByClause
+        _command.Parameters.Clear()
         Return GetCollection(_command)
     End Function
 
     Friend Function GetCountByKeyName(keyName As String) As Integer
         Dim count As Integer = 0
 
-        ' Assigning the instance field here also changes what a later GetCollection() returns.
+        ' Assigning the instance field here does not change what a later GetCollection() returns.
         _whereClause = String.Format("WHERE KEYNAME = {0}KeyName  ", _parameterPrefix)
         _command.CommandText = "SELECT COUNT(1) " + _fromClause + _joinClause + _whereClause
 
