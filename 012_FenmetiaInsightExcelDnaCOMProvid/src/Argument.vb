@@ -50,7 +50,7 @@ Public Class Argument
     ''' <summary>
     ''' Returns an empty string rather than failing when no value is held.
     ''' </summary>
-    Public Overloads Function ToString() As String Implements IArgument.ToString
+    Public Overrides Function ToString() As String Implements IArgument.ToString
         Dim result As String = String.Empty
         If Value IsNot Nothing Then result = Value.ToString()
         Return result
@@ -70,13 +70,16 @@ Public Class Argument
 #End Region
 
     Public Overrides Function Equals(obj As Object) As Boolean
-        ' Compares the held value with obj itself, so an argument holding "A" equals the plain
-        ' string "A".
-        Return Value.Equals(obj)
+        ' Compares the held value with obj, or with obj's held value when obj is an argument,
+        ' so an argument holding "A" equals the plain string "A".
+        Dim other As Argument = TryCast(obj, Argument)
+        If other IsNot Nothing Then obj = other.Value
+        Return Object.Equals(Value, obj)
     End Function
 
     Public Overrides Function GetHashCode() As Integer
         ' Uses the held value's hash, consistent with Equals above.
+        If Value Is Nothing Then Return 0
         Return Value.GetHashCode
     End Function
 
