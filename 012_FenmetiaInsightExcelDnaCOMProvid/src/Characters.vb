@@ -9,15 +9,15 @@ Public Class Characters
     End Sub
 
     ''' <summary>
-    ''' The getter wraps Excel's Font, and the setter hands the given value straight to the COM
-    ''' property.
+    ''' The getter wraps Excel's Font, and the setter hands the native COM font behind the given
+    ''' value to the COM property.
     ''' </summary>
     Public Property Font As IFont Implements ICharacters.Font
         Get
             Return GetChildObject(Of Font)(COMObject.Font)
         End Get
         Set(value As IFont)
-            COMObject.Font = value
+            COMObject.Font = DirectCast(value, ExcelObject).COMObject
         End Set
     End Property
 
