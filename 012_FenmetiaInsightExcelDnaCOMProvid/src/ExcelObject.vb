@@ -68,6 +68,7 @@ Public MustInherit Class ExcelObject
         Dim typ As Type = GetType(T)
         Dim ctor As ConstructorInfo
 
+        SyncLock constructorDictionary
         If constructorDictionary.ContainsKey(typ) Then
             ctor = constructorDictionary(typ)
         Else
@@ -76,6 +77,7 @@ Public MustInherit Class ExcelObject
 
             constructorDictionary.Add(typ, ctor)
         End If
+        End SyncLock
 
         Return ctor.Invoke(New Object() {COMObject, Me})
     End Function
