@@ -15,7 +15,7 @@ Public Class FillFormat
             Return GetChildObject(Of ColorFormat)(COMObject.ForeColor)
         End Get
         Set(value As IColorFormat)
-            COMObject.ForeColor = value
+            COMObject.ForeColor = DirectCast(value, ExcelObject).COMObject
         End Set
     End Property
 
