@@ -40,11 +40,11 @@ Public Class Font
     End Property
 
     ''' <summary>
-    ''' The host's underline value is converted to Boolean by late binding on read.
+    ''' The host's underline style is read as True for any style other than the host's 'none' style.
     ''' </summary>
     Public Property Underline As Boolean Implements IFont.Underline
         Get
-            Return COMObject.Underline
+            Return CInt(COMObject.Underline) <> xlUnderlineStyleNone
         End Get
         Set(value As Boolean)
             COMObject.Underline = value
@@ -81,6 +81,8 @@ Public Class Font
             COMObject.Size = value
         End Set
     End Property
+
+    Private Const xlUnderlineStyleNone As Integer = -4142
 
     Public Sub New(COMFontObject As Object, parent As ExcelObject)
         MyBase.New(COMFontObject, parent)
