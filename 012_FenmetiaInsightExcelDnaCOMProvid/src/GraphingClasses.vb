@@ -217,7 +217,7 @@ Public Class LineFormat : Inherits ExcelObject : Implements ILineFormat
             Return GetChildObject(Of ColorFormat)(COMObject.ForeColor)
         End Get
         Set(value As IColorFormat)
-            COMObject.ForeColor = value
+            COMObject.ForeColor = DirectCast(value, ExcelObject).COMObject
         End Set
     End Property
 
