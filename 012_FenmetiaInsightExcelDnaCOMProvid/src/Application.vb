@@ -130,11 +130,11 @@ Public Class Application
         RaiseEvent SheetSelectionChange(Sh, Target)
     End Sub
 
-    Private Sub Sink_WorkbookBeforeClose(Wb As IWorkbook, Cancel As Boolean) Handles _sink.WorkbookBeforeClose
+    Private Sub Sink_WorkbookBeforeClose(Wb As IWorkbook, ByRef Cancel As Boolean) Handles _sink.WorkbookBeforeClose
         RaiseEvent WorkbookBeforeClose(Wb, Cancel)
     End Sub
 
-    Private Sub Sink_WorkbookBeforeSave(Wb As IWorkbook, SaveAsUI As Boolean, Cancel As Boolean) Handles _sink.WorkbookBeforeSave
+    Private Sub Sink_WorkbookBeforeSave(Wb As IWorkbook, SaveAsUI As Boolean, ByRef Cancel As Boolean) Handles _sink.WorkbookBeforeSave
         RaiseEvent WorkbookBeforeSave(Wb, SaveAsUI, Cancel)
     End Sub
 

@@ -25,8 +25,8 @@ Public NotInheritable Class IAppEventsSink
   Public Event WorkbookOpen(Wb As Interfaces.Excel.IWorkbook)
   Public Event WorkbookNewSheet(Wb As Interfaces.Excel.IWorkbook, Sh As Interfaces.Excel.IWorksheet)
   Public Event SheetSelectionChange(Sh As Interfaces.Excel.IWorksheet, Target As Interfaces.Excel.IRange)
-  Public Event WorkbookBeforeClose(Wb As Interfaces.Excel.IWorkbook, Cancel As Boolean)
-  Public Event WorkbookBeforeSave(Wb As Interfaces.Excel.IWorkbook, SaveAsUI As Boolean, Cancel As Boolean)
+  Public Event WorkbookBeforeClose(Wb As Interfaces.Excel.IWorkbook, ByRef Cancel As Boolean)
+  Public Event WorkbookBeforeSave(Wb As Interfaces.Excel.IWorkbook, SaveAsUI As Boolean, ByRef Cancel As Boolean)
   ''' <summary>
   ''' This event has no arguments, so there is nothing to wrap or release.
   ''' </summary>
