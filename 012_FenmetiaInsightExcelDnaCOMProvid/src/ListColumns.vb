@@ -54,7 +54,7 @@ Public Class ListColumns
     Public Function Add(Optional position As Object = Nothing) As IListColumn Implements IListColumns.Add
         ' The position is forwarded unchanged, so it follows one-based COM numbering and not
         ' the zero-based Item(Integer).
-        Return GetChildObject(Of ListColumn)(COMObject.Add(position))
+        Return GetChildObject(Of ListColumn)(COMObject.Add(If(position, System.Type.Missing)))
     End Function
 
     ''' <summary>
