@@ -182,10 +182,10 @@ Public Class PageSetup
     ''' <inheritdoc/>
     Public Property PrintHeader As Boolean Implements IPageSetup.PrintHeader
         Get
-            Return MyBase.COMObject.PrintHeader
+            Return MyBase.COMObject.PrintHeadings
         End Get
         Set(value As Boolean)
-            MyBase.COMObject.PrintHeader = value
+            MyBase.COMObject.PrintHeadings = value
         End Set
     End Property
 
