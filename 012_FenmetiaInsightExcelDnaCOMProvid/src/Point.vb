@@ -107,14 +107,14 @@ Public Class Point
     ''' <param name="ShowBubbleSize">(default=false)</param>
     ''' <param name="Separator">(default=missing)</param>
     Public Sub ApplyDataLabels(Optional ByVal Type As Interfaces.Excel.xlDataLabelsType = Interfaces.Excel.xlDataLabelsType.xlDataLabelsShowValue, Optional ByVal LegendKey As Object = False, Optional ByVal AutoText As Object = False, Optional ByVal HasLeaderLines As Object = False, Optional ByVal ShowSeriesName As Object = False, Optional ByVal ShowCategoryName As Object = False, Optional ByVal ShowValue As Object = True, Optional ByVal ShowPercentage As Object = False, Optional ByVal ShowBubbleSize As Object = False, Optional ByVal Separator As Object = Nothing) Implements Interfaces.Excel.IPoint.ApplyDataLabels
-        ' Any failure in the late-bound call is caught and only traced; callers get no exception
-        ' and cannot tell whether the labels were applied.
+        ' Any failure in the late-bound call is traced and then passed on to the caller.
         Try
             ' Only Separator goes through MissingHelper.Resolve; every other argument reaches the
             ' spreadsheet exactly as given.
             COMObject.ApplyDataLabels(Type, LegendKey, AutoText, HasLeaderLines, ShowSeriesName, ShowCategoryName, ShowValue, ShowPercentage, ShowBubbleSize, MissingHelper.Resolve(Separator))
         Catch ex As Exception
             Trace.WriteLine("Error: Point.ApplyingDataLabels", "Error")
+            Throw
         End Try
     End Sub
 
