@@ -352,7 +352,11 @@ Public Class Range
         If After IsNot Nothing Then
             nativeAfter = After.NativeObject
         End If
-        Return GetChildObject(Of Range)(COMObject.FindNext(nativeAfter))
+        Dim comRange As Object = COMObject.FindNext(nativeAfter)
+        If comRange Is Nothing Then
+            Return Nothing
+        End If
+        Return GetChildObject(Of Range)(comRange)
     End Function
 
     Public ReadOnly Property Font() As IFont Implements IRange.Font
@@ -704,10 +708,15 @@ Public Class Range
 
     Public Property Value(Optional RangeValueDataType As XlRangeValueDataType = XlRangeValueDataType.xlRangeValueDefault) As Object Implements IRange.Value
         Get
-            Return COMObject.Value
+            If RangeValueDataType = XlRangeValueDataType.xlRangeValueDefault Then Return COMObject.Value
+            Return COMObject.Value(RangeValueDataType)
         End Get
         Set(value As Object)
-            COMObject.Value = value
+            If RangeValueDataType = XlRangeValueDataType.xlRangeValueDefault Then
+                COMObject.Value = value
+            Else
+                COMObject.Value(RangeValueDataType) = value
+            End If
         End Set
     End Property
 
