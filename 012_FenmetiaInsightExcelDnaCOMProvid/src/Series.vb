@@ -16,7 +16,7 @@ Public Class Series
     Public Sub ApplyDataLabels(Optional Type As xlDataLabelsType = xlDataLabelsType.xlDataLabelsShowValue, Optional LegendKey As Object = False, Optional AutoText As Object = False, Optional HasLeaderLines As Object = False, Optional ShowSeriesName As Object = False, Optional ShowCategoryName As Object = False, Optional ShowValue As Object = True, Optional ShowPercentage As Object = False, Optional ShowBubbleSize As Object = False, Optional Separator As Object = Nothing) Implements ISeries.ApplyDataLabels
         ' Type and LegendKey are passed by position and the rest by name, so the named arguments
         ' must keep the object model's spelling to bind.
-        COMObject.ApplyDataLabels(Type, LegendKey, HasLeaderLines:=HasLeaderLines, ShowSeriesName:=ShowSeriesName, ShowCategoryName:=ShowCategoryName, ShowValue:=ShowValue, ShowPercentage:=ShowPercentage, ShowBubbleSize:=ShowBubbleSize, Separator:=Separator)
+        COMObject.ApplyDataLabels(Type, LegendKey, AutoText:=AutoText, HasLeaderLines:=HasLeaderLines, ShowSeriesName:=ShowSeriesName, ShowCategoryName:=ShowCategoryName, ShowValue:=ShowValue, ShowPercentage:=ShowPercentage, ShowBubbleSize:=ShowBubbleSize, Separator:=Separator)
     End Sub
 
     Public Property AxisGroup As xlAxisGroup Implements ISeries.AxisGroup
