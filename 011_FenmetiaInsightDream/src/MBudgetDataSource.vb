@@ -33,7 +33,12 @@ Friend Class MBudgetDataSource
     Private Function GetDataReader(command As Data.IDbCommand) As Data.IDataReader
         Dim dbCommand As Data.IDbCommand = command
         Me._connection.Open()
-        Return dbCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        Try
+            Return dbCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        Catch
+            Me._connection.Close()
+            Throw
+        End Try
     End Function
 
     ''' <summary>
