@@ -37,7 +37,12 @@ Friend Class MPeriodDataSource
     Private Function GetDataReader(command As Data.IDbCommand) As Data.IDataReader
         Dim dbCommand As Data.IDbCommand = command
         Me._connection.Open()
-        Return dbCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        Try
+            Return dbCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        Catch
+            Me._connection.Close()
+            Throw
+        End Try
     End Function
     ''' <summary>
     ''' Counts M_PERIOD rows for one year code and period, both passed as strings. The else branch
