@@ -39,7 +39,12 @@ Friend Class MParamNumDataSource
         Me._connection.Open()
         ' CloseConnection ties the connection to the reader, so the connection stays open until
         ' the caller closes the returned reader.
-        Return dbCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        Try
+            Return dbCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        Catch
+            Me._connection.Close()
+            Throw
+        End Try
     End Function
 
     ''' <summary>
