@@ -57,7 +57,12 @@ Friend Class MKeyNameDataSource
     Private Function GetDataReader(ByVal command As IDbCommand) As IDataReader
         With command
             Me._connection.Open()
-            Return .ExecuteReader(CommandBehavior.CloseConnection)
+            Try
+                Return .ExecuteReader(CommandBehavior.CloseConnection)
+            Catch
+                Me._connection.Close()
+                Throw
+            End Try
         End With
     End Function
 
