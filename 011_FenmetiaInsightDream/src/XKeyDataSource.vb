@@ -80,7 +80,12 @@ Friend Class XKeyDataSource
 
         _connection.Open()
 
-        r = cmd.ExecuteReader(CommandBehavior.CloseConnection)
+        Try
+            r = cmd.ExecuteReader(CommandBehavior.CloseConnection)
+        Catch
+            _connection.Close()
+            Throw
+        End Try
 
         Return r
     End Function
