@@ -19,7 +19,7 @@ Public Class Argument
 
     Public Property Value As Object Implements IArgument.Value
 
-    Public Overloads Function ToString() As String Implements IArgument.ToString
+    Public Overrides Function ToString() As String Implements IArgument.ToString
         If Value Is Nothing Then Return String.Empty
         Return Value.ToString()
     End Function
