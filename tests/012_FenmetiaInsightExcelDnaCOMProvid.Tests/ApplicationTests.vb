@@ -191,4 +191,19 @@ Public Class ApplicationTests
         Assert.False(_application.IsError(2007))
     End Sub
 
+    <Fact>
+    Public Sub AHandlerKeepsAWorkbookOpenByCancellingItsClose()
+        Dim book As IWorkbook = _application.Workbooks.Add()
+        Dim count As Integer = _application.Workbooks.Count
+        AddHandler _application.WorkbookBeforeClose, AddressOf KeepOpen
+
+        book.Close()
+
+        Assert.Equal(count, _application.Workbooks.Count)
+    End Sub
+
+    Private Shared Sub KeepOpen(Wb As IWorkbook, ByRef Cancel As Boolean)
+        Cancel = True
+    End Sub
+
 End Class
