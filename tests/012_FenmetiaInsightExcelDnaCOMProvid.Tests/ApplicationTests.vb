@@ -206,4 +206,13 @@ Public Class ApplicationTests
         Cancel = True
     End Sub
 
+    <Fact>
+    Public Sub ReadsWhetherAFontIsUnderlined()
+        Dim cell As IRange = _application.Workbooks.Add().Worksheets(0).Range("A1")
+
+        Assert.False(cell.Font.Underline)
+        cell.Font.Underline = True
+        Assert.True(cell.Font.Underline)
+    End Sub
+
 End Class
