@@ -75,4 +75,20 @@ Public Class ApplicationTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub A_name_is_found_by_its_whole_name_not_by_its_ending()
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xlsx")
+        Using saved As New ClosedXML.Excel.XLWorkbook()
+            saved.AddWorksheet("Sheet1")
+            saved.DefinedNames.Add("GrandTotal", "Sheet1!$A$1")
+            saved.DefinedNames.Add("Total", "Sheet1!$B$1")
+            saved.SaveAs(file)
+        End Using
+        Try
+            Assert.Equal("$B$1", _app.Workbooks.Open(file).Names("Total").RefersToRange.Address)
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
 End Class
