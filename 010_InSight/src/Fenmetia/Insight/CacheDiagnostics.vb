@@ -44,14 +44,14 @@ Public Class CacheDiagnostics
   End Sub
 
   ''' <summary>
-  ''' Reads the shared Instance, not this object, so Instance must be set first. With "#,##" a zero
+  ''' Reads the totals of this object. With "#,##" a zero
   ''' count prints as an empty string.
   ''' </summary>
   Public Overrides Function ToString() As String
-    Return "Datatables: " & Instance.DataTableCount.ToString("#,##") & Environment.NewLine &
-    "Row Count: " & Instance.DataRows.ToString("#,##") & Environment.NewLine &
-    "Total Bytes: " & Instance.TotalBytes.ToString("#,##.00") & Environment.NewLine &
-    "Total MB: " & Instance.TotalMB.ToString("#,##.00")
+    Return "Datatables: " & Me.DataTableCount.ToString("#,##") & Environment.NewLine &
+    "Row Count: " & Me.DataRows.ToString("#,##") & Environment.NewLine &
+    "Total Bytes: " & Me.TotalBytes.ToString("#,##.00") & Environment.NewLine &
+    "Total MB: " & Me.TotalMB.ToString("#,##.00")
   End Function
 End Class
 End Namespace
