@@ -7,6 +7,7 @@ Namespace Fenmetia.Insight
 Public Class CleanUpHelpers
 #Region "Fields"
   Private Shared _fixingDuplicates As Boolean
+  Private Shared _lastUniqueId As Long
   Private Shared _checkedSheets As Dictionary(Of String, IList(Of String)) = New Dictionary(Of String, IList(Of String))
 #End Region
 
@@ -32,8 +33,8 @@ Public Class CleanUpHelpers
         excelState.SetToManual()
 
         For Each chartSheet As String In chartSheets
-          excelApplication.ActiveWorkbook.Worksheets(chartSheet).Visible = xlSheetVisibility.xlSheetHidden
-          excelApplication.ActiveWorkbook.Worksheets(chartSheet).Delete()
+          workbook.Worksheets(chartSheet).Visible = xlSheetVisibility.xlSheetHidden
+          workbook.Worksheets(chartSheet).Delete()
         Next
 
         excelApplication = Nothing
@@ -268,7 +269,7 @@ Public Class CleanUpHelpers
           Try
             nameManager.DeleteObjectNames()
 
-            Dim connections As IConnections = ExcelProviders.Application.ActiveWorkbook.Connections
+            Dim connections As IConnections = worksheet.Parent.Connections
 
             ' Connections are 1-based and walked backwards. Only the first match from the end is
             ' deleted.
@@ -289,7 +290,7 @@ Public Class CleanUpHelpers
 
   Public Shared Function CleanUpDataConnections(workbook As IWorkbook) As Boolean
     Dim timer = Stopwatch.StartNew()
-    For i = 0 To workbook.Connections.Count - 1
+    For i = workbook.Connections.Count - 1 To 0 Step -1
       Try
         Dim uniqueId As String = PivotTableHelpers.GetUniqueIdFromConnection(workbook.Connections(i))
         ' Connections without a unique ID are left alone. Those whose destination range is gone
@@ -312,30 +313,36 @@ Public Class CleanUpHelpers
     ' Guards against re-entry while IDs are being rewritten.
     If Not _fixingDuplicates Then
       _fixingDuplicates = True
-      Dim cleanUpHelper = New CleanUpHelpers()
-      Dim timer = Stopwatch.StartNew()
-      Dim duplicates = cleanUpHelper.GetDuplicates(application)
-      timer.Restart()
-      cleanUpHelper.FixDuplicates(duplicates)
+      Try
+        Dim cleanUpHelper = New CleanUpHelpers()
+        Dim timer = Stopwatch.StartNew()
+        Dim duplicates = cleanUpHelper.GetDuplicates(application)
+        timer.Restart()
+        cleanUpHelper.FixDuplicates(duplicates)
 
-      For Each workbook In application.Workbooks
-        ' Records the sheets seen so later application-wide passes can skip unchanged workbooks.
-        ' Entries are keyed by workbook name.
-        _checkedSheets(workbook.Name) = workbook.Worksheets.Select(Function(ws) ws.Name).ToList()
-      Next
+        For Each workbook In application.Workbooks
+          ' Records the sheets seen so later application-wide passes can skip unchanged workbooks.
+          ' Entries are keyed by workbook name.
+          _checkedSheets(workbook.Name) = workbook.Worksheets.Select(Function(ws) ws.Name).ToList()
+        Next
 
-      timer.Stop()
-      _fixingDuplicates = False
+        timer.Stop()
+      Finally
+        _fixingDuplicates = False
+      End Try
     End If
   End Sub
 
   Public Shared Sub FixDuplicateUniqueIds(worksheets As IEnumerable(Of IWorksheet))
     If Not _fixingDuplicates Then
       _fixingDuplicates = True
-      Dim cleanUpHelper = New CleanUpHelpers()
-      Dim duplicates = cleanUpHelper.GetDuplicates(worksheets)
-      cleanUpHelper.FixDuplicates(duplicates)
-      _fixingDuplicates = False
+      Try
+        Dim cleanUpHelper = New CleanUpHelpers()
+        Dim duplicates = cleanUpHelper.GetDuplicates(worksheets)
+        cleanUpHelper.FixDuplicates(duplicates)
+      Finally
+        _fixingDuplicates = False
+      End Try
     End If
   End Sub
 
@@ -359,9 +366,15 @@ Public Class CleanUpHelpers
   Private Function GetDuplicates(workbook As IWorkbook, uniqueIdList As ICollection(Of String)) As IEnumerable(Of NameManager.Duplicate)
     Dim duplicateList As New List(Of NameManager.Duplicate)()
 
-    ' A workbook is skipped only when all of its current sheet names were recorded by an earlier
-    ' full pass. A new or renamed sheet forces a rescan.
+    ' A workbook's IDs are only recorded, not reported, when all of its current sheet names were
+    ' recorded by an earlier full pass. A new or renamed sheet forces a rescan.
     If _checkedSheets.ContainsKey(workbook.Name) AndAlso Not workbook.Worksheets.Where(Function(ws) Not _checkedSheets(workbook.Name).Contains(ws.Name)).Any() Then
+      For Each checkedName As IName In NameManager.GetDestinationNames(workbook.Names)
+        Dim checkedId = NameManager.GetUniqueIdFromName(checkedName)
+        If Not uniqueIdList.Contains(checkedId) Then
+          uniqueIdList.Add(checkedId)
+        End If
+      Next
       Return duplicateList
     End If
 
@@ -410,16 +423,18 @@ Public Class CleanUpHelpers
       ' Calculation stays manual while names are rewritten and is then put back to its prior mode.
       excelApplicaiton.Calculation = CalculationMode.xlCalculationManual
 
-      ' Duplicates are grouped per sheet by name so each sheet is processed once.
-      Dim dupesByWorksheet = duplicates.ToLookup(Function(d) d.WorkSheet, New WorksheetNameComparer)
+      Try
+        ' Duplicates are grouped per sheet by name so each sheet is processed once.
+        Dim dupesByWorksheet = duplicates.ToLookup(Function(d) d.WorkSheet, New WorksheetNameComparer)
 
-      For Each worksheet In dupesByWorksheet
-        Dim uniqueIds As IEnumerable(Of String) = worksheet.Select(Function(d) d.UniqueId)
+        For Each worksheet In dupesByWorksheet
+          Dim uniqueIds As IEnumerable(Of String) = worksheet.Select(Function(d) d.UniqueId)
 
-        ProcessDuplicates(uniqueIds, worksheet.Key)
-      Next
-
-      excelApplicaiton.Calculation = calculation
+          ProcessDuplicates(uniqueIds, worksheet.Key)
+        Next
+      Finally
+        excelApplicaiton.Calculation = calculation
+      End Try
       excelApplicaiton.StatusBar = Nothing
 
       ' Triggers are rebuilt for every open workbook, but only when events are enabled.
@@ -435,13 +450,14 @@ Public Class CleanUpHelpers
   Private Sub ProcessDuplicates(uniqueIds As IEnumerable(Of String), worksheet As IWorksheet)
     Dim totalCount = uniqueIds.Count()
     Dim currentCount = 0
-    ' New IDs are the current tick count plus a running offset. With Ticks = T, three duplicates
-    ' on this sheet become T, T+1 and T+2.
-    Dim defaultRandomUID As Long = DateTime.Now.Ticks
+    ' New IDs are the current tick count, or one past the last ID handed out if that is higher,
+    ' plus a running offset. With a start of T, three duplicates on this sheet become T, T+1 and T+2.
+    Dim defaultRandomUID As Long = Math.Max(DateTime.Now.Ticks, _lastUniqueId + 1)
     Dim duplicateMap = New Dictionary(Of String, String)
 
     For Each uniqueId As String In uniqueIds
       Dim newUniqueId = defaultRandomUID + currentCount
+      _lastUniqueId = newUniqueId
       currentCount += 1
       ' Add throws if the same ID appears twice in uniqueIds for one sheet.
       duplicateMap.Add(uniqueId, newUniqueId.ToString())
@@ -494,7 +510,9 @@ Public Class CleanUpHelpers
       If pivotTable IsNot Nothing Then
         ' The pivot table is tagged with the range name for the new ID before its cache is reset
         ' under that ID.
-        pivotTable.Tag = New NameManager(newUniqueId, worksheet).PivotTableRangeName
+        Using newNameManager As New NameManager(newUniqueId, worksheet)
+          pivotTable.Tag = newNameManager.PivotTableRangeName
+        End Using
         Dim xdifPivotTable = New PivotTable(newUniqueId, worksheet.Application)
         xdifPivotTable.ResetPivotCache()
       End If
