@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports Fenmetia.Insight.Configuration
 Imports Fenmetia.Insight.Interfaces.Excel
 
@@ -34,6 +35,13 @@ Namespace Fenmetia.Insight
             cell.Font.ColorIndex = formatCondition.Font.ColorIndex
         End Sub
 
+        Private Shared Function CompareToFormula(ByVal strCellValue As String, ByVal formula As String) As Integer
+            Dim bound As String = If(formula IsNot Nothing AndAlso formula.StartsWith("="), formula.Substring(1), formula)
+            Dim numValue, numBound As Double
+            If Double.TryParse(strCellValue, NumberStyles.Float, CultureInfo.CurrentCulture, numValue) AndAlso Double.TryParse(bound, NumberStyles.Float, CultureInfo.InvariantCulture, numBound) Then Return numValue.CompareTo(numBound)
+            Return String.CompareOrdinal(strCellValue, bound)
+        End Function
+
 
         Public Shared Function GetMetFormatCondition(ByVal cell As IRange) As IFormatCondition
             For Each formatCondition As IFormatCondition In cell.FormatConditions
@@ -46,34 +54,37 @@ Namespace Fenmetia.Insight
                         Select Case formatCondition.Operator
 
                             Case xlOperator.xlBetween
-                                If strCellValue >= formatCondition.Formula1 AndAlso strCellValue <= formatCondition.Formula2 Then Return formatCondition
+                                If CompareToFormula(strCellValue, formatCondition.Formula1) >= 0 AndAlso CompareToFormula(strCellValue, formatCondition.Formula2) <= 0 Then Return formatCondition
 
 
                             Case xlOperator.xlNotBetween
-                                If strCellValue <= formatCondition.Formula1 OrElse strCellValue >= formatCondition.Formula2 Then Return formatCondition
+                                If CompareToFormula(strCellValue, formatCondition.Formula1) < 0 OrElse CompareToFormula(strCellValue, formatCondition.Formula2) > 0 Then Return formatCondition
 
                             Case xlOperator.xlGreater
 
-                                If strCellValue > formatCondition.Formula1 Then Return formatCondition
+                                If CompareToFormula(strCellValue, formatCondition.Formula1) > 0 Then Return formatCondition
 
                             Case xlOperator.xlGreaterEqual
-                                If strCellValue >= formatCondition.Formula1 Then Return formatCondition
+                                If CompareToFormula(strCellValue, formatCondition.Formula1) >= 0 Then Return formatCondition
 
                             Case xlOperator.xlLess
-                                If strCellValue < formatCondition.Formula1 Then Return formatCondition
+                                If CompareToFormula(strCellValue, formatCondition.Formula1) < 0 Then Return formatCondition
 
                             Case xlOperator.xlLessEqual
-                                If strCellValue <= formatCondition.Formula1 Then Return formatCondition
+                                If CompareToFormula(strCellValue, formatCondition.Formula1) <= 0 Then Return formatCondition
 
                             Case xlOperator.xlNotEqual
-                                If Not strCellValue.Equals(formatCondition.Formula1) Then Return formatCondition
+                                If CompareToFormula(strCellValue, formatCondition.Formula1) <> 0 Then Return formatCondition
+
+                            Case xlOperator.xlEqual
+                                If CompareToFormula(strCellValue, formatCondition.Formula1) = 0 Then Return formatCondition
 
                         End Select
                     Case XlFormatConditionType.xlExpression
 
-                        ' Try the formula as written first; the shifted copy below is only
-                        ' evaluated if this is not True.
-                        If formatCondition.Application.Evaluate(formatCondition.Formula1).Equals(True) Then Return formatCondition
+                        ' A formula without references is tried as written first; the shifted copy
+                        ' below is only evaluated if this is not True.
+                        If Not ExcelReferenceManager.GetReferences(formatCondition.Formula1).Any() AndAlso formatCondition.Application.Evaluate(formatCondition.Formula1).Equals(True) Then Return formatCondition
 
                         Dim formula As String = formatCondition.Formula1
 
