@@ -19,6 +19,8 @@ Namespace Fenmetia.Insight
         Private _seriesColours As List(Of Integer)
         Private _hasQuartiles As Boolean
         Private _showLabels As Boolean
+        Private _hasQuartilesRead As Boolean
+        Private _showLabelsRead As Boolean
         Private _chartTitle As Object
         Private _sortCode As String
         Private _version As String
@@ -141,33 +143,40 @@ Namespace Fenmetia.Insight
         End Property
 
         ''' <summary>
-        ''' Unlike the other getters, this one re-reads the sheet on every get and overwrites the
-        ''' field. A value passed to the setter or constructor therefore lasts only until the next
-        ''' get, and Save writes whatever the field holds at that point.
+        ''' The sheet is read on the first get only, unless a value was already passed to the
+        ''' setter or constructor, which is then kept.
         ''' </summary>
         Public Property HasQuartiles As Boolean
             Get
-                Dim manager As New NameManager(_uniqueId, _application)
-                _hasQuartiles = manager.GetChartHasQuartiles
+                If Not _hasQuartilesRead Then
+                    Dim manager As New NameManager(_uniqueId, _application)
+                    _hasQuartiles = manager.GetChartHasQuartiles
+                    _hasQuartilesRead = True
+                End If
                 Return _hasQuartiles
             End Get
             Set(value As Boolean)
                 _hasQuartiles = value
+                _hasQuartilesRead = True
             End Set
         End Property
 
         ''' <summary>
-        ''' Like HasQuartiles, this re-reads the sheet on every get and replaces any value set
+        ''' Like HasQuartiles, this reads the sheet on the first get only and keeps any value set
         ''' earlier.
         ''' </summary>
         Public Property ShowLabels As Boolean
             Get
-                Dim manager As New NameManager(_uniqueId, _application)
-                _showLabels = manager.GetChartShowLabels
+                If Not _showLabelsRead Then
+                    Dim manager As New NameManager(_uniqueId, _application)
+                    _showLabels = manager.GetChartShowLabels
+                    _showLabelsRead = True
+                End If
                 Return _showLabels
             End Get
             Set(value As Boolean)
                 _showLabels = value
+                _showLabelsRead = True
             End Set
         End Property
 
@@ -223,8 +232,7 @@ Namespace Fenmetia.Insight
 
         ''' <summary>
         ''' Every field is set directly, so these getters return the given values without touching
-        ''' the sheet. HasQuartiles and ShowLabels are the exception, since they still re-read on
-        ''' each get.
+        ''' the sheet, HasQuartiles and ShowLabels included.
         ''' </summary>
         Public Sub New(uniqueId As String, itemRange As IRange, quantityRange As IRange,
                        priceRanges As List(Of IRange),
@@ -240,6 +248,7 @@ Namespace Fenmetia.Insight
             _priceRanges = priceRanges
             _seriesColours = seriesColours
             _hasQuartiles = hasQuartiles
+            _hasQuartilesRead = True
             _chartTitle = chartTitle
             _seriesNames = seriesNames
             _hightlightRanges = highlightRanges
@@ -247,17 +256,31 @@ Namespace Fenmetia.Insight
             _highlightSeriesNames = highlightSeriesNames
             _sortCode = sortCode
             _showLabels = showLabels
+            _showLabelsRead = True
             _version = versionNo
 
         End Sub
 
         Public Sub Save()
             Dim manager As New NameManager(_uniqueId, _application)
+            ' Every setting not yet read is loaded from the sheet before the names are deleted.
+            _version = Version
+            _itemRange = ItemRange
+            _quantityRange = QuantityRange
+            _seriesNames = SeriesNames
+            _priceRanges = PriceRanges
+            _hightlightRanges = HighlightRanges
+            _highlightColours = HighlightColours
+            _highlightSeriesNames = HighlightSeriesNames
+            _seriesColours = SeriesColours
+            _hasQuartiles = HasQuartiles
+            _showLabels = ShowLabels
+            _chartTitle = ChartTitle
+            _sortCode = SortCode
             ' Existing names go before any Add, so each entry in this pass is written fresh.
             manager.DeleteObjectNames
-            ' Version goes through the property, so a Nothing field is filled by the getter at
-            ' this point rather than saved as Nothing. The other settings are written straight
-            ' from their fields.
+            ' Every field was loaded above, so the settings are written straight from their
+            ' fields rather than saved as Nothing.
             _application.ActiveSheet.Names.Add(manager.ChartVersionName, Version, DataObject.ForceShowNames, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             _application.ActiveSheet.Names.Add(manager.ChartItemRangeName, _itemRange, DataObject.ForceShowNames, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             _application.ActiveSheet.Names.Add(manager.ChartQuantityRangeName, _quantityRange, DataObject.ForceShowNames, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
