@@ -389,7 +389,7 @@ Public NotInheritable Class DataDrilldown
         Dim dt2 As Data.DataTable = dataDrilldown2.DataTableToInsert.Copy()  ' Second set of Data with compare2
         For Each dc2 As DataColumn In dt2.Columns
             Dim d2c2 As Column = compDD.Columns.FirstOrDefault(
-                Function(c) c.CompareType = CompareType.Compare1 AndAlso c.Name = dc2.ColumnName & "2")
+                Function(c) c.CompareType = CompareType.Value AndAlso c.Name = dc2.ColumnName & "2")
             If d2c2 IsNot Nothing Then
                 dc2.ColumnName = d2c2.Name
                 If dc2.DataType.IsNumericType Then
