@@ -220,6 +220,7 @@ Namespace Fenmetia.Insight
                 End Try
             Finally
                 stateManager.RestoreState()
+                stateManager.Dispose()
             End Try
 
             Return True
@@ -352,7 +353,7 @@ Namespace Fenmetia.Insight
                 Dim rangeObject As IRange
                 If ObjectType = XDIFObjectType.HeaderColumnList Then
                     If hasHeader Then
-                        rangeObject = target.Worksheet.Range(target.Columns(i + 1).RowFirst, target.Columns(i + 1).RowLast, target.Columns(i + 1).ColumnFirst + 1, target.Columns(i + 1).ColumnLast)
+                        rangeObject = target.Worksheet.Range(target.Rows(i + 1).RowFirst, target.Rows(i + 1).RowLast, target.Rows(i + 1).ColumnFirst + 1, target.Rows(i + 1).ColumnLast)
                     Else
                         rangeObject = target.Rows(i + 1)
                     End If
@@ -792,7 +793,7 @@ Namespace Fenmetia.Insight
                 If OriginalSortItems Is Nothing Then
                     primarySortItemChanged = (SortItems IsNot Nothing)
                 ElseIf OriginalSortItems.Any = False Then
-                    primarySortItemChanged = SortItems.Any
+                    primarySortItemChanged = (SortItems IsNot Nothing AndAlso SortItems.Any)
                 ElseIf SortItems Is Nothing Then
                     primarySortItemChanged = (OriginalSortItems IsNot Nothing)
                 ElseIf SortItems.Any = False Then
