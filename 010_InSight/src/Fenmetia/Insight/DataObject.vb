@@ -651,7 +651,7 @@ Public MustInherit Class DataObject
 
                 ' FormatText removes embedded tabs and line breaks, which would otherwise split
                 ' one value across cells on paste.
-                data.Append(FormatText(dataObject.ToString))
+                data.Append(FormatText(Convert.ToString(dataObject)))
 
             ElseIf selectItem.Type = QueryItemType.Formula Then
 
@@ -1597,6 +1597,9 @@ Public MustInherit Class DataObject
                     DestinationRange = target.Worksheet.Range(DestinationRange.RowFirst, DestinationRange.RowLast - shrinkAmount, DestinationRange.ColumnFirst, DestinationRange.ColumnLast)
 
                 End If
+
+                ' Delete temporary worksheet.
+                ExcelSheetManager.DeleteSheet(secondStepWorksheet)
 
             Case UpdateMode.EntireRowCol
                 Throw New NotImplementedException
