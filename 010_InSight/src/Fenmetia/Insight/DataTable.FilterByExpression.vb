@@ -22,6 +22,7 @@ Namespace Fenmetia.Insight
 				tempRow(tempRow.ItemArray.Count - 1) = i
 			Next
 
+			Dim originalKey As DataColumn() = target.PrimaryKey
 			target.PrimaryKey = {orderIndexColumn}
 
 			Dim filtered As Data.DataTable = target.Clone
@@ -48,6 +49,7 @@ Namespace Fenmetia.Insight
 				filtered.Columns.RemoveAt(filtered.Columns.Count - 1)
 				target.PrimaryKey = {}
 				target.Columns.RemoveAt(target.Columns.Count - 1)
+				target.PrimaryKey = originalKey
 			End Try
 
 			Return filtered
