@@ -7,9 +7,9 @@ Namespace Fenmetia.Insight
         ''' </summary>
         Public Sub AddPrimaryKeyColumn(dataTable As Data.DataTable)
             Dim autoIDColumn As New DataColumn("AutoID", GetType(Int32))
-            dataTable.Columns.Add(autoIDColumn)
             autoIDColumn.AutoIncrement = True
             autoIDColumn.AutoIncrementSeed = 1
+            dataTable.Columns.Add(autoIDColumn)
             autoIDColumn.ReadOnly = True
             dataTable.PrimaryKey = {autoIDColumn}
         End Sub
