@@ -43,7 +43,7 @@ Friend Module DataTable_DeleteRowsNotIn
 			gapEaterCount += 1
 		Loop
 
-		Do While datatable.Rows.Count > 0 AndAlso Not protectIndexes.Contains(datatable.Rows.Count - 1) AndAlso datatable.Rows(datatable.Rows.Count - 1).ItemArray.All(Function(value) TypeOf value Is DBNull)
+		Do While datatable.Rows.Count > 0 AndAlso Not protectIndexes.Contains(datatable.Rows.Count - 1 + gapEaterCount) AndAlso datatable.Rows(datatable.Rows.Count - 1).ItemArray.All(Function(value) TypeOf value Is DBNull)
 			datatable.Rows.RemoveAt(datatable.Rows.Count - 1)
 			AddHighestMissingNumber(deleted, datatable.Rows.Count)
 		Loop
