@@ -40,6 +40,7 @@ Public Module DataTable_MergeWith
 				'they both contain the index. If a contiguous block then include all of them
 				'insertion and removal
 				Dim boundaryIndex As Integer
+				isAlsoInsertion = Nothing
 				For boundaryIndex = i To result.MaxIndex
 					If Not result.DeletedIndexes.Contains(boundaryIndex) Then
 						isAlsoInsertion = result.InsertedIndexes.Contains(boundaryIndex)
