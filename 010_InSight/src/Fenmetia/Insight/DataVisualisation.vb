@@ -93,7 +93,7 @@ Namespace Fenmetia.Insight
 
             ' Checked even when the update was cancelled.
             If RefreshErrorsoccurred Then
-                InsightMsgBox.Show($"An error occurred updating the {NameOf(Visualisation)} '{XDIFObject.Description}' - could not set the value for at least one cell. You should check the returned results")
+                InsightMsgBox.Show($"An error occurred updating the {NameOf(Visualisation)} '{Visualisation.Description}' - could not set the value for at least one cell. You should check the returned results")
             End If
 
             Return DestinationRange
@@ -129,7 +129,7 @@ Namespace Fenmetia.Insight
                     Dim error_message As String = "An error occurred removing the {0} '{1}' - {2} "
 
                     If RefreshErrorsoccurred Then
-                        InsightMsgBox.Show(String.Format(error_message, XDIFObject.GetTypeDescription(), XDIFObject.Description, "could not clear the value for at least one cell. "))
+                        InsightMsgBox.Show(String.Format(error_message, Visualisation.GetTypeDescription(), Visualisation.Description, "could not clear the value for at least one cell. "))
                     End If
 
                 Finally
