@@ -110,7 +110,7 @@ Public Class ErrorInfo
     For Each item In items
       If item.Contains(" in ") AndAlso item.Contains(":line") Then
         Dim path = item.Substring(item.IndexOf(" in ") + " in ".Length, item.IndexOf(":line") - item.IndexOf(" in ") - " in ".Length)
-        If Not path.ToCharArray.Contains(IO.Path.GetInvalidPathChars) AndAlso IO.Path.IsPathRooted(path) Then
+        If path.IndexOfAny(IO.Path.GetInvalidPathChars) < 0 AndAlso IO.Path.IsPathRooted(path) Then
           item = item.Replace(path, IO.Path.GetFileName(path))
         End If
       End If
