@@ -119,9 +119,9 @@ Public Class ExcelSheetManager
     '''--------------------------------------------------------------------
     Public Shared Function RemoveWorkbookName(ByVal fullSheetName As String) As String
         ' get the workbook name
-        Dim workbookName As String = ExcelProviders.Application.ActiveSheet.Name.Split("]"c)(0) & "]"
+        Dim workbookName As String = fullSheetName.Split("]"c)(0) & "]"
 
-        ' Strips the text up to and including the first "]" of the active sheet name, then every
+        ' Strips the text up to and including the first "]" of fullSheetName, then every
         ' doubled apostrophe. With a prefix of "[Book1]", "[Book1]Data" becomes "Data".
         Return fullSheetName.Replace(workbookName, "").Replace("''", "")
     End Function
@@ -281,9 +281,9 @@ Public Class ExcelSheetManager
                 If sheetname.ToString().IndexOf(Left(newName, 26), StringComparison.InvariantCultureIgnoreCase) <> -1 Then
                     numExisting = numExisting + 1
                 End If
-                ' Only an exact, case-insensitive match forces a suffix. A name that merely
-                ' contains the new name does not.
-                If sheetname.ToString().Equals(newName.ToLower(), StringComparison.InvariantCultureIgnoreCase) Then
+                ' Only an exact, case-insensitive match on another sheet forces a suffix. A name
+                ' that merely contains the new name does not.
+                If sheetname.ToString().Equals(newName.ToLower(), StringComparison.InvariantCultureIgnoreCase) AndAlso Not sheetname.Equals(sheet.Name) Then
                     sheetNameAlreadyExists = True
                 End If
             Next
