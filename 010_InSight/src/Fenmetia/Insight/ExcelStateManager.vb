@@ -402,7 +402,10 @@ Public Class ExcelStateManager
 
     Public Sub SetScreenUpdating(ByVal turnOn As Boolean)
         ' Marks screen updating as changed, so a later RestoreFromManual puts it back to the
-        ' snapshot value.
+        ' value it had before it was first changed.
+        If Not ChangeScreenUpdating Then
+            _initialScreenUpdating = ThreadUtil.Invoke(Function() Me._application.ScreenUpdating)
+        End If
         ChangeScreenUpdating = True
         ThreadUtil.Invoke(Sub() Me._application.ScreenUpdating = turnOn)
     End Sub
