@@ -47,7 +47,7 @@ Namespace Fenmetia.Insight
                         runtimeQuery.QueryText.Text = QueryExecuter.ResolveQueryText(Connection.DataProvider, runtimeQuery.QueryText.Text, runtimeLookupParameters)
 
                         'Now based on select/sort items add or tidy fields
-                        Dim selectItems As SelectItemCollection = SelectItems
+                        Dim selectItems As SelectItemCollection = Me.SelectItems
                         ' Select items set through SetSelectItems take precedence over the
                         ' configured ones.
                         If selectItems Is Nothing Then selectItems = XDIFObjectBase_GetSelectItems.GetSelectItems(MyBase.XDIFObject, Connection)
