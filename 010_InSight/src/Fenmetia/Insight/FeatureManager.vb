@@ -141,7 +141,7 @@ Public NotInheritable Class FeatureManager
                 mergedFeature.IsVisible = userFeature.IsVisible
 
                 If (mergedFeature.SubFeatures IsNot Nothing) AndAlso (userFeature.SubFeatures IsNot Nothing) Then
-                    MergeFeatures(mergedFeature.SubFeatures, userFeature.SubFeatures)
+                    mergedFeature.SubFeatures = MergeFeatures(mergedFeature.SubFeatures, userFeature.SubFeatures)
                 End If
             End If
 
