@@ -25,10 +25,11 @@ Namespace Fenmetia.Insight
 
             End If
 
-            ' Left uses the form's current width, but Top uses defaultSize.Height. For example,
-            ' centre 960 and width 400 give Left 760.
+            ' Both use the form's current size; defaultSize, the Form default of 300 x 300 that
+            ' the message boxes pass, is not the size they show at. For example, centre 960 and
+            ' width 400 give Left 760.
             target.Left = centreX - (target.Width \ 2)
-            target.Top = centreY - (defaultSize.Height \ 2)
+            target.Top = centreY - (target.Height \ 2)
         End Sub
     End Module
 End Namespace
