@@ -271,9 +271,9 @@ Public Class CleanUpHelpers
 
             Dim connections As IConnections = worksheet.Parent.Connections
 
-            ' Connections are 1-based and walked backwards. Only the first match from the end is
+            ' Connections are 0-based and walked backwards. Only the first match from the end is
             ' deleted.
-            For i As Integer = connections.Count To 1 Step -1
+            For i As Integer = connections.Count - 1 To 0 Step -1
               If connections(i).Name.Contains(nameManager.UniqueId) Then
                 connections(i).Delete()
                 Exit For
