@@ -26,8 +26,13 @@ Public Module IName_RefersToWorksheet
             Dim w As IWorkbook = Nothing
             If target.RefersTo.Contains("]") Then
                 'we need to try to work out the workbook
-                Dim FileName As String = LookupRange.Substring(1, LookupRange.IndexOf("]") - 1)
+                Dim Quoted As Boolean = LookupRange.StartsWith("'")
+                Dim BracketStart As Integer = LookupRange.IndexOf("[")
+                Dim FileName As String = LookupRange.Substring(BracketStart + 1, LookupRange.IndexOf("]") - BracketStart - 1)
                 LookupRange = Right(LookupRange, LookupRange.Length - LookupRange.IndexOf("]") - 1)
+                If Quoted Then
+                    LookupRange = "'" & LookupRange
+                End If
                 FileName = FileName.Trim("'"c)
                 w = (From candidate As IWorkbook In target.Application.Workbooks Where candidate.Name = FileName).FirstOrDefault
             Else
