@@ -41,11 +41,15 @@ Namespace Fenmetia.Insight
         <Extension>
         Public Function TrySetListItemFormula(target As IRange, value As Object, rowIndex As Integer, colIndex As Integer) As Boolean
             ' A single value is written as a one-row list.
-            Return TrySetListItemFormula(target, {value}, colIndex)
+            Return SetListItemFormulaFrom(target, {value}, rowIndex, colIndex)
         End Function
 
         <Extension>
         Public Function TrySetListItemFormula(target As IRange, values As IEnumerable(Of Object), colIndex As Integer) As Boolean
+            Return SetListItemFormulaFrom(target, values, 0, colIndex)
+        End Function
+
+        Private Function SetListItemFormulaFrom(target As IRange, values As IEnumerable(Of Object), firstRow As Integer, colIndex As Integer) As Boolean
             Dim valueList As New List(Of String)
 
             ' The following code is needed for ranges with multiple number formats
@@ -65,11 +69,11 @@ Namespace Fenmetia.Insight
             End If
 
             For r = 0 To values.Count - 1
-                valueList.Add(target.GetFormulaString(values(r), numberFormat, r, colIndex, RangeHelpers.GetListItemPrefix(), RangeHelpers.GetListItemSuffix()))
+                valueList.Add(target.GetFormulaString(values(r), numberFormat, firstRow + r, colIndex, RangeHelpers.GetListItemPrefix(), RangeHelpers.GetListItemSuffix()))
             Next
 
             ' The result is False only when assigning the formula array throws.
-            TrySetListItemFormula = True
+            SetListItemFormulaFrom = True
             Try
                 target.Formula = CType(valueList.To2DArray(0), Object(,))
             Catch
