@@ -50,7 +50,12 @@ Namespace Fenmetia.Insight
                     Dim innerList = New List(Of Object)
                     For c = 1 To rng.ColumnCount
                         Try
-                            innerList.Add(rng.Item(r, c).Formula2)
+                            Dim cell = rng.Item(r, c)
+                            Try
+                                innerList.Add(cell.Formula2)
+                            Finally
+                                CType(cell, IDisposable).Dispose()
+                            End Try
                         Catch ex As COMException
                         End Try
                     Next
