@@ -15,7 +15,12 @@ Public Module IRange_ContainsHiddenCells
 
     ' Several cells are compared by total count against the visible count.
     If (range.Count > 1) Then
-      Return range.Count > range.SpecialCells(xlCellType.xlCellTypeVisible, xlSpecialCellsValue.xlTextValues + xlSpecialCellsValue.xlNumbers + xlSpecialCellsValue.xlLogical + xlSpecialCellsValue.xlErrors).Count
+      Try
+        Return range.Count > range.SpecialCells(xlCellType.xlCellTypeVisible, xlSpecialCellsValue.xlTextValues + xlSpecialCellsValue.xlNumbers + xlSpecialCellsValue.xlLogical + xlSpecialCellsValue.xlErrors).Count
+      Catch
+        ' No visible cells were found, so every cell in the range is hidden.
+        Return True
+      End Try
     Else
       ' A single cell can be hidden only through its row or its column.
       Return range.EntireRow.Hidden OrElse range.EntireColumn.Hidden
