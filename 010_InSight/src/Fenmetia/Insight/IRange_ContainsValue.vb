@@ -62,10 +62,10 @@ Namespace Fenmetia.Insight
             Dim compareValues As New List(Of Object)
             For Each value In values
                 If TypeOf value Is [Enum] Then
-                    ' A boxed enum never Equals a boxed number, so each enum is converted to its
-                    ' underlying type. For example, an Integer-based member with value 3 is
-                    ' compared as Integer 3.
-                    compareValues.Add(CTypeDynamic(value, [Enum].GetUnderlyingType(value.GetType)))
+                    ' A boxed enum never Equals a boxed number, so each enum is converted to
+                    ' Double, the type numeric cells hold. For example, a member with value 3 is
+                    ' compared as Double 3.
+                    compareValues.Add(Convert.ToDouble(value))
                 Else
                     compareValues.Add(value)
                 End If
