@@ -26,8 +26,8 @@ Public Module IRange_ExpandCollapseTest
 
 			Case XDIFObjectType.Row 'Check rows
 				Try
-					'Use columns(0).ShowDetail property to decide if this collapses
-					showDetail = target.Columns(0).ShowDetail
+					'Use rows(0).ShowDetail property to decide if this collapses
+					showDetail = target.Rows(0).ShowDetail
 					target.Rows(0).ShowDetail = Not showDetail
 					target.Rows(0).ShowDetail = showDetail
 					Return True
