@@ -21,7 +21,7 @@ Public Module IRange_FormulaStrings
         If strings Is Nothing Then
           strings = area.ToArrayFormulas.ToEnumerable(Of String)()
         Else
-          strings = strings.Union(area.ToArrayFormulas.ToEnumerable(Of String)())
+          strings = strings.Concat(area.ToArrayFormulas.ToEnumerable(Of String)())
         End If
       Next
 
