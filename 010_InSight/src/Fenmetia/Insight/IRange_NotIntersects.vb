@@ -30,8 +30,10 @@ Namespace Fenmetia.Insight
             Else
                 ' Each area of subtractRange is removed in turn from the running result.
                 If subtractRange.Areas.Count > 1 Then
+                    toReturn = target
                     For Each currentArea In subtractRange.Areas
-                        toReturn = If(toReturn, target).Subtract(currentArea)
+                        If toReturn Is Nothing Then Exit For
+                        toReturn = toReturn.Subtract(currentArea)
                     Next
                 Else
 
