@@ -134,14 +134,14 @@ Namespace Fenmetia.Insight
                     Dim errorMessage = ResourceHelper.GetString("Messages\ListsAndTables", "Error_Inserting_Values_Into_Range") & " " & range.Address(True, True).Replace("$", "") & ":" & Environment.NewLine
                     Select Case objectType
                         Case XDIFObjectType.Row
-                            For j = range.RowFirst To range.RowLast
+                            For j = 1 To range.RowLast - range.RowFirst + 1
                                 Dim currentRow As IRange = range.Rows(j)
                                 If Not currentRow.TrySetValueX(currentRow.Formula) Then
                                     errorMessage &= Environment.NewLine & ResourceHelper.GetString("Messages\ListsAndTables", "Could_Not_Insert_Values_Into_Row") & " " & currentRow.Address(True, True).Replace("$", "")
                                 End If
                             Next
                         Case Else
-                            For j = range.ColumnFirst To range.ColumnLast
+                            For j = 1 To range.ColumnLast - range.ColumnFirst + 1
                                 Dim currentColumn = range.Columns(j)
                                 If Not currentColumn.TrySetValueX(currentColumn.Formula) Then
                                     errorMessage &= Environment.NewLine & ResourceHelper.GetString("Messages\ListsAndTables", "Could_Not_Insert_Values_Into_Column") & " " & currentColumn.Address(True, True).Replace("$", "")
