@@ -17,8 +17,8 @@ Public Module IWorkbook_Extensions
         For Each worksheet As IWorksheet In target.Worksheets
 
 
-            ' Only thread-safe functions are searched for.
-            For Each func As Configuration.[Function] In Configuration.FunctionManager.Functions.Where(Function(fn) fn.IsThreadSafe)
+            ' All Insight functions are searched for.
+            For Each func As Configuration.[Function] In Configuration.FunctionManager.Functions
 
                 ' Partial, case-insensitive match in formulas, so a function name inside a longer
                 ' text also counts.
