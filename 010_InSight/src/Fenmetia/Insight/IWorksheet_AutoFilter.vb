@@ -60,14 +60,14 @@ Friend Module IWorksheet_AutoFilter
 									filterInfo.ColumnIndex = i
 
 									If .Criteria1 IsNot Nothing Then
-										filterInfo.FilterColumns.Add(i, New AutoFilterRowInfo() With {
+										filterInfo.FilterColumns.Add(filterInfo.FilterColumns.Count + 1, New AutoFilterRowInfo() With {
 											.Criteria1 = CStr(.Criteria1),
 											.Operator = .Operator
 										})
 									End If
 
 									If .Criteria2 IsNot Nothing Then
-										filterInfo.FilterColumns.Add(i, New AutoFilterRowInfo() With {
+										filterInfo.FilterColumns.Add(filterInfo.FilterColumns.Count + 1, New AutoFilterRowInfo() With {
 											.Criteria1 = CStr(.Criteria2),
 											.Operator = .Operator
 										})
