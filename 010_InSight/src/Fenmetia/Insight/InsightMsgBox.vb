@@ -98,8 +98,11 @@ Public Class InsightMsgBox
         If dr = DialogResult.None Then
             ' keep the instance open so that we don't have to re-align the controls
         Else
-            ' Any closing result drops the instance. The OK handler disposes the form, so the next
-            ' Show must build a fresh one through Instance.
+            ' Any closing result drops the instance. The OK handler disposes the form, and any other
+            ' close disposes it here, so the next Show must build a fresh one through Instance.
+            If _instance IsNot Nothing AndAlso Not _instance.IsDisposed Then
+                _instance.Dispose()
+            End If
             _instance = Nothing
         End If
     End Sub
