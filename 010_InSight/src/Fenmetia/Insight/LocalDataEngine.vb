@@ -276,7 +276,10 @@ Namespace Fenmetia.Insight
 
                         ' make sure the user value exists in the list
                         Dim lookupTask = Me.GetOrExecuteClientFilterAsync(request)
-                        lookupTask.Wait(cancelToken)
+                        Try
+                            lookupTask.Wait(cancelToken)
+                        Catch ex As AggregateException When lookupTask.IsFaulted
+                        End Try
 
                         ' get client filter (saves having to do a "first" twice to retrieve the column and the row) 
                         If lookupTask.IsFaulted OrElse lookupTask.Result Is Nothing Then
@@ -735,7 +738,7 @@ Namespace Fenmetia.Insight
                                              If persistOverride Is Nothing OrElse
                                                 persistOverride Then
 
-                                                 If Not String.IsNullOrEmpty(Me.CachePath) AndAlso persistOverride IsNot Nothing Then
+                                                 If Not String.IsNullOrEmpty(Me.CachePath) Then
 
                                                      ' create fileName
                                                      fileName = IO.Path.Combine(Me.CachePath, executeRequest.Connection.ConnectionNo.ToString, XmlConvert.EncodeName(executeRequest.QueryCacheKey) & ".cache")
@@ -825,7 +828,7 @@ Namespace Fenmetia.Insight
 
                 ' get the key
                 Try
-                    Using rsaKey As New RSACng(CngKey.Open(Me.MasterEncryptionKeyContainerName))
+                    Using masterKey As CngKey = CngKey.Open(Me.MasterEncryptionKeyContainerName), rsaKey As New RSACng(masterKey)
 
                         ' decrypt the document
                         Dim decryptor As New EncryptedXml(document)
@@ -892,7 +895,7 @@ Namespace Fenmetia.Insight
             Using aesKey As Aes = Aes.Create()
 
                 ' encrypt document
-                Using rsaKey As New RSACng(CngKey.Open(Me.MasterEncryptionKeyContainerName))
+                Using masterKey As CngKey = CngKey.Open(Me.MasterEncryptionKeyContainerName), rsaKey As New RSACng(masterKey)
 
                     ' initialise a new encrypted XML file
                     Dim encryptor As New EncryptedXml()
