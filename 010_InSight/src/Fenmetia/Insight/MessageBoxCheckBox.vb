@@ -47,15 +47,15 @@ Namespace Fenmetia.Insight
         Public Shared Shadows Function Show(text As String, checkBoxText As String, messageBoxType As MessageBoxCheckBoxType, owner As IWin32Window, enableCheckBox As Boolean, checkCheckBox As Boolean) As DialogResult
             Dim dialog As MessageBoxCheckBox = MessageBoxCheckBox.Instance
             dialog.Text = AppSettingshelpers.ProductName
-            dialog.MessageLabel.Text = text
             dialog.MessageBoxType = messageBoxType
+            dialog.CheckBox1.Text = checkBoxText
             If String.IsNullOrWhiteSpace(checkBoxText) Then
                 dialog.CheckBox1.Hide()
             Else
-                dialog.CheckBox1.Text = checkBoxText
                 dialog.CheckBox1.Checked = checkCheckBox
                 dialog.CheckBox1.Enabled = enableCheckBox
             End If
+            dialog.MessageLabel.Text = text
 
             Dim result As DialogResult
             Try
@@ -71,6 +71,7 @@ Namespace Fenmetia.Insight
 
             End Try
 
+            If result <> DialogResult.None Then dialog.Dispose()
             dialog = Nothing
 
             ' Closing a modal form hides it without disposing it. Clearing the reference makes the
@@ -135,7 +136,7 @@ Namespace Fenmetia.Insight
             ' margin. For example, width 400, text 300 and X 60 give 620.
             Me.Width = CInt(Me.Width + (sizef.Width - MessageLabel.Location.X - 20))
             g.Dispose()
-            If Me.CheckBox1.Visible = False Then
+            If String.IsNullOrWhiteSpace(Me.CheckBox1.Text) Then
                 Me.Height = Me.Height - 40
             End If
         End Sub
