@@ -39,7 +39,9 @@ Public Module ObjectArray_Resize
             Dim newArray As Object() = target
             ' ReDim Preserve gives newArray a new array, so target keeps its own length.
             ReDim Preserve newArray(target.Length + x - 1)
-            newArray(newArray.Length - 1) = fillValue
+            For i As Integer = target.Length To newArray.Length - 1
+                newArray(i) = fillValue
+            Next
             Return newArray
         Else
             Return target
@@ -73,7 +75,7 @@ End Module
 Public Module ObjectArray_GetColumn
     <Extension()>
     Public Function GetColumn(target As Object(,), colIndex As Integer) As Object()
-        Return Enumerable.Range(target.GetLowerBound(0), target.GetUpperBound(0)) _
+        Return Enumerable.Range(target.GetLowerBound(0), target.GetLength(0)) _
             .Select(Function(rowIndex) target(rowIndex, colIndex)).ToArray
     End Function
 End Module
@@ -85,7 +87,7 @@ Public Module ObjectArray_ToZeroBasedArray
         Dim lowerColumn As Integer = fromArray.GetLowerBound(1)
         Dim rowCount As Integer = fromArray.GetLength(0)
         Dim columnCount As Integer = fromArray.GetLength(1)
-        Dim zeroBasedArray(rowCount - lowerRow, columnCount - lowerColumn) As Object
+        Dim zeroBasedArray(rowCount - 1, columnCount - 1) As Object
         Array.Copy(fromArray, Math.Max(lowerRow, lowerColumn), zeroBasedArray, 0, fromArray.Length)
         Return zeroBasedArray
     End Function
