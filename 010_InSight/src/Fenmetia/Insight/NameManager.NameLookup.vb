@@ -75,7 +75,7 @@ Partial Public Class NameManager
 
         ' The owning sheet, the new range's sheet and the current destination's sheet must all
         ' match. If they differ, False is returned and the name is left untouched.
-        If New String() {nm.Worksheet.Name, newRange.Worksheet.Name, existingDestinationRange.Worksheet.Name}.Distinct().Count > 1 Then
+        If existingDestinationRange Is Nothing OrElse New String() {nm.Worksheet.Name, newRange.Worksheet.Name, existingDestinationRange.Worksheet.Name}.Distinct().Count > 1 Then
             'something went horribly wrong above and we're no longer pointing to a range we think we are
             'for now, avoiding repeating the bad data run - need to forward prompt the user to tell them to delete the data run if this condition occurs
             'don't relocate the pivot table - this is not the droid you are looking for
@@ -498,7 +498,7 @@ Partial Public Class NameManager
     Public Shared Function GetResolvedUserValueNames(ByVal worksheet As IWorksheet, ByVal uniqueId As String) As IList(Of IName)
         Dim results As List(Of IName) = New List(Of IName)
         For Each name As IName In worksheet.Names
-            If NameIsUserValue(name, uniqueId) Then results.Add(name)
+            If NameIsResolvedUserValue(name, uniqueId) Then results.Add(name)
         Next
         Return results
     End Function
