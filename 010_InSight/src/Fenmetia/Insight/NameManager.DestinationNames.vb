@@ -174,7 +174,7 @@ Partial Public Class NameManager
 	End Function
 
 	Public Shared Function GetDependantUserValues(target As IRange) As IList(Of IName)
-		Dim application As IApplication = target.Application
+		Dim application As IApplication = If(target Is Nothing, Nothing, target.Application)
 		Dim result As New List(Of IName)
 		Dim intersect As IRange
 
@@ -198,7 +198,7 @@ Partial Public Class NameManager
 	End Function
 
 	Public Shared Function GetWorkbookDependantUserValues(target As IRange) As IList(Of IName)
-		Dim application As IApplication = target.Application
+		Dim application As IApplication = If(target Is Nothing, Nothing, target.Application)
 		Dim result As New List(Of IName)
 		Dim dependents As IRange
 		Dim intersect As IRange
