@@ -665,10 +665,9 @@ Partial Public Class NameManager
         Dim smartViewVersion = GetSavedSmartViewVersion()
         Dim objectType = GetObjectType()
 
-        ' Major and minor are checked separately. Pivots saved by 4.9 or 3.2 match and are always
-        ' Automatic, whatever the saved name says. A version like 3.10 does not match, because 10
-        ' > 9.
-        If smartViewVersion.Major <= 4 AndAlso smartViewVersion.Minor <= 9 AndAlso
+        ' Pivots saved by 4.9 or earlier, such as 3.2 or 3.10, match and are always Automatic,
+        ' whatever the saved name says. A version like 4.10 does not match.
+        If (smartViewVersion.Major < 4 OrElse (smartViewVersion.Major = 4 AndAlso smartViewVersion.Minor <= 9)) AndAlso
             (objectType = XDIFObjectType.Pivot OrElse objectType = XDIFObjectType.PivotChild) Then
 
             Return RefreshUpdateMode.Automatic
@@ -739,7 +738,7 @@ Partial Public Class NameManager
 
         Dim manager As New NameManager(uniqueId, application)
 
-        Return manager.GetUserValues()
+        Return manager.GetResolvedUserValues()
 
 
     End Function
