@@ -388,7 +388,7 @@ Partial Public Class NameManager
             RefreshWorkbookModeName,
             RefreshWorkbookStaleDataTimeName,
             RefreshWorkbookStaleDataTimeUnitsName,
-            RefreshWorkbookStaleDataTimeUnitsName
+            RefreshWorkbookPromptName
         }
         'bug in Excel 2019, having LIST floods the name manager.
 
