@@ -213,13 +213,12 @@ Namespace Fenmetia.Insight
                 For I = Worksheet.Names.Count - 1 To 0 Step -1
                     Dim name = Worksheet.Names(I)
                     Dim NameName = name.Name
-                    ' Matches on substrings: any name containing the unique id and one of the four
-                    ' sort suffixes is removed.
-                    If NameName.Contains(UniqueId) AndAlso _
-                          ((NameName.Contains(_SortItemColumnNameSuffix)) _
-                           Or (NameName.Contains(_sortItemOrderBySuffix)) _
-                           Or (NameName.Contains(_SortItemPathSuffix)) _
-                           Or (NameName.Contains(_SortItemAliasSuffix))) Then
+                    ' Matches on substrings: any name containing one of the four sort base names
+                    ' (prefix, unique id and suffix together) is removed.
+                    If (NameName.Contains(SortItemColumnName)) _
+                           Or (NameName.Contains(SortItemOrderByName)) _
+                           Or (NameName.Contains(SortItemPathName)) _
+                           Or (NameName.Contains(SortItemAlias)) Then
                         name.Delete()
                     End If
                 Next
