@@ -18,7 +18,7 @@ Namespace Fenmetia.Insight
 
             ' colIndex is a zero-based position in the row, whatever the array's bounds. Nothing
             ' values sort last, and OrderBy is stable, so rows with equal keys keep their order.
-            Dim sortedRows As Object()() = rows.OrderBy(Function(item) item(colIndex) Is Nothing).ThenBy(Function(item) item(colIndex)).ToArray
+            Dim sortedRows As Object()() = rows.OrderBy(Function(item) item(colIndex) Is Nothing).ThenBy(Function(item) TypeOf item(colIndex) Is String).ThenBy(Function(item) item(colIndex)).ToArray
 
             For r = target.GetLowerBound(0) To target.GetUpperBound(0)
                 For c = target.GetLowerBound(1) To target.GetUpperBound(1)
