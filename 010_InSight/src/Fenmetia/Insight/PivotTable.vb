@@ -918,7 +918,7 @@ Namespace Fenmetia.Insight
 
             Catch e As Exception
                 Trace.WriteLine(e.Message, "Error")
-                Throw New Exception("Error converting data table", e.InnerException)
+                Throw New Exception("Error converting data table", e)
             End Try
 
             Return recordset
