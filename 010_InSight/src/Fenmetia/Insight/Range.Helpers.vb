@@ -161,7 +161,7 @@ Namespace Fenmetia.Insight
             Dim lastParameterLastIndex As Integer = -1
             For Each index In indexes
                 'Only get parameters for brackets after the previous close bracket or the startAt bracket.
-                If startAt > lastParameterLastIndex OrElse startAt > StringHelper.GetClosingBracketIndex(target, lastParameterLastIndex + 1, StringSearchOption.CaseSensitive) Then
+                If lastParameterLastIndex < 0 OrElse index > StringHelper.GetClosingBracketIndex(target, lastParameterLastIndex + 1, StringSearchOption.CaseSensitive) Then
                     parameterIndexes.AddRange(StringHelper.GetParameterValues(target, index + 1, False, True))
                     lastParameterLastIndex = index
                 End If
@@ -253,7 +253,7 @@ Namespace Fenmetia.Insight
                         Dim concatenatedParamIndexes = concatenatedParamText.AllIndexesOf("(", concatenatedParamText.IndexOf("("))
                         Dim unlocked As String
                         If paramIndexes.Any Then
-                            unlocked = Sanitise(paramText.Substring(paramText.IndexOf("("), paramIndexes.First))
+                            unlocked = Sanitise(paramText.Substring(paramText.IndexOf("(")))
                             Dim singularisedParameters As New SortedDictionary(Of Integer, String)(StringHelper.GetParameterValues(unlocked, 2,
                                                                                                     True, True))
                             'To avoid lengthy bug fixing and testing just do nothing if number of open brackets in each version doesn't match.
@@ -907,12 +907,12 @@ Namespace Fenmetia.Insight
                         'Pick up each found cell until one of the addresses loops back around.
                         Dim firstLoopAddress As String = cell.Address(RowAbsolute:=True, ColumnAbsolute:=True,
                                                                       ReferenceStyle:=XlReferenceStyle.xlA1)
-                        foundCells.Add(cell)
+                        If FormulaContainsReference(cell, searchText) Then foundCells.Add(cell)
                         ' FindNext wraps round to the first hit, so the loop stops when that
                         ' address comes back.
                         cell = sheet.UsedRange.FindNext(cell)
                         While cell IsNot Nothing AndAlso (cell.Address(RowAbsolute:=True, ColumnAbsolute:=True, ReferenceStyle:=XlReferenceStyle.xlA1) <> firstLoopAddress)
-                            foundCells.Add(cell)
+                            If FormulaContainsReference(cell, searchText) Then foundCells.Add(cell)
                             cell = sheet.UsedRange.FindNext(cell)
                         End While
                     End If
@@ -922,6 +922,12 @@ Namespace Fenmetia.Insight
 
             Return foundCells
 
+        End Function
+
+        Private Shared Function FormulaContainsReference(cell As IRange, searchText As String) As Boolean
+            Dim formula = IRange_FormulasString.FormulaString(cell)
+            Return formula IsNot Nothing AndAlso
+                Regex.IsMatch(formula, "(?<![A-Za-z0-9$])" & Regex.Escape(searchText) & "(?![A-Za-z0-9])")
         End Function
 
         ''' <summary>
@@ -1395,9 +1401,9 @@ Namespace Fenmetia.Insight
                         End If
                     Else
                         Dim formula = IRange_FormulasString.FormulaString(range)
-                        ' Cells with identical formula text share one cached result.
-                        If cache.FormulaCache.ContainsKey(formula) Then
-                            returnList = cache.FormulaCache(formula)
+                        ' Results are cached per cell address together with its formula text.
+                        If cache.FormulaCache.ContainsKey(address & formula) Then
+                            returnList = cache.FormulaCache(address & formula)
                         Else
                             ' Constants and empty cells have no precedents and are not cached.
                             If Not String.IsNullOrEmpty(formula) AndAlso formula.StartsWith("=") Then
@@ -1510,7 +1516,7 @@ Namespace Fenmetia.Insight
                                     cache.InProgressCache.Remove(address)
                                     ' Stored under both the address and the formula text.
                                     cache.AddressCache(address) = returnList
-                                    cache.FormulaCache(formula) = returnList
+                                    cache.FormulaCache(address & formula) = returnList
                                 End Using
                             End If
                         End If
@@ -1554,16 +1560,19 @@ Namespace Fenmetia.Insight
                     Using intersection = targetRange.Clone()
                         If targetRangeAddress = rangeAddress OrElse intersection.Count <> 1 Then
                             'The back allocation has already been added to the chain.
+                            targetWorksheet.Dispose()
                             Exit For
                         ElseIf targetRangeAddress = dependentOnAddress Then
                             'We've found the first range that goes to the second range.
                             returnValue = True
+                            targetWorksheet.Dispose()
                             Exit For
                         Else
                             'the next step goes to another unknown targetRange.
                             returnValue = isRangeDependentOnRange(targetRange, dependentOnAddress)
                             'if the next step goes to another unknown targetRange, then check that one, and so on.
                             If returnValue Then
+                                targetWorksheet.Dispose()
                                 Exit For
                             Else
                                 targetWorksheet.Dispose()
@@ -1686,7 +1695,7 @@ Namespace Fenmetia.Insight
 
             If setDataTypes Then
                 Dim skip As Boolean = hasHeaders
-                For i = 0 To range.Columns(0).Count - 1
+                For i = 0 To result.Columns.Count - 1
                     Dim types As New List(Of Type)
                     skip = hasHeaders
                     For Each area In range.Areas
@@ -2131,7 +2140,7 @@ Namespace Fenmetia.Insight
             If IsLaidOutAcross(objectType) Then
                 Dim startColumn = region.ColumnFirst
                 For Each range As IRange In destinationRanges
-                    If range.ColumnFirst = startColumn OrElse emptyRowIndexes.Contains(startColumn + range.ColumnFirst) Then
+                    If range.ColumnFirst = startColumn OrElse emptyRowIndexes.Contains(range.ColumnFirst - startColumn) Then
                         autoFillRanges.Add(range.Offset(0, 1).Columns(1))
                     Else
                         autoFillRanges.Add(range.Offset(0, -1).Columns(1))
@@ -2140,7 +2149,7 @@ Namespace Fenmetia.Insight
             Else
                 Dim startRow As Int32 = region.RowFirst
                 For Each range As IRange In destinationRanges
-                    If range.RowFirst = startRow OrElse emptyRowIndexes.Contains(startRow + range.RowFirst) Then
+                    If range.RowFirst = startRow OrElse emptyRowIndexes.Contains(range.RowFirst - startRow) Then
                         autoFillRanges.Add(range.Offset(1, 0).Rows(1))
                     Else
                         autoFillRanges.Add(range.Offset(-1, 0).Rows(1))
@@ -2335,7 +2344,7 @@ Namespace Fenmetia.Insight
             Dim previousColumnAdjustment As Integer = 0
             For Each index In indexes
                 If forInsertion Then
-                    If index - previousColumnAdjustment = prevIdx + 1 Then
+                    If index = prevIdx + 1 Then
                         retValue(retValue.Count - 1) = DirectCast(range, IExcelObject).Application.Union(retValue(retValue.Count - 1), range.Columns(index - previousColumnAdjustment))
                     Else
                         If retValue.Any Then
