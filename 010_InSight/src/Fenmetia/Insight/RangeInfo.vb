@@ -89,10 +89,10 @@ Namespace Fenmetia.Insight
 
             ' Bounds come from the address text rather than the target's properties; Intersect is
             ' only called on overlap.
-            If ExcelReferenceManager.GetColumn(IntersectAddress) <= ColumnLast AndAlso
-                   ExcelReferenceManager.GetColumnLast(IntersectAddress) >= ColumnFirst AndAlso
-                   ExcelReferenceManager.GetRow(IntersectAddress) <= RowLast AndAlso
-                   ExcelReferenceManager.GetRowLast(IntersectAddress) >= RowFirst Then
+            If If(ExcelReferenceManager.GetColumn(IntersectAddress), target.ColumnFirst) <= ColumnLast AndAlso
+                   If(ExcelReferenceManager.GetColumnLast(IntersectAddress), target.ColumnLast) >= ColumnFirst AndAlso
+                   If(ExcelReferenceManager.GetRow(IntersectAddress), target.RowFirst) <= RowLast AndAlso
+                   If(ExcelReferenceManager.GetRowLast(IntersectAddress), target.RowLast) >= RowFirst Then
 
                 If ExcelProviders.Application.Intersect(target, Range) IsNot Nothing Then
                     Return True
