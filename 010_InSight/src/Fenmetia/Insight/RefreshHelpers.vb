@@ -405,7 +405,8 @@ Namespace Fenmetia.Insight
             Dim nameManagers = From nm In NameManager.GetNameManagers(worksheet)
                                Where nm.GetRefreshMode() = RefreshUpdateMode.Automatic AndAlso nm.GetSourceObject() IsNot Nothing
                                Order By nm.GetObjectType().ToString
-            For Each n In nameManagers
+            Dim nameManagerList = nameManagers.ToList()
+            For Each n In nameManagerList
                ' After cancellation the remaining objects are skipped but still disposed. i counts
                ' only updated objects, while the total counts all of them.
                If Not ExcelStateManager.HasUserCancelled Then
@@ -413,7 +414,14 @@ Namespace Fenmetia.Insight
                   Dim uname = n.GetUserDefinedName()
                   ExcelProviders.Application.StatusBar = String.Format(ResourceHelper.GetString("StatusBar", "Updating_Sheet_Objects"), worksheet.Name, typeStr, uname, i, nameManagers.Count)
                   'update Object by uniqueId
-                  UpdateObject(n.UniqueId, application)
+                  Try
+                     UpdateObject(n.UniqueId, application)
+                  Catch
+                     For Each rest In nameManagerList.SkipWhile(Function(m) m IsNot n)
+                        rest.Dispose()
+                     Next
+                     Throw
+                  End Try
                   i += 1
                End If
                n.Dispose()
@@ -422,6 +430,7 @@ Namespace Fenmetia.Insight
             If NameManager.GetZeroSuppresion(application) IsNot Nothing AndAlso NameManager.GetZeroSuppressionOnRefresh(application) Then
                worksheet.Calculate()
                SuppressionHelpers.Unsuppress(application)
+               SuppressionHelpers.SuppressRange(application)
             End If
          Finally
             ' Clears the progress text even when an update throws.
@@ -448,6 +457,7 @@ Namespace Fenmetia.Insight
                      objName = sourceObject.GetShortDescription()
                   End If
                   Dim targetRange As IRange = Nothing
+                  Dim trackingBegun As Boolean = False
                   view = Nothing
                   Try
                      Dim objType As Configuration.XDIFObjectType = nm.GetObjectType()
@@ -455,9 +465,11 @@ Namespace Fenmetia.Insight
                      Select Case objType
                         Case Configuration.XDIFObjectType.DataValidation, Configuration.XDIFObjectType.ValidationList
                            view = New DataValidation(uniqueId, application, True)
-                           ' Data validation returns here. It skips the query, triggers,
-                           ' definition save and disposal that follow.
-                           Return view.DestinationRange
+                           ' Data validation returns here. It skips the query, triggers and
+                           ' definition save that follow, and is disposed here.
+                           targetRange = view.DestinationRange.Clone
+                           view.Dispose()
+                           Return targetRange
                         Case Configuration.XDIFObjectType.DataList, Configuration.XDIFObjectType.DataRow, Configuration.XDIFObjectType.HeaderRowList, Configuration.XDIFObjectType.HeaderColumnList
                            Dim listView As DataList = New DataList(uniqueId, application, True)
                            view = listView
@@ -482,10 +494,11 @@ Namespace Fenmetia.Insight
 
                         Case Configuration.XDIFObjectType.Visualisation
                            view = New DataVisualisation(uniqueId, application)
-                           _numVisualisationsWaiting += 1
+                           _numVisualisationsWaiting = (_numVisualisationsWaiting Mod (VisualisationUpdateDelay \ 100 - 1)) + 1
                            ' Each visualisation in the same refresh waits 100 less than the one
                            ' before. The first gets 1800 - 100 = 1700, the second 1600 and the
-                           ' third 1500. The count resets only when IsRefreshing is set to False.
+                           ' third 1500. The count resets when IsRefreshing is set to False and
+                           ' wraps back to the first delay so the delay stays positive.
                            CType(view, DataVisualisation).UpdateDelay = VisualisationUpdateDelay - (_numVisualisationsWaiting * 100)
 
                         Case Configuration.XDIFObjectType.Pivot, Configuration.XDIFObjectType.PivotConnect, Configuration.XDIFObjectType.FlattenedPivotTable
@@ -497,6 +510,7 @@ Namespace Fenmetia.Insight
 
                      If forceUpdate Then
                         RefreshTracker.BeginRefreshTracking(view)
+                        trackingBegun = True
                      End If
 
                      Dim unresolvedValues As Boolean
@@ -575,11 +589,13 @@ Namespace Fenmetia.Insight
                   Catch ex As Exception
                      ' The message names the object, the sheet and the relative destination
                      ' address.
+                     If trackingBegun Then RefreshTracker.EndRefreshTracking(view)
+                     If view IsNot Nothing Then view.Dispose()
                      Throw New InsightException(String.Format(ResourceHelper.GetString("Messages\Refresh", "Refresh_Failed_Detail"), objName, nm.Worksheet.Name, nm.GetDestinationRange().Address(False, False, XlReferenceStyle.xlA1, False, Nothing)), ex)
                   End Try
 
                   ' When the try block throws, this line is never reached and the tracking begun
-                  ' above is not ended.
+                  ' above is ended in the Catch block instead.
                   If forceUpdate Then
                      RefreshTracker.EndRefreshTracking(view)
                   End If
