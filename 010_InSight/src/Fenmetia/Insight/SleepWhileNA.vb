@@ -25,7 +25,7 @@ Namespace Fenmetia.Insight
 			Dim endValue As Object = target.Evaluate(evaluateString)
 			' Polling continues only while the result is numeric and equals this value. Any other
 			' type or value ends the wait at once.
-			While Type_IsNumeric.IsNumericType(endValue.GetType) AndAlso CInt(endValue) = -2146826246
+			While endValue IsNot Nothing AndAlso Type_IsNumeric.IsNumericType(endValue.GetType) AndAlso CDbl(endValue) = -2146826246
 				Thread.Sleep(1)
 				endValue = target.Evaluate(evaluateString)
                 If timeOut >= 0 Then
