@@ -7,6 +7,7 @@ Public Module String_Split
         For Each value In target.AllIndexesOf(match, 0, stringSearchOption)
             ' Each piece runs from the end of the previous match to the start of this one. A match
             ' at index 0 yields a leading empty string.
+            If value < iCounter Then Continue For
             ret.Add(target.Substring(iCounter, value - iCounter))
             iCounter = value + match.Length
         Next
