@@ -70,7 +70,7 @@ Public Class TraceHelper
             ' visible parameters, not on target.Parameters itself.
             params.AddRange(target.Parameters.Where(Function(p) p.IsVisible).DeepClone(), False)
             params.DefaultUserValues(True, True)
-            params.EvaluateUserValues(target.DataProvider.ParameterPrefix)
+            params.EvaluateUserValues(target.DataProvider?.ParameterPrefix)
             For Each param In params
                 ' Parameters whose evaluated value is missing are left out of the text.
                 If Not param.UserValue.IsMissing Then
