@@ -306,6 +306,7 @@ Namespace Fenmetia.Insight
                                     End Try
 
                                     If ws IsNot Nothing Then
+                                        Try
                                         Using manager As New NameManager(pair.Key, ws)
                                             ' Stops at the first intersecting trigger, so each key
                                             ' is added at most once. It stops even when the check
@@ -321,7 +322,9 @@ Namespace Fenmetia.Insight
 
                                             End If
                                         End Using
-                                        ws.Dispose()
+                                        Finally
+                                            ws.Dispose()
+                                        End Try
                                     End If
                                 End If
                             Next
