@@ -210,7 +210,7 @@ Public Class VisualisationControl
                             'Treat all parameter values as if it's numeric local.
                             source = source.Replace("{@" & iParam.Name & "}", iNumeric.ToString(Globalization.CultureInfo.InvariantCulture.NumberFormat))
                         Else
-                            source = source.Replace("{@" & iParam.Name & "}", iParam.UserValue.Value.ToString)
+                            source = source.Replace("{@" & iParam.Name & "}", System.Security.SecurityElement.Escape(iParam.UserValue.Value.ToString))
                         End If
                     End If
                 End If
@@ -271,6 +271,7 @@ Public Class VisualisationControl
         Next
 
         'Close the active tooltip!
+        _toolTip.Dispose()
         _toolTip = New ToolTip
     End Sub
 
@@ -299,6 +300,7 @@ Public Class VisualisationControl
 
         'Close the tip
         _toolTip.Dispose()
+        _toolTip = New ToolTip
     End Sub
 
     Private Function getUserValueChangedEventArg(newValue As Object) As VisualisationUserValueChangedEventArg
