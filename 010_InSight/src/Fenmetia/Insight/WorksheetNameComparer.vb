@@ -10,7 +10,7 @@ Public Class WorksheetNameComparer
     If x Is Nothing Then
       Return y Is Nothing
     Else
-      Return x.Name = y.Name
+      Return y IsNot Nothing AndAlso x.Name = y.Name
     End If
   End Function
   Private Function GetHashCode(obj As Interfaces.Excel.IWorksheet) As Integer Implements System.Collections.Generic.IEqualityComparer(Of Interfaces.Excel.IWorksheet).GetHashCode
