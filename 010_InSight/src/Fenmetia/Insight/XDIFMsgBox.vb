@@ -268,7 +268,7 @@ Public Class XDIFMsgBox
     ''' </summary>
     ''' <param name="message">Message to be shown on the dialog.</param>
     Public Shared Sub ShowMsgAsync(message As String)
-        ShowEx(New InsightException(message))
+        ShowExAsync(New InsightException(message))
     End Sub
 
     'Every now and then this is needed to set the focus to the previous Dialog Box on the Excel Screen...
