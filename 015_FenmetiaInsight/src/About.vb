@@ -25,7 +25,7 @@ Public NotInheritable Class About
 
     Private Sub LinkLabelWebsite_Click(sender As Object, e As EventArgs) Handles LinkLabelWebsite.Click
         ' The shell opens a new message in the default mail program.
-        Process.Start($"mailto:{AppSettingshelpers.SupportEmail}")
+        Process.Start(New ProcessStartInfo($"mailto:{AppSettingshelpers.SupportEmail}") With {.UseShellExecute = True})
     End Sub
 
     Private Sub OKButton_Click(sender As Object, e As EventArgs)
