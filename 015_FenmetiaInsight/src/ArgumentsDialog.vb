@@ -1305,7 +1305,7 @@ Public Class ArgumentsDialog
             End If
 
             With TableLayoutPanel1
-                Dim g As Graphics = Me.CreateGraphics
+                Using g As Graphics = Me.CreateGraphics
                 Dim dpiX As Single = g.DpiX
                 .SuspendLayout()
                 Me.SuspendLayout()
@@ -1495,7 +1495,7 @@ Public Class ArgumentsDialog
                 .VerticalScroll.SmallChange = lookupButtonHeight
 
                 Me.ResumeLayout()
-                g.Dispose()
+                End Using
 
             End With
         Catch ex As Exception
@@ -1941,7 +1941,7 @@ Public Class ArgumentsDialog
     Private Sub Excel_SheetSelectionChange(Sh As IWorksheet, Target As IRange)
         Dim currentRange As IRange = TryCast(ExcelProviders.Application.Selection, IRange)
         If currentRange Is Nothing Then Return
-        If Sh.Parent.Name.Equals(_currentSelection.Worksheet.Parent.Name, StringComparison.OrdinalIgnoreCase) = False Then
+        If _currentSelection IsNot Nothing AndAlso Sh.Parent.Name.Equals(_currentSelection.Worksheet.Parent.Name, StringComparison.OrdinalIgnoreCase) = False Then
             Return
         End If
 
@@ -1949,7 +1949,7 @@ Public Class ArgumentsDialog
 
         Dim currentAddress As String = currentRange.Address(True, True, XlReferenceStyle.xlA1, False, Nothing)
         Dim currentSheetname As String = currentRange.Worksheet.Name
-        If currentAddress <> _currentSelection.Address(True, True, XlReferenceStyle.xlA1, False, Nothing) OrElse currentSheetname <> _currentSelection.Worksheet.Name Then
+        If _currentSelection Is Nothing OrElse currentAddress <> _currentSelection.Address(True, True, XlReferenceStyle.xlA1, False, Nothing) OrElse currentSheetname <> _currentSelection.Worksheet.Name Then
             _currentSelection = currentRange
 
             ' Only the box text changes here. UserValues is updated when the box raises Leave.
