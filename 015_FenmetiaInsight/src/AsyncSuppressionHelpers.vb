@@ -40,6 +40,7 @@ Namespace Fenmetia.Insight
             If range Is Nothing Then Throw New ArgumentNullException("range")
             ' Only cells inside the sheet's used range are considered.
             Dim rangeIntersect As IRange = range.Application.Intersect(range, range.Worksheet.UsedRange)
+            If rangeIntersect Is Nothing Then Return
             ' Multiple areas are joined with commas into one address string.
             Dim address = String.Join(",", rangeIntersect.Areas.Select(Function(area) area.Address(True, True, external:=True)))
             ' Captured on the calling thread so that the #N/A check runs back on this thread.
