@@ -184,7 +184,7 @@ Namespace Fenmetia.Insight
                                 AutomationSheet.Cells(rowIndex, colIndex + 1).Value = val
                             Next
                         Next
-                    Loop Until rowIndex >= hiRow
+                    Loop Until rowIndex >= hiRow OrElse rowIndex = FirstDataRow
 
                 End If
 
