@@ -23,7 +23,7 @@ Public Class DataGridViewDisableCheckboxCell
             pos.Offset(CInt((cellBounds.Width - size.Width - 1) / 2), CInt((cellBounds.Height - size.Height - 1) / 2))
             ' Only a Boolean True draws checked. Nothing, DBNull and any other value draw
             ' unchecked.
-            If True.Equals(Me.Value) Then
+            If True.Equals(value) Then
                 CheckBoxRenderer.DrawCheckBox(graphics, pos, CheckBoxState.CheckedDisabled)
             Else
                 CheckBoxRenderer.DrawCheckBox(graphics, pos, CheckBoxState.UncheckedDisabled)
