@@ -27,7 +27,7 @@ Public Class EventsViewModel
             Dim second As SmartViewEvent = _eventCollection.ElementAtOrDefault(i - 1)
             If first.Message = second.Message Then
                 If (first.IsException = False And second.IsException = False) OrElse (first.IsException = True And second.IsException = True AndAlso first.Exception.StackTrace = second.Exception.StackTrace) Then
-                    _eventCollection.TryTake(first)
+                    RemoveEvent(first)
                     changed = True
                 End If
             End If
@@ -37,6 +37,22 @@ Public Class EventsViewModel
         If changed = True Then
             TidyEvents()
         End If
+    End Sub
+
+    Private Sub RemoveEvent(item As SmartViewEvent)
+        Dim kept As New System.Collections.Generic.List(Of SmartViewEvent)
+        Dim taken As SmartViewEvent = Nothing
+        Dim removed As Boolean = False
+        While _eventCollection.TryTake(taken)
+            If Not removed AndAlso taken.Equals(item) Then
+                removed = True
+            Else
+                kept.Add(taken)
+            End If
+        End While
+        For k As Integer = kept.Count - 1 To 0 Step -1
+            _eventCollection.Add(kept(k))
+        Next
     End Sub
 
     ''' <summary>
