@@ -109,9 +109,11 @@ Friend NotInheritable Class ExcelCustomTaskPane
         End If
 
         'Hook worksheet deactivate
-        _worksheet_DeactivateHandler =
-            New EventHandler(AddressOf WorksheetDeactivated)
-        ExcelProviders.Application.ActiveSheet.Hook_Deactivate(_worksheet_DeactivateHandler)
+        If Not ExcelProviders.Application.ActiveSheet Is Nothing Then
+            _worksheet_DeactivateHandler =
+                New EventHandler(AddressOf WorksheetDeactivated)
+            ExcelProviders.Application.ActiveSheet.Hook_Deactivate(_worksheet_DeactivateHandler)
+        End If
 
     End Sub
 
@@ -127,7 +129,7 @@ Friend NotInheritable Class ExcelCustomTaskPane
         RemoveWindowHandlers()
 
         If Not _workbook_DeactivateHandler Is Nothing Then
-            ExcelProviders.Application.ActiveWorkbook.Unhook_Deactivate(_workbook_DeactivateHandler)
+            ExcelProviders.Application.Unhook_WorkbookDeactivate(_workbook_DeactivateHandler)
             _workbook_DeactivateHandler = Nothing
         End If
 
@@ -152,6 +154,9 @@ Friend NotInheritable Class ExcelCustomTaskPane
             Static nativeWindowTask As ICustomTaskPane
 
             Dim xlAdd = ExcelProviders.Application.OriginalApplication
+            If Not nativeWindowTask Is Nothing AndAlso (nativeWindowTask.Window Is Nothing OrElse nativeWindowTask.Window.Handle <> nativeWindow) Then
+                nativeWindowTask = Nothing
+            End If
             If Not InsightAddIn.CustomTaskPanes Is Nothing Then
                 If Not nativeWindowTask Is Nothing Then
                     If Not nativeWindowTask.Visible Then
