@@ -145,10 +145,11 @@ Namespace Fenmetia.Insight
 		End Sub
 
 		Public Shared Function GetBackgroundSTAThread() As Thread
-			If _updatedCellsProcessingThread Is Nothing Then
+			If _updatedCellsProcessingThread Is Nothing OrElse _updatedCellsProcessingThread.ThreadState = ThreadState.Stopped Then
 				Dim out As Thread = New Thread(AddressOf threadMethod)
 				out.SetApartmentState(ApartmentState.STA)
 				out.Name = "STAThread"
+				_updatedCellsProcessingThread = out
 				Return out
 			Else
 				Return _updatedCellsProcessingThread
@@ -252,6 +253,7 @@ Namespace Fenmetia.Insight
 				' waitTime.
 				If excelCalcError Then
 					ForceRestoreScreenUpdating(app)
+					If app IsNot Nothing Then app.Dispose()
 					updatedCellsTimer.Change(waitTime, -1)
 				Else
 					If refreshed Then
@@ -322,6 +324,7 @@ Namespace Fenmetia.Insight
 				EnsureLookupButton(CType(xlApp.Selection, IRange))
 
 			End If
+			xlApp.Dispose()
 		End Sub
 
 		Public Shared Sub SheetSelectionChange(ByVal Sh As IWorksheet, ByVal Target As IRange)
