@@ -24,11 +24,13 @@ Friend Class ExcelLateBoundInstances
 
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
-        ' Dispose only clears the Shared reference. That clears it for all instances, and the next
-        ' ExcelApplication access creates a new one.
+        ' Dispose quits Excel, releases the COM object and clears the Shared reference. That clears
+        ' it for all instances, and the next ExcelApplication access creates a new one.
         If Not Me.disposedValue Then
             If disposing Then
                 If Not _excelApplication Is Nothing Then
+                    _excelApplication.Quit()
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(_excelApplication)
                     _excelApplication = Nothing
                 End If
             End If
