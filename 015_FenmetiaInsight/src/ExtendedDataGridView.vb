@@ -57,7 +57,8 @@ Public Class ExtendedDataGridView
             ' control's existing Font.
             Dim newFont As New Drawing.Font(Font.FontFamily, 10.0F, System.Drawing.FontStyle.Bold)
 
-            Using g As Graphics = e.Graphics
+            Dim g As Graphics = e.Graphics
+            Using newFont
                 ' Create the message "header" and display it.
                 Using brush As New SolidBrush(SystemColors.Highlight)
                     ' The box starts at mid-height and spans one row: Height 200 and row height 22
@@ -66,6 +67,7 @@ Public Class ExtendedDataGridView
                     Dim bgBrush = New SolidBrush(BackgroundColor)
                     ' Clears grid lines under the message.
                     g.FillRectangle(bgBrush, paintRect)
+                    bgBrush.Dispose()
                     g.DrawString(EmptyDataText, Font, Brushes.Black, paintRect, stringFormat)
                 End Using
             End Using
