@@ -139,10 +139,11 @@ Private Sub ResizeFormToDataGridView(ByRef target As Form, ByRef dataGridView As
   ' Growth is split evenly between the two sides. For example, needed 600 against a 400 grid moves
   ' Left by 100 and adds 200 to Width. Hidden forms always take the Else branch.
   If (target.Visible AndAlso target.Left - (neededWidth - dataGridView.Width) \ 2 < formLeftThres) Then
-    ' The form is pinned at the threshold, and the width grows by twice the room that was left, so
-    ' the center stays put. For example, Left 260 with a threshold of 200 adds 120.
-    target.Width += (target.Left - formLeftThres) * 2
-    target.Left = formLeftThres
+    ' The form is pinned at the threshold (or stays where it is if already left of it), and the
+    ' width grows by twice the room that was left, so the center stays put. For example, Left 260
+    ' with a threshold of 200 adds 120.
+    target.Width += Math.Max(target.Left - formLeftThres, 0) * 2
+    target.Left = Math.Min(target.Left, formLeftThres)
     dataGridView.ScrollBars = ScrollBars.Both
   Else
     target.Left -= (neededWidth - dataGridView.Width) \ 2
