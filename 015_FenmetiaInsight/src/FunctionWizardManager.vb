@@ -446,7 +446,11 @@ Friend Class FunctionWizardManager
         Else
             ' The focused argument's label sits FocusedIndex places after the first label that
             ' matches a parameter.
-            Return _textElementNames(GetTextElementParameterLabelStartIndex() + FocusedIndex)
+            Dim labelIndex As Integer = GetTextElementParameterLabelStartIndex() + FocusedIndex
+            If labelIndex >= _textElementNames.Count Then
+                Return ""
+            End If
+            Return _textElementNames(labelIndex)
         End If
     End Function
 
