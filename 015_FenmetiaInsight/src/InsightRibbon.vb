@@ -889,9 +889,9 @@ Public NotInheritable Class InsightRibbon
             End Select
 
         Catch ex As COMException
-            Throw New InsightException("Unable to connect to Visualisation COM Addin.", ex.InnerException)
+            Throw New InsightException("Unable to connect to Visualisation COM Addin.", ex)
         Catch ex As Exception
-            Throw New InsightException("Unable to activate Visualisation COM Addin.", ex.InnerException)
+            Throw New InsightException("Unable to activate Visualisation COM Addin.", ex)
 
         End Try
 
