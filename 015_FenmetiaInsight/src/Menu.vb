@@ -152,6 +152,7 @@ Public Class Menu
                     If objectType = XDIFObjectType.Undefined Then
                         'Must be a folder.
                         Trace.WriteLine(String.Format("Unable to build right click menu for {0}", activeCell.Address()), "Error")
+                        rangeNameManager.Dispose()
                         Exit Sub
                     End If
 
@@ -186,12 +187,12 @@ Public Class Menu
                         AddInvalidObjectMenu(app, objectType)
                     End If
 
-                    rangeNameManager.Dispose()
-
                 ElseIf DataValidationHelper.GetValidationSource(activeCell) IsNot Nothing Then
                     AddToContextMenu("DeleteCommandBarControl", RemoveListMenuName, "XDIFContextMenuDeleteObject", 214, DefaultCommandBarName, app)
                     AddToContextMenu("DeleteCommandBarControl", RemoveListMenuName, "XDIFContextMenuDeleteObject", 214, TableCommandBarName, app)
                 End If
+
+                If rangeNameManager IsNot Nothing Then rangeNameManager.Dispose()
 
                 Dim selectedRange As IRange = TryCast(app.Selection, IRange)
                 If selectedRange IsNot Nothing Then
