@@ -443,7 +443,11 @@ Partial Friend Class ObjectManager
         ' While binding is suspended, only the buttons are refreshed and no Excel selection is
         ' made.
         If bindingSuspended Then
-            EnableEditButtons(item)
+            If item Is Nothing Then
+                DisableEditButtons()
+            Else
+                EnableEditButtons(item)
+            End If
             Exit Sub
         End If
 
@@ -454,7 +458,7 @@ Partial Friend Class ObjectManager
             stateManager.ChangeCalculationMode = False
             stateManager.SetToManual()
             ' A valid item is highlighted twice: first its data objects, then its range.
-            If item.IsValid Then
+            If item IsNot Nothing AndAlso item.IsValid Then
                 HighlightCurrentRange(True)
             End If
             HighlightCurrentRange(False)
@@ -510,6 +514,7 @@ Partial Friend Class ObjectManager
         Dim stateManager As New ExcelStateManager()
         ExcelProviders.Application.ScreenUpdating = True
         stateManager.SetToManual()
+        Try
         Dim item As NameInfo = NameInfoCollectionBindingSource.Current()
 
         Dim position = NameInfoCollectionBindingSource.Position
@@ -579,6 +584,10 @@ Partial Friend Class ObjectManager
             Case Else
                 Throw New NotImplementedException
         End Select
+        Catch ex As Exception
+            stateManager.RestoreFromManual()
+            Throw
+        End Try
 
     End Sub
 
@@ -689,7 +698,7 @@ Partial Friend Class ObjectManager
     Private Sub NameInfoCollectionDataGridView_CellFormatting(ByVal sender As Object, ByVal e As DataGridViewCellFormattingEventArgs) Handles NameInfoCollectionDataGridView.CellFormatting
         ' The designer sets the DataSource to a Type, so the collection is only indexed once a
         ' NameInfoCollection has been bound.
-        If Not TypeOf NameInfoCollectionBindingSource.DataSource Is NameInfoCollection Then
+        If Not TypeOf NameInfoCollectionBindingSource.DataSource Is NameInfoCollection OrElse e.RowIndex < 0 Then
             Exit Sub
         End If
 
