@@ -42,6 +42,7 @@ Public Class OneDriveHelper
                     ' For example, with namespace segments "/", "a/", "b/" (3) and the address
                     ' /a/b/Team/x.xlsx, folderName is " - Team". The address must have a segment
                     ' past the namespace.
+                    If targetUri.Segments.Length <= urlNamespaceSegments Then Continue For
                     folderName = $" - {Uri.UnescapeDataString(targetUri.Segments(urlNamespaceSegments)).TrimEnd("/"c)}"
                     urlNamespaceSegments += 1
                 End If
