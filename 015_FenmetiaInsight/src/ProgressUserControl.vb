@@ -71,7 +71,7 @@ Public NotInheritable Class ProgressUserControl
         ElseIf e.PropertyName = "Total" Then
             ProgressBar1.Maximum = _viewModel.Total
         ElseIf e.PropertyName = "Uploading" Then
-            Me.Cursor = Cursors.WaitCursor
+            Me.Cursor = If(_viewModel.Uploading, Cursors.WaitCursor, Cursors.Default)
         End If
     End Sub
 
