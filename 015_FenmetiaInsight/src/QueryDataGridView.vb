@@ -277,7 +277,7 @@ Namespace Fenmetia.Insight
         Protected Overrides Sub OnMouseWheel(e As MouseEventArgs)
             ' One wheel notch is 120. With row 5 first, +120 gives 4 and -240 gives 7.
             Dim delta = CInt(Me.FirstDisplayedScrollingRowIndex - e.Delta / 120)
-            If delta >= 0 And delta <= Me.RowCount And Me.FirstDisplayedScrollingRowIndex > 0 Then
+            If delta >= 0 And delta < Me.RowCount And Me.FirstDisplayedScrollingRowIndex > 0 Then
                 Me.FirstDisplayedScrollingRowIndex = delta
             End If
             MyBase.OnMouseWheel(e)
