@@ -96,7 +96,21 @@ Friend Class QueryTreeView
         If qbContext IsNot Nothing Then
             rootTable = dbModel.GetTableFromCommandText(qbContext.SQLQuery, 0)
             If rootTable IsNot Nothing Then
-                AddRootNode(rootTable, False, xdifObject.DisplayName)
+                Dim savedContext As SQLQueryContext = _qbc
+                Dim savedModel As DBModel = Model
+                Dim savedSQL As String = _originalSQL
+                If qbContext IsNot savedContext Then
+                    _qbc = qbContext
+                    Model = dbModel
+                    _originalSQL = qbContext.SQLQuery.SQL
+                End If
+                Try
+                    AddRootNode(rootTable, False, xdifObject.DisplayName)
+                Finally
+                    _qbc = savedContext
+                    Model = savedModel
+                    _originalSQL = savedSQL
+                End Try
             End If
         End If
 
@@ -109,7 +123,7 @@ Friend Class QueryTreeView
         ' Used when there is no context or no table was found in its SQL. The first used table
         ' becomes the root and the rest are listed as related, with no relationships. For example,
         ' 3 used tables give a root plus 2 related tables.
-        If rootTable Is Nothing AndAlso resultQuery.UsedTables IsNot Nothing Then
+        If rootTable Is Nothing AndAlso resultQuery.UsedTables IsNot Nothing AndAlso resultQuery.UsedTables.Any() Then
             Dim dbTableInfo As DBTableInfo = resultQuery.UsedTables.First()
             rootTable = dbModel.DBTables(dbTableInfo.Name)
             Dim dbTableInfos As New List(Of DBTable)
