@@ -6,6 +6,9 @@ Public Class RefEditButtonControl
 
     Const DEFAULT_HEIGHT As Integer = 21
 
+    Private _cachedImage As Bitmap
+    Private _cachedImageDpi As Integer = -1
+
     Public Sub New()
         MyBase.New()
 
@@ -16,7 +19,7 @@ Public Class RefEditButtonControl
 
     End Sub
 
-    <DefaultValue(True)>
+    <DefaultValue(False)>
     Public Overrides Property AutoSize As Boolean
         Get
             Return MyBase.AutoSize
@@ -51,11 +54,16 @@ Public Class RefEditButtonControl
             ' in which the control is painted. DpiX = DpiY, so we only need to test the scale against one of these.
             ' In order to get sharp images, various resolutions are embedded, so choose the bitmap by Dpi.
 
-            Dim imageBitmap As Bitmap = My.Resources.refedit_dpi100
+            Dim imageBitmap As Bitmap = Nothing
+            Dim dpiY As Integer
 
             Using g As Graphics = CreateGraphics()
 
-                Dim dpiY As Integer = CInt(Math.Round(g.DpiY))
+                dpiY = CInt(Math.Round(g.DpiY))
+
+                If dpiY = _cachedImageDpi AndAlso _cachedImage IsNot Nothing Then
+                    Return _cachedImage
+                End If
 
                 If dpiY <= 96 Then
                     imageBitmap = My.Resources.refedit_dpi100
@@ -68,6 +76,13 @@ Public Class RefEditButtonControl
                 End If
 
             End Using
+
+            If imageBitmap Is Nothing Then
+                imageBitmap = My.Resources.refedit_dpi100
+            End If
+
+            _cachedImage = imageBitmap
+            _cachedImageDpi = dpiY
 
             Return imageBitmap
 
