@@ -87,9 +87,10 @@ Public MustInherit Class SharedCallbacks
     End Sub
 
     Friend Shared Sub About()
-        Dim frmabt As New About
+        Using frmabt As New About
         ' Owned by the Excel window so the dialog stays in front of Excel.
         frmabt.ShowDialog(ExcelWindow.GetWin32Window())
+        End Using
     End Sub
 
     ''' <summary>
@@ -199,7 +200,7 @@ Public MustInherit Class SharedCallbacks
             End If
 
             If Not hasException Then
-                Dim selectSource As SelectSourceObject = New SelectSourceObject()
+                Using selectSource As SelectSourceObject = New SelectSourceObject()
 
                 selectSource.ObjectType = listType
 
@@ -239,8 +240,10 @@ Public MustInherit Class SharedCallbacks
                         End Select
                     Else
                         insException = New InsightException("Unable to insert lists: No list was selected.")
+                        hasException = True
                     End If
                 End If
+                End Using
             End If
 
         Catch ex As Exception
@@ -348,7 +351,7 @@ Public MustInherit Class SharedCallbacks
                 End If
             End If
 
-            Dim selectSource As SelectSourceObject =
+            Using selectSource As SelectSourceObject =
                     New SelectSourceObject()
 
             selectSource.ObjectType = XDIFObjectType.Table
@@ -366,6 +369,7 @@ Public MustInherit Class SharedCallbacks
                     Throw New ApplicationException("No table was selected.")
                 End If
             End If
+            End Using
         Catch ex As Exception
             XDIFMsgBox.ShowEx(
                 New InsightException(ResourceHelper.GetString("Messages\ListsAndTables", "Error_Inserting_Table"), ex),
