@@ -86,6 +86,7 @@ Namespace Fenmetia.Insight
             ' Only the first data format offered by the drag is read.
             Dim dataObject As Object = e.Data.GetData(e.Data.GetFormats()(0))
             Dim sortItem As SortItem = Nothing
+            Dim originalIndex As Integer = -1
 
             If TypeOf dataObject Is SortItem Then
                 sortItem = CType(dataObject, SortItem)
@@ -93,6 +94,7 @@ Namespace Fenmetia.Insight
                 ' The row is removed before reinsertion, so a target below it shifts up by one.
                 ' For example, a row at 2 dropped over row 5 is inserted at 4.
                 Dim index As Integer = BindingSource.IndexOf(dataObject)
+                originalIndex = index
                 If MouseOverIndex > index Then
                     MouseOverIndex -= 1
                 End If
@@ -137,6 +139,9 @@ Namespace Fenmetia.Insight
                         End If
                     Else
                         XDIFMsgBox.ShowMsg(errorMessage & ResourceHelper.GetString("Messages\ListsAndTables", "Cannot_Order_By_Column_Not_Selected"))
+                        If originalIndex >= 0 Then
+                            BindingSource.Insert(originalIndex, sortItem)
+                        End If
                         ' None tells the base handler and the drag source that nothing was
                         ' dropped.
                         e.Effect = DragDropEffects.None
