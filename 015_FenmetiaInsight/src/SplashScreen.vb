@@ -11,6 +11,7 @@ Friend NotInheritable Class SplashScreen
 #Region "Private Members"
     Private Shared _instance As SplashScreen
     Private Shared _showClose As Boolean
+    Private _customSplash As Bitmap
 #End Region
 
 #Region "Accessors"
@@ -55,6 +56,7 @@ Friend NotInheritable Class SplashScreen
         ' it is modeless and owned by the Excel window.
         If _showClose Then
             _instance.ShowDialog()
+            _instance.Dispose()
          Else
             _instance.FormBorderStyle = FormBorderStyle.None
             _instance.ShowUsingExcelContext(ExcelWindow.GetWin32Window)
@@ -88,7 +90,10 @@ Friend NotInheritable Class SplashScreen
         Dim newpath As String = InstallPath & "\Splash.png"
         ' A Splash.png in the install folder replaces the built-in image.
         If File.Exists(newpath) Then
-            PictureBox1.BackgroundImage = New Bitmap(newpath)
+            Using loaded As New Bitmap(newpath)
+                _customSplash = New Bitmap(loaded)
+            End Using
+            PictureBox1.BackgroundImage = _customSplash
         End If
         LabelStatus.Visible = Not _showClose
 
@@ -99,6 +104,13 @@ Friend NotInheritable Class SplashScreen
         Left = ExcelWindow.CentreX() - CInt(Width / 2)
         Top = ExcelWindow.CentreY() - CInt(Height / 2)
         SetExpiryText()
+    End Sub
+
+    Private Sub SplashScreen_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
+        If _customSplash IsNot Nothing Then
+            _customSplash.Dispose()
+            _customSplash = Nothing
+        End If
     End Sub
 
     Private Sub SetExpiryText()
