@@ -185,6 +185,7 @@ Friend NotInheritable Class WinAPILookupButton
             Dim distanceFromBottom = lookupButtonBottomMargin + lookupButtonHeight * yScale     'distance from the bottom of the worksheet window
             Dim xScale As Double = (g.DpiX / 96.0F)
             Dim distanceFromRight = lookupButtonTextWidth + lookupButtonWidth * xScale       'distance from the right of the worksheet window
+            g.Dispose()
 
             'scale for Segoe UI font
             If xScale > 1 Then
@@ -342,6 +343,7 @@ Friend NotInheritable Class WinAPILookupButton
         End If
 
         Dim xScale As Double = (g.DpiX / 96.0F)
+        g.Dispose()
 
         ' For example, at 144 DPI, xScale becomes 1.5 + 0.25/2 = 1.625, so the width is 129.
         If xScale > 1 AndAlso excelVersion >= 15 Then
@@ -371,13 +373,16 @@ Friend NotInheritable Class WinAPILookupButton
         End If
 
         ButtonRenderer.DrawButton(g, New Rectangle(0, 0, Me.LookupButton.Width, Me.LookupButton.Height), state)
+        g.Dispose()
 
         Dim bmTemp = New Bitmap(Me.LookupButton.Width, Me.LookupButton.Height)
         Me.LookupButton.DrawToBitmap(bmTemp, New Rectangle(0, 0, Me.LookupButton.Width, Me.LookupButton.Height))
 
         ' The template is rescaled when its size differs from the computed button size.
         If lookupButtonSize.Width <> Me.LookupButton.Width Or lookupButtonSize.Height <> Me.LookupButton.Height Then
-            bmTemp = New Bitmap(bmTemp, lookupButtonSize)
+            Dim bmOriginal = bmTemp
+            bmTemp = New Bitmap(bmOriginal, lookupButtonSize)
+            bmOriginal.Dispose()
         End If
 
         ' Copies only pixels darker than white in all three channels (text and icon) onto the
@@ -389,6 +394,7 @@ Friend NotInheritable Class WinAPILookupButton
             Next
         Next
 
+        bmTemp.Dispose()
         Return buttonCanvas
     End Function
 
@@ -416,6 +422,10 @@ Friend NotInheritable Class WinAPILookupButton
 
                 If _pushedButtonImage IsNot Nothing Then
                     _pushedButtonImage.Dispose()
+                End If
+
+                If _lookupButton IsNot Nothing Then
+                    _lookupButton.Dispose()
                 End If
 
             End If
