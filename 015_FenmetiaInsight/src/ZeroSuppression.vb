@@ -398,12 +398,12 @@ Partial Friend Class ZeroSuppression
     Friend Sub Excel_SheetSelectionChange(Sh As IWorksheet, Target As IRange)
         Dim selection = TryCast(ExcelProviders.Application.Selection, IRange)
         ' Selection changes on sheets other than the tracked one are ignored.
-        If selection Is Nothing OrElse Not Sh.Name.Equals(_currentSelection.Worksheet.Name, StringComparison.OrdinalIgnoreCase) Then Exit Sub
+        If selection Is Nothing OrElse (_currentSelection IsNot Nothing AndAlso Not Sh.Name.Equals(_currentSelection.Worksheet.Name, StringComparison.OrdinalIgnoreCase)) Then Exit Sub
         Dim refEditRange = selection.AsRefEditRange
         Dim refText = refEditRange.Address(True, True, xlReferenceStyle.xlA1, False, Nothing)
         Dim sheet = refEditRange.Worksheet.Name
         ' An unchanged address is skipped, so the box text is not rewritten.
-        If refText = _currentSelection.Address(True, True, xlReferenceStyle.xlA1, False, Nothing) AndAlso sheet = _currentSelection.Worksheet.Name Then Exit Sub
+        If _currentSelection IsNot Nothing AndAlso refText = _currentSelection.Address(True, True, xlReferenceStyle.xlA1, False, Nothing) AndAlso sheet = _currentSelection.Worksheet.Name Then Exit Sub
         _currentSelection = refEditRange
         Dim textbox = TryCast(Me.ActiveControl, TextBox)
         If textbox IsNot Nothing Then
