@@ -327,7 +327,10 @@ Partial Friend Class ZeroSuppression
     Private Sub SetTabSize()
         ' Scales the design heights to the screen DPI. For example, at 144 DPI the ratio is 1.5,
         ' so 200 becomes 300.
-        Dim dpiRatio As Double = Me.CreateGraphics.DpiY / 96
+        Dim dpiRatio As Double
+        Using g As Graphics = Me.CreateGraphics
+            dpiRatio = g.DpiY / 96
+        End Using
 
         If TabControl1.SelectedIndex = 1 Then
             TabControl1.Height = CInt(305 * dpiRatio)
