@@ -34,6 +34,19 @@ Public Class DispatcherJobTests
     End Sub
 
     <Fact>
+    Public Sub A_refresh_with_the_suppression_range_below_the_used_cells_shows_no_error()
+        Dim sheet = NewSheet()
+        sheet.Range("A1").Value = 1.0
+        sheet.Range("A5:A6").Select()
+        Call New InsightRibbon().SetSuppressionButton_Action(Nothing)
+
+        Using guard As New DialogGuard(Function(f) TypeOf f Is XDIFMsgBox)
+            MenuItems.XDIFRefreshSelectedWorksheets(False)
+            Assert.Empty(guard.Closed)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub A_changed_argument_cell_refreshes_the_list_that_uses_it()
         Dim sheet = NewSheet()
         sheet.Range("A1").Value = "South"
