@@ -150,4 +150,17 @@ Public Class EventViewerTests
         Assert.False(form.Visible)
     End Sub
 
+    <Fact>
+    Public Sub A_full_log_drops_a_repeated_event_and_keeps_the_others()
+        Dim log As New EventsViewModel()
+        log.AddEvent(New SmartViewEvent("Repeated", "Verbose"))
+        log.AddEvent(New SmartViewEvent("Repeated", "Verbose"))
+        For i = 3 To AppSettingshelpers.MaxEventsToLog
+            log.AddEvent(New SmartViewEvent("Event " & i, "Verbose"))
+        Next
+
+        Assert.Single(log.Events, Function(e) e.Message = "Repeated")
+        Assert.Equal(AppSettingshelpers.MaxEventsToLog - 1, log.Events.Count())
+    End Sub
+
 End Class
