@@ -108,8 +108,7 @@ Public Module String_AllIndexesOf
         Dim iPreviousCharacterWasQuote As Boolean = False
         For iCounter = startAt To iStringArray.Length - 1
             Dim iCharacter As Char = iStringArray(iCounter)
-            ' The flag is cleared on every character before the quote test below reads it.
-            iPreviousCharacterWasQuote = False
+            If iCharacter <> """" Then iPreviousCharacterWasQuote = False
             'iWithinString will be set to true if a starting quote (") has been found and we are currently 
             'treating this whole section of the string as one big long string.
             If iCharacter = """" Then
