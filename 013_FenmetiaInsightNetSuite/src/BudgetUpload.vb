@@ -69,9 +69,7 @@ Public NotInheritable Class BudgetUpload
             customSegments,
             New List(Of CustomSegmentDefinition))
 
-        For Each customSegment In CustomSegments
-            RemoveIgnoreText(customSegment.Value)
-        Next
+        _CustomSegments = CustomSegments.Select(Function(cs) New CustomSegmentDefinition With {.Name = cs.Name, .Value = RemoveIgnoreText(cs.Value), .CustomFieldType = cs.CustomFieldType}).ToList()
         _Value = value
         ' The sheet name is stored untrimmed and may be Nothing.
         _SheetName = sheetName
