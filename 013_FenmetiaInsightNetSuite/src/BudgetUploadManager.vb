@@ -28,6 +28,7 @@ Public NotInheritable Class BudgetUploadManager
     Public Function Upload(budgetUploads As IEnumerable(Of BudgetUpload)) As UploadResults
         UploadResults.Reset()
         ClearCaches()
+        _invalidKeys.Clear()
 
         ' Returns before logging in or out.
         If budgetUploads Is Nothing OrElse budgetUploads.Count = 0 Then Return UploadResults
@@ -558,7 +559,7 @@ Public NotInheritable Class BudgetUploadManager
             If TryGetPeriod(groupedBudget.PeriodName, groupedBudget.SubsidiaryName, period) Then
                 ' Only the year id is added, so the preload fetches whole years.
                 searchMultiSelectBuilder.AddSelectFieldInternalId(period.YearPeriodId, SearchMultiSelectFieldBuilder.SelectFieldType.Year)
-            Else
+            ElseIf Not String.IsNullOrEmpty(groupedBudget.PeriodName) Then
                 Me.UploadResults.AddError(groupedBudget.SheetName, 3010, "PERIOD_NOT_FOUND", String.Format(My.Resources.Messages.Period_Not_Found, groupedBudget.PeriodName))
             End If
             Dim category As BudgetCategory = Nothing
@@ -593,9 +594,10 @@ Public NotInheritable Class BudgetUploadManager
         If searchResult.status.isSuccess Then
             AddBudgetsToCache(searchResult.recordList.Cast(Of Budget))
         Else
-            ' A failed preload is only traced and no error is recorded. With preload on,
-            ' budgets it would have found are then treated as new.
+            ' A failed preload is traced and then throws, which aborts the whole upload, so
+            ' budgets it would have found are never treated as new.
             Trace.WriteLine($"Preload budget search failed: {searchResult.status.statusDetail.First().message}, Page Index: {searchResult.pageIndex}, Total Records:{searchResult.totalRecords}, SearchId: {searchResult.searchId}")
+            Throw New NetSuiteException(searchResult.status.statusDetail.First().message)
         End If
     End Sub
 
