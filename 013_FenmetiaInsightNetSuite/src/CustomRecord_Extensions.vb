@@ -4,6 +4,7 @@ Public Module CustomRecord_Extensions
 	<Extension()>
 	Public Sub RemoveCustomFieldByScriptId(ByVal target As WebServices.CustomRecord, ByVal scriptId As String)
 		'Get current List of Values
+		If target.customFieldList Is Nothing Then Return
 		Dim currentList = target.customFieldList.ToList()
 		' SingleOrDefault throws if two fields share this scriptId.
 		Dim field = currentList.SingleOrDefault(Function(f) f.scriptId = scriptId)
