@@ -43,6 +43,7 @@ Public Class CustomSegmentManager
 
             'load custom segment values
             For Each cusSeg In cusSegInfo.readResponse
+                If Not cusSeg.status.isSuccess Then Continue For
                 Dim customField = CType(cusSeg.record, TransactionBodyCustomField)
                 Dim rr = customField.selectRecordType
 
