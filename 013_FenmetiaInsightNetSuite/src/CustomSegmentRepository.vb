@@ -56,6 +56,9 @@ Public Class CustomSegmentRepository
                 LoadCustomSegments(
                     WebServices.GetCustomizationType.otherCustomField,
                     Function(r) New CustomFieldInfo(CType(r, WebServices.OtherCustomField)))
+            Catch
+                _customSegementInfos.Clear()
+                Throw
             Finally
                 ' Logout sits in Finally so the session is closed even when Login or any
                 ' lookup throws.
