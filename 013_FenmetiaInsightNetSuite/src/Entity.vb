@@ -73,7 +73,7 @@ Public Class Entity
     ''' </summary>
     Default Public Overloads Property Item(attributeName As String) As Object
         Get
-            Return _properties(attributeName)
+            Return Me.Properties(attributeName)
         End Get
         Set(value As Object)
             Me.Properties(attributeName) = value
@@ -123,7 +123,7 @@ Public Class Entity
         If String.IsNullOrWhiteSpace(relationshipName) Then Throw New ArgumentNullException(NameOf(relationshipName))
         ' Returns Nothing, not an empty sequence, when the relationship was never set, so
         ' callers must check before enumerating.
-        If Not RelatedEntities.Contains(relationshipName) Then Return Nothing
+        If Not RelatedEntities.Contains(relationshipName) OrElse RelatedEntities(relationshipName) Is Nothing Then Return Nothing
 
         ' Cast is deferred, so an entity that is not a T throws InvalidCastException during
         ' enumeration, not here.
