@@ -15,12 +15,14 @@ Public Class NetSuiteCustomizations
     End Function
 
     Private Shared Function GetCustomizations(service As INetSuiteService) As CustomizationsList
-        If Not _customizations.ContainsKey(service) Then
-            ' The constructor calls the web service. If it throws, nothing is cached and the
-            ' next request tries again.
-            _customizations.Add(service, New CustomizationsList(service))
-        End If
-        Return _customizations(service)
+        SyncLock _customizations
+            If Not _customizations.ContainsKey(service) Then
+                ' The constructor calls the web service. If it throws, nothing is cached and the
+                ' next request tries again.
+                _customizations.Add(service, New CustomizationsList(service))
+            End If
+            Return _customizations(service)
+        End SyncLock
     End Function
 
     Private Class CustomizationsList
