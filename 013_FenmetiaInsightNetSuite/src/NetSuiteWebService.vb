@@ -261,7 +261,7 @@ Public Class NetSuiteWebService : Implements INetSuiteService
     ''' AggregateException.
     ''' </summary>
     Public Function GetTokenInfo() As TokenInfoResponse Implements INetSuiteService.GetTokenInfo
-        Dim HttpClient As New Net.Http.HttpClient()
+        Using HttpClient As New Net.Http.HttpClient()
 
         Dim TokenInfoTask As Tasks.Task(Of TokenInfoResponse) = HttpClient.SendTokenInfoRequestAsync(New TokenInfoRequest() With {.Address = _webserviceCredentials.WebServiceUrl,
         .Account = _webserviceCredentials.AccountNumber,
@@ -271,6 +271,7 @@ Public Class NetSuiteWebService : Implements INetSuiteService
         .TokenSecret = _webserviceCredentials.TokenSecret}, CancellationToken.None)
 
         Return TokenInfoTask.Result
+        End Using
     End Function
 
     ''' <summary>
@@ -280,7 +281,7 @@ Public Class NetSuiteWebService : Implements INetSuiteService
     Public Function IssueToken() As IssueTokenResponse Implements INetSuiteService.IssueToken
         ' This signs with user name, role and password instead of token id and secret, which
         ' the credential class allows to be null.
-        Dim HttpClient As New Net.Http.HttpClient()
+        Using HttpClient As New Net.Http.HttpClient()
 
         Dim IssueTokenTask As Tasks.Task(Of IssueTokenResponse) = HttpClient.SendIssueTokenRequestAsync(New IssueTokenRequest() With {.Address = _webserviceCredentials.WebServiceUrl,
         .Account = _webserviceCredentials.AccountNumber,
@@ -290,6 +291,7 @@ Public Class NetSuiteWebService : Implements INetSuiteService
         .Signature = _webserviceCredentials.Password}, CancellationToken.None)
 
         Return IssueTokenTask.Result
+        End Using
     End Function
 
 #End Region
@@ -332,7 +334,8 @@ Public Class NetSuiteWebService : Implements INetSuiteService
 #End Region
 
         Private Function GetFilteredExceptions(ex As SoapException) As Object
-            Return _errorCodes.Any(Function(ec) ex.Detail.FirstChild.InnerText.StartsWith(ec))
+            Dim detailText = ex.Detail?.FirstChild?.InnerText
+            Return detailText IsNot Nothing AndAlso _errorCodes.Any(Function(ec) detailText.StartsWith(ec))
         End Function
 
         ''' <summary>
