@@ -35,6 +35,8 @@ Friend Class PeriodManager
     ''' <returns>All periods in the system.</returns>
     Public Function GetPeriods() As List(Of Period)
 
+        Periods.Clear()
+
         ' Define Search
         Dim BasicSearch As New AccountingPeriodSearchBasic() With {
             .periodName = NewSearchStringField("", SearchStringFieldOperator.notEmpty),
