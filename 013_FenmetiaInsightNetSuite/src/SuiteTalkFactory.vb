@@ -222,7 +222,7 @@ Public Class SuiteTalkFactory
     ''' lower-cased first, so "NetSuite" in any case matches.
     ''' </summary>
     Public Shared Function TryHandleNetSuiteSoapException(ex As SoapException) As Boolean
-        If ex.Detail.FirstChild.NamespaceURI.ToLower().Contains("netsuite") Then
+        If ex.Detail IsNot Nothing AndAlso ex.Detail.FirstChild IsNot Nothing AndAlso ex.Detail.FirstChild.NamespaceURI.ToLower().Contains("netsuite") Then
             Throw New NetSuiteWebServicesException(ex)
         End If
 
