@@ -192,11 +192,11 @@ Public MustInherit Class UploadManager
   Public Event Cancelled(ByVal sender As Object, ByVal e As EventArgs)
 
   Protected Sub OnInitialising(ByVal e As EventArgs)
-    RaiseEvent Connecting(Me, e)
+    RaiseEvent Initialising(Me, e)
   End Sub
 
   Protected Sub OnInitialised(ByVal e As EventArgs)
-    RaiseEvent Connected(Me, e)
+    RaiseEvent Initialised(Me, e)
   End Sub
 
   Protected Sub OnConnecting(ByVal e As CancelEventArgs)
@@ -921,11 +921,16 @@ Public MustInherit Class UploadManager
         command.AddParameter("param" & i + 1, paramValue)
       Next
 
-      connection.Open()
+      Try
+        connection.Open()
 
-      ' The command is already disposed once this reader reaches the caller. The reader still owns
-      ' the open connection.
-      Return command.ExecuteReader(CommandBehavior.CloseConnection)
+        ' The command is already disposed once this reader reaches the caller. The reader still owns
+        ' the open connection.
+        Return command.ExecuteReader(CommandBehavior.CloseConnection)
+      Catch
+        connection.Dispose()
+        Throw
+      End Try
 
     End Using
 
@@ -984,7 +989,7 @@ Public MustInherit Class UploadManager
       If batchList.Count = 0 Then Exit Do 'Exit the do loop when all batches have been consumed
 
       ' Batch count, sheet count and sheet index are always passed as 0 here.
-      Dim batchUploadingEventArgs As New UploadBatchUploadingEventArgs(batchList.Count * batchIndex, records.Count, batchIndex, 0, batchList, sheetName, 0, 0)
+      Dim batchUploadingEventArgs As New UploadBatchUploadingEventArgs(20 * counter + batchList.Count, records.Count, batchIndex, 0, batchList, sheetName, 0, 0)
       OnBatchUploading(batchUploadingEventArgs)
       ' Cancelling stops before this batch is sent. Earlier batches are already uploaded and
       ' recorded in UploadResults.
@@ -1004,7 +1009,7 @@ Public MustInherit Class UploadManager
       ' Recorded before BatchUploaded is raised, so handlers already see this batch's results.
       Me.UploadResults.Add(sheetName, response.writeResponse)
 
-      OnBatchUploaded(New UploadBatchUploadedEventArgs(batchList.Count * batchIndex, records.Count, batchIndex, 0, batchList, response.writeResponse, sheetName, 0, 0))
+      OnBatchUploaded(New UploadBatchUploadedEventArgs(20 * counter + batchList.Count, records.Count, batchIndex, 0, batchList, response.writeResponse, sheetName, 0, 0))
       counter = counter + 1
     Loop
 
