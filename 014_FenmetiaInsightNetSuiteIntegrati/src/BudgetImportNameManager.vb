@@ -173,12 +173,18 @@ Friend Class BudgetImportNameManager
 
         Dim fieldDefinitions = GetBudgetUploadFieldDefinitions(worksheet)
 
-        For Each field In fieldDefinitions
-            ' An empty address converts to a Nothing range rather than throwing.
-            Dim itemRange = New CustomSegmentRange With {.Name = field.Name,
-                                                         .Range = CType(ConvertToRange(field.Value), IRange)}
-            result.Add(itemRange)
-        Next
+        Dim oldWorksheet = _worksheet
+        _worksheet = worksheet
+        Try
+            For Each field In fieldDefinitions
+                ' An empty address converts to a Nothing range rather than throwing.
+                Dim itemRange = New CustomSegmentRange With {.Name = field.Name,
+                                                             .Range = CType(ConvertToRange(field.Value), IRange)}
+                result.Add(itemRange)
+            Next
+        Finally
+            _worksheet = oldWorksheet
+        End Try
 
         Return result
     End Function
@@ -456,6 +462,7 @@ Friend Class BudgetImportNameManager
                 SetValue(.SubsidiaryDetail, GetSubsidiaryDetail(worksheet))
                 SetValue(.Jobs, GetJobAddress(worksheet))
                 SetValue(.JobDetail, GetJobDetail(worksheet))
+                SetValue(.Items, GetItemAddress(worksheet))
                 SetValue(.ItemDetail, GetItemDetail(worksheet))
                 ' Only the first selected sheet supplies IsAccountCode, since a Boolean cannot be
                 ' blanked to show a mismatch.
@@ -595,9 +602,8 @@ Friend Class BudgetImportNameManager
 
     Public Sub SaveBudgetUploadSheetSettings(budgetUploadSettings As IBudgetUploadSheetSettings) Implements IBudgetImportNameManager.SaveBudgetUploadSheetSettings
         If _application.ActiveWindow.SelectedSheets.Count > 1 Then
-            ' The value restored afterwards is the first selected sheet, not the _worksheet held
-            ' before the call.
-            Dim oldWorksheet As IWorksheet = _application.ActiveWindow.SelectedSheets.Item(0)
+            ' The value restored afterwards is the _worksheet held before the call.
+            Dim oldWorksheet As IWorksheet = _worksheet
             For Each worksheet As IWorksheet In _application.ActiveWindow.SelectedSheets
                 ' SaveToWorksheet writes to and evaluates against _worksheet, so it must point at
                 ' the sheet being saved. A field equal to the baseline is skipped on every sheet,
@@ -668,6 +674,9 @@ Friend Class BudgetImportNameManager
                 subsidiariesRange = ConvertToRange(.Subsidiaries, "Subsidiary")
                 jobRange = ConvertToRange(.Jobs, "Job")
                 itemRange = ConvertToRange(.Items, "Item")
+                For Each field In .CustomSegments
+                    If Not String.IsNullOrWhiteSpace(field.Value) Then DisposeRanges({ConvertToRange(field.Value, field.Name)})
+                Next
 
                 SaveRangeName(_budgetUploadSettings.Accounts, .Accounts, accountsRange, _accountName)
                 SaveRangeName(_budgetUploadSettings.BudgetCategory, .BudgetCategory, categoriesRange, _categoryName)
