@@ -537,6 +537,7 @@ Get
 Dim outVals As New List(Of String)({Accounts, AccountDetail,
 								BudgetCategory, CategoryDetail,
 								Classes, ClassDetail,
+								Customers, CustomerDetail,
 								Departments, DepartmentDetail,
 								Locations, LocationDetail,
 								Periods, PeriodDetail,
