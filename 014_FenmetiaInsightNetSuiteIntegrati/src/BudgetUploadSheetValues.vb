@@ -432,33 +432,45 @@ Friend NotInheritable Class BudgetUploadSheetValues
         ' Both bands are bounded by the sheet's used range, so empty rows and columns past the
         ' last used cell are never part of the values.
         Dim usedRng = worksheet.UsedRange
-        Dim boundsColumnRng = _application.Intersect(usedRng,
+        Dim boundsColumnRng As Interfaces.Excel.IRange = Nothing
+        Dim columnValueRng As Interfaces.Excel.IRange = Nothing
+        Dim boundsRowRng As Interfaces.Excel.IRange = Nothing
+        Dim rowValueRng As Interfaces.Excel.IRange = Nothing
+        Try
+            boundsColumnRng = _application.Intersect(usedRng,
                                                      columnRange.EntireColumn)
 
-        If boundsColumnRng Is Nothing Then
-            ThrowMissingValuesException()
-        End If
+            If boundsColumnRng Is Nothing Then
+                ThrowMissingValuesException()
+            End If
 
-        ' This column band runs from the column headers to the last used cell in the same columns.
-        Dim columnValueRng = _application.Range(columnRange.Cells(1, -1),
+            ' This column band runs from the column headers to the last used cell in the same columns.
+            columnValueRng = _application.Range(columnRange.Cells(1, -1),
                                                 boundsColumnRng.Cells(boundsColumnRng.Cells.Count, -1))
-        Dim boundsRowRng = _application.Intersect(usedRng,
+            boundsRowRng = _application.Intersect(usedRng,
                                                   rowRange.EntireRow)
 
-        If boundsRowRng Is Nothing Then
-            ThrowMissingValuesException()
-        End If
+            If boundsRowRng Is Nothing Then
+                ThrowMissingValuesException()
+            End If
 
-        ' This row band runs from the row headers to the last used cell in the same rows.
-        Dim rowValueRng = _application.Range(rowRange.Cells(1, -1),
+            ' This row band runs from the row headers to the last used cell in the same rows.
+            rowValueRng = _application.Range(rowRange.Cells(1, -1),
                                              boundsRowRng.Cells(boundsRowRng.Cells.Count, -1))
 
-        ' The values are the cells in both bands. If the bands do not overlap, Intersect gives
-        ' Nothing and Load reports missing values.
-        Dim valuesRange = _application.Intersect(columnValueRng,
-                                                 rowValueRng)
+            ' The values are the cells in both bands. If the bands do not overlap, Intersect gives
+            ' Nothing and Load reports missing values.
+            Dim valuesRange = _application.Intersect(columnValueRng,
+                                                     rowValueRng)
 
-        Return valuesRange
+            Return valuesRange
+        Finally
+            If rowValueRng IsNot Nothing Then rowValueRng.Dispose()
+            If boundsRowRng IsNot Nothing Then boundsRowRng.Dispose()
+            If columnValueRng IsNot Nothing Then columnValueRng.Dispose()
+            If boundsColumnRng IsNot Nothing Then boundsColumnRng.Dispose()
+            If usedRng IsNot Nothing Then usedRng.Dispose()
+        End Try
     End Function
 
     Private Function ExcludeHiddenCells(rng As Interfaces.Excel.IRange) As Interfaces.Excel.IRange
@@ -606,7 +618,7 @@ Friend NotInheritable Class BudgetUploadSheetValues
         Try
             ' A column counts as hidden when the whole sheet column is hidden. Indexes are
             ' relative to the first column of target.
-            hiddenColumnIndexes = ordered.Where(Function(r) r.EntireColumn.Hidden).Select(Function(r) r.Column - increment).ToList
+            hiddenColumnIndexes = columns.Where(Function(r) r.EntireColumn.Hidden).Select(Function(r) r.Column - increment).ToList
         Finally
             columns.ForEach(Sub(rng)
                                 DirectCast(rng, IDisposable).Dispose()
