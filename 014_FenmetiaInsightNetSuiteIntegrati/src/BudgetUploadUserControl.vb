@@ -136,7 +136,7 @@ Public Class BudgetUploadUserControl
             If TypeOf cell Is DataGridViewCheckBoxCell Then
                 Dim checkBoxCell As DataGridViewCheckBoxCell = cell
                 ' If valid and select all then set value to true ... if you uncheck "Select All" then uncheck all rows
-                If selectAll And sheet.IsValid Then
+                If selectAll AndAlso sheet IsNot Nothing AndAlso sheet.IsValid Then
                     checkBoxCell.Value = True
                 Else
                     checkBoxCell.Value = False
