@@ -24,7 +24,7 @@ Public Class EntityColumn
 <System.Xml.Serialization.XmlAttribute()>
 Public Property Category As String
 
-<System.Xml.Serialization.XmlAttribute()>
+<System.Xml.Serialization.XmlIgnore()>
   Public Property DataType As Type
 
 <System.Xml.Serialization.XmlAttribute()>
