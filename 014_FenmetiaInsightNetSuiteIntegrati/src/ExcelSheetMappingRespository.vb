@@ -72,7 +72,7 @@ Public Class ExcelSheetMappingRespository
         ' Walks backwards because Delete removes the item and shifts the indices of later
         ' items.
         For i As Integer = namesCount - 1 To 0 Step -1
-            If worksheet.Names.Item(i).Name.EndsWith(name) Then
+            If worksheet.Names.Item(i).Name.EndsWith(name) OrElse (TypeOf value Is ICollection AndAlso worksheet.Names.Item(i).Name.Contains(name)) Then
                 If insertMode Then Throw New ArgumentException(String.Format("An element with the name {0} already exists", name), NameOf(name))
                 worksheet.Names.Item(i).Delete()
                 foundName = True
