@@ -6,13 +6,16 @@ Imports Fenmetia.Insight.Configuration
 Public Class IEnumerableIsExcelRangeAttribute
     Inherits ValidationAttribute
 
+    Private _errorMessageTemplate As String
+
     Public Overrides Function IsValid(value As Object) As Boolean
+        If _errorMessageTemplate Is Nothing Then _errorMessageTemplate = ErrorMessage
         For Each entry As IBudgetUploadFieldDefinition In CType(value, IEnumerable(Of IBudgetUploadFieldDefinition))
             ' Formatting with the current entry's name makes a failure report the field that
             ' was looked up.
-            ErrorMessage = String.Format(ErrorMessage, entry.Name)
+            ErrorMessage = String.Format(_errorMessageTemplate, entry.Name)
             If Not String.IsNullOrWhiteSpace(entry.Value) Then
-                Return ExcelReferenceManager.ContainsReference(entry.Value)
+                If Not ExcelReferenceManager.ContainsReference(entry.Value) Then Return False
             End If
         Next
 
