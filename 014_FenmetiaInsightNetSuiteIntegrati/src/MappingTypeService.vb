@@ -34,6 +34,7 @@ Public Class MappingTypeService
         '  need to get a collection of columns with name, caption, data type, description, type, status and category 
         '  get columns (line items) 
         Dim mappingTypes = _repository.GetAll()
+        If _customSegmentRepository Is Nothing Then Return mappingTypes
         Dim items = _customSegmentRepository.GetAll()
         For Each mappingType In mappingTypes
 
