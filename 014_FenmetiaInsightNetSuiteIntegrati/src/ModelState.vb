@@ -24,9 +24,7 @@ Public Class ModelState
         Dim context As ValidationContext = New ValidationContext(viewModel, Nothing)
         Dim results As List(Of ValidationResult) = New List(Of ValidationResult)
         ' True checks every property attribute, not only Required ones.
-        If Not Validator.TryValidateObject(viewModel, context, results, True) Then
-            ' Errors is replaced only when validation fails; a passing call leaves it as it was.
-            _Errors = results
-        End If
+        Validator.TryValidateObject(viewModel, context, results, True)
+        _Errors = results
     End Sub
 End Class
