@@ -37,8 +37,8 @@ Public Class NetSuiteCredentialManager
         ' credential constructor.
         Return New NetSuiteWebServiceCredential(NetSuiteWebServiceUrl, NetSuiteUrl, UserName, Password, AccountNo, RoleId, ApplicationId, ApplicationKey, TokenId, TokenSecret, TokenError)
     End Function
-    Private _Current As NetSuiteCredentialManager
-    Public ReadOnly Property Current As NetSuiteCredentialManager
+    Private Shared _Current As NetSuiteCredentialManager
+    Public Shared ReadOnly Property Current As NetSuiteCredentialManager
         Get
             Return _Current
         End Get
