@@ -24,6 +24,8 @@ Public Class IEnumerableIsExcelRange
 
 #Region " Overridden Methods "
 
+    Private _errorMessageTemplate As String
+
     ''' <summary>
     ''' An empty sequence passes, and items whose Value is blank are skipped.
     ''' </summary>
@@ -31,9 +33,10 @@ Public Class IEnumerableIsExcelRange
         Dim outputFields = CType(value, IEnumerable(Of IBudgetUploadFieldDefinition))
         For Each fieldDefinition In outputFields
             ' ErrorMessage is expected to hold a {0} placeholder that takes the field's Name.
-            Me.ErrorMessage = String.Format(Me.ErrorMessage, fieldDefinition.Name)
+            If _errorMessageTemplate Is Nothing Then _errorMessageTemplate = Me.ErrorMessage
+            Me.ErrorMessage = String.Format(_errorMessageTemplate, fieldDefinition.Name)
             If Not String.IsNullOrWhiteSpace(fieldDefinition.Value) Then
-                Return ExcelReferenceManager.ContainsReference(fieldDefinition.Value)
+                If Not ExcelReferenceManager.ContainsReference(fieldDefinition.Value) Then Return False
             End If
         Next
         Return True
