@@ -181,7 +181,7 @@ Public Class SheetMapping
     End Function
 
     Public Overrides Function Equals(obj As Object) As Boolean
-        Return Id.Equals(DirectCast(obj, SheetMapping).Id)
+        Return TypeOf obj Is SheetMapping AndAlso Id.Equals(DirectCast(obj, SheetMapping).Id)
     End Function
 
     Protected Overridable Function GetColumnAttributes() As IDictionary(Of String, IList(Of Attribute))
