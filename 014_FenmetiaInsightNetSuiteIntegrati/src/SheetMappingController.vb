@@ -172,6 +172,7 @@ Partial Public Class SheetMappingController
                 RemoveHandler .AddMapping, AddressOf MappingView_AddMapping
                 RemoveHandler .RemoveMapping, AddressOf MappingView_RemoveMapping
                 RemoveHandler .ValidateMappingName, AddressOf MappingView_ValidateMappingName
+                RemoveHandler .ValidateMappings, AddressOf MappingView_ValidateMappings
 
                 ' This detaches from the Excel application event, so selection changes stop
                 ' reaching this controller once the form has closed.
@@ -486,6 +487,7 @@ Public NotInheritable Class SheetMappingTreeView
         If _datasource IsNot Nothing Then
             ' Roots are the mappings whose ParentId is Guid.Empty. A mapping whose parent id
             ' matches no mapping is never shown. Siblings are ordered by Order.
+            Nodes.Clear()
             BuildTree(Nothing, Guid.Empty)
 
             ExpandAll()
