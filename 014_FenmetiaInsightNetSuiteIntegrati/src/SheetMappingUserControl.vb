@@ -15,6 +15,9 @@ Public Class SheetMappingUserControl
 
     Private Property IsAddingSheetMapping As Object = False
 
+    Private _rightClickMenu As ContextMenuStrip
+    Private _addMenu As ContextMenuStrip
+
 #End Region
 
 
@@ -91,13 +94,13 @@ Public Class SheetMappingUserControl
 
         ' The flag is set only by the add handlers, just before AddMapping is raised, so the next
         ' selection opens that node for renaming and the flag is then cleared.
-        If IsAddingSheetMapping Then
+        If IsAddingSheetMapping AndAlso sm IsNot Nothing Then
             ' The editor is seeded with the raw Name rather than the ToString display text.
             EntityMappingTreeView1.SelectedNode.Text = sm.Name
             EntityMappingTreeView1.LabelEdit = True
             EntityMappingTreeView1.SelectedNode.BeginEdit()
-            IsAddingSheetMapping = False
         End If
+        IsAddingSheetMapping = False
 
         RemoveButton.Enabled = _viewModel.SelectedSheetMapping IsNot Nothing
     End Sub
@@ -204,7 +207,9 @@ Public Class SheetMappingUserControl
 
     Private Sub EntityMappingTreeView1_BuildRightClickContextMenu(ByVal currentNode As TreeNode)
 
+        If _rightClickMenu IsNot Nothing Then _rightClickMenu.Dispose()
         Dim m As New ContextMenuStrip()
+        _rightClickMenu = m
 
         If ViewModel.ChildMappingTypes IsNot Nothing AndAlso ViewModel.ChildMappingTypes.Count > 0 Then
             Dim childMenuItems As IEnumerable(Of ToolStripMenuItem) = CreateChildMappingMenuItems(ContextMenuItemType.RightClick)
@@ -228,8 +233,7 @@ Public Class SheetMappingUserControl
 
         End If
 
-        currentNode.ContextMenuStrip = m
-        m.Show()
+        m.Show(Cursor.Position)
 
     End Sub
 
@@ -339,7 +343,9 @@ Public Class SheetMappingUserControl
 
     Private Sub AddButton_Click(sender As Object, e As EventArgs) Handles AddButton.Click
         Dim b As Button = CType(sender, Button)
+        If _addMenu IsNot Nothing Then _addMenu.Dispose()
         Dim m As ContextMenuStrip = New ContextMenuStrip()
+        _addMenu = m
 
         If ViewModel.RootMappingTypes IsNot Nothing Then
             Dim rootMenuItems As IEnumerable(Of ToolStripMenuItem) = CreateAddToolStripMenuItems(ContextMenuItemType.Popup, ViewModel.RootMappingTypes, AddressOf AddToolStripMenuItem_RootClick)
@@ -425,6 +431,11 @@ Public Class SheetMappingUserControl
 
     Private Sub SheetMappingUserControl_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         OnValidateMappings(New EventArgs())
+    End Sub
+
+    Private Sub SheetMappingUserControl_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
+        If _rightClickMenu IsNot Nothing Then _rightClickMenu.Dispose()
+        If _addMenu IsNot Nothing Then _addMenu.Dispose()
     End Sub
 
     Private Sub MappingPropertyGrid_PropertyValueChanged(ByVal s As Object, ByVal e As System.Windows.Forms.PropertyValueChangedEventArgs) Handles MappingPropertyGrid.PropertyValueChanged
