@@ -108,12 +108,14 @@ Public Class SheetMappingViewModel
 
         ' The new mapping is not selected after it is added.
         SheetMappings.Add(sheetMapping)
+        OnPropertyChanged("CanAddChildMapping")
     End Sub
 
     Public Sub DeleteSheetMapping(ByVal sm As SheetMapping) Implements ISheetMappingViewModel.DeleteSheetMapping
         ' This removes only this entry. Mappings whose parent Id points to it stay in the
         ' list.
         SheetMappings.Remove(sm)
+        OnPropertyChanged("CanAddChildMapping")
     End Sub
 
 End Class
