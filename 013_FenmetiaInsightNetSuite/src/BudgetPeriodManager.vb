@@ -41,6 +41,8 @@ Friend Class BudgetPeriodManager
 
   Public Function GetBudgetPeriods() As List(Of BudgetPeriod)
 
+    _budgetPeriods.Clear()
+
     '------------------------------------------------------------------'
     ' Budget periods are returned for each month within every year.    '
     ' Budgets are usually entered on a monthly basis and not in total  '
