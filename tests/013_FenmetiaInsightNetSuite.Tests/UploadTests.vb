@@ -42,6 +42,19 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub BudgetUpload_RunAgainOnTheSameManager_PostsTheBudgetsThatFailedBefore()
+        Using standIn As New StandIn()
+            Dim manager As New BudgetUploadManager(standIn.Service(), Nothing)
+            manager.Upload({Budget("9999", "Jan 2024", 50), Budget("4000", "Feb 2024", 200)})
+
+            Dim results = manager.Upload({Budget("4000", "Feb 2024", 200)})
+
+            Assert.Equal(1, results.TotalSuccessCount)
+            Assert.Equal(2, standIn.Records("Budget").Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BudgetUpload_TakesCustomerAndJobIdsFromSuiteAnalytics()
         SuiteAnalytics.Load()
         Using standIn As New StandIn()
