@@ -278,16 +278,16 @@ Public Class CurveChart
             Dim monsterHighlightDateList As New List(Of List(Of IRange))
             Dim monsterHighlightQuantityList As New List(Of IRange)
 
-            For billybob = 0 To dataChart.HighlightRanges.Count - 1
+            For highlightIndex = 0 To dataChart.HighlightRanges.Count - 1
                 firstorderedData = GetNextBlankCell(True)
                 Dim heading As IRange = firstorderedData.Offset(-2, 0)
                 heading.Formula = "HIGHLIGHTED SERIES"
 
                 Dim orderedHighlightSeqRange As IRange = CreateChartStaggeredOrder(firstorderedData, total)
                 CreateOrderedData(firstorderedData.Offset(0, 1), 100, scaledOrdered, displayRange, 2, "Item")
-                ' Column billybob + 1 of the highlight block is highlight billybob, because the
+                ' Column highlightIndex + 1 of the highlight block is highlight highlightIndex, because the
                 ' block starts at the first slot column.
-                Dim highlightRangeColumn As IRange = Application.Range(monsterHighlightRange.Columns(billybob + 1).Cells(1, -1), monsterHighlightRange.Columns(billybob + 1).Cells(monsterHighlightRange.Columns(billybob + 1).Cells.Count, -1))
+                Dim highlightRangeColumn As IRange = Application.Range(monsterHighlightRange.Columns(highlightIndex + 1).Cells(1, -1), monsterHighlightRange.Columns(highlightIndex + 1).Cells(monsterHighlightRange.Columns(highlightIndex + 1).Cells.Count, -1))
 
                 Dim highlightshowData As IRange = CreateChartShowData(firstorderedData.Offset(0, 2), 100, displayItems, highlightRangeColumn, True)
 
@@ -323,17 +323,17 @@ Public Class CurveChart
 
             ' Only the first PriceRanges.Count display columns become chart series. They stack, so
             ' each step's height is the sum of its price components.
-            For billybob = 0 To dataChart.PriceRanges.Count - 1
-                BuildSeries(chart, displayPriceSeriesList(billybob), displayQuantitySeries, dataChart.SeriesColours(billybob), _
-                            DirectCast(dataChart.SeriesNames, List(Of Object)).Item(billybob), ySeriesName.Cells.Item(billybob + 1, -1))
+            For priceIndex = 0 To dataChart.PriceRanges.Count - 1
+                BuildSeries(chart, displayPriceSeriesList(priceIndex), displayQuantitySeries, dataChart.SeriesColours(priceIndex), _
+                            DirectCast(dataChart.SeriesNames, List(Of Object)).Item(priceIndex), ySeriesName.Cells.Item(priceIndex + 1, -1))
             Next
 
             ' Each highlight adds one stacked series per price range, all in that highlight's
             ' colour and drawn from its own copy of the display block.
-            For DL1 = 0 To monsterHighlightDateList.Count - 1
-                For DL2 = 0 To dataChart.PriceRanges.Count - 1
-                    BuildSeries(chart, monsterHighlightDateList.Item(DL1).Item(DL2), monsterHighlightQuantityList(DL1), dataChart.HighlightColours(DL1), _
-                            DirectCast(dataChart.HighlightSeriesNames, List(Of Object)).Item(DL1), yHighlightSeriesName.Cells.Item(DL1 + 1, -1))
+            For highlightIndex = 0 To monsterHighlightDateList.Count - 1
+                For priceIndex = 0 To dataChart.PriceRanges.Count - 1
+                    BuildSeries(chart, monsterHighlightDateList.Item(highlightIndex).Item(priceIndex), monsterHighlightQuantityList(highlightIndex), dataChart.HighlightColours(highlightIndex), _
+                            DirectCast(dataChart.HighlightSeriesNames, List(Of Object)).Item(highlightIndex), yHighlightSeriesName.Cells.Item(highlightIndex + 1, -1))
                 Next
             Next
             If dataChart.ShowLabels Then
@@ -615,14 +615,14 @@ Public Class CurveChart
 
 
         Dim priceSumRange2 As New List(Of IRange)
-        Dim billybobbo As Integer = 0
-        For billybobbo = 0 To MaximumSeries - 1
-            priceSumRange2.Add(CreateOrderedData(startRange.Offset(0, 5 + billybobbo), total, rangeToUSE, sequenceItemRange, 6 + billybobbo, "Series " & CType(billybobbo + 1, String)))
+        Dim seriesIndex As Integer = 0
+        For seriesIndex = 0 To MaximumSeries - 1
+            priceSumRange2.Add(CreateOrderedData(startRange.Offset(0, 5 + seriesIndex), total, rangeToUSE, sequenceItemRange, 6 + seriesIndex, "Series " & CType(seriesIndex + 1, String)))
         Next
 
-        ' After the loop billybobbo equals MaximumSeries, so this lands one blank column past the
+        ' After the loop seriesIndex equals MaximumSeries, so this lands one blank column past the
         ' last series, matching column 7 + MaximumSeries of the source table.
-        orderedTotalsRange = CreateOrderedData(startRange.Offset(0, 6 + billybobbo), total, rangeToUSE, sequenceItemRange, 7 + billybobbo, "Total")
+        orderedTotalsRange = CreateOrderedData(startRange.Offset(0, 6 + seriesIndex), total, rangeToUSE, sequenceItemRange, 7 + seriesIndex, "Total")
 
         orderedTableRange = Application.Range(sequenceItemRange.Cells.Item(1, -1), orderedTotalsRange.Cells.Item(totalRange.RowCount - 1, -1))
 
@@ -1341,8 +1341,8 @@ Public Class CurveChart
             Else
                 'this applies to the highlight series, it deletes the last entires as per the sfa convention
                 If Not legendOn And chart.Legend.LegendEntries.Count > 1 Then
-                    Dim billybob As Integer = 0
-                    For billybob = legendCount To 3 Step -1
+                    Dim legendIndex As Integer = 0
+                    For legendIndex = legendCount To 3 Step -1
                         chart.Legend.LegendEntries(chart.Legend.LegendEntries.Count).Delete()
                     Next
                     chart.Legend.LegendEntries(1).Delete()
@@ -1380,9 +1380,9 @@ Public Class CurveChart
             Else
                 'this applies to the highlight series, it deletes the last entires as per the sfa convention
                 If Not legendOn And chart.Legend.LegendEntries.Count > 1 Then
-                    Dim billybob As Integer = 0
+                    Dim legendIndex As Integer = 0
                     ' Deletes from the end legendCount - 1 times, leaving only the first entry.
-                    For billybob = legendCount To 2 Step -1
+                    For legendIndex = legendCount To 2 Step -1
                         chart.Legend.LegendEntries(chart.Legend.LegendEntries.Count).Delete()
                     Next
                 End If
@@ -1457,8 +1457,8 @@ Public Class CurveChart
 
         Dim rangeNames As New List(Of String)
 
-        Dim billybob As Integer = 0
-        For billybob = 1 To MaximumSeries
+        Dim seriesIndex As Integer = 0
+        For seriesIndex = 1 To MaximumSeries
             If Not startRange.Value(axisLabelSize) Is Nothing Then
                 rangeNames.Add(startRange.Value(axisLabelSize).ToString)
             Else
