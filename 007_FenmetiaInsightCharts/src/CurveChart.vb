@@ -746,7 +746,7 @@ Public Class CurveChart
     Private Shared Function CreateSeqence(ByVal blank As IRange, ByVal total As Integer) As IRange
         Dim countIndex As Integer = 0
         Do Until countIndex >= total
-            blank.Offset(countIndex, 0).Value(axisLabelSize) = CType((countIndex + 1), Object)
+            blank.Offset(countIndex, 0).Value(XlRangeValueDataType.xlRangeValueDefault) = CType((countIndex + 1), Object)
             countIndex = countIndex + 1
         Loop
 
@@ -1459,8 +1459,8 @@ Public Class CurveChart
 
         Dim seriesIndex As Integer = 0
         For seriesIndex = 1 To MaximumSeries
-            If Not startRange.Value(axisLabelSize) Is Nothing Then
-                rangeNames.Add(startRange.Value(axisLabelSize).ToString)
+            If Not startRange.Value(XlRangeValueDataType.xlRangeValueDefault) Is Nothing Then
+                rangeNames.Add(startRange.Value(XlRangeValueDataType.xlRangeValueDefault).ToString)
             Else
                 ' An empty name cell becomes a placeholder so that no blank name is matched.
                 rangeNames.Add("#NORANGE#")
@@ -1512,7 +1512,7 @@ Public Class CurveChart
         newSeries.Name = GetCompatibleSeriesName(seriesNameRange)
         ' Series whose name cell text contains "Y Axis Series" or "Y Axis Highlight Series" go
         ' through the removing branch of the legend cleanup; other names do not.
-        If seriesNameRange.Value(axisLabelSize).ToString.Contains("Y Axis Series") Or seriesNameRange.Value(axisLabelSize).ToString.Contains("Y Axis Highlight Series") Then
+        If seriesNameRange.Value(XlRangeValueDataType.xlRangeValueDefault).ToString.Contains("Y Axis Series") Or seriesNameRange.Value(XlRangeValueDataType.xlRangeValueDefault).ToString.Contains("Y Axis Highlight Series") Then
             ManageLegend(chart, True, False)
         Else
             ManageLegend(chart, False, False)
