@@ -250,7 +250,7 @@ Public Class CurveChart
                                                   sequenceRange, highlightQuantityCount))
             Next
 
-            Dim monsterHighlightRange As IRange = Application.Range(sequenceReturned(0), sequenceReturned(sequenceReturned.Count - 1))
+            Dim highlightBlockRange As IRange = Application.Range(sequenceReturned(0), sequenceReturned(sequenceReturned.Count - 1))
 
             firstorderedData = GetNextBlankCell(True)
             Dim mainSeriesHeadingRange As IRange = firstorderedData.Offset(-2, 0)
@@ -261,7 +261,7 @@ Public Class CurveChart
             ' Item names in staggered order, matched against the highlight lists.
             Dim displayItems As IRange = CreateOrderedData(firstorderedData.Offset(0, 1), 100, scaledOrdered, displayRange, 2, "Item")
 
-            Dim displayData As IRange = CreateChartShowData(firstorderedData.Offset(0, 2), 100, displayItems, monsterHighlightRange, False)
+            Dim displayData As IRange = CreateChartShowData(firstorderedData.Offset(0, 2), 100, displayItems, highlightBlockRange, False)
 
             Dim displayQuantitySeries As IRange = CreateChartQuantity(firstorderedData.Offset(0, 3), 100, scaledOrdered, displayRange)
 
@@ -275,8 +275,8 @@ Public Class CurveChart
             Dim priceTotalRange As IRange = CreateTotal(firstorderedData.Offset(0, 5 + highlightQuantityCount), 100, displayPriceSeriesList.First.Cells.Item(1, -1).Address(True, True), displayPriceSeriesList.Last.Cells.Item(1, -1).Address(True, True))
 
             'thsi holds the highligh replated stuff
-            Dim monsterHighlightDateList As New List(Of List(Of IRange))
-            Dim monsterHighlightQuantityList As New List(Of IRange)
+            Dim highlightPriceSeriesLists As New List(Of List(Of IRange))
+            Dim highlightQuantitySeriesList As New List(Of IRange)
 
             For highlightIndex = 0 To dataChart.HighlightRanges.Count - 1
                 firstorderedData = GetNextBlankCell(True)
@@ -287,7 +287,7 @@ Public Class CurveChart
                 CreateOrderedData(firstorderedData.Offset(0, 1), 100, scaledOrdered, displayRange, 2, "Item")
                 ' Column highlightIndex + 1 of the highlight block is highlight highlightIndex, because the
                 ' block starts at the first slot column.
-                Dim highlightRangeColumn As IRange = Application.Range(monsterHighlightRange.Columns(highlightIndex + 1).Cells(1, -1), monsterHighlightRange.Columns(highlightIndex + 1).Cells(monsterHighlightRange.Columns(highlightIndex + 1).Cells.Count, -1))
+                Dim highlightRangeColumn As IRange = Application.Range(highlightBlockRange.Columns(highlightIndex + 1).Cells(1, -1), highlightBlockRange.Columns(highlightIndex + 1).Cells(highlightBlockRange.Columns(highlightIndex + 1).Cells.Count, -1))
 
                 Dim highlightshowData As IRange = CreateChartShowData(firstorderedData.Offset(0, 2), 100, displayItems, highlightRangeColumn, True)
 
@@ -299,8 +299,8 @@ Public Class CurveChart
                     displayhighlightPriceSeriesList.Add(displayIRangehihglight)
                 Next
                 Dim hightlightPriceTotalRange As IRange = CreateTotal(firstorderedData.Offset(0, 5 + highlightQuantityCount), 100, displayhighlightPriceSeriesList.First.Cells.Item(1, -1).Address(True, True), displayhighlightPriceSeriesList.Last.Cells.Item(1, -1).Address(True, True))
-                monsterHighlightDateList.Add(displayhighlightPriceSeriesList)
-                monsterHighlightQuantityList.Add(displayhighlightQuantitySeries)
+                highlightPriceSeriesLists.Add(displayhighlightPriceSeriesList)
+                highlightQuantitySeriesList.Add(displayhighlightQuantitySeries)
             Next
 
             firstorderedData = GetNextBlankCell(True)
@@ -330,9 +330,9 @@ Public Class CurveChart
 
             ' Each highlight adds one stacked series per price range, all in that highlight's
             ' colour and drawn from its own copy of the display block.
-            For highlightIndex = 0 To monsterHighlightDateList.Count - 1
+            For highlightIndex = 0 To highlightPriceSeriesLists.Count - 1
                 For priceIndex = 0 To dataChart.PriceRanges.Count - 1
-                    BuildSeries(chart, monsterHighlightDateList.Item(highlightIndex).Item(priceIndex), monsterHighlightQuantityList(highlightIndex), dataChart.HighlightColours(highlightIndex), _
+                    BuildSeries(chart, highlightPriceSeriesLists.Item(highlightIndex).Item(priceIndex), highlightQuantitySeriesList(highlightIndex), dataChart.HighlightColours(highlightIndex), _
                             DirectCast(dataChart.HighlightSeriesNames, List(Of Object)).Item(highlightIndex), yHighlightSeriesName.Cells.Item(highlightIndex + 1, -1))
                 Next
             Next
