@@ -398,14 +398,14 @@ Public Class CreateChart
         If TypeOf chartTitle Is IRange Then
             Return GetRangeString(DirectCast(chartTitle, IRange))
         Else
-            Dim dcs As Object
-            dcs = ExcelProviders.Application.Evaluate(chartTitle.ToString)
-            Dim fdc As String
-            fdc = dcs.ToString
-            If String.IsNullOrWhiteSpace(fdc) Then
-                fdc = fdc.Trim()
+            Dim evaluatedTitle As Object
+            evaluatedTitle = ExcelProviders.Application.Evaluate(chartTitle.ToString)
+            Dim title As String
+            title = evaluatedTitle.ToString
+            If String.IsNullOrWhiteSpace(title) Then
+                title = title.Trim()
             End If
-            Return fdc
+            Return title
 
         End If
     End Function

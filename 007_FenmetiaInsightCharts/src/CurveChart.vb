@@ -614,10 +614,10 @@ Public Class CurveChart
         orderedScaledQuantityRange.Cells(total, -1).Offset(1, 0).Formula = $"=SUMIF({orderedScaledQuantityRange.Address(True, True)}, ""<>#N/A"")"
 
 
-        Dim priceSumRange2 As New List(Of IRange)
+        Dim orderedSeriesRanges As New List(Of IRange)
         Dim seriesIndex As Integer = 0
         For seriesIndex = 0 To MaximumSeries - 1
-            priceSumRange2.Add(CreateOrderedData(startRange.Offset(0, 5 + seriesIndex), total, rangeToUSE, sequenceItemRange, 6 + seriesIndex, "Series " & CType(seriesIndex + 1, String)))
+            orderedSeriesRanges.Add(CreateOrderedData(startRange.Offset(0, 5 + seriesIndex), total, rangeToUSE, sequenceItemRange, 6 + seriesIndex, "Series " & CType(seriesIndex + 1, String)))
         Next
 
         ' After the loop seriesIndex equals MaximumSeries, so this lands one blank column past the
