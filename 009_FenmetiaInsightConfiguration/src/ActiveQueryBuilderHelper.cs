@@ -381,8 +381,8 @@ namespace Fenmetia.Insight.Configuration
 		{
 			StringComparison ordinalComparison = StringHelper.GetOrdinalComparison(caseSensitive);
 			QueryColumnListItem queryColumnListItem = null;
-			int num = checked(usQuery.QueryColumnList.Count - 1);
-			for (int i = 0; i <= num; i = checked(i + 1))
+			int lastIndex = checked(usQuery.QueryColumnList.Count - 1);
+			for (int i = 0; i <= lastIndex; i = checked(i + 1))
 			{
 				QueryColumnListItem queryColumnListItem2 = usQuery.QueryColumnList[i];
 				// A column matches the field by parsed expression, by expression text, by bare
@@ -501,14 +501,14 @@ namespace Fenmetia.Insight.Configuration
 			queryBuilder.BeginUpdate();
 			try
 			{
-				int num = checked(queryColumnList.Count - 1);
-				for (int i = 0; i <= num; i = checked(i + 1))
+				int lastIndex = checked(queryColumnList.Count - 1);
+				for (int i = 0; i <= lastIndex; i = checked(i + 1))
 				{
 					QueryColumnListItem queryColumnListItem = queryColumnList[i];
 					if (queryColumnListItem.ConditionType == ConditionType.Where)
 					{
-						int num2 = checked(queryColumnListItem.ConditionCount - 1);
-						for (int j = 0; j <= num2; j = checked(j + 1))
+						int lastConditionIndex = checked(queryColumnListItem.ConditionCount - 1);
+						for (int j = 0; j <= lastConditionIndex; j = checked(j + 1))
 						{
 							queryColumnListItem.ConditionStrings[j] = "";
 						}
@@ -527,8 +527,8 @@ namespace Fenmetia.Insight.Configuration
 			queryBuilder.BeginUpdate();
 			try
 			{
-				int num = checked(queryColumnList.Count - 1);
-				for (int i = 0; i <= num; i = checked(i + 1))
+				int lastIndex = checked(queryColumnList.Count - 1);
+				for (int i = 0; i <= lastIndex; i = checked(i + 1))
 				{
 					QueryColumnListItem queryColumnListItem = queryColumnList[i];
 					if (queryColumnListItem.Select)
@@ -566,8 +566,8 @@ namespace Fenmetia.Insight.Configuration
 			queryBuilder.BeginUpdate();
 			try
 			{
-				int num = checked(queryColumnList.Count - 1);
-				for (int i = 0; i <= num; i = checked(i + 1))
+				int lastIndex = checked(queryColumnList.Count - 1);
+				for (int i = 0; i <= lastIndex; i = checked(i + 1))
 				{
 					QueryColumnListItem queryColumnListItem = queryColumnList[i];
 					if (queryColumnListItem.SortType != ItemSortType.NotSorted)
@@ -1128,11 +1128,11 @@ namespace Fenmetia.Insight.Configuration
 				throw errors.First<Exception>();
 			}
 			bool caseSensitive = connection.DataProvider.CaseSensitive;
-			using (IEnumerator<Relationship> enumerator2 = dbModel.Relationships.GetEnumerator())
+			using (IEnumerator<Relationship> relationshipEnumerator = dbModel.Relationships.GetEnumerator())
 			{
-				while (enumerator2.MoveNext())
+				while (relationshipEnumerator.MoveNext())
 				{
-					Relationship relationship = enumerator2.Current;
+					Relationship relationship = relationshipEnumerator.Current;
 					// Model-level relationships already added through a table are skipped. The
 					// rest are matched by name without schema and are added only if both ends
 					// exist.
@@ -1299,11 +1299,11 @@ namespace Fenmetia.Insight.Configuration
 						{
 							foreach (UnionSubQuery usQuery in qb.Query.PlainUnionSubQueries)
 							{
-								using (IEnumerator<DBColumn> enumerator2 = dbTable.DBColumns.Where(dbc => dbc.Expression == null && dbc.IsFromXMLModel).GetEnumerator())
+								using (IEnumerator<DBColumn> columnEnumerator = dbTable.DBColumns.Where(dbc => dbc.Expression == null && dbc.IsFromXMLModel).GetEnumerator())
 								{
-									while (enumerator2.MoveNext())
+									while (columnEnumerator.MoveNext())
 									{
-										var dbColumn = enumerator2.Current;
+										var dbColumn = columnEnumerator.Current;
 										if (usQuery.QueryColumnList.ToList().Any((QueryColumnListItem qcli) => qcli.ExpressionField != null && Operators.CompareString(qcli.ExpressionField.Name, dbColumn.Name, false) == 0))
 										{
 											unionSubQuery = usQuery;
@@ -1546,11 +1546,11 @@ namespace Fenmetia.Insight.Configuration
 					MetadataForeignKey.Fields.Add(dBColumn.Name);
 				}
 			}
-			using (IEnumerator<DBColumn> enumerator2 = relationship.ToDBColumns.GetEnumerator())
+			using (IEnumerator<DBColumn> columnEnumerator = relationship.ToDBColumns.GetEnumerator())
 			{
-				while (enumerator2.MoveNext())
+				while (columnEnumerator.MoveNext())
 				{
-					IDBColumn dBColumn = enumerator2.Current;
+					IDBColumn dBColumn = columnEnumerator.Current;
 					MetadataForeignKey.ReferencedFields.Add(dBColumn.Name);
 				}
 			}
@@ -1701,11 +1701,11 @@ namespace Fenmetia.Insight.Configuration
 					}
 				}
 			}
-			using (List<DataSourceBase>.Enumerator enumerator2 = dataSourceObjects.Items.GetEnumerator())
+			using (List<DataSourceBase>.Enumerator dataSourceEnumerator = dataSourceObjects.Items.GetEnumerator())
 			{
-				while (enumerator2.MoveNext())
+				while (dataSourceEnumerator.MoveNext())
 				{
-					DataSourceBase current = enumerator2.Current;
+					DataSourceBase current = dataSourceEnumerator.Current;
 					if (current is DataSourceQuery)
 					{
 						DataSourceQuery dataSourceQuery2 = (DataSourceQuery)current;
@@ -1961,11 +1961,11 @@ namespace Fenmetia.Insight.Configuration
 			if (matchWithoutSchemas)
 			{
 				StringComparison ordinalComparison = StringHelper.GetOrdinalComparison(caseSensitive);
-				using (IEnumerator<MetadataObject> enumerator2 = collection.GetEnumerator())
+				using (IEnumerator<MetadataObject> metadataObjectEnumerator = collection.GetEnumerator())
 				{
-					while (enumerator2.MoveNext())
+					while (metadataObjectEnumerator.MoveNext())
 					{
-						MetadataObject metadataObject = enumerator2.Current;
+						MetadataObject metadataObject = metadataObjectEnumerator.Current;
 						if (name.Equals(metadataObject.Name, ordinalComparison))
 						{
 							result = metadataObject;
@@ -2043,8 +2043,8 @@ namespace Fenmetia.Insight.Configuration
 				throw new ArgumentNullException("MetadataItem");
 			}
 			DataSource result = null;
-			int num = checked(dataSourceGroup.Count - 1);
-			for (int i = 0; i <= num; i = checked(i + 1))
+			int lastIndex = checked(dataSourceGroup.Count - 1);
+			for (int i = 0; i <= lastIndex; i = checked(i + 1))
 			{
 				if (dataSourceGroup[i] is DataSourceObject)
 				{
@@ -2094,8 +2094,8 @@ namespace Fenmetia.Insight.Configuration
 		internal static DataSource GetDataSourceFromAlias(DataSourceGroup dataSourceGroup, string alias)
 		{
 			DataSource result = null;
-			int num = checked(dataSourceGroup.Count - 1);
-			for (int i = 0; i <= num; i = checked(i + 1))
+			int lastIndex = checked(dataSourceGroup.Count - 1);
+			for (int i = 0; i <= lastIndex; i = checked(i + 1))
 			{
 				if (dataSourceGroup[i] is DataSource && Operators.CompareString(((DataSource)dataSourceGroup[i]).Alias, alias, false) == 0)
 				{
@@ -2316,11 +2316,11 @@ namespace Fenmetia.Insight.Configuration
 					}
 				}
 			}
-			using (IEnumerator<SQLTable> enumerator2 = ActiveQueryBuilderHelper.GetJoinedTables(queryBuilderContext.QueryBuilder.MetadataContainer, queryBuilderContext.QueryBuilder.Query.FirstSelect().FromClause, tableDef.DataSource, queryBuilderContext.CaseSensitive).GetEnumerator())
+			using (IEnumerator<SQLTable> joinedTableEnumerator = ActiveQueryBuilderHelper.GetJoinedTables(queryBuilderContext.QueryBuilder.MetadataContainer, queryBuilderContext.QueryBuilder.Query.FirstSelect().FromClause, tableDef.DataSource, queryBuilderContext.CaseSensitive).GetEnumerator())
 			{
-				while (enumerator2.MoveNext())
+				while (joinedTableEnumerator.MoveNext())
 				{
-					SQLTable joinedTable = enumerator2.Current;
+					SQLTable joinedTable = joinedTableEnumerator.Current;
 					sQLTableCollection.Add(joinedTable);
 				}
 			}
@@ -2387,8 +2387,8 @@ namespace Fenmetia.Insight.Configuration
 				}
 				else
 				{
-					int num = checked(qb.Query.FirstSelect().QueryColumnList.Count - 1);
-					for (int i = 0; i <= num; i = checked(i + 1))
+					int lastIndex = checked(qb.Query.FirstSelect().QueryColumnList.Count - 1);
+					for (int i = 0; i <= lastIndex; i = checked(i + 1))
 					{
 						if (qb.Query.FirstSelect().QueryColumnList[i].Select)
 						{
@@ -2794,11 +2794,11 @@ namespace Fenmetia.Insight.Configuration
 			}
 			else if (relationship != null && Operators.CompareString(relationship.FromObjectName, fromTable.MetadataTable.ShortName(), false) == 0)
 			{
-				using (IEnumerator<SQLTable> enumerator2 = sQLTableCollection.GetEnumerator())
+				using (IEnumerator<SQLTable> tableEnumerator = sQLTableCollection.GetEnumerator())
 				{
-					while (enumerator2.MoveNext())
+					while (tableEnumerator.MoveNext())
 					{
-						SQLTable current = enumerator2.Current;
+						SQLTable current = tableEnumerator.Current;
 						// There is no break here, so when several foreign keys map to the
 						// relationship, the last one wins.
 						if (ActiveQueryBuilderHelper.GetRelationshipsFromMetadataRelation(current.FromRelation, model, caseSensitive).Contains(relationship))
@@ -2887,8 +2887,8 @@ namespace Fenmetia.Insight.Configuration
 			// the relationship starts from and whose alias matches fromAlias. The match is ordinal
 			// and case-sensitive.
 			if (fromDataSource == null) {
-				int num = checked(usQuery.FromClause.Count - 1);
-				for (int i = 0; i <= num; i = checked(i + 1)) {
+				int lastIndex = checked(usQuery.FromClause.Count - 1);
+				for (int i = 0; i <= lastIndex; i = checked(i + 1)) {
 					DataSource dataSource = (DataSource)usQuery.FromClause[i];
 					if (dataSource is DataSourceObject) {
 						DataSourceObject candidate = (DataSourceObject)dataSource;
@@ -2912,8 +2912,8 @@ namespace Fenmetia.Insight.Configuration
 			// example, keys (A,B) to (X,Y) give "src.A = dst.X AND src.B = dst.Y".
 			if (toTable.FromRelation.Fields.HasAtLeast(2)) {
 				SQLExpressionAnd sQLExpressionAnd = new SQLExpressionAnd(link.SQLContext);
-				int num2 = checked(Math.Min(toTable.FromRelation.Fields.Count, toTable.FromRelation.ReferencedFields.Count) - 1);
-				for (int j = 0; j <= num2; j = checked(j + 1)) {
+				int lastFieldIndex = checked(Math.Min(toTable.FromRelation.Fields.Count, toTable.FromRelation.ReferencedFields.Count) - 1);
+				for (int j = 0; j <= lastFieldIndex; j = checked(j + 1)) {
 					SQLExpressionOperatorBinary sQLExpressionOperatorBinary = new SQLExpressionOperatorBinary(link.SQLContext, "=");
 					sQLExpressionOperatorBinary.LExpression = ActiveQueryBuilderHelper.GetSQLExpressionColumnFromName(toTable.FromRelation.Fields[j], link.SQLContext, fromDataSource);
 					sQLExpressionOperatorBinary.RExpression = ActiveQueryBuilderHelper.GetSQLExpressionColumnFromName(toTable.FromRelation.ReferencedFields[j], link.SQLContext, dataSourceObject);
