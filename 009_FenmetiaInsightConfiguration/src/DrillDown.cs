@@ -219,22 +219,22 @@ namespace Fenmetia.Insight.Configuration {
             Column _col = null;
             Int32 _compStart = 0;
             Int32 _compEnd = 0;
-            Int32 _iCounter = Columns.Count - 1;
-            Int32 _iCounter1 = 0;
-            while (_iCounter1 <= _iCounter) {
-                _col = this.Columns[_iCounter1];
+            Int32 _lastIndex = Columns.Count - 1;
+            Int32 _columnIndex = 0;
+            while (_columnIndex <= _lastIndex) {
+                _col = this.Columns[_columnIndex];
                 if ((String.IsNullOrEmpty(_col.Name) == false)) {
-                    List<Column> _remainingCols = this.Columns.Skip(_iCounter1 + 1).ToList();
+                    List<Column> _remainingCols = this.Columns.Skip(_columnIndex + 1).ToList();
                     _compareCol = _remainingCols.FirstOrDefault(c => (c.CompareType == CompareType.Value) && (String.IsNullOrEmpty(c.Name) == false) && (_col.Name.Length >= c.Name.Length) && (Operators.CompareString(c.Name.Substring(0, c.Name.Length - 1), _col.Name.Substring(0, c.Name.Length - 1), false) == 0));
                     if (_compareCol != null) {
                         // Both are 1-based positions in Columns. With Sales1 at index 2 and Sales2
                         // at index 4, _compStart is 3 and _compEnd is 5 (2 + 1 + 2).
-                        _compStart = _iCounter1 + 1;
-                        _compEnd = _iCounter1 + _remainingCols.IndexOf(_compareCol) + 2;
+                        _compStart = _columnIndex + 1;
+                        _compEnd = _columnIndex + _remainingCols.IndexOf(_compareCol) + 2;
                         break;
                     }
                 }
-                _iCounter1 = _iCounter1 + 1;
+                _columnIndex = _columnIndex + 1;
             }
 
             if ((_compareCol != null)) {
