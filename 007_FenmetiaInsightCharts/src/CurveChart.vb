@@ -617,7 +617,7 @@ Public Class CurveChart
         Dim orderedSeriesRanges As New List(Of IRange)
         Dim seriesIndex As Integer = 0
         For seriesIndex = 0 To MaximumSeries - 1
-            orderedSeriesRanges.Add(CreateOrderedData(startRange.Offset(0, 5 + seriesIndex), total, rangeToUSE, sequenceItemRange, 6 + seriesIndex, "Series " & CType(seriesIndex + 1, String)))
+            orderedSeriesRanges.Add(CreateOrderedData(startRange.Offset(0, 5 + seriesIndex), total, rangeToUSE, sequenceItemRange, 6 + seriesIndex, "Series " & (seriesIndex + 1)))
         Next
 
         ' After the loop seriesIndex equals MaximumSeries, so this lands one blank column past the
@@ -746,7 +746,7 @@ Public Class CurveChart
     Private Shared Function CreateSeqence(ByVal blank As IRange, ByVal total As Integer) As IRange
         Dim countIndex As Integer = 0
         Do Until countIndex >= total
-            blank.Offset(countIndex, 0).Value(XlRangeValueDataType.xlRangeValueDefault) = CType((countIndex + 1), Object)
+            blank.Offset(countIndex, 0).Value(XlRangeValueDataType.xlRangeValueDefault) = countIndex + 1
             countIndex = countIndex + 1
         Loop
 
@@ -1621,7 +1621,7 @@ Public Class CurveChart
         If TypeOf (range) Is IRange Then
             Dim counter As Integer = 1
             For counter = 1 To range.Cells.Count
-                rangeAddressList.Add(DirectCast(range, IRange).Cells.Item(counter, -1).Address(True, True, XlReferenceStyle.xlA1, True))
+                rangeAddressList.Add(range.Cells.Item(counter, -1).Address(True, True, XlReferenceStyle.xlA1, True))
             Next
 
         End If
