@@ -288,13 +288,13 @@ Friend Class ChartManager
         End If
 
 
-        Dim c As Chart = DirectCast(selectedChart, Chart)
-        If MessageBox.Show("Remove the highlighted chart '" & c.ChartName & "'?",
+        Dim currentChart As Chart = DirectCast(selectedChart, Chart)
+        If MessageBox.Show("Remove the highlighted chart '" & currentChart.ChartName & "'?",
                            AppSettingsHelpers.ProductName,
                            MessageBoxButtons.YesNo,
                            MessageBoxIcon.Question) <> System.Windows.Forms.DialogResult.Yes Then Exit Sub
 
-        Dim uniqueId As String = NameManager.GetUniqueId(c.ChartId)
+        Dim uniqueId As String = NameManager.GetUniqueId(currentChart.ChartId)
         If uniqueId Is Nothing Then Exit Sub
         Dim state As New ExcelStateManager
         Try
@@ -303,7 +303,7 @@ Friend Class ChartManager
             ' rebuilt.
             If HighlightShape IsNot Nothing Then HighlightShape.Delete()
             HighlightShape = Nothing
-            CleanUpHelpers.GetInsightChart(c.ChartId).Delete()
+            CleanUpHelpers.GetInsightChart(currentChart.ChartId).Delete()
             NameManager.DeleteObjectNames(uniqueId, ExcelProviders.Application)
 
             LoadDataGridView()
@@ -326,8 +326,6 @@ Friend Class ChartManager
                                               Handles RenameToolStripMenuItem.Click
 
         Dim currentChart As Chart = DirectCast(chartsBindingSource.Current, Chart)
-
-        Dim pos As Integer = chartsBindingSource.Position
 
         Dim newName As String = Integration.ShowInputBox("Rename",
                                              "Enter a new name for this Chart.",
