@@ -72,16 +72,16 @@ Public Class IndexMaintenance
     ''' swapping 3 and 4 writes 3→-1, then 4→3, then -1→4. The objects passed in are changed in
     ''' place, so callers reload the list afterwards.
     ''' </summary>
-    Private Sub SwapKeyFormulas(ByVal keyFormula1 As XKeyFormula, ByVal keyForumula2 As XKeyFormula)
+    Private Sub SwapKeyFormulas(ByVal keyFormula1 As XKeyFormula, ByVal keyFormula2 As XKeyFormula)
 
         Dim keyFormulaNo1 As Integer = keyFormula1.FormulaNo
-        Dim keyFormulaNo2 As Integer = keyForumula2.FormulaNo
+        Dim keyFormulaNo2 As Integer = keyFormula2.FormulaNo
         Try
             Dim dataSource As XKeyFormulaDataSource = New XKeyFormulaDataSource(Connection)
             keyFormula1.FormulaNo = -1
             dataSource.Update(keyFormula1)
-            keyForumula2.FormulaNo = keyFormulaNo1
-            dataSource.Update(keyForumula2)
+            keyFormula2.FormulaNo = keyFormulaNo1
+            dataSource.Update(keyFormula2)
             keyFormula1.FormulaNo = keyFormulaNo2
             dataSource.Update(keyFormula1)
         Catch ex As Exception
