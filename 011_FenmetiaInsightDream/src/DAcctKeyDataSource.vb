@@ -55,9 +55,8 @@ Friend Class DAcctKeyDataSource
     End Sub
 
     Private Function GetDataReader(command As Data.IDbCommand) As Data.IDataReader
-        Dim dbCommand As Data.IDbCommand = command
         Me._connection.Open()
-        Return dbCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        Return command.ExecuteReader(CommandBehavior.CloseConnection)
     End Function
 
     Friend Function GetCollection() As DAcctKeyCollection

@@ -31,10 +31,9 @@ Friend Class MBudgetDataSource
     End Sub
 
     Private Function GetDataReader(command As Data.IDbCommand) As Data.IDataReader
-        Dim dbCommand As Data.IDbCommand = command
         Me._connection.Open()
         Try
-            Return dbCommand.ExecuteReader(CommandBehavior.CloseConnection)
+            Return command.ExecuteReader(CommandBehavior.CloseConnection)
         Catch
             Me._connection.Close()
             Throw

@@ -35,12 +35,11 @@ Friend Class MParamNumDataSource
     End Sub
 
     Private Function GetDataReader(command As Data.IDbCommand) As Data.IDataReader
-        Dim dbCommand As Data.IDbCommand = command
         Me._connection.Open()
         ' CloseConnection ties the connection to the reader, so the connection stays open until
         ' the caller closes the returned reader.
         Try
-            Return dbCommand.ExecuteReader(CommandBehavior.CloseConnection)
+            Return command.ExecuteReader(CommandBehavior.CloseConnection)
         Catch
             Me._connection.Close()
             Throw
