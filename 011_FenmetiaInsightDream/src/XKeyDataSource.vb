@@ -73,21 +73,14 @@ Friend Class XKeyDataSource
     ''' The caller must close the returned reader; closing it also closes the shared connection.
     ''' </summary>
     Private Function GetDataReader(ByVal command As IDbCommand) As IDataReader
-        Dim r As IDataReader
-        Dim cmd As IDbCommand
-
-        cmd = command
-
         _connection.Open()
 
         Try
-            r = cmd.ExecuteReader(CommandBehavior.CloseConnection)
+            Return command.ExecuteReader(CommandBehavior.CloseConnection)
         Catch
             _connection.Close()
             Throw
         End Try
-
-        Return r
     End Function
 
 #End Region
