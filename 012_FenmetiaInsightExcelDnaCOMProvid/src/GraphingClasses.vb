@@ -249,24 +249,24 @@ Public Class ListObjects : Inherits ExcelObject : Implements IListObjects, IInde
     End Sub
 
     Public Function Add(Optional SourceType As xlListObjectSourceType = xlListObjectSourceType.xlSrcRange, Optional Source As Object = Nothing, Optional LinkSource As Boolean = False, Optional TableStyleName As xlYesNoGuess = xlYesNoGuess.xlGuess, Optional Destination As IRange = Nothing) As IListObject Implements IListObjects.Add
-        Dim s As Object
+        Dim nativeSource As Object
         ' A range source is unwrapped to its native object. Any other source, including
         ' Nothing, goes through MissingHelper.Resolve unchanged in type.
         If TypeOf Source Is IRange Then
-            s = DirectCast(Source, IRange).NativeObject
+            nativeSource = DirectCast(Source, IRange).NativeObject
         Else
-            s = MissingHelper.Resolve(Source)
+            nativeSource = MissingHelper.Resolve(Source)
         End If
-        Dim d As Object
+        Dim nativeDestination As Object
         ' A supplied destination is unwrapped. Otherwise Nothing goes through
         ' MissingHelper.Resolve, the same as the other optional arguments.
         If Destination IsNot Nothing Then
-            d = Destination.NativeObject
+            nativeDestination = Destination.NativeObject
         Else
-            d = MissingHelper.Resolve(Destination)
+            nativeDestination = MissingHelper.Resolve(Destination)
         End If
         ' The native Add takes its arguments by position, so this order has to stay fixed.
-        Return GetChildObject(Of ListObject)(COMObject.Add(SourceType, s, LinkSource, TableStyleName, d))
+        Return GetChildObject(Of ListObject)(COMObject.Add(SourceType, nativeSource, LinkSource, TableStyleName, nativeDestination))
     End Function
 
     Public ReadOnly Property Count As Integer Implements IListObjects.Count, IIndexEnumerable(Of IListObject).Count
