@@ -468,11 +468,11 @@ Public Class Range
         Get
             ' No ListObject is found when the range lies outside any table. That case returns
             ' Nothing rather than a wrapper around a null object.
-            Dim obj = NativeObject.ListObject
-            If obj Is Nothing Then
+            Dim nativeListObject = NativeObject.ListObject
+            If nativeListObject Is Nothing Then
                 Return Nothing
             End If
-            Return GetChildObject(Of ListObject)(obj)
+            Return GetChildObject(Of ListObject)(nativeListObject)
         End Get
     End Property
 
