@@ -24,17 +24,17 @@ Public Class CommandBarControls : Inherits ExcelObject : Implements ICommandBarC
     ''' equal.
     ''' </summary>
     Public Function Add(Optional type As Interfaces.Excel.MsoControlType = MsoControlType.msoControlButton, Optional id As Integer = -1, Optional parameter As Object = Nothing, Optional before As Object = Nothing, Optional temporary As Boolean = False) As ICommandBarControl Implements ICommandBarControls.Add
-        Dim o = COMObject.Add(type, MissingHelper.Resolve(id, -1), MissingHelper.Resolve(parameter), MissingHelper.Resolve(before), temporary)
+        Dim nativeControl = COMObject.Add(type, MissingHelper.Resolve(id, -1), MissingHelper.Resolve(parameter), MissingHelper.Resolve(before), temporary)
 
         ' The wrapper follows the requested type, not the created control. Any other type
         ' throws only after Add has run, so the control already exists in Excel.
         Select Case type
             Case MsoControlType.msoControlButton
-                Return GetChildObject(Of CommandBarButton)(o)
+                Return GetChildObject(Of CommandBarButton)(nativeControl)
             Case MsoControlType.msoControlPopup
-                Return GetChildObject(Of CommandBarPopup)(o)
+                Return GetChildObject(Of CommandBarPopup)(nativeControl)
             Case MsoControlType.msoControlDropdown
-                Return GetChildObject(Of CommandBar)(o)
+                Return GetChildObject(Of CommandBar)(nativeControl)
             Case Else
                 Throw New ArgumentException("Not Supported")
         End Select
