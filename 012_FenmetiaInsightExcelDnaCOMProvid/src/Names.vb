@@ -197,7 +197,7 @@ Public Class PivotCache
         ' ReadData defaults to Nothing, which is False for a Boolean. DefaultVersion is not
         ' passed on to Excel.
         Dim newPivotTable As Object = COMObject.CreatePivotTable(MissingHelper.Resolve(destination), MissingHelper.Resolve(TableName), ReadData)
-        Return CType(GetChildObject(Of PivotTable)(newPivotTable), IPivotTable)
+        Return GetChildObject(Of PivotTable)(newPivotTable)
     End Function
 
     Public Property RecordSet() As ADODB.Recordset Implements IPivotCache.RecordSet
