@@ -84,7 +84,7 @@ Public Class Names
       Get
          ' Matches the whole name, or the part after a sheet qualifier ending in "!", so "Total"
          ' does not find "GrandTotal". The comparison is case-sensitive.
-         Dim gearName As SpreadsheetGear.IName = CType(CType(_names, IEnumerable).Cast(Of Object)().Where(Function(n) CType(n, SpreadsheetGear.IName).Name = name OrElse CType(n, SpreadsheetGear.IName).Name.EndsWith("!" & name)).FirstOrDefault, SpreadsheetGear.IName)
+         Dim gearName As SpreadsheetGear.IName = _names.Cast(Of SpreadsheetGear.IName)().Where(Function(n) n.Name = name OrElse n.Name.EndsWith("!" & name)).FirstOrDefault
          If gearName IsNot Nothing Then
             Return New Name(gearName, _parent)
          Else
