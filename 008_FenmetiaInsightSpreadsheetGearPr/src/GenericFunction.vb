@@ -81,7 +81,7 @@ Partial Public Class GenericFunction
 			' Several elements are written as text, e.g. {1,2,3}.
 			If resultArray.Length > 1 Then
 
-				resultValue.Text = "{" & CType(resultArray, Array).ToEnumerable.ToCSVString(False,, ",") & "}"
+				resultValue.Text = "{" & resultArray.ToEnumerable.ToCSVString(False,, ",") & "}"
 
 			Else				'* Single element array, so we just unpack it
 
