@@ -47,25 +47,23 @@ Public Class BudgetImport
             XDIFMsgBox.ShowMsg("There seems to be a problem with the Period Range, please redefine the Period Range.")
             Return Nothing
         End If
-        ' The names are crossed: vNominalList holds the start range and vAccountList the other
-        ' one. The assignments below restore the true nominal and account.
-        Dim vNominalList As IList(Of String) = getStringList(vStartRange)
-        Dim vAccountList As IList(Of String) = getStringList(vOutRange)
+        Dim vStartList As IList(Of String) = getStringList(vStartRange)
+        Dim vOutList As IList(Of String) = getStringList(vOutRange)
         Dim vBudgetCodeList As IList(Of String) = getStringList(vBudgetRange)
         For Each vBudgetCode As String In vBudgetCodeList
-            For Each vStartItem As String In vAccountList
+            For Each vOutItem As String In vOutList
                 ' Offset of the current start item within the start range. It resets for each
                 ' outer item and advances even when every period is skipped.
-                Dim vNoms As Integer = 0
-                For Each vOutItem As String In vNominalList
+                Dim vStartOffset As Integer = 0
+                For Each vStartItem As String In vStartList
                     Dim vNom As String
                     Dim vAcc As String
                     If vNomAccount = "N" Then
-                        vNom = vOutItem
-                        vAcc = vStartItem
-                    Else
                         vNom = vStartItem
                         vAcc = vOutItem
+                    Else
+                        vNom = vOutItem
+                        vAcc = vStartItem
                     End If
                     For Each vPeriod As String In vPeriodList
                         Dim vIdx As Integer = vPeriodList.IndexOf(vPeriod)
@@ -77,9 +75,9 @@ Public Class BudgetImport
                         ' With periods in one row, start items run down the rows. With periods in
                         ' one column, start items run across the columns.
                         If vPeriodRange.RowFirst = vPeriodRange.RowLast Then
-                            vRange = ExcelProviders.Application.Cells(vStartRange.RowFirst + vNoms, vPeriodRange.ColumnFirst + vIdx)
+                            vRange = ExcelProviders.Application.Cells(vStartRange.RowFirst + vStartOffset, vPeriodRange.ColumnFirst + vIdx)
                         Else
-                            vRange = ExcelProviders.Application.Cells(vPeriodRange.RowFirst + vIdx, vStartRange.ColumnFirst + vNoms)
+                            vRange = ExcelProviders.Application.Cells(vPeriodRange.RowFirst + vIdx, vStartRange.ColumnFirst + vStartOffset)
                         End If
                         If vRange.EntireRow.Hidden OrElse vRange.EntireColumn.Hidden Then
                             Continue For
@@ -106,7 +104,7 @@ Public Class BudgetImport
                         End With
                         vItems.Add(vItem)
                     Next
-                    vNoms = vNoms + 1
+                    vStartOffset = vStartOffset + 1
                 Next
             Next
         Next
