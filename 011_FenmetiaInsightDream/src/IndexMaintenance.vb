@@ -824,14 +824,14 @@ Public Class IndexMaintenance
 
     Private Sub OneToOneCheckbox_CheckedChanged(sender As Object, e As EventArgs) Handles OneToOneCheckbox.CheckedChanged
         'store OneToOne variable
-        Dim keyBin As XKey = CType(KeyBindingSource.Current, XKey)
+        Dim currentKey As XKey = CType(KeyBindingSource.Current, XKey)
         ' Writes only when the checkbox differs from the stored flag. Setting Checked from the
         ' stored value on key change therefore never writes back. Only "Y" and "N" are recognised;
         ' any other stored value is never updated here.
-        If keyBin IsNot Nothing AndAlso ((keyBin.KeyOneToOne = "Y" And Not OneToOneCheckbox.Checked) OrElse (keyBin.KeyOneToOne = "N" And OneToOneCheckbox.Checked)) Then
+        If currentKey IsNot Nothing AndAlso ((currentKey.KeyOneToOne = "Y" And Not OneToOneCheckbox.Checked) OrElse (currentKey.KeyOneToOne = "N" And OneToOneCheckbox.Checked)) Then
             Dim keyNameDataSource As XKeyDataSource = New XKeyDataSource(Connection)
-            keyBin.KeyOneToOne = IIf(OneToOneCheckbox.Checked, "Y", "N").ToString
-            keyNameDataSource.Update(keyBin)
+            currentKey.KeyOneToOne = IIf(OneToOneCheckbox.Checked, "Y", "N").ToString
+            keyNameDataSource.Update(currentKey)
 
             'refresh the key formulas for the key value
             RefreshKeyFormulas()
