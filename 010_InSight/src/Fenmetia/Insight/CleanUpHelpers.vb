@@ -92,16 +92,16 @@ Public Class CleanUpHelpers
     If values Is Nothing Then
       result = True
     ElseIf TypeOf values Is Array Then
-      Dim i = True
+      Dim allEmpty = True
 
       For Each v In values
         If v IsNot Nothing Then
-          i = False
+          allEmpty = False
           Exit For
         End If
       Next
 
-      result = i
+      result = allEmpty
     End If
 
     Return result
