@@ -139,24 +139,24 @@ Public MustInherit Class DataObject
                     Dim lastRange As IRange = ExcelProviders.Application.Range(fillRange.Cells((startat + 2), c), fillRange.Cells(fillRange.RowCount, c))
                     ranges.Add(lastRange)
 
-                    For Each fillthis As IRange In ranges
-                        destinationCell = fillthis.Rows(firstIndex).Cells(c)
+                    For Each span As IRange In ranges
+                        destinationCell = span.Rows(firstIndex).Cells(c)
                         sourceCell = destinationCell.Offset(1, 0)
-                        If (fillthis.Cells.Count > 1 AndAlso sourceCell.ColumnLast > excludeRangeLastColumn) OrElse sourceCell.ColumnFirst < excludeRangeFirstColumn OrElse ExcelProviders.Application.Intersect(sourceCell, excludeRange) Is Nothing Then
+                        If (span.Cells.Count > 1 AndAlso sourceCell.ColumnLast > excludeRangeLastColumn) OrElse sourceCell.ColumnFirst < excludeRangeFirstColumn OrElse ExcelProviders.Application.Intersect(sourceCell, excludeRange) Is Nothing Then
                             If Not String.IsNullOrEmpty(destinationCell.FormulaString()) Then
                                 destinationCell.Copy()
-                                fillthis.PasteSpecial(xlPasteType.xlPasteFormulas, xlPasteSpecialOperation.xlPasteSpecialOperationNone, False, False)
+                                span.PasteSpecial(xlPasteType.xlPasteFormulas, xlPasteSpecialOperation.xlPasteSpecialOperationNone, False, False)
                                 ExcelProviders.Application.CutCopyMode = False
                             End If
                         End If
                     Next
                 Else
-                    Dim fillthis As IRange = ExcelProviders.Application.Range(destinationCell, sourceCell.Offset(excludeRange.Cells.RowCount - (firstIndex + 1), 0))
+                    Dim span As IRange = ExcelProviders.Application.Range(destinationCell, sourceCell.Offset(excludeRange.Cells.RowCount - (firstIndex + 1), 0))
 
-                    If (fillthis.Cells.Count > 1 AndAlso sourceCell.ColumnLast > excludeRangeLastColumn) OrElse sourceCell.ColumnFirst < excludeRangeFirstColumn OrElse ExcelProviders.Application.Intersect(sourceCell, excludeRange) Is Nothing Then
+                    If (span.Cells.Count > 1 AndAlso sourceCell.ColumnLast > excludeRangeLastColumn) OrElse sourceCell.ColumnFirst < excludeRangeFirstColumn OrElse ExcelProviders.Application.Intersect(sourceCell, excludeRange) Is Nothing Then
                         If Not String.IsNullOrEmpty(destinationCell.FormulaString()) Then
                             destinationCell.Copy()
-                            fillthis.PasteSpecial(xlPasteType.xlPasteFormulas, xlPasteSpecialOperation.xlPasteSpecialOperationNone, False, False)
+                            span.PasteSpecial(xlPasteType.xlPasteFormulas, xlPasteSpecialOperation.xlPasteSpecialOperationNone, False, False)
                             ExcelProviders.Application.CutCopyMode = False
                         End If
                     End If
@@ -1332,14 +1332,14 @@ Public MustInherit Class DataObject
                         ExcelStateManager.Sleep()
 
                         ' 3. Move the original column into the temp worksheet.
-                        Dim firstStepTargetAddress2 As String = lastColumnRange.Address(True, True, xlReferenceStyle.xlA1)
+                        Dim lastColumnAddress As String = lastColumnRange.Address(True, True, xlReferenceStyle.xlA1)
                         Dim secondStepAllFormulasRange As IRange = target.Worksheet.Range(firstStepTargetAddress)
                         moveOutOfTheWayRange = secondstepworksheet.Range(1, secondStepAllFormulasRange.RowCount, 1, secondStepAllFormulasRange.ColumnCount)
                         secondStepAllFormulasRange.Copy(moveOutOfTheWayRange)
                         lastColumnRange.Cut(secondStepAllFormulasRange)
 
                         ' 4. Delete the column to fill the gap.
-                        target.Worksheet.Range(firstStepTargetAddress2).Delete(xlDeleteShiftDirection.xlShiftToLeft)
+                        target.Worksheet.Range(lastColumnAddress).Delete(xlDeleteShiftDirection.xlShiftToLeft)
                         ' 5. Move that column back to the original location.
                         Dim secondStepSouthRange As IRange = target.Worksheet.Range(target.RowFirst, target.RowLast, target.ColumnLast, target.ColumnLast)
                         lastColumnRange.Copy(secondStepSouthRange)
@@ -1354,7 +1354,7 @@ Public MustInherit Class DataObject
                             ' a one-column body, or a two-column body with inserted headers.
                             Dim dependantOrigin As IRange = IRange_CurrentRegion.CurrentRegionX(DestinationRange.Worksheet.Range(firstStepTargetAddress), ObjectType, AboveLeftCells, BelowRightCells, False, _
                                               New xlDirection() {xlDirection.xlUp, xlDirection.xlDown}, True)
-                            Me.fixDependants(dependantOrigin, target.Worksheet.Range(firstStepTargetAddress2).Column - 1)
+                            Me.fixDependants(dependantOrigin, target.Worksheet.Range(lastColumnAddress).Column - 1)
                         End If
 
                     Case XDIFObjectType.EmptyList
@@ -1428,16 +1428,16 @@ Public MustInherit Class DataObject
 
                         ' 6. Fix the formulas that depend on the moved cells.
                         If columnHeadersInsertFlag Then
-                            Dim tempBool As Boolean = False
+                            Dim hasColumnHeaders As Boolean = False
                             If TypeOf Me Is DataTable Then
-                                tempBool = CType(Me, DataTable).InsertColumnHeaders
+                                hasColumnHeaders = CType(Me, DataTable).InsertColumnHeaders
                             ElseIf TypeOf Me Is DataList Then
-                                tempBool = CType(Me, DataList).InsertColumnHeaders
+                                hasColumnHeaders = CType(Me, DataList).InsertColumnHeaders
                             End If
-                            Dim dependantOrigin As IRange = IRange_CurrentRegion.CurrentRegionX(DestinationRange.Worksheet.Range(firstStepBottomRangeAddress), ObjectType, AboveLeftCells, BelowRightCells, tempBool, _
+                            Dim dependantOrigin As IRange = IRange_CurrentRegion.CurrentRegionX(DestinationRange.Worksheet.Range(firstStepBottomRangeAddress), ObjectType, AboveLeftCells, BelowRightCells, hasColumnHeaders, _
                                                     New xlDirection() {xlDirection.xlToLeft, xlDirection.xlToRight}, True)
-                            ' Below the header (tempBool) is the one row the dependent formulas refer to.
-                            Me.fixDependants(If(tempBool, dependantOrigin.Offset(1, 0), dependantOrigin), target.Worksheet.Range(firstStepBottomSecondRangeAddress).Row - 1)
+                            ' Below the header (hasColumnHeaders) is the one row the dependent formulas refer to.
+                            Me.fixDependants(If(hasColumnHeaders, dependantOrigin.Offset(1, 0), dependantOrigin), target.Worksheet.Range(firstStepBottomSecondRangeAddress).Row - 1)
                         End If
                 End Select
 
@@ -1703,11 +1703,11 @@ Public MustInherit Class DataObject
 
     Public Shared ReadOnly Property ForceShowNames As Boolean
         Get
-            Dim returnv As Boolean
+            Dim showNames As Boolean
             ' Read from the app settings on every access. A missing or unparsable value gives
             ' False.
-            Boolean.TryParse(System.Configuration.ConfigurationManager.AppSettings("ForceShowNames"), returnv)
-            Return returnv
+            Boolean.TryParse(System.Configuration.ConfigurationManager.AppSettings("ForceShowNames"), showNames)
+            Return showNames
         End Get
     End Property
 
