@@ -51,11 +51,11 @@ Public Class ExcelSheetManager
     '''--------------------------------------------------------------------
     Public Shared ReadOnly Property ShowInsightSheets() As Boolean
         Get
-            ' TryParse sets flag to False when the setting is missing or is not "True"/"False", so
+            ' TryParse sets showSheets to False when the setting is missing or is not "True"/"False", so
             ' the sheets stay hidden by default.
-            Dim flag As Boolean
-            Boolean.TryParse(System.Configuration.ConfigurationManager.AppSettings("ShowInsightSheets"), flag)
-            Return flag
+            Dim showSheets As Boolean
+            Boolean.TryParse(System.Configuration.ConfigurationManager.AppSettings("ShowInsightSheets"), showSheets)
+            Return showSheets
         End Get
     End Property
 
