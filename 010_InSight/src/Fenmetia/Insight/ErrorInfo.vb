@@ -59,11 +59,11 @@ Public Class ErrorInfo
   Private Function GetErrorText() As String
 
     ' Same call as GetErrorMessageText, so the detail text begins with the same title.
-    Dim sb = ExceptionFunctions.MessageStringFromException(Me.Exception, 5000, 0, Me.MainMessageCount)
-    Dim s = ExceptionFunctions.MessageStringFromException(Me.Exception, 5000, Me.MainMessageCount)
+    Dim text = ExceptionFunctions.MessageStringFromException(Me.Exception, 5000, 0, Me.MainMessageCount)
+    Dim moreMessages = ExceptionFunctions.MessageStringFromException(Me.Exception, 5000, Me.MainMessageCount)
     ' Appended only when it has visible text, which avoids trailing blank lines.
-    If Not String.IsNullOrWhiteSpace(s) Then sb &= Environment.NewLine & Environment.NewLine & s
-    Return sb
+    If Not String.IsNullOrWhiteSpace(moreMessages) Then text &= Environment.NewLine & Environment.NewLine & moreMessages
+    Return text
 
   End Function
 
@@ -94,10 +94,10 @@ Public Class ErrorInfo
     Loop
     If ex.StackTrace Is Nothing Then Return String.Empty
 
-    Dim s = RemoveFilePaths(ex.StackTrace)
-    Dim sb As String = (If(includeHeader, String.Format("Stack Trace:{0}", Environment.NewLine), ""))
-    sb &= s
-    Return sb
+    Dim trace = RemoveFilePaths(ex.StackTrace)
+    Dim text As String = (If(includeHeader, String.Format("Stack Trace:{0}", Environment.NewLine), ""))
+    text &= trace
+    Return text
 
   End Function
 
@@ -106,7 +106,7 @@ Public Class ErrorInfo
     ' Splitting on both CR and LF with RemoveEmptyEntries drops the empty piece between each CRLF.
     ' Every kept line gets NewLine back, so the result ends with one.
     Dim items = stackTrace.Split(Environment.NewLine.ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
-    Dim sb As String = String.Empty
+    Dim text As String = String.Empty
     For Each item In items
       If item.Contains(" in ") AndAlso item.Contains(":line") Then
         Dim path = item.Substring(item.IndexOf(" in ") + " in ".Length, item.IndexOf(":line") - item.IndexOf(" in ") - " in ".Length)
@@ -114,10 +114,10 @@ Public Class ErrorInfo
           item = item.Replace(path, IO.Path.GetFileName(path))
         End If
       End If
-      sb &= item & Environment.NewLine
+      text &= item & Environment.NewLine
     Next
 
-    Return sb
+    Return text
 
   End Function
 
