@@ -367,10 +367,10 @@ Public NotInheritable Class DataDrilldown
         For Each dc1 As DataColumn In dt1.Columns
             ' A value column from the first set is renamed to the compare column with suffix "1";
             ' for example, "Sales" becomes "Sales1".
-            Dim d1c1 As Column = compDD.Columns.FirstOrDefault(
+            Dim firstSetColumn As Column = compDD.Columns.FirstOrDefault(
                 Function(c) c.CompareType = CompareType.Compare1 AndAlso c.Name = dc1.ColumnName & "1")
-            If d1c1 IsNot Nothing Then
-                dc1.ColumnName = d1c1.Name
+            If firstSetColumn IsNot Nothing Then
+                dc1.ColumnName = firstSetColumn.Name
                 If dc1.DataType.IsNumericType Then
                     ' Numeric compare columns default to 0 rather than DBNull.
                     dc1.DefaultValue = 0
@@ -388,10 +388,10 @@ Public NotInheritable Class DataDrilldown
         dt1.PrimaryKey = keyColumns.ToArray
         Dim dt2 As Data.DataTable = dataDrilldown2.DataTableToInsert.Copy()  ' Second set of Data with compare2
         For Each dc2 As DataColumn In dt2.Columns
-            Dim d2c2 As Column = compDD.Columns.FirstOrDefault(
+            Dim secondSetColumn As Column = compDD.Columns.FirstOrDefault(
                 Function(c) c.CompareType = CompareType.Value AndAlso c.Name = dc2.ColumnName & "2")
-            If d2c2 IsNot Nothing Then
-                dc2.ColumnName = d2c2.Name
+            If secondSetColumn IsNot Nothing Then
+                dc2.ColumnName = secondSetColumn.Name
                 If dc2.DataType.IsNumericType Then
                     dc2.DefaultValue = 0
                 End If
