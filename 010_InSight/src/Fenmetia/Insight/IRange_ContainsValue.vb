@@ -85,21 +85,21 @@ Namespace Fenmetia.Insight
                     formulas = rng.ToArrayFormulas(trimToUsedRange)
                 End Using
 
-                Dim values1(,) As Object
+                Dim cellValues(,) As Object
                 Using rng As IRange = range.Clone
-                    values1 = rng.ToArrayValues(trimToUsedRange)
+                    cellValues = rng.ToArrayValues(trimToUsedRange)
                 End Using
 
                 Dim formulaStrings = DropFormulasHelper.GetDroppableFormulas(False)
 
                 ' The formulas array is indexed with the bounds of the values array, so both reads
                 ' must return arrays of the same shape.
-                For row As Integer = values1.GetLowerBound(0) To values1.GetUpperBound(0)
-                    For col As Integer = values1.GetLowerBound(1) To values1.GetUpperBound(1)
+                For row As Integer = cellValues.GetLowerBound(0) To cellValues.GetUpperBound(0)
+                    For col As Integer = cellValues.GetLowerBound(1) To cellValues.GetUpperBound(1)
                         ' A cell matches only if its formula text passes the Contains test against
                         ' formulaStrings and its value is in compareValues.
                         If Convert.ToString(formulas(row, col)).Contains(formulaStrings) AndAlso
-                            compareValues.Contains(values1(row, col)) Then
+                            compareValues.Contains(cellValues(row, col)) Then
 
                             ' Rows are scanned in the outer loop, so the first match in reading
                             ' order wins. The +1 maps an array index to the 1-based cell index of
