@@ -102,8 +102,8 @@ Namespace Fenmetia.Insight
                 If areEqual Then areEqual = formulasArray.GetType().Equals(DirectCast(range.Formula, Object).GetType())
                 If areEqual Then areEqual = formulasArray.Cast(Of Object).SequenceEqual(DirectCast(range.Formula, IEnumerable).Cast(Of Object))
                 If areEqual Then
-                    Dim valueArray2 = DirectCast(range.Value, Object(,))
-                    Dim formulasArray2 = DirectCast(range.Formula, Object(,))
+                    Dim writtenValues = DirectCast(range.Value, Object(,))
+                    Dim writtenFormulas = DirectCast(range.Formula, Object(,))
 
                     For i = valueArray.GetLowerBound(0) To valueArray.GetUpperBound(0)
                         For k = valueArray.GetLowerBound(1) To valueArray.GetUpperBound(1)
@@ -112,15 +112,15 @@ Namespace Fenmetia.Insight
                             ' Formula cells compare by formula text; a text-formatted "@" cell may
                             ' read the formula back as its value.
                             If formulasArray(i, k)?.ToString()?.StartsWith("=") Then
-                                areEqual = Object.Equals(formulasArray(i, k), formulasArray2(i, k))
+                                areEqual = Object.Equals(formulasArray(i, k), writtenFormulas(i, k))
                                 If Not areEqual AndAlso range.Cells.Item(i, k).NumberFormat = "@" Then
-                                    areEqual = Object.Equals(formulasArray(i, k), valueArray2(i, k))
+                                    areEqual = Object.Equals(formulasArray(i, k), writtenValues(i, k))
                                 End If
                             Else
                                 ' Empty string and Nothing count as equal here.
-                                areEqual = Object.Equals(valueArray(i, k), valueArray2(i, k)) OrElse
+                                areEqual = Object.Equals(valueArray(i, k), writtenValues(i, k)) OrElse
                                            (String.IsNullOrEmpty(Convert.ToString(valueArray(i, k))) AndAlso
-                                            String.IsNullOrEmpty(Convert.ToString(valueArray2(i, k))))
+                                            String.IsNullOrEmpty(Convert.ToString(writtenValues(i, k))))
                             End If
                             If Not areEqual Then Exit For
                         Next
