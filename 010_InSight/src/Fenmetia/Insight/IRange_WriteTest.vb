@@ -107,8 +107,6 @@ Namespace Fenmetia.Insight
 
                     For i = valueArray.GetLowerBound(0) To valueArray.GetUpperBound(0)
                         For k = valueArray.GetLowerBound(1) To valueArray.GetUpperBound(1)
-                            Dim inFormula = formulasArray(i, k)
-                            Dim inValue = valueArray(i, k)
                             ' Formula cells compare by formula text; a text-formatted "@" cell may
                             ' read the formula back as its value.
                             If formulasArray(i, k)?.ToString()?.StartsWith("=") Then
