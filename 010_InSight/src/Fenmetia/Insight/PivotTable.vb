@@ -799,13 +799,13 @@ Namespace Fenmetia.Insight
                 Dim groupedItems = SelectedItems.Where(Function(si) si.Visible AndAlso si.IsAggregate()).ToList
 
                 ' Now loop through the grouped items in selected items object and set position
-                For index2 As Integer = 1 To groupedItems.Count
+                For position As Integer = 1 To groupedItems.Count
 
                     ' The lookup assumes each visible aggregate already exists as a data field.
-                    Dim selectitem As SelectItem = groupedItems(index2 - 1)
+                    Dim selectitem As SelectItem = groupedItems(position - 1)
 
                     ' This should find the exact item and set its corresponding position equals to the index
-                    pivotTable.DataFields.GetBySourceName(selectitem.ColumnAlias).Position = index2
+                    pivotTable.DataFields.GetBySourceName(selectitem.ColumnAlias).Position = position
 
                 Next
 
