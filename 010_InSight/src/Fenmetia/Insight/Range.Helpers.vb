@@ -1307,15 +1307,15 @@ Namespace Fenmetia.Insight
                                         ' followed cell by cell over the part inside its sheet's
                                         ' used range.
                                         If intersection.Count = 1 Then
-                                            For Each range2 In FindAllDependents(targetRange, level + 1, maxLevel)
-                                                If Not returnList.ContainsKey(range2.Key) Then returnList.Add(
-                                                    range2.Key, range2.Value)
+                                            For Each dependent In FindAllDependents(targetRange, level + 1, maxLevel)
+                                                If Not returnList.ContainsKey(dependent.Key) Then returnList.Add(
+                                                    dependent.Key, dependent.Value)
                                             Next
                                         Else
                                             For Each cell As IRange In app.Intersect(intersection, tempSheet.UsedRange)
-                                                For Each range2 In FindAllDependents(cell, level + 1, maxLevel)
-                                                    If Not returnList.ContainsKey(range2.Key) Then returnList.Add(
-                                                        range2.Key, range2.Value)
+                                                For Each dependent In FindAllDependents(cell, level + 1, maxLevel)
+                                                    If Not returnList.ContainsKey(dependent.Key) Then returnList.Add(
+                                                        dependent.Key, dependent.Value)
                                                 Next
                                             Next
                                         End If
@@ -1472,19 +1472,19 @@ Namespace Fenmetia.Insight
                                                         returnList.Add(sourceAddress, targetRange)
                                                     End If
                                                     If tempRange.Count = 1 Then
-                                                        For Each range2 In
+                                                        For Each precedent In
                                                             FindAllPrecedents(targetRange, level + 1, cache, targetRangeInfo)
-                                                            If Not returnList.ContainsKey(range2.Key) Then returnList.Add(
-                                                                range2.Key, range2.Value)
+                                                            If Not returnList.ContainsKey(precedent.Key) Then returnList.Add(
+                                                                precedent.Key, precedent.Value)
                                                         Next
                                                     Else
                                                         Using targetWorkSheet As IWorksheet = targetRange.Worksheet 'worksheet is added to collection and disposed with explicitly
                                                             For Each cell As IRange In app.Intersect(tempRange, targetWorkSheet.UsedRange)
-                                                                For Each range2 In
+                                                                For Each precedent In
                                                                     FindAllPrecedents(cell, level + 1, cache,
                                                                                       targetRangeInfo)
-                                                                    If Not returnList.ContainsKey(range2.Key) Then returnList.Add(
-                                                                        range2.Key, range2.Value)
+                                                                    If Not returnList.ContainsKey(precedent.Key) Then returnList.Add(
+                                                                        precedent.Key, precedent.Value)
                                                                 Next
                                                             Next
                                                         End Using
