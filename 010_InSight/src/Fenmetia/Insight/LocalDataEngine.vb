@@ -297,12 +297,12 @@ Namespace Fenmetia.Insight
                                lookupTask.Result.Count > 0 Then
 
                                 ' find the first column
-                                Dim col1 As DataColumn = Nothing
+                                Dim foundColumn As DataColumn = Nothing
                                 Dim dt As Data.DataTable = lookupTask.Result(0).Row.Table
                                 For Each colConfig As Column In lookupParameter.Lookup.Columns
-                                    col1 = dt.Columns.Item(colConfig.DataField)
-                                    If col1 IsNot Nothing Then
-                                        col = col1.Ordinal
+                                    foundColumn = dt.Columns.Item(colConfig.DataField)
+                                    If foundColumn IsNot Nothing Then
+                                        col = foundColumn.Ordinal
                                         Exit For
                                     End If
                                 Next
