@@ -872,16 +872,16 @@ Public NotInheritable Class InsightRibbon
                         ' e.g. "Gauge_asat_2" becomes "Gauge". The check is index > 0, so an id
                         ' that starts with the marker is used whole.
                         Dim index = imageId.IndexOf("_asat_")
-                        Dim imageid2 As String
+                        Dim visualisationId As String
                         If index > 0 Then
-                            imageid2 = imageId.Substring(0, index)
+                            visualisationId = imageId.Substring(0, index)
                         Else
-                            imageid2 = imageId
+                            visualisationId = imageId
                         End If
                         ' Only ids of known visualisations are requested from the COM add-in.
                         ' Anything else falls through to return Nothing.
-                        If VisualisationManager.Visualisations.Contains(imageid2) Then
-                            Return ComCustomUI.GetVisualisationImage(imageid2)
+                        If VisualisationManager.Visualisations.Contains(visualisationId) Then
+                            Return ComCustomUI.GetVisualisationImage(visualisationId)
                         End If
 
                     End If
