@@ -98,8 +98,7 @@ Partial Class ConfigurationDialog
         ' A value outside a box's range (a timeout of -1 for the provider's default, no maximum
         ' number of records) shows as the nearest value the box takes.
         For Each box In {Timeout, MaxRecords, ConnectionNo}
-            Dim numeric = box
-            AddHandler numeric.DataBindings("Value").Format, Sub(s, e) e.Value = Math.Min(numeric.Maximum, Math.Max(numeric.Minimum, Convert.ToDecimal(e.Value)))
+            AddHandler box.DataBindings("Value").Format, Sub(s, e) e.Value = Math.Min(box.Maximum, Math.Max(box.Minimum, Convert.ToDecimal(e.Value)))
         Next
     End Sub
 

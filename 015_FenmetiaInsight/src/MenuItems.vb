@@ -721,11 +721,9 @@ Namespace Fenmetia.Insight
                     Dim lTasks As New List(Of Task)
                     ' Both queries run in parallel on the thread pool, and Task.WaitAll blocks
                     ' Excel's thread until both finish. A failure in either arrives as an
-                    ' AggregateException and is shown by the general handler. dd1 keeps each
-                    ' lambda bound to its own item.
+                    ' AggregateException and is shown by the general handler.
                     For Each lItem In lDataDrilldowns
-                        Dim dd1 = lItem
-                        lTasks.Add(Task.Run(Sub() dd1.ExecuteQuery()))
+                        lTasks.Add(Task.Run(Sub() lItem.ExecuteQuery()))
                     Next
                     Task.WaitAll(lTasks.ToArray)
                     ' The first drilldown that returned data becomes the merge target. If neither
