@@ -116,7 +116,6 @@ Namespace Fenmetia.Insight
                 If Not New SortItemCollection(GetDataItems()).Contains(sortItem, New QueryItemComparer(False, True, False)) Then
                     If CanSortByItem(sortItem) Then
                         If MouseOverType = DataGridViewHitTestType.ColumnHeader Then
-                            'LF00002773
                             'If the mouse is over the column header then we just want
                             'to insert the column at the head of the list.
                             'The MouseOverIndex does not work because this is called
@@ -124,7 +123,6 @@ Namespace Fenmetia.Insight
                             'drug and dropped on - not the one that we are dragging
                             'and dropping from and we have no way of referencing that.
 
-                            ' LF00002773 Start
                             'Insert at head of list.
                             BindingSource.Insert(0, sortItem)
                         ElseIf MouseOverIndex < 0 Then
@@ -135,7 +133,6 @@ Namespace Fenmetia.Insight
                         Else
                             BindingSource.Insert(MouseOverIndex, sortItem)
                             BindingSource.Position = MouseOverIndex
-                            ' LF00002773 End
                         End If
                     Else
                         XDIFMsgBox.ShowMsg(errorMessage & ResourceHelper.GetString("Messages\ListsAndTables", "Cannot_Order_By_Column_Not_Selected"))
@@ -153,7 +150,7 @@ Namespace Fenmetia.Insight
             End If
 
             ' Reset before the base call so the next drop never uses a stale row index.
-            MouseOverIndex = -1 ' LF00002773
+            MouseOverIndex = -1
 
             MyBase.OnDragDrop(e)
         End Sub
