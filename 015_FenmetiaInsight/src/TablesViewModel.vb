@@ -79,7 +79,7 @@ Public Class TablesViewModel
             Return _tables(connectionNo)
         Else
             Dim ex As Exception = _lastException
-            _lastException = Nothing ' v8 wipe out stored exception or may get hit again
+            _lastException = Nothing ' wipe out stored exception or may get hit again
             Throw ex
         End If
     End Function
