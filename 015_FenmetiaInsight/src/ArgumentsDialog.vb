@@ -464,7 +464,6 @@ Public Class ArgumentsDialog
 
         ' Saves the focused box first so the lookup sees its latest text.
         SetUserValue(_focusedIndex)
-        '10/22/2010 : Bug 7678: Disconnected parameters should not cause executing rest of the parameters
         Dim currentParams As List(Of String) = New List(Of String)(SettingsAndValues.UserValues)
         ' Only the copy is changed. It sets the focused parameter to "=" so the runtime collection
         ' is built without resolving that parameter's own value; the stored user values stay as
@@ -507,7 +506,6 @@ Public Class ArgumentsDialog
             Else
                 Dim value As Object = UserValuesManager.ResolveValue(textBoxText, param.DataType, False)
                 If value IsNot Nothing Then
-                    '2/13/2013: Bug 28583: Incorrect lookup column value.
                     If TypeOf value Is ICollection Then
                         textBoxText = CreateLocalArrayString(DirectCast(value, ICollection))
                     Else
@@ -518,7 +516,6 @@ Public Class ArgumentsDialog
 
             If param.IsConnectionParam Then
                 Using picker As SelectListItem = New SelectListItem(ConfigurationManager.Instance.ConnectionInfos.ToDataTable())
-                    '10/15/2010-Bug 8599 : "Select a connection" dialog doesn't honor the data picker color scheme when it's launched from data command.
                     picker.InsightStudioMode = InsightStudioMode
                     picker.Left = Me.Left
                     picker.Top = Me.Top
@@ -535,12 +532,9 @@ Public Class ArgumentsDialog
                 If param.Lookup Is Nothing Then
                     ValidateParameters(param)
                 Else
-                    '02/16/2007: Bug 12126: 
                     Dim args = ExcelProviders.Application.CreateArgumentCollection(SettingsAndValues.UserValues)
-                    '9/25/2007: Bug 15135: When user clicks on lookup for param, Insight uses Connection1, which is wrong
                     Dim currentConnection = ConnectionManager.GetConnection(XDIFObject, args)
 
-                    '09/21/2007: Bug 15012: Inconsistency between Data Commands lookup should match Formula Editor and Designer lookups
                     Using picker As SelectListItem = New SelectListItem(New ExecuteLookupRequest(param.Lookup, args, currentConnection))
 
                         ' Model loading is serialized per connection. PreLoadModel and the
@@ -581,9 +575,7 @@ Public Class ArgumentsDialog
         ' 42 stays 42 for a numeric parameter but becomes "42" for a string parameter.
         If result = DialogResult.OK Then
 
-            ' 3/5/2010: Bug 3886: 
             Dim v As String = value
-            ' 9/29/2010: For bug 7678
             If ((param.DataType = Interfaces.Excel.DataType.String Or Not IsNumeric(v)) AndAlso Not String.IsNullOrWhiteSpace(v) AndAlso Not (v.StartsWith("{") And v.EndsWith("}")) AndAlso Not (v.StartsWith("CONCATENATE("))) Then v = """" & v & """"
             valueBox.Text = v
             valueBox.Focus()
@@ -697,7 +689,6 @@ Public Class ArgumentsDialog
     Private Function ValidateSelectItems() As Boolean
         Dim userinputWhere As String = Nothing
         Dim query As SQLQuery = Nothing
-        '9/25/2007: Bug 15135where the wrong connection is being used. 
         Dim conn As Connection = getConnection()
         If conn IsNot Nothing Then
             If XDIFObject.IsQueryEditPossible Then
@@ -705,17 +696,14 @@ Public Class ArgumentsDialog
             End If
         End If
 
-        ' 1/28/2013: Bug 29915: Inserting list without column being selected results in the entire dialog disabled and a "False" dialog.
-
         If (XDIFObjectType = Configuration.XDIFObjectType.Column Or XDIFObjectType = Configuration.XDIFObjectType.Block Or XDIFObjectType = Configuration.XDIFObjectType.Argument) OrElse query Is Nothing OrElse AreColumnsSelected() OrElse String.IsNullOrWhiteSpace(query.SQL) OrElse Not String.IsNullOrWhiteSpace(userinputWhere) Then
 
-            ' 5/19/2009: Bug 32029: Error message when you try to insert a direct list on a protected sheet 
             If isNew Then
                 If SettingsAndValues.SelectItems IsNot Nothing Then
                     If SettingsAndValues.SelectItems.GetGroupedItems.Count > 0 Then
 
-                        ' (8/7/2015: It doesn't seem necessary to do this check for new list.  All protected sheets do not have the ProtectData property (which seems to have been added after Excel 2007), so
-                        ' it will result in an exception when the list is being inserted on a protected sheet, which caused a Bug (Bug #53311).  Ideally, we should not check anything for new List as it seems to cause
+                        ' It doesn't seem necessary to do this check for new list.  All protected sheets do not have the ProtectData property (which seems to have been added after Excel 2007), so
+                        ' it will result in an exception when the list is being inserted on a protected sheet.  Ideally, we should not check anything for new List as it seems to cause
                         ' more confusion than help save user's time. 
                         If ExcelProviders.Application.ActiveSheet.ProtectContents Then
                             XDIFMsgBox.ShowMsg(
@@ -768,7 +756,6 @@ Public Class ArgumentsDialog
             ' Lists with an editable query need their items loaded before ValidateSelectItems
             ' checks the columns.
             If TypeOf XDIFObject Is Configuration.List Then
-                ' Fixed QAbugs#848and 309
                 If XDIFObject.IsQueryEditPossible Then
                     SetSelectSortFilterItems()
                 End If
@@ -857,7 +844,6 @@ Public Class ArgumentsDialog
             Throw New InsightException(errorPrefix & Environment.NewLine & Environment.NewLine & ErrorString)
         End If
 
-        '7/12/2007: Bug 14630:Command should not execute if Expects parameter is not specified
         Try
             ' The remaining checks are done by the parameter collection, and its message gets the
             ' same prefix.
@@ -960,11 +946,9 @@ Public Class ArgumentsDialog
     ''' Converts the text to input form, saves it, and refreshes the resolved-value label.
     ''' </summary>
     Private Sub ValueTextBox_Leave(sender As System.Object, e As System.EventArgs)
-        '3/5/2010: Bug 3886: 
         Dim index As Integer = CInt(CType(sender, TextBox).Tag)
         With CType(sender, TextBox)
             .Text = ExcelUserValueConverter.FormatForInput(.Text, VisibleParameters(index).DataType)
-            'Bug 7678/14540: Active Query Builder: Date is changed in the value parameter after saving it with the Active Query Builder.
             Dim parameterIndex As Integer = CInt(.Tag)
             SetUserValue(parameterIndex)
             Dim userValue As String = SettingsAndValues.UserValues(parameterIndex)
@@ -972,7 +956,6 @@ Public Class ArgumentsDialog
         End With
     End Sub
 
-    '01/08/2008: Bug 22576 - Command Line: Lookup values text box has the same information as in the value text box.
     Private Overloads Sub SetTypeLabelText(valueBox As TextBox, userValue As String)
 
         ' An empty box shows the data-type label. Otherwise the resolved-value label is filled and
@@ -1090,12 +1073,10 @@ Public Class ArgumentsDialog
 
         Try
 
-            'Bug 07079 - Connection formula is not read.
             Dim conn As Connection = Me.getConnection()
 
             If conn IsNot Nothing Then
 
-                'Bug 23038:Data Commands/QueryBuilder modifies the underlying query when user double clicks a resource in Query Editor.
                 SetSelectSortFilterItems()
 
                 Me.Opacity = 0
@@ -1329,7 +1310,7 @@ Public Class ArgumentsDialog
                     Dim paramLabel As New Label()
                     With paramLabel
                         .Text = param.DisplayName
-                        If param.IsRequired Then  'Bug 24612: Many dialog boxes have long spaces between controls
+                        If param.IsRequired Then
                             .Font = New System.Drawing.Font(paramLabel.Font, FontStyle.Bold)
                         End If
                         .TextAlign = ContentAlignment.MiddleRight
@@ -1448,7 +1429,6 @@ Public Class ArgumentsDialog
                         .Controls.Add(valueTextbox, 1, currentRow)
                         ' In Studio mode there is no range button, and column 2 stays empty.
                         If InsightStudioMode = False Then .Controls.Add(RefButton, 2, currentRow)
-                        '08/24/2006 Bug #197 - Query Designer : Disconnected Query should not contain any parameter prompt
                         If InsightStudioMode = False Then valueTextbox.Height = RefButton.Height - 1
                         .Controls.Add(equalsLabel, 3, currentRow)
                         .Controls.Add(ParamTypeTextBoxPanel, 4, currentRow)
@@ -1538,10 +1518,9 @@ Public Class ArgumentsDialog
             If tmpStr Is Nothing Then Return result
 
             Dim value As Object = UserValuesManager.ResolveValue(tmpStr, DataType.Any, True)
-            '01/15/2008: Bug 23927 - Value in the  lookup value text box gets lost when cancel button is clicked twice in "Select A Value dialog
             If UserValuesManager.IsError(value, False) Then tmpStr = UserValuesManager.ResolveError(value).ToString
 
-            If value Is DBNull.Value Then  '5/18/2010 - Bug 4858 : Intellisense has error on parameters.
+            If value Is DBNull.Value Then
                 result = ""
             ElseIf TypeOf value Is ICollection Then
                 Dim coll As ICollection = DirectCast(value, ICollection)
@@ -1550,7 +1529,6 @@ Public Class ArgumentsDialog
                 result = result.TrimStart("="c, "@"c)
 
             Else
-                '1/11/2013: Bug 29383: ":=" is displayed in the fields when the user opens the argument dialog screen
                 Dim substr As String = tmpStr.ToString.TrimStart("="c)
                 ' Matches a stored string constant such as ="abc", whose resolved value is the
                 ' same text without quotes.
@@ -1571,7 +1549,7 @@ Public Class ArgumentsDialog
                         result = "#VALUE!"
                     End Try
                     result = result.TrimStart("="c, "@"c)
-                    result = StripActiveSheet(result) 'fix ticket 16369
+                    result = StripActiveSheet(result)
                 End If
 
             End If
@@ -1659,15 +1637,10 @@ Public Class ArgumentsDialog
             ' Reached only when the value resolves to Nothing or an empty string. When an empty
             ' string comes from a lone "=", the label is left unchanged.
             If (o Is Nothing) OrElse ((TypeOf (o) Is String) AndAlso (value.ToString <> "=")) Then
-                'Bug 12780: The resolve value from Data Commands are not updated correctly (support updating 
-                'resolved value for DataTable (List). 
-                '11/14/2008: Bug 17228 and 17283 - Sheet name or file path should be removed from the lookup or auto-complete dialog
                 If InsightStudioMode = True Then
                     value = value.ToString.Replace("=", "")
                     resolvedValueLabel.Text = """" & value.ToString() & """"
                 Else
-                    '3/25/2008: Bug 25263 - Salesforce: Salesforce connect dialog does not populates the resolved value text box 
-                    '4/14/2009: Bug 29311: Need to get rid of which
 
                     resolvedValueLabel.Text = """" & "" & """"
                 End If
@@ -1694,14 +1667,14 @@ Public Class ArgumentsDialog
 
             If cp Is Nothing Then
                 If Int32.TryParse(XDIFObject.ConnectionNo, result) Then
-                    '5/7/07: Bug #14767 - Use the same connection that was used during Lookup (in the ACTION), instead of the connectionNO from the Connection tab
+                    'Use the same connection that was used during Lookup (in the ACTION), instead of the connectionNO from the Connection tab
                     'Currently Connecion formula creates a runtime query, falls back on Connection number from the Connection Tab
                     Return result
                 Else
                     Throw New ArgumentException("A valid connection number does not exist.")
                 End If
             Else 'Connection is a parameter
-                'Bug 5647 & 5648: Comment. When there is a default value, use the default value. 
+                'When there is a default value, use the default value. 
                 If cp.DefaultValue IsNot Nothing _
                      AndAlso Int32.TryParse(cp.DefaultValue.ToString(), result) Then
                     Return result
@@ -1754,7 +1727,6 @@ Public Class ArgumentsDialog
 
     End Function
 
-    '5/10/2012: Bug 28349: Tab name does not get added when user uses "Choose Formula" from a connection in the Columns and Filters screen.
     Private Function GetLookupQueryText(column As DBColumn, conn As Connection) As String
 
         ' Builds a SELECT DISTINCT of the column from its table, sorted by that column, e.g.
@@ -1790,7 +1762,6 @@ Public Class ArgumentsDialog
     End Function
 
     Private Function GetParameter(paramName As String, filterItem As FilterItem, originalParams As ParameterCollection) As Parameter
-        'bug 7167
         'use customLookupQueryText if it is set and belongs to my filterItem (if not, this is a new fileterItem added after the
         'last "Choose Formula" time was pressed)
         'otherwise, calculate it now based on filterItem
@@ -1826,7 +1797,6 @@ Public Class ArgumentsDialog
 
         Dim changed As Boolean = False
         Dim tempParamsList As List(Of Parameter) = New List(Of Parameter)(VisibleParameters)
-        'BugFixHistory:3/30/2011: Bug 8231: Filter's values in screen are completely deleted after users click "Choose Fields" button
         Dim visibleParamDictionary As New Dictionary(Of Parameter, String)
 
         ' Values are keyed by parameter object so each value follows its parameter when rows
@@ -1909,7 +1879,7 @@ Public Class ArgumentsDialog
     ''' A1. Text that names other sheets or files is returned unchanged.
     ''' </summary>
     Private Shared Function StripActiveSheet(text As String) As String
-        'fix for ticket 16369: Fix for this ticket replaces sheet names even if the user explicitely specifies if
+        'This replaces sheet names even if the user explicitely specifies them
 
         Dim ActivesheetName As String = ExcelProviders.Application.ActiveSheet.Name
 
