@@ -961,17 +961,17 @@ Public Class ArgumentsDialog
         ' An empty box shows the data-type label. Otherwise the resolved-value label is filled and
         ' brought to the front; both labels sit at the same point in the row's panel.
         With valueBox
-            Dim resoledValueLabel As System.Windows.Forms.Label
+            Dim frontLabel As System.Windows.Forms.Label
             Dim valuePanel As Panel = DirectCast(TableLayoutPanel1.Controls(.Name.Replace(ValueTextBoxPrefix, "panel")), Panel)
-            resoledValueLabel = DirectCast(valuePanel.Controls(.Name.Replace(ValueTextBoxPrefix, "typeLabel")), Label)
-            Dim resolvedValueLabel2 As Label = DirectCast(valuePanel.Controls(.Name.Replace(ValueTextBoxPrefix, "typeLabel2")), Label)
+            frontLabel = DirectCast(valuePanel.Controls(.Name.Replace(ValueTextBoxPrefix, "typeLabel")), Label)
+            Dim resolvedValueLabel As Label = DirectCast(valuePanel.Controls(.Name.Replace(ValueTextBoxPrefix, "typeLabel2")), Label)
             If String.IsNullOrEmpty(.Text) Then
-                resolvedValueLabel2.Text = ""
+                resolvedValueLabel.Text = ""
             Else
-                resoledValueLabel = resolvedValueLabel2
-                FormatForDisplay(userValue, resoledValueLabel)
+                frontLabel = resolvedValueLabel
+                FormatForDisplay(userValue, frontLabel)
             End If
-            resoledValueLabel.BringToFront()
+            frontLabel.BringToFront()
 
         End With
     End Sub
@@ -1381,22 +1381,22 @@ Public Class ArgumentsDialog
 
 
                     Dim ParamTypeTextBoxPanel As New Panel()
+                    Dim typeLabel As New Label()
                     Dim resolvedValueLabel As New Label()
-                    Dim resolvedValueLabel2 As New Label()
 
                     With ParamTypeTextBoxPanel
                         .Name = "panel" & TableLayoutPanel1.RowCount.ToString("00")
                         .Height = valueTextbox.Height
                         .Margin = New Padding(0)
                         .Padding = New Padding(0)
+                        .Controls.Add(typeLabel)
                         .Controls.Add(resolvedValueLabel)
-                        .Controls.Add(resolvedValueLabel2)
+                        typeLabel.Location = New Point(0, 0)
                         resolvedValueLabel.Location = New Point(0, 0)
-                        resolvedValueLabel2.Location = New Point(0, 0)
                     End With
 
 
-                    With resolvedValueLabel
+                    With typeLabel
                         .Text = "type"
                         .Name = "typeLabel" & TableLayoutPanel1.RowCount.ToString("00")
                         .Font = New System.Drawing.Font(paramLabel.Font, FontStyle.Bold)
@@ -1409,7 +1409,7 @@ Public Class ArgumentsDialog
                         .MinimumSize = New Size(GetDimensionByDPI(205, dpiX), 0)
                     End With
 
-                    With resolvedValueLabel2
+                    With resolvedValueLabel
                         .Text = ""
                         .Name = "typeLabel2" & TableLayoutPanel1.RowCount.ToString("00")
                         .Font = New System.Drawing.Font(paramLabel.Font, FontStyle.Regular)
@@ -1435,7 +1435,7 @@ Public Class ArgumentsDialog
 
                         Dim datatypeText As String = If(param.DataType = DataType.Any, "any", param.DataType.ToString.ToLower)
 
-                        resolvedValueLabel.Text = datatypeText
+                        typeLabel.Text = datatypeText
 
                         ' UserValues must already hold at least one slot per visible parameter at
                         ' this point.
