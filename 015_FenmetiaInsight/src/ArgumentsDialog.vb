@@ -575,9 +575,8 @@ Public Class ArgumentsDialog
         ' 42 stays 42 for a numeric parameter but becomes "42" for a string parameter.
         If result = DialogResult.OK Then
 
-            Dim v As String = value
-            If ((param.DataType = Interfaces.Excel.DataType.String Or Not IsNumeric(v)) AndAlso Not String.IsNullOrWhiteSpace(v) AndAlso Not (v.StartsWith("{") And v.EndsWith("}")) AndAlso Not (v.StartsWith("CONCATENATE("))) Then v = """" & v & """"
-            valueBox.Text = v
+            If ((param.DataType = Interfaces.Excel.DataType.String Or Not IsNumeric(value)) AndAlso Not String.IsNullOrWhiteSpace(value) AndAlso Not (value.StartsWith("{") And value.EndsWith("}")) AndAlso Not (value.StartsWith("CONCATENATE("))) Then value = """" & value & """"
+            valueBox.Text = value
             valueBox.Focus()
             SetUserValueAndDisplayResolved(valueBox)
 
