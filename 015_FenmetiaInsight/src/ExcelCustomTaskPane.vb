@@ -25,7 +25,7 @@ Friend NotInheritable Class ExcelCustomTaskPane
         If _windowDeactivate Is Nothing Then
             _windowDeactivate = New Global.Fenmetia.Insight.Interfaces.Excel.IAppEventHandler(
                 Sub(sender As Object, wb As Global.Fenmetia.Insight.Interfaces.Excel.IWorkbook,
-                    arg2 As Global.Fenmetia.Insight.Interfaces.Excel.IWindow)
+                    window As Global.Fenmetia.Insight.Interfaces.Excel.IWindow)
                     HandleDeactivate()
                 End Sub)
             ExcelProviders.Application.Hook_WindowDeactivate(_windowDeactivate)
@@ -34,7 +34,7 @@ Friend NotInheritable Class ExcelCustomTaskPane
         If _windowActivate Is Nothing Then
             _windowActivate = New Global.Fenmetia.Insight.Interfaces.Excel.IAppEventHandler(
                 Sub(sender As Object, wb As Global.Fenmetia.Insight.Interfaces.Excel.IWorkbook,
-                    arg2 As Global.Fenmetia.Insight.Interfaces.Excel.IWindow)
+                    window As Global.Fenmetia.Insight.Interfaces.Excel.IWindow)
                     HandleActivate()
                 End Sub)
             ExcelProviders.Application.Hook_WindowActivate(_windowActivate)
