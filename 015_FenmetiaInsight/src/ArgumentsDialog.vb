@@ -485,7 +485,7 @@ Public Class ArgumentsDialog
         End If
 
         Dim textBoxText As String = TableLayoutPanel1.Controls(ValueTextBoxPrefix + _focusedIndex.ToString("00")).Text
-        Dim s As TextBox = DirectCast(TableLayoutPanel1.Controls(ValueTextBoxPrefix + _focusedIndex.ToString("00")), TextBox)
+        Dim valueBox As TextBox = DirectCast(TableLayoutPanel1.Controls(ValueTextBoxPrefix + _focusedIndex.ToString("00")), TextBox)
 
         Try
 
@@ -521,9 +521,9 @@ Public Class ArgumentsDialog
                     picker.Top = Me.Top
                     picker.SelectedValue = textBoxText
                     If picker.ShowDialogUsingExcelContext() = DialogResult.OK Then
-                        SetSelectedValue(DialogResult.OK, s, param, picker.SelectedValue)
+                        SetSelectedValue(DialogResult.OK, valueBox, param, picker.SelectedValue)
                     Else
-                        SetSelectedValue(DialogResult.Cancel, s, param, picker.SelectedValue)
+                        SetSelectedValue(DialogResult.Cancel, valueBox, param, picker.SelectedValue)
                     End If
                 End Using
             Else
@@ -549,7 +549,7 @@ Public Class ArgumentsDialog
                         picker.SelectedValue = textBoxText
 
                         Dim dr As DialogResult = picker.ShowDialogUsingExcelContext()
-                        SetSelectedValue(dr, s, param, picker.SelectedValue)
+                        SetSelectedValue(dr, valueBox, param, picker.SelectedValue)
 
                     End Using
                 End If
@@ -605,13 +605,13 @@ Public Class ArgumentsDialog
 
         ' The button's Tag holds its row index, set when the row is created.
         Dim id As Integer = CInt(DirectCast(sender, Button).Tag)
-        Dim s As TextBox = DirectCast(TableLayoutPanel1.Controls(ValueTextBoxPrefix & id.ToString("00")), TextBox)
+        Dim valueBox As TextBox = DirectCast(TableLayoutPanel1.Controls(ValueTextBoxPrefix & id.ToString("00")), TextBox)
 
         Dim retVal = CType(excel.InputBox(
             GetString("InsightStrings", "Select_A_Range"),
-            s.Text), Object)
+            valueBox.Text), Object)
 
-        s.Focus()
+        valueBox.Focus()
 
         ' InputBox returns a Boolean when the user cancels, and the box is then left unchanged.
         If Not TypeOf retVal Is Boolean Then
@@ -638,13 +638,13 @@ Public Class ArgumentsDialog
                 resultText = retVal.ToString
             End If
 
-            s.Text = resultText
-            SetUserValueAndDisplayResolved(s)
+            valueBox.Text = resultText
+            SetUserValueAndDisplayResolved(valueBox)
         End If
 
         Me.Opacity = 100
         excel.ScreenUpdating = ScreenUpdating
-        s.SelectionStart = s.Text.Length
+        valueBox.SelectionStart = valueBox.Text.Length
     End Sub
 
     Private Function GetSQLQuery() As SQLQuery
