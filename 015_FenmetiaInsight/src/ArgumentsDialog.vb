@@ -607,9 +607,9 @@ Public Class ArgumentsDialog
         Dim id As Integer = CInt(DirectCast(sender, Button).Tag)
         Dim valueBox As TextBox = DirectCast(TableLayoutPanel1.Controls(ValueTextBoxPrefix & id.ToString("00")), TextBox)
 
-        Dim retVal = CType(excel.InputBox(
+        Dim retVal = excel.InputBox(
             GetString("InsightStrings", "Select_A_Range"),
-            valueBox.Text), Object)
+            valueBox.Text)
 
         valueBox.Focus()
 
