@@ -97,11 +97,11 @@ Friend Class BudgetPeriodManager
 
       For Each year As WebServices.AccountingPeriod In collections
 
-        Dim Fiscalcalendartring = String.Empty
+        Dim FiscalCalendarName = String.Empty
         Dim FiscalCalendarId = String.Empty
 
         If year.fiscalCalendar IsNot Nothing Then
-          Fiscalcalendartring = year.fiscalCalendar.name
+          FiscalCalendarName = year.fiscalCalendar.name
           FiscalCalendarId = year.fiscalCalendar.internalId
         End If
 
@@ -120,7 +120,7 @@ Friend Class BudgetPeriodManager
                                               CType(p.internalId, String),
                                               year.periodName,
                                               year.internalId,
-                                              Fiscalcalendartring,
+                                              FiscalCalendarName,
                                               FiscalCalendarId,
                                               CStr(index)))
         Next
