@@ -93,10 +93,10 @@ Friend Class PeriodManager
 
 
                 ' Numbering restarts at 1 for each year, so a twelve-month year yields 1 to 12.
-                Dim ct As Int16 = 0
+                Dim index As Int16 = 0
                 For Each p In PeriodsThatFallInYear.OrderBy(Function(period) period.startDate)
-                    ct += 1
-                    Periods.Add(New Period(p.periodName, p.internalId, YearPeriod.periodName, YearPeriod.internalId, FiscalCalendarName, FiscalCalendarId, CStr(ct)))
+                    index += 1
+                    Periods.Add(New Period(p.periodName, p.internalId, YearPeriod.periodName, YearPeriod.internalId, FiscalCalendarName, FiscalCalendarId, CStr(index)))
                 Next
             Next
 
