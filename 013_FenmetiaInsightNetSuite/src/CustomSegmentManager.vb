@@ -45,11 +45,11 @@ Public Class CustomSegmentManager
             For Each cusSeg In cusSegInfo.readResponse
                 If Not cusSeg.status.isSuccess Then Continue For
                 Dim customField = CType(cusSeg.record, TransactionBodyCustomField)
-                Dim rr = customField.selectRecordType
+                Dim selectRecordType = customField.selectRecordType
 
-                Dim recRef = SuiteTalkFactory.NewRecordRef(rr.internalId, rr.name, RecordType.customRecordType)
+                Dim recRef = SuiteTalkFactory.NewRecordRef(selectRecordType.internalId, selectRecordType.name, RecordType.customRecordType)
                 Dim fullRecord = _service.Get(recRef)
-                GetCustomSegmentValues(rr.internalId)
+                GetCustomSegmentValues(selectRecordType.internalId)
             Next
 
         Finally
@@ -79,20 +79,20 @@ Public Class CustomSegmentManager
                         If cusSeg.status.isSuccess Then
                             Dim otherCf = CType(cusSeg.record, OtherCustomField)
                             If otherCf.recType.name.Equals("Budget", StringComparison.OrdinalIgnoreCase) Then
-                                Dim rr = otherCf.selectRecordType
-                                Dim recRef = SuiteTalkFactory.NewRecordRef(rr.internalId, rr.name, RecordType.customRecordType)
-                                Dim rt = _service.Get(recRef)
-                                If rt.status.isSuccess Then
+                                Dim selectRecordType = otherCf.selectRecordType
+                                Dim recRef = SuiteTalkFactory.NewRecordRef(selectRecordType.internalId, selectRecordType.name, RecordType.customRecordType)
+                                Dim recordTypeResponse = _service.Get(recRef)
+                                If recordTypeResponse.status.isSuccess Then
 
                                     'load each custom segment recordtype
-                                    Dim customRecords = GetCustomSegmentValues(rr.internalId)
+                                    Dim customRecords = GetCustomSegmentValues(selectRecordType.internalId)
                                     ' The label is the lookup key, so when two segments share a
                                     ' label the first one read is kept.
                                     If customRecords.Count > 0 AndAlso Not _customSegmentInfos.ContainsKey(otherCf.label) Then
-                                        _customSegmentInfos.Add(otherCf.label, New CustomSegmentInfo(otherCf.internalId, CType(rt.record, CustomRecordType), customRecords, CustomFieldType.Budget))
+                                        _customSegmentInfos.Add(otherCf.label, New CustomSegmentInfo(otherCf.internalId, CType(recordTypeResponse.record, CustomRecordType), customRecords, CustomFieldType.Budget))
                                     End If
                                 Else
-                                    Trace.WriteLine($"Unable to load CustomRecordType: {rt.status.statusDetail.First().message}")
+                                    Trace.WriteLine($"Unable to load CustomRecordType: {recordTypeResponse.status.statusDetail.First().message}")
                                 End If
                             End If
                         Else
