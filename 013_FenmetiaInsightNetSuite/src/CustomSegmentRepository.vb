@@ -78,11 +78,11 @@ Public Class CustomSegmentRepository
 
             ' The cast to BaseRef() works only because GetCustomizationRefs always returns an
             ' array, so keep it returning an array rather than some other IEnumerable.
-            Dim r = Service.GetList(CType(segmentRefs, WebServices.BaseRef()))
+            Dim response = Service.GetList(CType(segmentRefs, WebServices.BaseRef()))
 
-            If r.status.isSuccess Then
+            If response.status.isSuccess Then
                 Dim errorCount = 0
-                For Each readResponse In r.readResponse
+                For Each readResponse In response.readResponse
                     ' A failed read is logged and counted, and the remaining responses are
                     ' still processed.
                     If (Not readResponse.status.isSuccess) Then
@@ -121,7 +121,7 @@ Public Class CustomSegmentRepository
                     End If
                 Next
             Else
-                With r.status.statusDetail.First
+                With response.status.statusDetail.First
                     LogText($"Unable to retrieve custom records: {.code} - {.message}")
                 End With
             End If
