@@ -34,7 +34,7 @@ Public Class CommandBarControls : Inherits ExcelObject : Implements ICommandBarC
             Case MsoControlType.msoControlPopup
                 Return GetChildObject(Of CommandBarPopup)(nativeControl)
             Case MsoControlType.msoControlDropdown
-                Return GetChildObject(Of CommandBar)(nativeControl)
+                Return GetChildObject(Of CommandBarControl)(nativeControl)
             Case Else
                 Throw New ArgumentException("Not Supported")
         End Select

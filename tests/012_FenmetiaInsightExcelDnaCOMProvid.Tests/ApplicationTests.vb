@@ -215,4 +215,12 @@ Public Class ApplicationTests
         Assert.True(cell.Font.Underline)
     End Sub
 
+    <Fact>
+    Public Sub AddsADropdownControl()
+        Dim control As ICommandBarControl = _application.CommandBars("Cell").Controls.Add(MsoControlType.msoControlDropdown)
+        control.Caption = "Pick"
+
+        Assert.Equal("Pick", control.Caption)
+    End Sub
+
 End Class
