@@ -147,13 +147,8 @@ Public Class ReactiveValue(Of T)
                               Me.Value = Nothing
                           End If
                       End Sub
-        If source.Value IsNot Nothing Then
-            onNext.Invoke(source.Value)
-        ElseIf source.Error IsNot Nothing Then
-            onError.Invoke(source.Error)
-        Else
-            _sourceSubscription = source.Subscribe(onNext, onError)
-        End If
+        'Subscribe hands over the source's current value or error first, then each change.
+        _sourceSubscription = source.Subscribe(onNext, onError)
 
     End Sub
 

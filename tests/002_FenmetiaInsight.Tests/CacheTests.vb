@@ -52,6 +52,17 @@ Public Class CacheTests
         Assert.Equal(Key(True, "select 1"), Key(True, "SELECT 1"))
     End Sub
 
+    <Fact>
+    Public Sub SetSource_FollowsASourceThatAlreadyHoldsAValue()
+        Dim source As New ReactiveValue(Of String)("a", Nothing)
+        Dim target As New ReactiveValue(Of String)
+        target.SetSource(Of String)(source, Function(sourceValue, current) current & sourceValue)
+        Assert.Equal("a", target.Value)
+
+        source.Value = "b"
+        Assert.Equal("ab", target.Value)
+    End Sub
+
     Private Shared Function Key(caseInsensitive As Boolean, ParamArray values() As Object) As String
         Using builder As New CacheKeyBuilder(caseInsensitive)
             For Each value In values
