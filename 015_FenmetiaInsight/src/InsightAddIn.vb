@@ -929,9 +929,11 @@ Namespace Fenmetia.Insight
 #End Region
 
     Private Shared Sub ForceRestart()
-      ' Starts a new Excel from the current command line with its double quotes stripped, then
-      ' quits this one.
-      Process.Start(RemoveDoubleQuotes(Environment.CommandLine))
+      ' Starts a new Excel from the current command line, split into the program path and its
+      ' arguments as they were given, then quits this one.
+      Dim program As String = Environment.GetCommandLineArgs()(0)
+      Dim commandLine As String = Environment.CommandLine.TrimStart()
+      Process.Start(program, commandLine.Substring(If(commandLine.StartsWith(""""), program.Length + 2, program.Length)).TrimStart())
 
       ExcelProviders.Application.Quit()
     End Sub
