@@ -174,7 +174,8 @@ namespace Fenmetia.Insight.Configuration
         /// Copies every writable public property of item onto this node, skipping null, numeric
         /// zero and empty strings, so a blank value never overwrites a set one. Nested named nodes
         /// are merged in place instead of replaced. Throws ArgumentException when the two types do
-        /// not implement the same interfaces in the same order.
+        /// not implement the same interfaces in the same order; properties this node lacks are
+        /// skipped.
         /// </summary>
         internal virtual void MergeWith(INamedConfigurationNode item)
         {
@@ -198,6 +199,10 @@ namespace Fenmetia.Insight.Configuration
                             && !(propValue is string && Conversions.ToString(propValue) == string.Empty))
                         {
                             var instProperty = this.GetEquivalentProperty(itemProperty, item.GetType());
+                            if (instProperty == null)
+                            {
+                                continue;
+                            }
                             var instValue = instProperty.GetValue(this, null);
                             // Merging into the existing child keeps its own non-empty values;
                             // assigning would drop them.
@@ -242,6 +247,10 @@ namespace Fenmetia.Insight.Configuration
                             && !(propValue is string && Conversions.ToString(propValue) == string.Empty))
                         {
                             var instProperty = this.GetEquivalentProperty(itemProperty, item.GetType());
+                            if (instProperty == null)
+                            {
+                                continue;
+                            }
                             var instValue = instProperty.GetValue(this, null);
                             // Only same-typed properties are checked; converted values may not
                             // compare equal to their source.
