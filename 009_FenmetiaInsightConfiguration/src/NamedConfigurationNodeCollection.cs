@@ -94,11 +94,20 @@ namespace Fenmetia.Insight.Configuration
 			}
 		}
 
+		/// <summary>
+		/// Re-indexes both names once a node in the list has taken the new name.
+		/// </summary>
 		internal void HandleItemRename(string oldName, string newName)
 		{
-			T item = _index[oldName];
-			_index.Remove(oldName);
-			_index.Add(newName, item);
+			if (oldName != null)
+			{
+				_index.Remove(oldName);
+				this.IndexFirstNamed(oldName);
+			}
+			if (newName != null)
+			{
+				this.IndexFirstNamed(newName);
+			}
 		}
 
 		protected override void ClearItems()
