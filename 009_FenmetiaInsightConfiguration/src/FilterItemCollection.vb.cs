@@ -16,15 +16,15 @@ namespace Fenmetia.Insight.Configuration
         }
 
         /// <summary>
-        /// Builds new FilterItem objects from column, path and filter operation only; any other
-        /// state of the items is not copied.
+        /// Builds new FilterItem objects from column, alias, path and filter operation only; any
+        /// other state of the items is not copied.
         /// </summary>
         public object Clone()
         {
             var tempItems = new List<FilterItem>();
             foreach (var qItem in this)
             {
-                FilterItem newItem = new FilterItem(qItem.Column, qItem.Path, qItem.FilterOperation);
+                FilterItem newItem = new FilterItem(qItem.Column, qItem.ColumnAlias, qItem.Path, qItem.FilterOperation);
                 tempItems.Add(newItem);
             }
 
