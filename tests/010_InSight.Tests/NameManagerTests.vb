@@ -29,4 +29,16 @@ Public Class NameManagerTests
         Assert.Equal("short", NameManager.GetLongString("xdifShrinking", _workbook.Names))
     End Sub
 
+    <Fact>
+    Public Sub SheetLongString_OfExactlyTwoParts_WritesNoEmptyThirdPart()
+        Dim sheet = _workbook.Worksheets(0)
+        Dim text = New String("a"c, 504)
+        Using manager As New NameManager("638000000000000025", sheet)
+            manager.SaveLongString("xdifExact", text, False)
+
+            Assert.Null(sheet.Names("xdifExact_strPart03"))
+            Assert.Equal(text, manager.GetLongString("xdifExact"))
+        End Using
+    End Sub
+
 End Class

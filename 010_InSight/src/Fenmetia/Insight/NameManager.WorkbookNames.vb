@@ -395,7 +395,7 @@ Partial Public Class NameManager
             partLimit = 255
         End If
 
-        For i = 1 To 1 + value.Length \ partLimit
+        For i = 1 To 1 + (value.Length - 1) \ partLimit
             nameName = name
             If i > 1 Then nameName &= _stringPartSuffix & i.ToString("00")
             nameValue = New String(value.Skip((i - 1) * partLimit).Take(partLimit).ToArray)
