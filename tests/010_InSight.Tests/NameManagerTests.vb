@@ -41,4 +41,18 @@ Public Class NameManagerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SavingTheFiltersOfObject4_OrDeletingIt_KeepsTheNamesOfObject42()
+        Dim sheet = _workbook.Worksheets(0)
+        sheet.Names.Add("xdif42_FilterColumnNameItem01", "name", False)
+        _workbook.Names.Add("xdif42_ObjectType", "List", False)
+        Using manager As New NameManager("4", sheet)
+            manager.SaveFilterItems(New FilterItem() {})
+            manager.DeleteObjectNames()
+        End Using
+
+        Assert.NotNull(sheet.Names("xdif42_FilterColumnNameItem01"))
+        Assert.NotNull(_workbook.Names("xdif42_ObjectType"))
+    End Sub
+
 End Class

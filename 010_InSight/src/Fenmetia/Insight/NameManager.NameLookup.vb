@@ -506,10 +506,10 @@ Partial Public Class NameManager
     Public Sub DeleteObjectNames()
         If Not Worksheet Is Nothing Then
             ' The same id-to-next-id bounds are applied to workbook-level names. The Contains
-            ' filter then keeps only names that hold this id. Nothing is deleted when Worksheet is
+            ' filter then keeps only names that hold this prefixed id. Nothing is deleted when Worksheet is
             ' Nothing.
             Dim toBeDeleted As List(Of IName) = IEnumerable_Names.GetEnumerable(Worksheet.Parent.Names, XDIFPrefix & UniqueId,
-                                                                                XDIFPrefix & CStr(CLng(UniqueId) + 1)).Where(Function(n) n.Name.Contains(UniqueId)).ToList
+                                                                                XDIFPrefix & CStr(CLng(UniqueId) + 1)).Where(Function(n) n.Name.Contains(XDIFPrefix & UniqueId & "_")).ToList
             ' The matches are materialized into a list first, so deleting names never runs while
             ' the names collection is still being enumerated.
             toBeDeleted.ForEach(Sub(n) n.Delete())

@@ -265,9 +265,9 @@ Partial Public Class NameManager
                 With Worksheet.Names(i)
                     Dim value As String = .Name
                     ' Matching is by substring on both the id and the suffix, not by exact name.
-                    ' Any name that contains this UniqueId and one of the four filter suffixes is
+                    ' Any name that contains this prefixed UniqueId and one of the four filter suffixes is
                     ' deleted, whatever its index.
-                    If value.Contains(UniqueId) AndAlso
+                    If value.Contains(XDIFPrefix & UniqueId & "_") AndAlso
                         (value.Contains(_FilterItemColumnNameSuffix) _
                         Or value.Contains(_FilterItemFilterTypeSuffix) _
                         Or value.Contains(_FilterItemPathSuffix) _
