@@ -286,6 +286,7 @@ Namespace Fenmetia.Insight
                 For index = 0 To selectItems.Count - 1
                     If Plane = Plane.Horizontal Then
                         column = index + 1
+                        row = 1
                     Else
                         row = index + 1
                     End If
