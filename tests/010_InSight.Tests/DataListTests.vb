@@ -39,4 +39,18 @@ Public Class DataListTests
         Assert.Equal(New Object() {"Alpha Ltd", 1200.5}, {_sheet.Range("B3").Value, _sheet.Range("C3").Value})
     End Sub
 
+    <Fact>
+    Public Sub HorizontalListGrownByARow_MovesOnlyTheRowPastItsStoredRange()
+        ' A horizontal list stored as B2:D3 whose region now reaches row 4.
+        _sheet.Range("B2:D4").Value = 1
+        _sheet.Names.Add("xdif638000000000000053_DestinationRange", _sheet.Range("B2:D3"))
+        Dim moves As New DataListBase.RangeDictionary
+
+        GetType(DataListBase).GetMethod("GetAdjacentRanges", BindingFlags.NonPublic Or BindingFlags.Static, Nothing,
+                                        {GetType(IRange), GetType(xlDirection), GetType(DataListBase.RangeDictionary), GetType(XDIFObjectType)}, Nothing).
+            Invoke(Nothing, New Object() {_sheet.Range("B2:D3"), xlDirection.xlDown, moves, XDIFObjectType.xdHorizontal})
+
+        Assert.Equal({"$B$4:$D$4"}, moves.Keys)
+    End Sub
+
 End Class

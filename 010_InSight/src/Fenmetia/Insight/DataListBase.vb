@@ -1479,7 +1479,7 @@ exitwhile:
                     Dim expansionDirection As IRange = Nothing
 
                     If objectType = XDIFObjectType.xdHorizontal Then
-                        expansionDirection = targetDestination.Worksheet.Range(currentRegion.RowLast + 1, currentRegion.RowLast, targetDestination.ColumnFirst, currentRegion.ColumnLast)
+                        expansionDirection = targetDestination.Worksheet.Range(targetDestination.RowLast + 1, currentRegion.RowLast, targetDestination.ColumnFirst, currentRegion.ColumnLast)
                     Else
                         expansionDirection = targetDestination.Worksheet.Range(currentRegion.RowFirst, currentRegion.RowLast, targetDestination.ColumnLast + 1, currentRegion.ColumnLast)
                     End If
