@@ -32,4 +32,12 @@ Public Class RangeExtensionTests
         Assert.False(NameManager.UpdatePivotTableDestinationRange("123456789012345678", _sheet.Range("A1")))
     End Sub
 
+    <Fact>
+    Public Sub CountNonBlanks_OfASheetThatIsNotActive_CountsThatSheet()
+        _sheet.Range("A1:A3").Value = 7
+        TestSetup.Application.Workbooks.Add()
+
+        Assert.Equal(3, _sheet.Range("A1:A5").CountNonBlanksX())
+    End Sub
+
 End Class

@@ -6,9 +6,8 @@ Public Module IRange_CountNonBlanks
 
     <Extension>
     Public Function CountNonBlanksX(ByVal range As IRange) As Integer
-        ' The address carries no sheet name, so the range's sheet must be active for Evaluate to
-        ' count the intended cells.
-        Return CInt(ExcelProviders.Application.Evaluate("=COUNTA(" + _
+        ' The address carries no sheet name, so it is evaluated on the range's own sheet.
+        Return CInt(range.Worksheet.Evaluate("=COUNTA(" + _
                             range.Address(True, True) + _
                             ")"))
     End Function
