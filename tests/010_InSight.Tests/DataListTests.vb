@@ -53,4 +53,20 @@ Public Class DataListTests
         Assert.Equal({"$B$4:$D$4"}, moves.Keys)
     End Sub
 
+    <Fact>
+    Public Sub ExecuteQuery_RunsWithTheSelectItemsItIsGiven()
+        Dim inserted As New DataList(_sheet.Range("B2"), List("Customers"), XDIFObjectType.HeaderRowList)
+        Dim both = Values(XDIFObjectType.HeaderRowList, False, "name", "balance")
+        inserted.SetProperties(both)
+        inserted.ExecuteQuery(both.SelectItems, Nothing, Nothing, both.Options)
+        inserted.BuildAndSave(both.Options)
+        Dim saved As New DataList(inserted.UniqueId, TestSetup.Application)
+        Dim given = Values(XDIFObjectType.HeaderRowList, False, "name").SelectItems
+
+        saved.ExecuteQuery(given, Nothing, Nothing)
+
+        Dim executed = CType(GetType(DataListBase).GetProperty("ExecutedRequest", BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.DeclaredOnly).GetValue(saved), ExecuteListRequest)
+        Assert.Same(given, executed.SelectItems)
+    End Sub
+
 End Class

@@ -477,7 +477,7 @@ Namespace Fenmetia.Insight
             Dim options = New ArgumentsDialogOptions(ObjectType, XDIFObject, False)
             options.LoadFromWorkbook(NameManager)
 
-            ExecuteQuery(SelectedItems, sortItems, filterDefintions, options)
+            ExecuteQuery(selectItems, sortItems, filterDefintions, options)
         End Sub
 
         Public Overloads Sub ExecuteQuery(ByVal selectItems As SelectItemCollection,
