@@ -92,11 +92,11 @@ namespace InSight.UiMain
             lock (_lock)
             {
                 _state = State.idle;
-                _processControlViewModel.Stop();
-                _processControlViewModel.Info = string.Empty;
                 _clock.Stop();
                 UpdateProgressText();
             }
+            _processControlViewModel.Stop();
+            _processControlViewModel.Info = string.Empty;
         }
 
         int IProgressBar.GetMax()
