@@ -448,6 +448,14 @@ namespace InSight.Process
           {
             Logger.LogWarning($"Stacking failed with code {stackerResult}");
             StatusBar.Completed(statusId, Lookup("Failed") ?? "");
+            rawImageNIR?.Dispose();
+            irBitmapImage?.Dispose();
+            rawImageLeft?.Dispose();
+            rawImageRight?.Dispose();
+            leftBitmapImage?.Dispose();
+            rightBitmapImage?.Dispose();
+            stitchedImage?.Dispose();
+            return false;
           }
           else
           {
@@ -470,13 +478,14 @@ namespace InSight.Process
 
         rawImageNIR?.Dispose();
         irBitmapImage?.Dispose();
+        // The stacked image is written in place of the plain stitched one.
+        stitchedImage.Dispose();
+        stitchedImage = outputImages.rgbiBitmap;
       }
 
       statusId = StatusBar.Start(Lookup("Writing file") + " " + newName);
 
-      // With stacking on, JPEG output does not take this branch and falls through to the last
-      // branch, which writes no file.
-      if (_processRecipe.OutputFileType == ProcessRecipe.FileType.Jpeg && !stack)
+      if (_processRecipe.OutputFileType == ProcessRecipe.FileType.Jpeg)
       {
         var jpegConfig = new JpegConfig();
         jpegConfig.quality = _processRecipe.JpegQuality;
