@@ -1215,7 +1215,7 @@ class ImageViewModel : MainWindowContents, IViewAware, IDataEventHandler
                     break;
             }
 
-            OrientationMode orientationMode = _adjustmentsEventGroup.Orientation.Data;
+            OrientationMode orientationMode = _adjustmentsEventGroup?.Orientation.Data ?? OrientationMode.Auto;
             switch (orientationMode)
             {
                 //Zero = 0, CW90, CW180,CW270
