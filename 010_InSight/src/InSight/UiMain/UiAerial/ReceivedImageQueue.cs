@@ -30,7 +30,7 @@ namespace InSight.UiMain.UiAerial
         /// </summary>
         private readonly ConcurrentQueue<string> _queue = new ConcurrentQueue<string>();
         private readonly object _lock = new object();
-        private readonly int _maxQueueSizeDefault;
+        private readonly int _maxQueueSizeDefault = 1;
         private int _maxQueueSize;
         private DateTime _lastEnqueueTime;
         private readonly int _intervalMs = 100;
@@ -40,8 +40,8 @@ namespace InSight.UiMain.UiAerial
 
         public ReceivedImageQueue(ProjectManager projectManager)
         {
-            // The loop starts before the fields below are assigned. _maxQueueSize therefore starts
-            // from _maxQueueSizeDefault, which is never assigned here and so is 0.
+            // The loop starts before the fields below are assigned. _maxQueueSize starts from
+            // _maxQueueSizeDefault.
             Task.Run(() => TaskMain(_cancelToken.Token));
             _projectManager = projectManager;
             _maxQueueSize = _maxQueueSizeDefault;
