@@ -1,5 +1,7 @@
+using System.ComponentModel;
 using System.Reflection;
 using InSight.UiMain.UiAerial;
+using InSight.UiPerformanceDashboard;
 
 namespace InSight.Program.Tests;
 
@@ -15,5 +17,21 @@ public class ViewModelTests
         await Task.Delay(1000);
         queue.Stop();
         Assert.Equal(2, typeof(ReceivedImageQueue).GetField("_maxQueueSize", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(queue));
+    }
+
+    [Fact]
+    public void TheSyncGroupStatusIsAnnouncedWhenCamerasArriveAndTheGroupCompletes()
+    {
+        var group = new SyncGroupMetricsViewModel();
+        group.Initialize(Guid.NewGuid(), "Manual", DateTime.UtcNow, 2);
+        var changed = new List<string>();
+        ((INotifyPropertyChanged)group).PropertyChanged += (_, e) => changed.Add(e.PropertyName);
+
+        group.AddReceivedCamera("Left");
+        Assert.Contains(nameof(group.StatusDisplay), changed);
+        changed.Clear();
+        group.MarkComplete(group.TriggerTime.AddMilliseconds(250));
+        Assert.Contains(nameof(group.StatusDisplay), changed);
+        Assert.Equal("Complete (250ms)", group.StatusDisplay);
     }
 }

@@ -132,6 +132,7 @@ class SyncGroupMetricsViewModel : PropertyChangedBase
             {
                 _expectedCameraCount = value;
                 this.NotifyOfPropertyChange(nameof(ExpectedCameraCount));
+                this.NotifyOfPropertyChange(nameof(StatusDisplay));
             }
         }
     }
@@ -145,9 +146,10 @@ class SyncGroupMetricsViewModel : PropertyChangedBase
             {
                 _receivedCameraCount = value;
                 this.NotifyOfPropertyChange(nameof(ReceivedCameraCount));
-                // StragglersRemaining is computed from this count, so its change must be announced
-                // here too.
+                // StragglersRemaining and StatusDisplay are computed from this count, so their
+                // change must be announced here too.
                 this.NotifyOfPropertyChange(nameof(StragglersRemaining));
+                this.NotifyOfPropertyChange(nameof(StatusDisplay));
             }
         }
     }
@@ -179,6 +181,7 @@ class SyncGroupMetricsViewModel : PropertyChangedBase
             {
                 _isComplete = value;
                 this.NotifyOfPropertyChange(nameof(IsComplete));
+                this.NotifyOfPropertyChange(nameof(StatusDisplay));
             }
         }
     }
@@ -198,13 +201,13 @@ class SyncGroupMetricsViewModel : PropertyChangedBase
             {
                 _completionTimeMs = value;
                 this.NotifyOfPropertyChange(nameof(CompletionTimeMs));
+                this.NotifyOfPropertyChange(nameof(StatusDisplay));
             }
         }
     }
 
     /// <summary>
-    /// Computed only, and no setter raises a change for it, so a bound view does not refresh it by
-    /// itself.
+    /// Computed only; the setters of the values it shows raise its change.
     /// </summary>
     public string StatusDisplay
     {
