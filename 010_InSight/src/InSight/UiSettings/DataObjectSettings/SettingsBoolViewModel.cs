@@ -21,10 +21,9 @@ class SettingsBoolViewModel : SettingsDataObjectBase<SettingsBoolView>
     _dataObject = dataObject;
     // Snapshot for undo, so an undo before any edit restores the starting value.
     _previous = _dataObject.Value;
-    // Runs before _settingsName is assigned, so Title receives null here.
+    _settingsName = _dataObject.Name;
     Title = SettingsName;
     ButtonContent = "Press Here";
-    _settingsName = _dataObject.Name;
   }
 
   #endregion
