@@ -860,9 +860,11 @@ Namespace Fenmetia.Insight
                 If lTIndex < lTotalDrilldowns Then Exit For
             Next
 
-            Dim lFunction As [Function] = lFunctions(lIterator)
+            ' Without functions, or with lTIndex past all their drilldowns, lIterator ends at
+            ' lFunctions.Count and lFunction is Nothing, so nothing is drilled into.
+            Dim lFunction As [Function] = lFunctions.ElementAtOrDefault(lIterator)
 
-            If lHasFunctions AndAlso lFunction.Drilldowns IsNot Nothing _
+            If lHasFunctions AndAlso lFunction IsNot Nothing AndAlso lFunction.Drilldowns IsNot Nothing _
                     AndAlso lFunction.Drilldowns.Any Then
                 Dim lStateManager As New ExcelStateManager
                 Try

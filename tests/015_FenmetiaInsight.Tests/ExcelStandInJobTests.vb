@@ -132,6 +132,25 @@ Public Class ExcelStandInJobTests
     End Sub
 
     <Fact>
+    Public Sub Drill_down_on_a_cell_without_a_function_does_nothing()
+        Dim excel = AddIn.StartExcel()
+        AddIn.ActivateBehindTheLicenceCheck()
+        Dim book = ExcelProviders.Application.Workbooks.Add()
+        Dim sheet As IWorksheet = book.Worksheets(0)
+        sheet.Range("A1").Value = 5.0
+        excel.RegisterMacro("XDIFDrilldown", New Func(Of Integer)(AddressOf MenuItems.XDIFDrilldown))
+        sheet.Range("A1").Select()
+        excel.RightClick(excel.ActiveSheet.Range("A1"))
+        Dim entry = excel.CommandBars("Cell").Controls.Cast(Of Excel.CommandBarControl)().First(Function(c) c.OnAction = "XDIFDrilldown")
+
+        Using guard As New DialogGuard()
+            Assert.Null(Record.Exception(Sub() entry.Execute()))
+            Assert.Empty(guard.Closed)
+        End Using
+        Assert.Equal(1, book.Worksheets.Count)
+    End Sub
+
+    <Fact>
     Public Sub Insert_function_opens_the_function_wizard_on_the_function_in_the_active_cell()
         Dim excel = AddIn.StartExcel()
         AddIn.ActivateBehindTheLicenceCheck()
