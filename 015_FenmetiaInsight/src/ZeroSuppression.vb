@@ -118,8 +118,10 @@ Partial Friend Class ZeroSuppression
     Private Sub OKButton_Click(sender As Object, e As EventArgs) Handles OKButton.Click
         If ValidateTextboxes() Then
             ' These addresses carry no sheet name because External is False, so Evaluate resolves
-            ' them against the active sheet. Exclude text that does not evaluate to a range is
-            ' passed on as Nothing.
+            ' them against the active sheet. The sheet the panel was opened on is activated first,
+            ' so they stay on it when the user has moved to another sheet. Exclude text that does
+            ' not evaluate to a range is passed on as Nothing.
+            _activeCell?.Worksheet.Activate()
             Dim selectedSuppressionRange As IRange = TryCast(ExcelProviders.Application.Evaluate(ZeroSuppressionTextBox.Text), IRange)
             Dim selectedExcludeRange As IRange = TryCast(ExcelProviders.Application.Evaluate(ExcludeRangeTextBox.Text), IRange)
             Dim eventArgs As New SaveSuppressionEventArgs(selectedSuppressionRange, selectedExcludeRange, GetSuppressionTriggers(), WorkbookRefreshCheckBox.Checked, TriggerCheckBox.Checked)

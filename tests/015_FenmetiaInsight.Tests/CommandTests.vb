@@ -77,6 +77,29 @@ Public Class SuppressionTests
         Assert.Equal("$A$1:$B$3", NameManager.GetZeroSuppresion(ExcelProviders.Application).Address(True, True, XlReferenceStyle.xlA1, False, Nothing))
     End Sub
 
+    <Fact>
+    Public Sub The_saved_range_stays_on_its_sheet_when_another_sheet_is_active_at_OK()
+        AddIn.StartExcel()
+        AddIn.StartBackgroundUI()
+        Dim book = ExcelProviders.Application.Workbooks.Add()
+        Dim sheet As IWorksheet = book.Worksheets(0)
+        Dim other As IWorksheet = book.Worksheets.Add()
+        sheet.Activate()
+        sheet.Names.Add("REP7CR", sheet.Range("A1:B3"))
+        sheet.Range("A1").Select()
+
+        Using guard As New DialogGuard(Function(f) Not TypeOf f Is InsightForm(Of ZeroSuppression))
+            MenuItems.DefineSuppression_Command()
+            Dim form = Application.OpenForms.OfType(Of InsightForm(Of ZeroSuppression))().Single()
+            other.Activate()
+            form.ChildControl.OKButton.PerformClick()
+            Assert.Empty(guard.Closed)
+        End Using
+        XDIFMsgBox.ShowOnThread = Threading.Thread.CurrentThread
+
+        Assert.Equal(sheet.Name, NameManager.GetZeroSuppresion(sheet).Worksheet.Name)
+    End Sub
+
 End Class
 
 ''' <summary>
