@@ -241,8 +241,8 @@ Friend Class DAcctKeyDataSource
     End Sub
 
     ''' <summary>
-    ''' Key name and key value must match exactly, while compareString is a LIKE pattern on the
-    ''' account code.
+    ''' Key name must match exactly, while keyValue and compareString are LIKE patterns on the
+    ''' key value and the account code.
     ''' </summary>
     Public Sub DeleteByKeyName(keyName As String, keyValue As String, compareString As String)
 
@@ -250,7 +250,7 @@ Friend Class DAcctKeyDataSource
             Me._command.CommandText = String.Format("DELETE FROM {0}.D_ACCTKEYS " &
                     "WHERE D_ACCTKEYS.ACCOUNT LIKE {1}COMPARESTRING AND " &
                     "   D_ACCTKEYS.KEYNAME = {1}KEYNAME AND " &
-                    "   D_ACCTKEYS.KEYVALUE = {1}KEYVALUE ", _tableOwner, _parameterPrefix)
+                    "   D_ACCTKEYS.KEYVALUE LIKE {1}KEYVALUE ", _tableOwner, _parameterPrefix)
         Else
             ' DELETE with FROM and JOIN is SQL Server syntax. The inner join means map rows whose
             ' SQSIDENTITY matches no M_ACCOUNT row are never removed here.
@@ -260,7 +260,7 @@ Friend Class DAcctKeyDataSource
                     "WHERE " &
                     "   M_ACCOUNT.ACCOUNT LIKE {1}COMPARESTRING AND " &
                     "   D_INDEXMAP.KEYNAME = {1}KEYNAME AND " &
-                    "   D_INDEXMAP.KEYVALUE = {1}KEYVALUE ", _tableOwner, _parameterPrefix)
+                    "   D_INDEXMAP.KEYVALUE LIKE {1}KEYVALUE ", _tableOwner, _parameterPrefix)
         End If
 
 

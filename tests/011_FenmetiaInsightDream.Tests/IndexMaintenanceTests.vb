@@ -90,4 +90,25 @@ Public Class IndexMaintenanceTests
                      TestSetup.Sql("SELECT NOMINAL, KEYVALUE FROM dream.D_NOMKEYS WHERE KEYNAME = 'COSTCTR' ORDER BY NOMINAL").Select(Function(r) r(0) & "|" & r(1)))
     End Sub
 
+    <Fact>
+    Public Sub OneToOneAccountIndex_RemoveTakesAwayTheMatchedAccounts()
+        TestSetup.WhenOpen(Of IndexMaintenance)(
+            Sub(form)
+                ClickRefresh(form)
+                SelectItem(form.KeyGridView, Function(k) DirectCast(k, XKey).KeyName = "CLIENTS")
+                form.OneToOneCheckbox.Checked = True
+                AddInstruction(form, "Add", "*")
+                AddInstruction(form, "Remove", "B*")
+                TestSetup.WhenOpen(AppSettingshelpers.ProductName, Sub(box) TestSetup.Press(box, "Yes"))
+                form.RebuildButton.PerformClick()
+                form.CloseButton.PerformClick()
+            End Sub)
+
+        MenuItems.IndexMaintenanceButton_Command()
+
+        Assert.Empty(TestSetup.Messages())
+        Assert.Equal({"ALP001|ALP001", "GAM001|GAM001"},
+                     TestSetup.Sql("SELECT ACCOUNT, KEYVALUE FROM dream.D_ACCTKEYS WHERE KEYNAME = 'CLIENTS' ORDER BY ACCOUNT").Select(Function(r) r(0) & "|" & r(1)))
+    End Sub
+
 End Class
