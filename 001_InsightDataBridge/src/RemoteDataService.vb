@@ -174,9 +174,9 @@ Public Class RemoteDataService
     End Function
 
     Private Sub ResolveCustomProperties(ByVal inputBuilder As Data.Common.DbConnectionStringBuilder, ByVal outputBuilder As Data.Common.DbConnectionStringBuilder)
-        ' process custom connection string attribute
-        Dim RuntimeParamArray() As String = Convert.ToString(outputBuilder("customproperties")).Split("="c)
-        Dim ConfiguredParamArray() As String = Convert.ToString(inputBuilder("customproperties")).Split("="c)
+        ' process custom connection string attribute; a value without "=" has an empty value part
+        Dim RuntimeParamArray() As String = (Convert.ToString(outputBuilder("customproperties")) & "=").Split("="c)
+        Dim ConfiguredParamArray() As String = (Convert.ToString(inputBuilder("customproperties")) & "=").Split("="c)
         If RuntimeParamArray(0).Equals(ConfiguredParamArray(0)) Then
             ' found "customproperties" in both the output and input connection strings
             If RuntimeParamArray(1).Equals("{" & RuntimeParamArray(0) & "}") Then
@@ -209,7 +209,7 @@ Public Class RemoteDataService
                 If ConfiguredBuilder(key).ToString.Equals("{" & key & "}", StringComparison.OrdinalIgnoreCase) Then
                     ' we found a replacement token so set the value from the provided connection string
                     ConfiguredBuilder(key) = RuntimeBuilder(key)
-                ElseIf key.Equals("customproperties", StringComparison.OrdinalIgnoreCase) Then
+                ElseIf key.Equals("customproperties", StringComparison.OrdinalIgnoreCase) AndAlso RuntimeBuilder.ContainsKey(key) Then
                     ' process custom connection string attribute
                     ResolveCustomProperties(RuntimeBuilder, ConfiguredBuilder)
                 ElseIf RuntimeBuilder.ContainsKey(key) AndAlso Not ConfiguredBuilder(key).Equals(RuntimeBuilder(key)) AndAlso Not String.IsNullOrEmpty(Convert.ToString(RuntimeBuilder(key))) Then

@@ -108,6 +108,21 @@ Public Class DataBridgeTests
   End Sub
 
   <Fact>
+  Public Sub ConfiguredCustomPropertiesOpenWhenTheClientOmitsOrRepeatsThem()
+    ' In this process the service's configured string is set as a deployment's settings file would set it.
+    Dim settings = GetType(RemoteDataService).Assembly.GetType("Insight.DataBridge.My.MySettings").GetProperty("Default").GetValue(Nothing)
+    settings("ConnectionString") = "Data Source=:memory:;customproperties=Tenant"
+    Try
+      Dim service As New RemoteDataService
+      For Each connectionString In {"Data Source=:memory:", "Data Source=:memory:;customproperties=Tenant"}
+        service.CloseConnection("key", service.OpenConnection("key", "Mono.Data.Sqlite", "Mono.Data.Sqlite.SqliteConnection", connectionString))
+      Next
+    Finally
+      settings("ConnectionString") = Nothing
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub LoadDataAdapterFillsFromStartRecordUpToMaxRecords()
     Using connection As New NpgsqlConnection("Host=127.0.0.1;Database=insight;" & Credentials)
       Dim command As New NpgsqlCommand("SELECT customer_id FROM customers ORDER BY customer_id", connection)
