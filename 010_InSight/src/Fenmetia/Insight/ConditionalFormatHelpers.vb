@@ -88,23 +88,29 @@ Namespace Fenmetia.Insight
 
                         Dim formula As String = formatCondition.Formula1
 
-                        ' Take the leftmost column across all areas of the rule's range, because
-                        ' relative references in the rule are written for that column. For
-                        ' example, with B2:B10,D2:D10 it is 2, so for cell D5 the offset is 2.
+                        ' Take the top row and the leftmost column across all areas of the rule's range,
+                        ' because relative references in the rule are written for that cell. For
+                        ' example, with B2:B10,D2:D10 they are 2 and 2, so for cell D5 the offsets are 3 and 2.
+                        Dim firstRow As Integer = Int32.MaxValue
                         Dim firstColumn As Integer = Int32.MaxValue
                         For Each area As IRange In formatCondition.AppliesTo.Areas
+                            If area.RowFirst < firstRow Then firstRow = area.RowFirst
                             Dim column As Integer = area.ColumnFirst
                             If column >= firstColumn Then Continue For
                             firstColumn = column
                         Next
                         Dim offset As Integer = cell.Column - firstColumn
+                        Dim rowOffset As Integer = cell.Row - firstRow
 
                         For Each Reference As String In ExcelReferenceManager.GetReferences(formula)
-                            ' A reference beginning with "$" has an absolute column and is left
-                            ' unshifted. Only column offsets are applied, never row offsets.
-                            If Reference.IndexOf("$") = 0 Then Continue For
+                            ' A reference beginning with "$" has an absolute column, and one with "$" before
+                            ' its row number (or with no row, a whole column) an absolute row: such parts are
+                            ' left unshifted.
+                            Dim cellPart As String = Reference.Substring(Reference.LastIndexOf("!"c) + 1)
+                            Dim rowAbsolute As Boolean = System.Text.RegularExpressions.Regex.IsMatch(cellPart, "\$\d") OrElse Not cellPart.Any(AddressOf Char.IsDigit)
+                            If Reference.IndexOf("$") = 0 AndAlso rowAbsolute Then Continue For
 
-                            Dim sheetRange As IRange = cell.Worksheet.Range(Reference).Offset(0, offset)
+                            Dim sheetRange As IRange = cell.Worksheet.Range(Reference).Offset(If(rowAbsolute, 0, rowOffset), If(Reference.IndexOf("$") = 0, 0, offset))
                             formula = System.Text.RegularExpressions.Regex.Replace(formula, "(?<![\w$])" & System.Text.RegularExpressions.Regex.Escape(Reference) & "(?![\w$])", Function(m) sheetRange.Address(True, True, XlReferenceStyle.xlA1, False, Nothing))
                         Next
 
