@@ -1351,11 +1351,15 @@ class ImageViewModel : MainWindowContents, IViewAware, IDataEventHandler
 
         stringBuilder.Clear();
         // Expects "yyyy:MM:dd HH:mm:ss". The colons in the date part become slashes so the
-        // invariant parser accepts it. Input without a space causes an index error.
-        var imageTime = metaData.DateTimeOriginal.Split(" ");
-        string dateTimeString = imageTime[0].Replace(":", "/") + " " + imageTime[1];
-        dateTimeString = DateTime.Parse(dateTimeString, CultureInfo.InvariantCulture,
-            DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal).ToString("dd/MM/yyyy HH:mm:ss");
+        // invariant parser accepts it. An empty or missing value, with no time part, shows "N/A".
+        var imageTime = (metaData.DateTimeOriginal ?? "").Split(" ");
+        string dateTimeString = "N/A";
+        if (imageTime.Length > 1)
+        {
+            dateTimeString = imageTime[0].Replace(":", "/") + " " + imageTime[1];
+            dateTimeString = DateTime.Parse(dateTimeString, CultureInfo.InvariantCulture,
+                DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal).ToString("dd/MM/yyyy HH:mm:ss");
+        }
         stringBuilder.AppendFormat("Time: {0}", dateTimeString);
         MetaDataRight = stringBuilder.ToString();
     }
