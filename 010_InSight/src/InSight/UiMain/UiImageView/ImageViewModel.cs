@@ -612,10 +612,10 @@ class ImageViewModel : MainWindowContents, IViewAware, IDataEventHandler
 
     private void TouchZoom()
     {
-        // The magnitude of a Scale vector of (1,1) is about 1.414. A pinch that grows the scale on
-        // both axes rounds to 1.41 or above and zooms in by 1.1. Anything smaller zooms out by
-        // 0.9.
-        double deltaFactor = (Math.Round(_oldDelteManipulation.Scale.Length, 3) < 1.41) ? 0.9 : 1.1;
+        // The magnitude of a Scale vector of (1,1), a drag without pinching, is about 1.414 and
+        // keeps the zoom. A pinch that grows the scale rounds above 1.414 and zooms in by 1.1; one
+        // that shrinks it rounds below and zooms out by 0.9.
+        double deltaFactor = Math.Round(_oldDelteManipulation.Scale.Length, 3) switch { < 1.414 => 0.9, > 1.414 => 1.1, _ => 1.0 };
         double newZoom = ZoomLevel * deltaFactor;
         if (newZoom < _minZoomLevel)
             newZoom = _minZoomLevel;
@@ -623,7 +623,9 @@ class ImageViewModel : MainWindowContents, IViewAware, IDataEventHandler
         if (newZoom > 4.0)
             newZoom = 4.0;
 
-        ScaleImage(newZoom, _imagePoint, _scrollPoint);
+        // As for the wheel, no rescale when the zoom did not change.
+        if (Math.Abs(newZoom - ZoomLevel) > 0.000001)
+            ScaleImage(newZoom, _imagePoint, _scrollPoint);
     }
 
     public void OnManipulationDelta(object sender, ManipulationDeltaEventArgs e)
