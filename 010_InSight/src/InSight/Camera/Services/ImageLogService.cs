@@ -289,9 +289,8 @@ namespace InSight.Camera.Services
                     foreach (var img in sortedImages)
                     {
                         var fileName = Path.GetFileName(img.AbsoluteRawPath);
-                        // FormatExifLogLine dereferences metaData without a check, so an image
-                        // with null MetaData throws here. That fails the whole directory's file in
-                        // the catch below.
+                        // An image with null MetaData is written with its file name and empty
+                        // columns, as ImageIdLog writes it with 0 week seconds.
                         var line = FormatExifLogLine(fileName, img.MetaData);
                         sb.AppendLine(line);
                         Logger.LogDebug(line);
@@ -341,6 +340,10 @@ namespace InSight.Camera.Services
         /// <returns>Formatted log line</returns>
         private string FormatExifLogLine(string fileName, InSight.Project.ImageMetaData metaData)
         {
+            // No metadata: the file name and one empty column for each other header column.
+            if (metaData == null)
+                return fileName + new string(_delimiter, ExifLogFileHeader.Count(c => c == ','));
+
             // Calculate GPS time from GpsWeek and GpsWeekSeconds
             GetWeekSeconds(metaData, out string gpsTime, out string gpsWeek);
 
