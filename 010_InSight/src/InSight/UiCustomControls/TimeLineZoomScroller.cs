@@ -668,7 +668,14 @@ namespace InSight.UiCustomControls
                ThumbRectBoundaryCheck();
                break;
          }
+         // As after a drag step, the proportions, the bound properties and the events follow
+         // the rectangle, so the change survives a resize.
+         UpdateThumbProportionsFromRect();
          this.InvalidateVisual();
+         FireZoomScrollChanged();
+         UpdateInteractionStatus();
+         this.ThumbPosStart = this._thumbPos1;
+         this.ThumbPosStop = this._thumbPos2;
       }
 
       /// <summary>
