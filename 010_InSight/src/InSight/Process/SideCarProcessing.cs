@@ -439,6 +439,7 @@ namespace InSight.Process
 
         GeometricCorrection slaveToMaster = new GeometricCorrection();
 
+        bool stacked = false;
         try
         {
           Logger.LogInformation("Stacking");
@@ -447,24 +448,21 @@ namespace InSight.Process
           if (stackerResult != StackerResult.OK)
           {
             Logger.LogWarning($"Stacking failed with code {stackerResult}");
-            StatusBar.Completed(statusId, Lookup("Failed") ?? "");
-            rawImageNIR?.Dispose();
-            irBitmapImage?.Dispose();
-            rawImageLeft?.Dispose();
-            rawImageRight?.Dispose();
-            leftBitmapImage?.Dispose();
-            rightBitmapImage?.Dispose();
-            stitchedImage?.Dispose();
-            return false;
           }
           else
           {
             StatusBar.Completed(statusId);
+            stacked = true;
           }
         }
         catch (Exception ex)
         {
           Logger.LogWarning($"Stacking failed with code exception: {ex.Message}");
+        }
+
+        // A failed stack, by its result or by an exception, releases the images and fails the file.
+        if (!stacked)
+        {
           StatusBar.Completed(statusId, Lookup("Failed") ?? "");
           rawImageNIR?.Dispose();
           irBitmapImage?.Dispose();
