@@ -108,9 +108,10 @@ Namespace Fenmetia.Insight
                             ' left unshifted.
                             Dim cellPart As String = Reference.Substring(Reference.LastIndexOf("!"c) + 1)
                             Dim rowAbsolute As Boolean = System.Text.RegularExpressions.Regex.IsMatch(cellPart, "\$\d") OrElse Not cellPart.Any(AddressOf Char.IsDigit)
-                            If Reference.IndexOf("$") = 0 AndAlso rowAbsolute Then Continue For
+                            Dim columnAbsolute As Boolean = Reference.IndexOf("$") = 0
+                            If columnAbsolute AndAlso rowAbsolute Then Continue For
 
-                            Dim sheetRange As IRange = cell.Worksheet.Range(Reference).Offset(If(rowAbsolute, 0, rowOffset), If(Reference.IndexOf("$") = 0, 0, offset))
+                            Dim sheetRange As IRange = cell.Worksheet.Range(Reference).Offset(If(rowAbsolute, 0, rowOffset), If(columnAbsolute, 0, offset))
                             formula = System.Text.RegularExpressions.Regex.Replace(formula, "(?<![\w$])" & System.Text.RegularExpressions.Regex.Escape(Reference) & "(?![\w$])", Function(m) sheetRange.Address(True, True, XlReferenceStyle.xlA1, False, Nothing))
                         Next
 
