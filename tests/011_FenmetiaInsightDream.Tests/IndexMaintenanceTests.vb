@@ -68,20 +68,27 @@ Public Class IndexMaintenanceTests
         Assert.Equal({"4000", "4020"}, TestSetup.Sql("SELECT NOMINAL FROM dream.D_NOMKEYS WHERE KEYNAME = 'REGION' AND KEYVALUE = 'NORTH' ORDER BY NOMINAL").Select(Function(r) CStr(r(0))))
     End Sub
 
-    <Fact>
-    Public Sub OneToOneIndex_MakesAnItemOfEachMatchedNominal()
+    ''' <summary>Makes the index one-to-one in the form, gives it the instructions and rebuilds it.</summary>
+    Private Shared Sub RebuildOneToOne(keyName As String, ParamArray instructions() As (Action As String, Text As String))
         TestSetup.WhenOpen(Of IndexMaintenance)(
             Sub(form)
                 ClickRefresh(form)
-                SelectItem(form.KeyGridView, Function(k) DirectCast(k, XKey).KeyName = "COSTCTR")
+                SelectItem(form.KeyGridView, Function(k) DirectCast(k, XKey).KeyName = keyName)
                 form.OneToOneCheckbox.Checked = True
-                AddInstruction(form, "Add", "5*")
+                For Each instruction In instructions
+                    AddInstruction(form, instruction.Action, instruction.Text)
+                Next
                 TestSetup.WhenOpen(AppSettingshelpers.ProductName, Sub(box) TestSetup.Press(box, "Yes"))
                 form.RebuildButton.PerformClick()
                 form.CloseButton.PerformClick()
             End Sub)
 
         MenuItems.IndexMaintenanceButton_Command()
+    End Sub
+
+    <Fact>
+    Public Sub OneToOneIndex_MakesAnItemOfEachMatchedNominal()
+        RebuildOneToOne("COSTCTR", ("Add", "5*"))
 
         Assert.Empty(TestSetup.Messages())
         Assert.Equal({"5000|Cost of sales North", "5010|Cost of sales South"},
@@ -92,19 +99,7 @@ Public Class IndexMaintenanceTests
 
     <Fact>
     Public Sub OneToOneAccountIndex_RemoveTakesAwayTheMatchedAccounts()
-        TestSetup.WhenOpen(Of IndexMaintenance)(
-            Sub(form)
-                ClickRefresh(form)
-                SelectItem(form.KeyGridView, Function(k) DirectCast(k, XKey).KeyName = "CLIENTS")
-                form.OneToOneCheckbox.Checked = True
-                AddInstruction(form, "Add", "*")
-                AddInstruction(form, "Remove", "B*")
-                TestSetup.WhenOpen(AppSettingshelpers.ProductName, Sub(box) TestSetup.Press(box, "Yes"))
-                form.RebuildButton.PerformClick()
-                form.CloseButton.PerformClick()
-            End Sub)
-
-        MenuItems.IndexMaintenanceButton_Command()
+        RebuildOneToOne("CLIENTS", ("Add", "*"), ("Remove", "B*"))
 
         Assert.Empty(TestSetup.Messages())
         Assert.Equal({"ALP001|ALP001", "GAM001|GAM001"},
